@@ -1,0 +1,142 @@
+Imports System.Collections.Generic
+Imports System.Collections.Specialized
+Imports System.ComponentModel
+Imports System.Drawing
+Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Windows
+Imports GaldeLio.Common5
+Imports GaldeLio.Multimedia5.Multimedia5Shared
+Imports GaldeLio.MyriadCore5
+Imports GaldeLio.SmoothStream5
+Imports TagLib
+
+Partial Public Class MediaItem
+    Implements INotifyPropertyChanged
+
+#Region "Class events, enumerations, storage & initialization"
+
+    Public Delegate Sub CopyrightPropertyChangedEventHandler(sender As Object, e As PropertyChangedEventArgs)
+    Public Delegate Sub CustomFieldsPropertyChangedEventHandler(sender As Object, e As NotifyCollectionChangedEventArgs)
+    Public Delegate Sub LoopsPropertyChangedEventHandler(sender As Object, e As NotifyCollectionChangedEventArgs)
+    Public Delegate Sub MediaTimingPropertyChangedEventEventHandler(sender As MediaTiming, e As PropertyChangedEventArgs)
+    Public Delegate Sub NotesPropertyChangedEventHandler(sender As Object, e As NotifyCollectionChangedEventArgs)
+
+    ''' <summary>
+    ''' This enum is not marked Flags, so its values 0, 1, 8 and 16 are compared as whole values.
+    ''' </summary>
+    Public Enum ReadFromFileResultEnum
+        Failed = 0
+        BasicOnly = 1
+        SimpleMetadata = 1 << 3
+        AdvancedMetadata = 1 << 4
+    End Enum
+
+    Public Enum BoundItemPositionEnum
+        Before = -1
+        None
+        After
+    End Enum
+
+    Public Enum ContentExistsEnum
+        ''' <summary>
+        ''' Unknown is zero, so it is the value of any field that has not been set.
+        ''' </summary>
+        Unknown = 0
+        No = -1
+        Yes = 10
+    End Enum
+
+    <Flags>
+    Public Enum AdditionalInfoEnum
+        None = 0
+        HasNotes = 1 << 2
+        FullNotes = 1 << 3
+        FirstImage = 1 << 4
+        AllImages = 1 << 5
+        Copyright = 1 << 6
+        CustomFields = 1 << 7
+        FullAttributes = 1 << 8
+        FirstReleaseYear = 1 << 9
+        Album = 1 << 10
+        AllDates = 1 << 11
+        ItemScheduling = 1 << 12
+        PerStationAllAttributes = 1 << 13
+        FirstCategory = 1 << 14
+
+        ''' <summary>
+        ''' ExtraFields has the same value as PerStationAllAttributes, so a flag test for either one
+        ''' is true whenever the other is set.
+        ''' </summary>
+        ExtraFields = 1 << 13
+        ''' <summary>
+        ''' Full sets bits 0 to 15, which covers every named flag as well as bits 0, 1 and 15, which
+        ''' have no name.
+        ''' </summary>
+        Full = &HFFFF
+    End Enum
+
+    <Flags>
+    Public Enum ItemStatusFlags
+        Normal = &H0 'Item available for schedule, and playlist
+        <Description("Reserved for Import")>
+        ReservedForImport = &H101 'Reserved for import
+        <Description("Reserved for Recording")>
+        ReservedForRecording = &H102  'Reserved for recording
+    End Enum
+
+    Public Enum MediaEndingEnum
+        <Description("Non-specific")>
+        NonSpecific = 0
+        <Description("Ends")>
+        Ends = &H1
+        <Description("Fades")>
+        Fades = &H2
+        <Description("Sustain")>
+        Sustain = &H4
+        <Description("Slow fade")>
+        SlowFade = &H8
+    End Enum
+
+    ''' <summary>
+    ''' Bit &amp;H1000 marks streams and bit &amp;H2000 marks media lists. Within files and streams,
+    ''' &amp;H1 is audio and &amp;H2 is video.
+    ''' </summary>
+    Public Enum ContentTypesEnum
+        <Description("Audio file")>
+        AudioFile = &H1
+        <Description("Video file")>
+        VideoFile = &H2
+        <Description("Audio stream")>
+        AudioStream = &H1001
+        <Description("Video stream")>
+        VideoStream = &H1002
+        <Description("Media list")>
+        MediaListAll = &H2010
+        <Description("Rotating item")>
+        MediaListRotate = &H2020
+        <Description("Random item")>
+        MediaListRandom = &H2040
+        <Description("Split playout group")>
+        SplitGroup = &H2110
+        <Description("Network Split playout group")>
+        NetworkSplitGroup = &H2120
+        Command = &H8000
+    End Enum
+
+#End Region
+
+#Region "Methods"
+
+#End Region
+
+#Region "Media metadata access"
+
+#Region "Library-Level Categories"
+
+#End Region
+
+
+#End Region
+
+End Class
