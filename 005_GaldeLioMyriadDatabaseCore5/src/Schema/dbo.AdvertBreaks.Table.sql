@@ -1,0 +1,11 @@
+-- Advert breaks per station and break time, cleared by date range when log hours are removed.
+-- The code names StationId and ReferenceDateUtc only (AdvertBreaks.Storage is not in the code yet): Reference is the
+-- identity key, and Settings nvarchar(max) holds the rest of a break (its adverts, from which its duration comes) as JSON.
+IF OBJECT_ID(N'[dbo].[AdvertBreaks]', N'U') IS NULL
+CREATE TABLE [dbo].[AdvertBreaks] (
+    [Reference] int IDENTITY(1,1) NOT NULL,
+    [StationId] int NULL,
+    [ReferenceDateUtc] datetime NULL,
+    [Settings] nvarchar(max) NULL,
+    CONSTRAINT [PK_AdvertBreaks] PRIMARY KEY CLUSTERED ([Reference])
+);
