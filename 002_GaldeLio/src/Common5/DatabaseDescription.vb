@@ -19,6 +19,8 @@ Namespace Common5
         Public Enum DatabaseTypeEnum As Integer
             'Note: Max 2147483647 by definition of the C# system Int32
             Any = -1
+            ''' <summary>Given to a description whose stored type cannot be read.</summary>
+            [Error] = 1
 
             ''' <summary>
             ''' Only some members carry a Description; reading it for Adverts, AutoTrackv3 or the

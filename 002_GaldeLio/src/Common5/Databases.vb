@@ -493,7 +493,7 @@ Public Class Databases
         Dim databaseTasks = New List(Of Task)
         If _DBNames.Count > 0 Then
 
-            For Each dbName In _DBNames
+            For Each dbName As String In _DBNames
                 ' Every database gets its own task, all started at once. The token reaches
                 ' OpenAsync but not the description read.
                 databaseTasks.Add(Task.Run(

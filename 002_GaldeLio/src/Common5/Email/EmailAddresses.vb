@@ -7,7 +7,7 @@ Public Class EmailAddresses
     Public Function GetXml() As XElement
         Dim xElement As New XElement(XName.Get("emailAddresses"))
 
-        xElement.Add(From e In Items Select e.GetXml())
+        xElement.Add(From e In Items Select item = e.GetXml())
 
         Return xElement
     End Function
@@ -32,7 +32,7 @@ Public Class EmailAddresses
 
         Dim mailAddressCollection As New Net.Mail.MailAddressCollection
 
-        mailAddressCollection.AddRange(addresses)
+        addresses.ForEach(AddressOf mailAddressCollection.Add)
 
         Return mailAddressCollection
     End Function
