@@ -41,14 +41,15 @@ Public Class frmBrowser
     End Sub
 
     Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
-        ' Hide rather than close, so ShowDialog returns and the caller reads Cancelled.
+        ' DialogResult hides rather than closes, so ShowDialog returns and the caller reads
+        ' Cancelled. (Ending it with Hide leaves the other windows disabled under Mono.)
         Me.Cancelled = True
-        Me.Hide()
+        Me.DialogResult = DialogResult.Cancel
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
         Me.Cancelled = False
-        Me.Hide()
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     ''' <summary>
@@ -85,12 +86,21 @@ Public Class frmBrowser
 
             'initialize webview, trick stolen from: https://github.com/MicrosoftEdge/WebView2Samples/blob/master/SampleApps/WebView2WinFormsBrowser/MainForm.WebView2.cs
             Try
-                ' The cache folder is passed as the user data folder. Any failure here is
-                ' swallowed, so the view stays blank.
+                ' The cache folder is passed as the user data folder. A failure leaves CoreWebView2
+                ' unset, which is handled below.
                 Dim webView2Environment As CoreWebView2Environment = Await CoreWebView2Environment.CreateAsync(Nothing, CacheFolder, Nothing)
                 Await webMain.EnsureCoreWebView2Async(webView2Environment)
             Catch ex As Exception
             End Try
+        End If
+
+        ' Where WebView2 cannot start (no WebView2 runtime, or Mono), the address is shown instead,
+        ' to be opened in any browser.
+        If webMain.CoreWebView2 Is Nothing Then
+            webMain.Visible = False
+            lblInfo.Text = "Open this address in a web browser to get the PIN:" & vbCrLf & Uri
+            lblInfo.Visible = True
+            Exit Sub
         End If
 
         webMain.Source = New System.Uri(Uri)

@@ -280,7 +280,7 @@ Public Class frmMain
         BRDebug.Append("Getting timer delay", DebugMode.Normal, DebugIndent.None)
 
         ' The value defaults to 150 when it is not found.
-        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, CInt(Val(My.Computer.Registry.LocalMachine.GetValue("SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter\MaxTwitterRequestsPerQuarterHour", 150))))
+        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, CInt(Val(If(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter", "MaxTwitterRequestsPerQuarterHour", 150), 150))))
 
         ' Toggling Enabled restarts the countdown, so the new interval takes effect from now.
         tmrPoll.Enabled = False
@@ -335,7 +335,7 @@ Public Class frmMain
 
         ListFeeds()
 
-        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, CInt(Val(My.Computer.Registry.LocalMachine.GetValue("SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter\MaxTwitterRequestsPerQuarterHour", 150))))
+        tmrPoll.Interval = GetTimerDelay(_TwitterFeeds.Count, CInt(Val(If(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter", "MaxTwitterRequestsPerQuarterHour", 150), 150))))
 
         tmrPoll.Enabled = False
         tmrPoll.Enabled = True
@@ -418,7 +418,7 @@ Public Class frmMain
         End Try
     End Sub
 
-    Private Function PostTweetToWindow(Tweet As CTwitter.PsqTweet?, HWND As Integer) As Boolean
+    Private Function PostTweetToWindow(Tweet As CTwitter.QuareraTweet?, HWND As Integer) As Boolean
         Dim sbData As StringBuilder
         Dim strTweetText As String
 
@@ -490,7 +490,7 @@ Public Class frmMain
         BRDebug.Append("Struct to Ptr", DebugMode.Normal, DebugIndent.None)
         Marshal.StructureToPtr(cds, ptrMem, False)
         BRDebug.Append("Sending Ptr", DebugMode.Normal, DebugIndent.None)
-        NativeMethods.SendMessage(HWND, WM_COPYDATA, CInt(IntPtr.Zero), CInt(ptrMem))
+        NativeMethods.SendMessage(HWND, WM_COPYDATA, IntPtr.Zero, ptrMem)
         BRDebug.Append("Freeing mem", DebugMode.Normal, DebugIndent.None)
         Marshal.FreeHGlobal(ptrMem)
         Marshal.FreeHGlobal(cds.lpData)
@@ -543,7 +543,7 @@ Public Class frmMain
     Private Async Function PollTwitterAsync() As Task
         Await Task.Yield
 
-        Dim lstTweets As List(Of CTwitter.PsqTweet) = Nothing
+        Dim lstTweets As List(Of CTwitter.QuareraTweet) = Nothing
 
         BRDebug.Append("Start PollTwitterThread", DebugMode.Normal, DebugIndent.Indent)
 
@@ -627,7 +627,7 @@ Public Class frmMain
             regAccess.Close()
         Else
             If ShowTip <> 0 Then
-                My.Computer.Registry.CurrentUser.SetValue("SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter\ShowBalloonTip", 0)
+                My.Computer.Registry.SetValue("HKEY_CURRENT_USER\" & TWITTER_ACCESS_REG, "ShowBalloonTip", 0)
             End If
         End If
     End Sub
@@ -670,11 +670,11 @@ Public Class frmMain
         frmMain_Resize(Me, EventArgs.Empty)
     End Sub
 
-    Private Sub OpenWindow()
+    Private Sub OpenWindow(sender As Object, e As EventArgs)
         RestoreWindow()
     End Sub
 
-    Private Sub CloseApplication()
+    Private Sub CloseApplication(sender As Object, e As EventArgs)
         notMain.Visible = False
         notMain.Dispose()
         mnuExit_Click(Me, EventArgs.Empty)
