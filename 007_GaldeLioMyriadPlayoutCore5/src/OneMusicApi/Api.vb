@@ -6,7 +6,11 @@ Namespace OneMusicApi
     Friend Class Api
 
         Private Const APIKEY As String = "YOUR_ONEMUSICAPI_USER_KEY"
-        Private Const BASEURL As String = "http://api.onemusicapi.com/20171116/"
+        ''' <summary>
+        ''' The service's address: the appSettings key "OneMusicApiBaseUrl" where the host sets it
+        ''' (the OneMusic API stand-in), else the public service.
+        ''' </summary>
+        Friend Shared BASEURL As String = If(System.Configuration.ConfigurationManager.AppSettings("OneMusicApiBaseUrl"), "http://api.onemusicapi.com/20171116/")
         ''' <summary>
         ''' Used when a caller passes exactly 0.0 as minimumCertainty.
         ''' </summary>
