@@ -4,6 +4,7 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Xml.Linq
 
+Namespace Media.Jump
 ''' <summary>
 ''' This is a pageable list of media jumps that loads from and saves to an XML file. It can watch
 ''' that file and reload when it changes.
@@ -40,9 +41,9 @@ Public Class MediaItemJumpSet
 		End Set
 	End Property
 
-	Private WithEvents _Items As New ObservableCollection(Of MediaItemJump)
+	Private WithEvents _Items As New ObservableCollection(Of MediaJumpItemViewModel)
 
-	Public ReadOnly Property Items As ObservableCollection(Of MediaItemJump)
+	Public ReadOnly Property Items As ObservableCollection(Of MediaJumpItemViewModel)
 		Get
 			Return _Items
 		End Get
@@ -125,11 +126,11 @@ Public Class MediaItemJumpSet
 		End Set
 	End Property
 
-	Public ReadOnly Property CurrentPageItems As ObservableCollection(Of MediaItemJump)
+	Public ReadOnly Property CurrentPageItems As ObservableCollection(Of MediaJumpItemViewModel)
 		Get
 			' This returns a new collection on each read, so edits to it never reach Items. Page
 			' index 1 at 5 per page skips 5 and takes items 6 to 10.
-			Return New ObservableCollection(Of MediaItemJump)(_Items.Skip(CurrentPageIndex * MaxItemsPerPage).Take(MaxItemsPerPage).ToList)
+			Return New ObservableCollection(Of MediaJumpItemViewModel)(_Items.Skip(CurrentPageIndex * MaxItemsPerPage).Take(MaxItemsPerPage).ToList)
 		End Get
 	End Property
 
@@ -249,7 +250,7 @@ Public Class MediaItemJumpSet
 							.MediaId = XmlFn.ReadSettingFromXml(entry, "mediaId", 0)
 							.ImageKey = XmlFn.ReadSettingFromXml(entry, "imageKey", "")
 						End With
-						Items.Add(newItem)
+						Items.Add(New MediaJumpItemViewModel(newItem.MediaId, newItem.Caption, newItem.ImageKey))
 					End If
 				Next
 				Dim d As New Dictionary(Of String, Double)
@@ -283,9 +284,9 @@ Public Class MediaItemJumpSet
 
 			doc.Add(_Items.Select(Function(j)
 									  Dim xj As XElement = New XElement((XName.Get("jump")))
-									  xj.Add(XmlFn.ToXElement(j.Caption, XName.Get("caption")))
-									  xj.Add(XmlFn.ToXElement(j.MediaId, XName.Get("mediaId")))
-									  xj.Add(XmlFn.ToXElement(j.ImageKey, XName.Get("imageKey")))
+									  xj.Add(XmlFn.ToXElement(j.JumpItem.Caption, XName.Get("caption")))
+									  xj.Add(XmlFn.ToXElement(j.JumpItem.MediaId, XName.Get("mediaId")))
+									  xj.Add(XmlFn.ToXElement(j.JumpItem.ImageKey, XName.Get("imageKey")))
 									  Return xj
 								  End Function))
 
@@ -368,6 +369,7 @@ Public Class MediaItemJumpSet
 #End Region
 
 End Class
+End Namespace
 
 Public Class MediaItemJump
 	Implements INotifyPropertyChanged
@@ -426,7 +428,7 @@ Public Class MediaItemJump
 		End Get
 	End Property
 
-	Public ReadOnly Property Image As Media.Imaging.BitmapImage
+	Public ReadOnly Property Image As System.Windows.Media.Imaging.BitmapImage
 		Get
 			If String.IsNullOrEmpty(_ImageKey) Then
 				Return Nothing
