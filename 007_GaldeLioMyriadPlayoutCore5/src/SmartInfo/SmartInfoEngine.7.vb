@@ -257,7 +257,7 @@ Namespace SmartInfo
                     ' This is reached only when an image was imported and no item-field write
                     ' succeeded. The time is stored in UTC.
                     If writeLastUpdated Then
-                        Await Context.Request.Engine._MyriadDatabaseFull.Media.WriteItemLastUpdatedAsync(Context.Item.MediaId, DateTime.UtcNow, Context.Request.UpdatedBy)
+                        Await Context.Request.Engine._MyriadDatabaseFull.Media.WriteItemLastUpdatedAsync(Context.Item.MediaId, DateTime.UtcNow, True)
                     End If
                 End If
 
