@@ -76,7 +76,7 @@ Public Class JumpToMediaWindow
         MaxMediaIdLength = myriadMedia.MyriadDatabase.DatabaseSettings.MaximumMediaReferenceLength
     End Sub
 
-    Shared Property OkCommand As Object
+    Shared Property OkCommand As Object = New RoutedCommand
     Private Sub OkCommand_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
         DialogResult = True
     End Sub
@@ -84,7 +84,7 @@ Public Class JumpToMediaWindow
         e.CanExecute = _MediaId > 0
     End Sub
 
-    Shared Property AddNumberCommand As Object
+    Shared Property AddNumberCommand As Object = New RoutedCommand
     Private Sub AddNumber_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
         Dim clickedButton As Button = TryCast(e.Source, Button)
         ' The digit is appended as text and converted back to Integer, e.g. 12 and button "3" give
@@ -101,7 +101,7 @@ Public Class JumpToMediaWindow
         End If
     End Sub
 
-    Shared Property DeleteNumberCommand As Object
+    Shared Property DeleteNumberCommand As Object = New RoutedCommand
     Private Sub DeleteNumberCommand_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
         ' Drops the last digit, e.g. 123 becomes 12; for a single digit, Val of the empty
         ' remainder gives 0, which is the no-entry state.
