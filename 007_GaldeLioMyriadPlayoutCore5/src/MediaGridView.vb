@@ -305,12 +305,21 @@ Partial Public Class MediaGridView
 
     Public Event SendEventNotification As IViewTileNotification.SendEventNotificationEventHandler Implements IViewTileNotification.SendEventNotification
 
-    Private WithEvents _EventSubscriber As EventSubscriber
+    Private WithEvents _EventSubscriber As New EventSubscriber
 
     Public ReadOnly Property EventSubscriber As EventSubscriber Implements IViewTileNotification.EventSubscriber
         Get
             Return _EventSubscriber
         End Get
     End Property
+
+    ''' <summary>
+    ''' The log view and the players ask for the media item they show to be found here; requests
+    ''' for other stations are left to their own grids.
+    ''' </summary>
+    Private Sub _EventSubscriber_OnNextEvent(sender As EventSubscriber, e As EventSubscriber.OnNextEventEventArgs) Handles _EventSubscriber.OnNextEvent
+        Dim request = TryCast(e.Notification?.Message, JumpToMediaIdRequestNotificationMessage)
+        If request IsNot Nothing AndAlso request.StationId = StationId Then Dispatcher.InvokeAsync(Sub() JumpToMediaId(request.MediaId))
+    End Sub
 
 End Class
