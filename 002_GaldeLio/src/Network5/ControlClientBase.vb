@@ -131,22 +131,28 @@ Public MustInherit Class ControlClientBase
 
     ''' <summary>
     ''' Connects to the server in the background; the protocol logs on once the server has
-    ''' accepted the connection. Any earlier connection is closed first.
+    ''' accepted the connection. Any earlier connection is closed first. A failure to connect is
+    ''' reported unless silentMode is set.
     ''' </summary>
-    Public Sub StartConnection(address As String, port As Integer, requestMode As NetworkRequestEnum, releaseMode As NetworkReleaseEnum, connectAsName As String)
+    Public Sub StartConnection(address As String, port As Integer, requestMode As NetworkRequestEnum, releaseMode As NetworkReleaseEnum, connectAsName As String, Optional silentMode As Boolean = False)
         CloseSocket()
         Me.RequestMode = requestMode
         Me.ReleaseMode = releaseMode
         _ConnectAsName = If(connectAsName, "")
         Status = StatusEnum.Connecting
         RaiseEvent Connecting(Me, EventArgs.Empty)
-        Dim unused = ConnectAndReadAsync(address, port)
+        Dim unused = ConnectAndReadAsync(address, port, silentMode)
     End Sub
 
-    Private Async Function ConnectAndReadAsync(address As String, port As Integer) As Task
+    Private Async Function ConnectAndReadAsync(address As String, port As Integer, silentMode As Boolean) As Task
         Dim client As New TcpClient
         Try
-            Await client.ConnectAsync(address, port)
+            Try
+                Await client.ConnectAsync(address, port)
+            Catch ex As SocketException
+                ___BRDebug.ReportError($"connecting to the network controller at {address}:{port}", ex, silentMode)
+                Throw
+            End Try
             SyncLock _Lock
                 _Client = client
                 _Stream = client.GetStream()

@@ -12,6 +12,13 @@ Public Class SqlConnectionSettings
 
     Public Const XML_ELEMENT_NAME As String = "sqlConnectionSettings"
 
+    Public Enum AuthenticationModeEnum
+        ''' <summary>The Windows login of the user running the program.</summary>
+        Windows = 0
+        ''' <summary>A SQL Server login: UserName and Password.</summary>
+        SqlServer = 1
+    End Enum
+
     Private _Builder As New SqlConnectionStringBuilder With {.IntegratedSecurity = True}
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -38,7 +45,8 @@ Public Class SqlConnectionSettings
         End Set
     End Property
 
-    Public Property Server As String
+    ''' <summary>The server, with its instance when it has one, e.g. "studio1\SQLEXPRESS".</summary>
+    Public Property ServerNameInstance As String
         Get
             Return _Builder.DataSource
         End Get
@@ -48,12 +56,12 @@ Public Class SqlConnectionSettings
         End Set
     End Property
 
-    Public Property UseWindowsAuthentication As Boolean
+    Public Property AuthenticationMode As AuthenticationModeEnum
         Get
-            Return _Builder.IntegratedSecurity
+            Return If(_Builder.IntegratedSecurity, AuthenticationModeEnum.Windows, AuthenticationModeEnum.SqlServer)
         End Get
-        Set(value As Boolean)
-            _Builder.IntegratedSecurity = value
+        Set(value As AuthenticationModeEnum)
+            _Builder.IntegratedSecurity = value = AuthenticationModeEnum.Windows
             NotifyAllChanged()
         End Set
     End Property
@@ -81,7 +89,7 @@ Public Class SqlConnectionSettings
     ''' <summary>The server and login for messages, without the password.</summary>
     Public ReadOnly Property Description As String
         Get
-            Return $"{Server} ({If(UseWindowsAuthentication, "Windows authentication", "user " & UserName)})"
+            Return $"{ServerNameInstance} ({If(AuthenticationMode = AuthenticationModeEnum.Windows, "Windows authentication", "user " & UserName)})"
         End Get
     End Property
 
@@ -98,7 +106,8 @@ Public Class SqlConnectionSettings
 
     ''' <summary>True when a server is named and, for SQL Server authentication, a user name.</summary>
     Public Function CheckSettingsValid(silentMode As Boolean) As Boolean
-        Dim problem = If(Server = "", "no SQL Server is named", If(Not UseWindowsAuthentication AndAlso UserName = "", "no user name is given for SQL Server authentication", ""))
+        Dim problem = If(ServerNameInstance = "", "no SQL Server is named",
+                         If(AuthenticationMode = AuthenticationModeEnum.SqlServer AndAlso UserName = "", "no user name is given for SQL Server authentication", ""))
         If problem = "" Then Return True
         ___BRDebug.ReportError($"checking the SQL Server connection settings: {problem}", Nothing, silentMode)
         Return False

@@ -8,20 +8,11 @@ Namespace Common5
 ''' </summary>
 Public NotInheritable Class BRDebug
 
-    Public Shared Property DebugMode As DebugMode
-        Get
-            Return ___BRDebug.DebugMode
-        End Get
-        Set(value As DebugMode)
-            ___BRDebug.DebugMode = value
-        End Set
-    End Property
-
-    Public Shared Sub InitDebug(customFilePart As String, args As IEnumerable(Of String), mode As DebugMode)
+    Public Shared Sub InitDebug(customFilePart As String, args As IEnumerable(Of String), mode As Integer)
         ___BRDebug.InitDebug(customFilePart, args, mode)
     End Sub
 
-    Public Shared Sub Append(text As String, Optional mode As DebugMode = Common5.DebugMode.Normal, Optional indent As DebugIndent = DebugIndent.None)
+    Public Shared Sub Append(text As String, Optional mode As Integer = Common5.DebugMode.Normal, Optional indent As Integer = DebugIndent.None)
         ___BRDebug.Append(text, mode, indent)
     End Sub
 
@@ -29,7 +20,7 @@ Public NotInheritable Class BRDebug
         ___BRDebug.EnterMethod2(Common5.DebugMode.Normal, info, method, file, line)
     End Sub
 
-    Public Shared Sub EnterMethod2(mode As DebugMode, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Shared Sub EnterMethod2(Optional mode As Integer = Common5.DebugMode.Normal, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         ___BRDebug.EnterMethod2(mode, info, method, file, line)
     End Sub
 
@@ -37,7 +28,7 @@ Public NotInheritable Class BRDebug
         ___BRDebug.ExitMethod2(Common5.DebugMode.Normal, info, method, file, line)
     End Sub
 
-    Public Shared Sub ExitMethod2(mode As DebugMode, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Shared Sub ExitMethod2(Optional mode As Integer = Common5.DebugMode.Normal, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         ___BRDebug.ExitMethod2(mode, info, method, file, line)
     End Sub
 

@@ -69,27 +69,35 @@ Public Module ___BRDebug
     End Sub
 
     ''' <summary>Starts debugging at the given mode (see the other overload).</summary>
-    Public Sub InitDebug(customFilePart As String, args As IEnumerable(Of String), mode As DebugMode)
-        DebugMode = mode
+    Public Sub InitDebug(customFilePart As String, args As IEnumerable(Of String), mode As Integer)
+        DebugMode = CType(mode, DebugMode)
         InitDebug(customFilePart, args)
     End Sub
 
-    ''' <summary>Writes one line when mode is within the current DebugMode.</summary>
-    Public Sub Append(text As String, Optional mode As DebugMode = Common5.DebugMode.Normal, Optional indent As DebugIndent = DebugIndent.None)
+    ''' <summary>
+    ''' Writes one line (the text of value) when mode is within the current DebugMode. Modes and
+    ''' indents are taken as numbers, so the DebugMode and DebugIndent enums that some parts keep
+    ''' for themselves (with the same values) can be passed as well.
+    ''' </summary>
+    Public Sub Append(text As String, Optional mode As Integer = Common5.DebugMode.Normal, Optional indent As Integer = DebugIndent.None)
         If Not DebugEnabled OrElse mode > DebugMode Then Return
         WriteLine(text, indent)
     End Sub
 
-    Public Sub Append(mode As DebugMode, text As String)
+    Public Sub Append(Of T)(value As T, Optional mode As Integer = Common5.DebugMode.Normal, Optional indent As Integer = DebugIndent.None)
+        Append(Convert.ToString(value), mode, indent)
+    End Sub
+
+    Public Sub Append(mode As Integer, text As String)
         Append(text, mode, DebugIndent.None)
     End Sub
 
-    Public Sub Append2(mode As DebugMode, text As String)
+    Public Sub Append2(mode As Integer, text As String)
         Append(text, mode, DebugIndent.None)
     End Sub
 
     ''' <summary>Writes an exception with its stack trace.</summary>
-    Public Sub AppendException(mode As DebugMode, ex As Exception)
+    Public Sub AppendException(mode As Integer, ex As Exception)
         If ex IsNot Nothing Then Append("Exception: " & ex.ToString(), mode, DebugIndent.None)
     End Sub
 
@@ -106,11 +114,11 @@ Public Module ___BRDebug
         EnterMethod2(Common5.DebugMode.Normal, info, method, file, line)
     End Sub
 
-    Public Sub EnterMethod(mode As DebugMode, info As String, <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Sub EnterMethod(mode As Integer, info As String, <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         EnterMethod2(mode, info, method, file, line)
     End Sub
 
-    Public Sub EnterMethod2(mode As DebugMode, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Sub EnterMethod2(Optional mode As Integer = Common5.DebugMode.Normal, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         If Not DebugEnabled OrElse mode > DebugMode Then Return
         WriteLine($"Enter {MethodName(method, file)}({info}) line {line}", DebugIndent.Indent)
     End Sub
@@ -120,11 +128,11 @@ Public Module ___BRDebug
         ExitMethod2(Common5.DebugMode.Normal, info, method, file, line)
     End Sub
 
-    Public Sub ExitMethod(mode As DebugMode, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Sub ExitMethod(mode As Integer, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         ExitMethod2(mode, info, method, file, line)
     End Sub
 
-    Public Sub ExitMethod2(mode As DebugMode, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Sub ExitMethod2(Optional mode As Integer = Common5.DebugMode.Normal, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         If Not DebugEnabled OrElse mode > DebugMode Then Return
         WriteLine($"Exit {MethodName(method, file)}: {info} line {line}", DebugIndent.Outdent)
     End Sub
@@ -171,7 +179,7 @@ Public Module ___BRDebug
         Return If(String.IsNullOrEmpty(file), method, Path.GetFileNameWithoutExtension(file.Replace("\"c, "/"c).Split("/"c).Last()) & "." & method)
     End Function
 
-    Private Sub WriteLine(text As String, indent As DebugIndent)
+    Private Sub WriteLine(text As String, indent As Integer)
         SyncLock _Lock
             If indent = DebugIndent.Outdent Then _IndentLevel = Math.Max(0, _IndentLevel - 1)
             If indent = DebugIndent.ResetIndent Then _IndentLevel = 0

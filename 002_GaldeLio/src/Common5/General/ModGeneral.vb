@@ -10,24 +10,26 @@ Namespace Common5
 Public Module ModGeneral
 
 #Region "Ranges and comparisons"
-    ''' <summary>Limits value to the range min..max.</summary>
-    Public Function ToRange(Of T As IComparable(Of T))(value As T, min As T, max As T) As T
-        If value.CompareTo(min) < 0 Then Return min
-        If value.CompareTo(max) > 0 Then Return max
+    ''' <summary>Limits value to the range min..max (numbers, times…).</summary>
+    <Extension>
+    Public Function ToRange(Of T As Structure)(value As T, min As T, max As T) As T
+        If Comparer(Of T).Default.Compare(value, min) < 0 Then Return min
+        If Comparer(Of T).Default.Compare(value, max) > 0 Then Return max
         Return value
     End Function
 
-    Public Function Min(Of T As IComparable(Of T))(value1 As T, value2 As T) As T
-        Return If(value1.CompareTo(value2) <= 0, value1, value2)
+    Public Function Min(Of T)(value1 As T, value2 As T) As T
+        Return If(Comparer(Of T).Default.Compare(value1, value2) <= 0, value1, value2)
     End Function
 
-    Public Function Max(Of T As IComparable(Of T))(value1 As T, value2 As T) As T
-        Return If(value1.CompareTo(value2) >= 0, value1, value2)
+    Public Function Max(Of T)(value1 As T, value2 As T) As T
+        Return If(Comparer(Of T).Default.Compare(value1, value2) >= 0, value1, value2)
     End Function
 
     ''' <summary>True when value lies within min..max, both ends included.</summary>
-    Public Function IsInRange(Of T As IComparable(Of T))(value As T, min As T, max As T) As Boolean
-        Return value.CompareTo(min) >= 0 AndAlso value.CompareTo(max) <= 0
+    <Extension>
+    Public Function IsInRange(Of T As Structure)(value As T, min As T, max As T) As Boolean
+        Return Comparer(Of T).Default.Compare(value, min) >= 0 AndAlso Comparer(Of T).Default.Compare(value, max) <= 0
     End Function
 
     ''' <summary>True when the two times are no more than toleranceSeconds apart.</summary>
@@ -44,6 +46,7 @@ Public Module ModGeneral
     End Function
 
     ''' <summary>Rounds a time up to the next whole second (a whole second stays as it is).</summary>
+    <Extension>
     Public Function RoundUpToSecond(time As TimeSpan) As TimeSpan
         Return TimeSpan.FromSeconds(Math.Ceiling(time.Ticks / TimeSpan.TicksPerSecond))
     End Function
@@ -56,7 +59,7 @@ Public Module ModGeneral
     <Extension>
     Public Function ToInvariantString(Of T As IConvertible)(value As T) As String
         If TypeOf value Is [Enum] Then Return Convert.ToInt64(value, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
-        Return Convert.ToString(value, CultureInfo.InvariantCulture)
+        Return Convert.ToString(CObj(value), CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>A date and time in the short formats of the current culture.</summary>
@@ -187,7 +190,7 @@ Public Module ModGeneral
     ''' reads a "quoted item" whole, delimiters included, without its quotes;
     ''' allowSpaceAfterSemiColonRemoval drops a trailing ";" and the spaces before it.
     ''' </summary>
-    Public Function ParseLine(line As String, start As Integer, delimiter As String, ByRef nextPosition As Integer,
+    Public Function ParseLine(line As String, start As Integer, delimiter As String, Optional ByRef nextPosition As Integer = 0,
                               Optional stripQuotes As Boolean = False, Optional allowSpaceAfterSemiColonRemoval As Boolean = False) As String
         nextPosition = 0
         line = If(line, "")

@@ -66,8 +66,13 @@ Public Module ___BRGeneral
 
     ''' <summary>A new unique file name in the temporary folder with the given extension ("wav" or ".wav").</summary>
     Public Function GetTempFilename(extension As String) As String
+        Return GetTempFilename(Path.GetTempPath(), extension)
+    End Function
+
+    ''' <summary>A new unique file name in folder with the given extension.</summary>
+    Public Function GetTempFilename(folder As String, extension As String) As String
         Dim ext = If(extension, "").TrimStart("."c)
-        Return Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & If(ext = "", "", "." & ext))
+        Return Path.Combine(folder, Guid.NewGuid().ToString("N") & If(ext = "", "", "." & ext))
     End Function
 
     ''' <summary>

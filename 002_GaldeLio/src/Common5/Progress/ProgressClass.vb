@@ -53,6 +53,17 @@ Public Class ProgressClass
         End Set
     End Property
 
+    Private _MultiLine As Boolean
+    ''' <summary>When set, the display lists every action rather than only the current one.</summary>
+    Public Property MultiLine As Boolean
+        Get
+            Return _MultiLine
+        End Get
+        Set(value As Boolean)
+            SetField(_MultiLine, value, NameOf(MultiLine))
+        End Set
+    End Property
+
     Private _Progress As Double
     ''' <summary>Overall progress in percent.</summary>
     Public Property Progress As Double
@@ -127,6 +138,11 @@ Public Class ProgressClass
         Actions.Add(newAction)
         NotifyPropertyChanged(NameOf(CurrentActionCaption))
         Return Actions.Count - 1
+    End Function
+
+    ''' <summary>Adds an action with the given caption (see the other overload).</summary>
+    Public Function AddAction(Optional newCaption As String = "") As Integer
+        Return AddAction(New ProgressItem(newCaption))
     End Function
 
     ' The action the CurrentAction members refer to; one is added when the job has none yet.

@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.Globalization
+Imports System.Runtime.CompilerServices
 Imports System.Xml
 Imports System.Xml.XPath
 
@@ -11,9 +12,11 @@ Namespace Common5
 ''' </summary>
 Public Module XmlFn
 
-    ''' <summary>An element named name holding value.</summary>
-    Public Function ToXElement(value As Object, name As XName) As XElement
-        Return If(value Is Nothing, New XElement(name), New XElement(name, value))
+    ''' <summary>An element named name holding value, followed by any further content (attributes, elements).</summary>
+    Public Function ToXElement(Of T)(value As T, name As XName, ParamArray content As Object()) As XElement
+        Dim element = If(value Is Nothing, New XElement(name), New XElement(name, value))
+        element.Add(content)
+        Return element
     End Function
 
     ''' <summary>An element named name holding the text as a CDATA section (kept as written, markup included).</summary>
@@ -26,13 +29,21 @@ Public Module XmlFn
     ''' below parent as a T. Returns defaultValue when parent or the element is missing, or its
     ''' text is not a T.
     ''' </summary>
-    Public Function ReadSettingFromXml(Of T)(parent As XNode, path As String, Optional defaultValue As T = Nothing) As T
+    <Extension>
+    Public Function ReadSettingFromXml(Of T)(parent As XNode, path As String, defaultValue As T) As T
         Dim element = parent?.XPathSelectElement(path)
         If element Is Nothing Then Return defaultValue
         Return ConvertSettingText(element.Value, defaultValue)
     End Function
 
-    Public Function ReadXmlValue(Of T)(parent As XNode, path As String, Optional defaultValue As T = Nothing) As T
+    ''' <summary>The text of the element found by path, or defaultValue when it is missing.</summary>
+    <Extension>
+    Public Function ReadSettingFromXml(parent As XNode, path As String, Optional defaultValue As String = "") As String
+        Return ReadSettingFromXml(Of String)(parent, path, defaultValue)
+    End Function
+
+    <Extension>
+    Public Function ReadXmlValue(Of T)(parent As XNode, path As String, defaultValue As T) As T
         Return ReadSettingFromXml(parent, path, defaultValue)
     End Function
 
