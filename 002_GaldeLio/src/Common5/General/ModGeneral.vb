@@ -170,7 +170,7 @@ Public Module ModGeneral
         Dim result As New StringBuilder
         For Each c In value
             If c = "%"c OrElse c = vbCr OrElse c = vbLf OrElse specialCharacters.IndexOf(c) >= 0 Then
-                result.Append("%"c).Append(AscW(c).ToString("X2"))
+                result.Append(If(AscW(c) < 256, "%" & AscW(c).ToString("X2"), "%u" & AscW(c).ToString("X4")))
             Else
                 result.Append(c)
             End If
@@ -179,7 +179,7 @@ Public Module ModGeneral
     End Function
 
     Private Function DecodeSection(value As String) As String
-        Return Regex.Replace(value, "%([0-9A-Fa-f]{2,4})", Function(m) ChrW(Convert.ToInt32(m.Groups(1).Value, 16)).ToString())
+        Return Regex.Replace(value, "%u([0-9A-Fa-f]{4})|%([0-9A-Fa-f]{2})", Function(m) ChrW(Convert.ToInt32(m.Groups(1).Value & m.Groups(2).Value, 16)).ToString())
     End Function
 
     ''' <summary>
