@@ -8,13 +8,7 @@ Namespace Common5
 ''' the last action added. The display sets Cancel to ask the job to stop.
 ''' </summary>
 Public Class ProgressClass
-    Implements INotifyPropertyChanged
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-
-    Protected Sub NotifyPropertyChanged(propertyName As String)
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
-    End Sub
+    Inherits ProgressNotifier
 
     Public Sub New()
         Me.New("", False)
@@ -181,7 +175,19 @@ Public Class ProgressClass
         End Set
     End Property
 
-    Private Sub SetField(Of T)(ByRef field As T, value As T, propertyName As String)
+End Class
+
+''' <summary>Tells bound views about changes to the progress of a job and its actions.</summary>
+Public MustInherit Class ProgressNotifier
+    Implements INotifyPropertyChanged
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    Protected Sub NotifyPropertyChanged(propertyName As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+    End Sub
+
+    Protected Sub SetField(Of T)(ByRef field As T, value As T, propertyName As String)
         If Object.Equals(field, value) Then Return
         field = value
         NotifyPropertyChanged(propertyName)
@@ -190,7 +196,7 @@ End Class
 
 ''' <summary>One action of a job's progress (see ProgressClass).</summary>
 Public Class ProgressItem
-    Implements INotifyPropertyChanged
+    Inherits ProgressNotifier
 
     Public Enum SuccessEnum As Integer
         NotFinished = 0
@@ -199,8 +205,6 @@ Public Class ProgressItem
         ''' <summary>The same outcome as Failed.</summary>
         Failure = Failed
     End Enum
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Public Sub New()
         Me.New("")
@@ -216,9 +220,7 @@ Public Class ProgressItem
             Return _Caption
         End Get
         Set(value As String)
-            If _Caption = value Then Return
-            _Caption = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Caption)))
+            SetField(_Caption, value, NameOf(Caption))
         End Set
     End Property
 
@@ -229,9 +231,7 @@ Public Class ProgressItem
             Return _Progress
         End Get
         Set(value As Double)
-            If _Progress = value Then Return
-            _Progress = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Progress)))
+            SetField(_Progress, value, NameOf(Progress))
         End Set
     End Property
 
@@ -241,9 +241,7 @@ Public Class ProgressItem
             Return _Success
         End Get
         Set(value As SuccessEnum)
-            If _Success = value Then Return
-            _Success = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Success)))
+            SetField(_Success, value, NameOf(Success))
         End Set
     End Property
 
