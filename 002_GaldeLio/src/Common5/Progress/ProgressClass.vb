@@ -3,12 +3,13 @@ Imports System.ComponentModel
 
 Namespace Common5
 ''' <summary>
-''' The progress of a long job for a progress display: a caption, the overall progress and the
+''' The progress of a long job for a progress display: its own Caption, Progress and Success (as
+''' a ProgressItem) are the job's overall ones, followed by the
 ''' list of actions (ProgressItem) the job works through; the CurrentAction… members refer to
 ''' the last action added. The display sets Cancel to ask the job to stop.
 ''' </summary>
 Public Class ProgressClass
-    Inherits ProgressNotifier
+    Inherits ProgressItem
 
     Public Sub New()
         Me.New("", False)
@@ -20,22 +21,12 @@ Public Class ProgressClass
 
     ''' <param name="supportsStartedFinished">True when the job reports its start and end through SetStarted and SetFinished.</param>
     Public Sub New(newCaption As String, supportsStartedFinished As Boolean)
-        _Caption = newCaption
+        MyBase.New(newCaption)
         Me.SupportsStartedFinished = supportsStartedFinished
     End Sub
 
     Public ReadOnly Property SupportsStartedFinished As Boolean
     Public ReadOnly Property Actions As New ObservableCollection(Of ProgressItem)
-
-    Private _Caption As String
-    Public Property Caption As String
-        Get
-            Return _Caption
-        End Get
-        Set(value As String)
-            SetField(_Caption, value, NameOf(Caption))
-        End Set
-    End Property
 
     Private _MultiLineCaption As String = ""
     Public Property MultiLineCaption As String
@@ -55,27 +46,6 @@ Public Class ProgressClass
         End Get
         Set(value As Boolean)
             SetField(_MultiLine, value, NameOf(MultiLine))
-        End Set
-    End Property
-
-    Private _Progress As Double
-    ''' <summary>Overall progress in percent.</summary>
-    Public Property Progress As Double
-        Get
-            Return _Progress
-        End Get
-        Set(value As Double)
-            SetField(_Progress, value, NameOf(Progress))
-        End Set
-    End Property
-
-    Private _Success As ProgressItem.SuccessEnum
-    Public Property Success As ProgressItem.SuccessEnum
-        Get
-            Return _Success
-        End Get
-        Set(value As ProgressItem.SuccessEnum)
-            SetField(_Success, value, NameOf(Success))
         End Set
     End Property
 
@@ -177,8 +147,8 @@ Public Class ProgressClass
 
 End Class
 
-''' <summary>Tells bound views about changes to the progress of a job and its actions.</summary>
-Public MustInherit Class ProgressNotifier
+''' <summary>One action of a job's progress (see ProgressClass).</summary>
+Public Class ProgressItem
     Implements INotifyPropertyChanged
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -192,11 +162,6 @@ Public MustInherit Class ProgressNotifier
         field = value
         NotifyPropertyChanged(propertyName)
     End Sub
-End Class
-
-''' <summary>One action of a job's progress (see ProgressClass).</summary>
-Public Class ProgressItem
-    Inherits ProgressNotifier
 
     Public Enum SuccessEnum As Integer
         NotFinished = 0
