@@ -123,46 +123,50 @@ Public Class SqlConnectionSettings
 
     ''' <summary>An open connection to the server (no database), or Nothing after reporting why it failed.</summary>
     Public Function GetServerConnection(pooling As Boolean, silentMode As Boolean) As SqlConnection
-        Return OpenConnection("", pooling, 0, 0, silentMode).GetAwaiter().GetResult()
+        Return OpenConnection("", pooling, 0, 0, silentMode, False).GetAwaiter().GetResult()
     End Function
 
     Public Function GetServerConnectionAsync(pooling As Boolean, silentMode As Boolean) As Task(Of SqlConnection)
-        Return OpenConnection("", pooling, 0, 0, silentMode)
+        Return OpenConnection("", pooling, 0, 0, silentMode, True)
     End Function
 
     ''' <summary>An open (pooled) connection to the database, or Nothing after reporting why it failed.</summary>
     Public Function GetDatabaseConnection(databaseName As String, Optional silentMode As Boolean = False) As SqlConnection
-        Return OpenConnection(databaseName, True, 0, 0, silentMode).GetAwaiter().GetResult()
+        Return OpenConnection(databaseName, True, 0, 0, silentMode, False).GetAwaiter().GetResult()
     End Function
 
     Public Function GetDatabaseConnectionAsync(databaseName As String, Optional silentMode As Boolean = False) As Task(Of SqlConnection)
-        Return OpenConnection(databaseName, True, 0, 0, silentMode)
+        Return OpenConnection(databaseName, True, 0, 0, silentMode, True)
     End Function
 
     ''' <summary>As GetDatabaseConnectionAsync, trying to open the connection up to retries more times.</summary>
     Public Function GetDatabaseConnectionAsync(databaseName As String, retries As Integer, silentMode As Boolean) As Task(Of SqlConnection)
-        Return OpenConnection(databaseName, True, 0, retries, silentMode)
+        Return OpenConnection(databaseName, True, 0, retries, silentMode, True)
     End Function
 
     ''' <summary>True when the server can be reached within timeoutSeconds.</summary>
     Public Function TestServerConnection(timeoutSeconds As Integer, silentMode As Boolean) As Boolean
-        Return TestServerConnectionAsync(timeoutSeconds, silentMode).GetAwaiter().GetResult()
-    End Function
-
-    Public Async Function TestServerConnectionAsync(timeoutSeconds As Integer, silentMode As Boolean) As Task(Of Boolean)
-        Using connection = Await OpenConnection("", False, timeoutSeconds, 0, silentMode)
+        Using connection = OpenConnection("", False, timeoutSeconds, 0, silentMode, False).GetAwaiter().GetResult()
             Return connection IsNot Nothing
         End Using
     End Function
 
-    Private Async Function OpenConnection(databaseName As String, pooling As Boolean, timeoutSeconds As Integer, retries As Integer, silentMode As Boolean) As Task(Of SqlConnection)
+    Public Async Function TestServerConnectionAsync(timeoutSeconds As Integer, silentMode As Boolean) As Task(Of Boolean)
+        Using connection = Await OpenConnection("", False, timeoutSeconds, 0, silentMode, True)
+            Return connection IsNot Nothing
+        End Using
+    End Function
+
+    ' Opens and waits without Await when openAsync is False, so the synchronous callers never block
+    ' a thread that the error report needs.
+    Private Async Function OpenConnection(databaseName As String, pooling As Boolean, timeoutSeconds As Integer, retries As Integer, silentMode As Boolean, openAsync As Boolean) As Task(Of SqlConnection)
         If Not CheckSettingsValid(silentMode) Then Return Nothing
         Dim attempt = 0
         Do
             Dim connection As New SqlConnection(GetConnectionString(databaseName, pooling, timeoutSeconds))
             Dim failure As Exception
             Try
-                Await connection.OpenAsync().ConfigureAwait(False)
+                If openAsync Then Await connection.OpenAsync() Else connection.Open()
                 Return connection
             Catch ex As Exception
                 connection.Dispose()
@@ -173,7 +177,7 @@ Public Class SqlConnectionSettings
                 Return Nothing
             End If
             attempt += 1
-            Await Task.Delay(250).ConfigureAwait(False)
+            If openAsync Then Await Task.Delay(250) Else Threading.Thread.Sleep(250)
         Loop
     End Function
 
