@@ -5,4 +5,12 @@ Public Enum LogItemChainTypeEnum
 	[Stop]
 	Auto = 50
 	Sweep = 100
+	''' <summary>
+	''' Other names for the two plain chain types: an item that breaks the chain (None, Normal,
+	''' StopAtEndAllowAutoStop) stops after it plays; StayAtBeginningAutoStop carries on.
+	''' </summary>
+	None = [Stop]
+	Normal = [Stop]
+	StopAtEndAllowAutoStop = [Stop]
+	StayAtBeginningAutoStop = Auto
 End Enum

@@ -51,7 +51,7 @@ End Enum
 
 ''' <summary>
 ''' Empty (0) has no bit, so HasFlag(Empty) is always true. Good and Bad are separate bits, so a
-''' value can hold both or neither. Bit 3 is unused.
+''' value can hold both or neither.
 ''' </summary>
 <Flags>
 Public Enum LogItemStatusEnum
@@ -88,4 +88,24 @@ Public Enum LogItemStatusEnum
 	''' </summary>
 	''' <remarks></remarks>
 	PendingMedia = 1 << 5
+	''' <summary>
+	''' Being played out now
+	''' </summary>
+	Playing = 1 << 3
+	''' <summary>
+	''' Recorded in the play log
+	''' </summary>
+	LogPlayed = 1 << 6
+	''' <summary>
+	''' Brought in from a saved log rather than scheduled
+	''' </summary>
+	ImportedFromSaved = 1 << 7
+	''' <summary>
+	''' Its media could not be found when the log was checked
+	''' </summary>
+	UnableToFindMedia = 1 << 8
+	''' <summary>
+	''' Finished with: played and logged
+	''' </summary>
+	Complete = 1 << 9
 End Enum

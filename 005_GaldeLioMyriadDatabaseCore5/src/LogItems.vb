@@ -120,6 +120,13 @@ Public Class LogItems
     Next
   End Sub
 
+  ''' <summary>
+  ''' The items in the form legacy (v4) clients read, separated by commas.
+  ''' </summary>
+  Public Function GetLegacySerialisation() As String
+    Return DbCoreShared.GetLogItemsLegacySerialisation(Items.ToList)
+  End Function
+
   Public Sub InsertItems(index As Integer, items As LogItems)
     If items Is Nothing Then Return
     ' Inserting from the last item back to the first at the same index keeps the source order.

@@ -186,7 +186,7 @@ Partial Public Class MyriadLog
 											startItem.SequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(startItem.HourStartDateTimeUtc)
 											breakBeforeLoggerItems.Add(startItem.GetAsLogItem)
 
-											breakBeforeLoggerItems.AddRange(loggerItemsForHour.Skip(itemIndex).ToList())
+											breakBeforeLoggerItems.AddItems(loggerItemsForHour.Skip(itemIndex).ToList())
 
 											Dim loggerItemsForHourNew As New List(Of LogItem)
 											loggerItemsForHourNew.AddRange(loggerItemsForHour.Take(itemIndex))

@@ -260,7 +260,7 @@ Partial Public Class MyriadLog
 
                                             'find the media in each file...
                                             For Each logFile In scheduledLogFiles.Where(Function(f) f IsNot Nothing)
-                                                foundAdvert.AddRange(logFile.LogItems.Where(Function(f) f.ReferenceDateTimeUtc = advertBreakFromLog.ReferenceDateTimeUtc And f.ItemType = advertBreakFromLog.ItemType).Select(Function(a) a).ToList)
+                                                foundAdvert.AddItems(logFile.LogItems.Where(Function(f) f.ReferenceDateTimeUtc = advertBreakFromLog.ReferenceDateTimeUtc And f.ItemType = advertBreakFromLog.ItemType).Select(Function(a) a).ToList)
                                             Next
 
                                             If foundAdvert.Count > 0 Then
@@ -310,7 +310,7 @@ Partial Public Class MyriadLog
 
                                                 'find the media in each file...
                                                 For Each logFile In scheduledLogFiles.Where(Function(f) f IsNot Nothing)
-                                                    foundAdverts.AddRange(logFile.LogItems.Where(Function(f) f.ReferenceDateTimeUtc = advertBreakFromLog.ReferenceDateTimeUtc And f.ItemType = MyriadItemTypes.Advert).Select(Function(a) a).ToList)
+                                                    foundAdverts.AddItems(logFile.LogItems.Where(Function(f) f.ReferenceDateTimeUtc = advertBreakFromLog.ReferenceDateTimeUtc And f.ItemType = MyriadItemTypes.Advert).Select(Function(a) a).ToList)
                                                 Next
                                                 ' Advert lengths are summed in seconds, e.g. 30 s
                                                 ' and 45 s give a 75 s break.
