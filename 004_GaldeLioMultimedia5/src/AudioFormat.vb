@@ -91,8 +91,22 @@ Public Class AudioFormat
 		<EnumOrder(Order:=99)>
 		All = Wav Or Mp3
 		AllWithOpus = Wav Or Mp3 Or Opus
+		<Description("Windows Media Audio (.wma)")>
+		Wma = 16
+		<Description("Ogg FLAC")>
+		OggFlac = 128
+		' The caller names of the types above.
+		Unknown = None
+		Wave = Wav
+		PCM = Wav
+		Mpeg2 = Mp2
+		Vorbis = Ogg
+		OggVorbis = Ogg
+		' Every format the file dialogs know (see MultimediaApi.GetFormatFilter).
+		HiDefAF = 16384
 	End Enum
 	Public Enum ChannelsEnum
+		Unset = 0
 		Mono = 1
 		Stereo = 2
 	End Enum
@@ -102,10 +116,20 @@ Public Class AudioFormat
 		<Description("22,050Hz")> FQ_22_KHZ = 22050
 		<Description("44,100Hz")> FQ_44_KHZ = 44100
 		<Description("48,000Hz")> FQ_48_KHZ = 48000
+		<Description("96,000Hz")> Hz_96000 = 96000
+		Unset = 0
+		' The caller names of the rates above.
+		Hz_11025 = FQ_11_KHZ
+		Hz_22050 = FQ_22_KHZ
+		Hz_44100 = FQ_44_KHZ
+		Samplerate_44100Hz = FQ_44_KHZ
+		SampleRate44100 = FQ_44_KHZ
+		Hz_48000 = FQ_48_KHZ
 	End Enum
 	Public Enum WavFormatTagsEnum As Integer
 		<Description("Linear WAV (PCM)")> PCM = 1
 		<Description("IMA ADPCM Compressed")> IMA_ADPCM = 17 '(0x11)
+		WAVFORMAT_DVI_IMA_ADPCM = IMA_ADPCM
 	End Enum
 	Public Enum BitRateEnum
 		BrNone = 0

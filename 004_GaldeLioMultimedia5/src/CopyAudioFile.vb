@@ -135,9 +135,10 @@ Public Class CopyAudioFile
 #Region "Normalisation code"
     ''' <summary>
     ''' This returns the highest level as a percentage of full scale. The channel results passed
-    ''' ByRef are thrown away.
+    ''' ByRef are thrown away. The buffer address is pointer-sized, so it also works in 64-bit
+    ''' processes.
     ''' </summary>
-    <Runtime.InteropServices.DllImport("psAudio.dll", EntryPoint:="AudioScanBufferForMaxLevel", ExactSpelling:=True, SetLastError:=True, CharSet:=Runtime.InteropServices.CharSet.Ansi)> Private Shared Function psAudioScanBufferForMaxLevel(pBuffer As Integer, BufLen As Integer, NumberChannels As Short, ByRef pMaxLeftLevel As Single, ByRef pMaxRightLevel As Single, volStep As Short) As Single
+    <Runtime.InteropServices.DllImport("psAudio.dll", EntryPoint:="AudioScanBufferForMaxLevel", ExactSpelling:=True, SetLastError:=True, CharSet:=Runtime.InteropServices.CharSet.Ansi)> Private Shared Function psAudioScanBufferForMaxLevel(pBuffer As IntPtr, BufLen As Integer, NumberChannels As Short, ByRef pMaxLeftLevel As Single, ByRef pMaxRightLevel As Single, volStep As Short) As Single
     End Function
 #End Region
 
@@ -185,6 +186,7 @@ Public Class CopyAudioFile
     ''' </summary>
     Public Enum CopyResultEnum
         OK = 0
+        Success = OK
         InvalidSourceFile = -1
         InvalidDestFile = -2
         InvalidSamplerate = -3
@@ -503,7 +505,7 @@ Public Class CopyAudioFile
                 Runtime.InteropServices.Marshal.Copy(iArrS, 0, hBuf, iBytesToRead)
                 ' Chunks of fewer than 24 elements are not measured and count as level 0.
                 If iBytesToRead >= 24 Then
-                    iMaxLevel = psAudioScanBufferForMaxLevel(hBuf.ToInt32, iBytesToRead, iChannels, 0, 0, CShort(24))
+                    iMaxLevel = psAudioScanBufferForMaxLevel(hBuf, iBytesToRead, iChannels, 0, 0, CShort(24))
                 Else
                     iMaxLevel = 0
                 End If
@@ -601,7 +603,7 @@ Public Class CopyAudioFile
             End If
             RaiseEvent ScanAudioProgressEvent(100, cancelled)
             RaiseEvent ScanAudioEndEvent()
-            If hBuf.ToInt32 <> 0 Then
+            If hBuf <> IntPtr.Zero Then
                 Runtime.InteropServices.Marshal.FreeHGlobal(hBuf)
             End If
 
@@ -1059,7 +1061,7 @@ GetOutOfHere:
     ''' the format. Nothing for params means the whole file in the source's format. A WMA
     ''' destination is refused.
     ''' </summary>
-    Public Function am(sourceFilename As String, destFilename As String, Optional params As CopyAudioFileParams = Nothing, Optional silentMode As Boolean = False) As CopyResultEnum
+    Public Function CopyAudioFile(sourceFilename As String, destFilename As String, Optional params As CopyAudioFileParams = Nothing, Optional silentMode As Boolean = False) As CopyResultEnum
 
         Dim iRetCode As CopyResultEnum
         Dim tySource As New CopyFile
@@ -1249,8 +1251,8 @@ GetOutOfHere:
     End Function 'CopyAudioFile 
 
     ''' <summary>
-    ''' This returns 0 both when the file is missing and when its format cannot be read. In those
-    ''' cases NCTFile stays Nothing, so callers must check NCTFile as well as the code.
+    ''' This returns InvalidSourceFile when the file is missing or its format cannot be read; NCTFile
+    ''' then stays Nothing.
     ''' </summary>
     Private Function OpenAudioFileRead(filename As String, ByRef tyFile As CopyFile) As Integer
 
@@ -1258,7 +1260,7 @@ GetOutOfHere:
         ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Indent)
 
         If Not ___BRGeneral.CheckFileExists(filename) Then
-            Return 0
+            Return CopyResultEnum.InvalidSourceFile
         End If
         ' Errors from OpenFile do not throw here. They are read back through Err.Number.
         On Error Resume Next
@@ -1268,7 +1270,7 @@ GetOutOfHere:
             sMsg = "Finish OpenAudioFileRead:ReadFromAudioFile failed:" & Err.Description
             ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Outdent)
 
-            Return 0
+            Return CopyResultEnum.InvalidSourceFile
         End If
 
         tyFile.NCTFile = New AudioFile2

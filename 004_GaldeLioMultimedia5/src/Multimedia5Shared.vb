@@ -10,6 +10,11 @@ Public Module Multimedia5Shared
     Public Enum MediaDeviceTypeEnum As Integer
         [Audio] = 0
         [Video] = 1
+        ' The caller names of the audio output devices (SMX/WAS players).
+        WAS = Audio
+        OutputDevice = Audio
+        SteroTool = Audio
+        WaveOut = Audio
     End Enum
     ''' <summary>
     ''' Defines a media device

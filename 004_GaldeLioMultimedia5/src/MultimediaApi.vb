@@ -77,6 +77,14 @@ Public Module MultimediaApi
         Unknown
         AudioFile
         VideoFile
+        None = Unknown
+        Audio = AudioFile
+        AudioFormat = AudioFile
+        Video = VideoFile
+    End Enum
+
+    Public Enum WAVENAMES
+        WAVE_FORMAT_PCM = 1
     End Enum
 
 #End Region
