@@ -14,7 +14,7 @@ Partial Public Class AudioPlayer
     Private _OpenedFileCounter As Integer
 
     Private _AudioStart As TimeSpan
-    Public ReadOnly Property AudioEnd As TimeSpan
+    Private _AudioEnd As TimeSpan
 
     Private _PlayerReference As Integer
     Private _SMX4Player As SMX4PlayerWrapper

@@ -58,7 +58,7 @@ Partial Public Class AudioPlayer : Implements IPlayerCallback, INotifyPropertyCh
                 ' example, with a loop ending at 10.0s the check starts after 10.2s.
                 If _ActiveLoopReference > 0 AndAlso TypeOf _CurrentEngine Is SMX4PlayerWrapper AndAlso newPosition > _LoopItems(_ActiveLoopReference - 1).EndTime + TimeSpan.FromSeconds(0.2) Then
                     Dim loopStatus As PlayerBase.LoopStatusEnum = _CurrentEngine.GetActiveLoopStatus()
-                    If loopStatus = PlayerBase.LoopStatusEnum.NoLoop OrElse loopStatus = PlayerBase.LoopStatusEnum.AfterEnd Then
+                    If loopStatus = PlayerBase.LoopStatusEnum.None OrElse loopStatus = PlayerBase.LoopStatusEnum.AfterEnd Then
                         ' The reference is cleared before the event is raised, so handlers see
                         ' ActiveLoopReference as zero. The completed reference travels in the
                         ' event args.
@@ -666,7 +666,7 @@ Partial Public Class AudioPlayer : Implements IPlayerCallback, INotifyPropertyCh
 
             ' The engine cannot be swapped unless it is Closed. The message box is modal, and
             ' _EngineType is left unchanged.
-            If _CurrentEngine IsNot Nothing AndAlso _CurrentEngine.Status <> Sm4Engine.StatusEnum.Closed Then
+            If _CurrentEngine IsNot Nothing AndAlso _CurrentEngine.Status <> PlayerBase.StatusEnum.Closed Then
                 MsgBox("You can only change the EngineType Property when SmoothPlayer is not in use!", MsgBoxStyle.Exclamation)
                 S.AppendToSsDebugFile("AudPlay", _PlayerReference, "Exit as currently running", DebugMode.Normal, DebugIndent.Outdent)
                 Exit Property

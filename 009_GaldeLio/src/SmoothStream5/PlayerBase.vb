@@ -18,7 +18,10 @@ Public MustInherit Class PlayerBase
   End Enum
   Public MustOverride ReadOnly Property Flags As EngineFlags
   Public Enum EngineTypeEnum
+    DigigramHigh = 2
     Smx = 3
+    ' The callers' earlier name of the SMX (WASAPI) engine.
+    DirectSound = Smx
   End Enum
 
   Public MustOverride Function LoadAudioEngine() As Boolean
