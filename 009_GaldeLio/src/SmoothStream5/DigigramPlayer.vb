@@ -8,7 +8,7 @@ Namespace SmoothStream5
 
 
 
-Friend Class DigigramPlayer
+Partial Friend Class DigigramPlayer
   Inherits PlayerBase
   Implements IDisposable
 
@@ -189,7 +189,7 @@ Friend Class DigigramPlayer
   ''' <summary>
   ''' The speed to play at
   ''' </summary>
-  Overrides Property PlaySpeed As Single
+  Property PlaySpeed As Single
     Get
 
       Dim PipeSpeed As Single
@@ -526,7 +526,7 @@ Friend Class DigigramPlayer
   ''' <summary>
   ''' Pauses the playback
   ''' </summary>
-  Overrides Sub PausePlayback()
+  Sub PausePlayback()
 
     AppendToSsDebugFile("DHPlay4", m_lPlayerReference, "Start PausePlayback", DebugMode.Normal, DebugIndent.Indent)
 
@@ -549,7 +549,7 @@ Friend Class DigigramPlayer
   ''' <summary>
   ''' Starts the playback
   ''' </summary>
-  Overrides Sub StartPlayback()
+  Sub StartPlayback()
 
     Dim lPlayResult As Integer
 
@@ -687,7 +687,7 @@ Friend Class DigigramPlayer
   ''' </summary>
   ''' <param name="params">Details of the media to open</param>
   ''' <returns>The result of opening the media</returns>
-  Overrides Function OpenMedia(params As OpenMediaParams) As OpenMediaResultsEnum
+  Function OpenMedia(params As OpenMediaParams) As OpenMediaResultsEnum
 
     ' Checks run in order: parameters, pipe, file existence, extension, then the format read from
     ' the file's header.
@@ -824,7 +824,7 @@ Friend Class DigigramPlayer
   ''' </summary>
   ''' <param name="newPosition">New position to move to</param>
   ''' <returns>true if successful</returns>
-  Overrides Function SeekMedia(newPosition As TimeSpan) As Boolean
+  Function SeekMedia(newPosition As TimeSpan) As Boolean
 
     If mlPipeHandle = 0 Then Return False
     If mlStreamHandle = 0 Then Return False

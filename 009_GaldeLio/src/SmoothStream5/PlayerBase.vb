@@ -15,6 +15,9 @@ Public MustInherit Class PlayerBase
   <Flags()> Public Enum EngineFlags
     SupportsLooping = 16
     SupportsPlayRate = 32
+    SupportsTimeStretch = 64
+    ' The Digigram engine's name of the play rate change.
+    SupportsSpeedChange = SupportsPlayRate
   End Enum
   Public MustOverride ReadOnly Property Flags As EngineFlags
   Public Enum EngineTypeEnum

@@ -9,7 +9,7 @@ Namespace SmoothStream5
   ''' Module-wide constants, registry key paths, the pipe table and the native entry points of
   ''' psAudio.dll used by the playout engine.
   ''' </summary>
-  Friend Module SmoothStream5FN
+  Partial Friend Module SmoothStream5FN
 
 #Region "Module Properties"
 
