@@ -25,6 +25,7 @@ Public Module PsStreamWas4
 		Paused
 		Stopped
 		Terminated
+		Unknown = Empty
 	End Enum
 
 	''' <summary>
@@ -33,6 +34,7 @@ Public Module PsStreamWas4
 	''' </summary>
 	Public Enum WASPlayer4ErrorEnum
 		Ok = 0
+		NoError = Ok
 		NotUnlocked = -1
 		InvalidInSafemode = -2
 		Unexpected = -3
@@ -63,6 +65,9 @@ Public Module PsStreamWas4
 		psBeforeStart = 1
 		psDuring = 2
 		psAfterEnd = 3
+		BeforeStart = psBeforeStart
+		During = psDuring
+		AfterEnd = psAfterEnd
 	End Enum
 
 	Public Enum WasPlayer4LoopExitTypeEnum As Integer
