@@ -6,7 +6,11 @@ Namespace Common5
 ''' </summary>
 Public Enum DebugMode As Integer
     Off = 0
+    Force = 1
+    [Error] = 2
+    Warning = 3
     Normal = 5
+    High = 7
     Maximum = 10
     AdHocDisable = 1000
 End Enum
