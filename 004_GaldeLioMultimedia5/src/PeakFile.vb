@@ -674,7 +674,7 @@ Public Class PeakFile
     Public Function CreateRealtimePeakFile(ByVal audioFilename As String, audioFormat As AudioFormat, ByRef peakFilename As String) As PeakFileErrorEnum
         Return CreateRealtimePeakFile(audioFilename, audioFormat, peakFilename, "")
     End Function
-    Public Function CreateRealtimePeakFile(ByVal audioFilename As String, audioFormat As AudioFormat, ByRef peakFilename As String, ByVal temporaryFilename As String) As PeakFileErrorEnum
+    Public Function CreateRealtimePeakFile(ByVal audioFilename As String, audioFormat As AudioFormat, Optional ByRef peakFilename As String = "", Optional ByVal temporaryFilename As String = "") As PeakFileErrorEnum
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         ' create a realtime peakfile from the audioformat

@@ -600,7 +600,7 @@ Friend Class SMX4PlayerWrapper
 
     Public Overrides Function GetActiveLoopDoneCount() As Integer
         Return Application.Current.Dispatcher.Invoke(
-            Function() As Short
+            Function() As Integer
 
                 Dim pos As WasPlayer4LoopPositionEnum
                 Dim loopCount, startMs, endMs As Short

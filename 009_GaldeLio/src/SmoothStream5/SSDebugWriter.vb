@@ -7,7 +7,7 @@ Namespace SmoothStream5
   ''' Per-object debug writer. Lines from Append carry the owner's type name and reference, e.g.
   ''' "Player(3):". Enter/exit lines do not.
   ''' </summary>
-  Friend Class SSDebugWriter
+  Partial Friend Class SSDebugWriter
 
     Private _OwnerTypeName As String = ""
     Private _Reference As Integer

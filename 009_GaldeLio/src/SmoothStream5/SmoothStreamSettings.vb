@@ -102,16 +102,16 @@ Public Class SmoothStreamSettings
   Public Property DebugMode As SmoothStreamDebugMode
     Get
       ' Reads the global debug mode, so all instances share it. The enum values 0, 5 and 10 are
-      ' cast directly to and from Global.DebugMode.
+      ' cast directly to and from Common5.DebugMode.
       Dim rtnDebugMode As SmoothStreamDebugMode = ___BRDebug.DebugMode
       Return rtnDebugMode
     End Get
     Set(value As SmoothStreamDebugMode)
       ' Debugging is initialised only when turning it on. Off just sets the mode.
       If value <> SmoothStreamDebugMode.Off Then
-        ___BRDebug.InitDebug("", Nothing, CType(value, Global.DebugMode))
+        ___BRDebug.InitDebug("", Nothing, CType(value, Common5.DebugMode))
       End If
-      ___BRDebug.DebugMode = CType(value, Global.DebugMode)
+      ___BRDebug.DebugMode = CType(value, Common5.DebugMode)
     End Set
   End Property
 #Region "Profile Properties"
@@ -133,7 +133,7 @@ Public Class SmoothStreamSettings
   End Function
 
   Public Function LoadProfile(profileName As String, silentMode As Boolean) As Boolean
-    EnterMethod2(Global.DebugMode.Normal, $"{NameOf(profileName)}={profileName}, {NameOf(silentMode)}={silentMode}")
+    EnterMethod2(Common5.DebugMode.Normal, $"{NameOf(profileName)}={profileName}, {NameOf(silentMode)}={silentMode}")
     ' An empty or Nothing name falls back to Profile1.
     If String.IsNullOrEmpty(profileName) OrElse profileName = "" Then profileName = "Profile1"
 
