@@ -264,7 +264,7 @@ Public Class OpusFileEncoderTests
         Assert.True(encoder.EncodeFile(source, destination, 2, 10, 96))
 
         Dim bytes As Byte() = File.ReadAllBytes(destination)
-        Dim text As String = Text.Encoding.ASCII.GetString(bytes)
+        Dim text As String = System.Text.Encoding.ASCII.GetString(bytes)
         Assert.StartsWith("OggS", text)
         Assert.Contains("OpusHead", text)
         Assert.Contains("OpusTags", text)

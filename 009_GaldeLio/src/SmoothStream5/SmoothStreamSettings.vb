@@ -25,7 +25,7 @@ Public Class SmoothStreamSettings
   Public Shared Property Current As SmoothStreamSettings
     Get
       If _Current Is Nothing Then
-        Current = New SmoothStreamSettings
+        _Current = New SmoothStreamSettings
       End If
       Return _Current
     End Get
