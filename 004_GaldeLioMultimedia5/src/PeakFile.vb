@@ -1086,7 +1086,7 @@ Public Class PeakFile
 
                 ' The size field is an Integer, so sizes above Int32.MaxValue - 1 are stored as
                 ' that value.
-                AudioFileSize = ToRange(audioLength, 0, Int32.MaxValue - 1)
+                AudioFileSize = ModGeneral.ToRange(audioLength, 0, Int32.MaxValue - 1)
 
                 LastUpdatedUtc = Now.ToUniversalTime
 

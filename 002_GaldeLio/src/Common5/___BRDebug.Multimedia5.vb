@@ -1,5 +1,3 @@
-Imports System.Runtime.CompilerServices
-
 Namespace Common5
 Partial Public Module ___BRDebug
     ''' <summary>
@@ -11,10 +9,5 @@ Partial Public Module ___BRDebug
         Dim detailText As String = If(detail?.ToString(), "")
         Return ReportError(Nothing, message & If(detailText = "", "", ": " & detailText), Nothing, silentMode)
     End Function
-
-    ''' <summary>ExitMethod2 at the Normal mode with no message.</summary>
-    Public Sub ExitMethod2(<CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
-        ExitMethod2(DebugMode.Normal, "", method, file, line)
-    End Sub
 End Module
 End Namespace
