@@ -299,7 +299,7 @@ Public Class ContactCollectionView
         Try
             ' The in-memory tree is changed only after the database delete succeeds, starting the
             ' search at the root node. On failure the tree is left as it was.
-            Await Me.ViewModel.DirectoryDatabase.DeleteCategoryAsync(obj, SafeMode:=False)
+            Await Me.ViewModel.DirectoryDatabase.DeleteCategoryAsync(obj, silentMode:=False)
             Me.ViewModel.RemoveCategory(Me.ViewModel.Categories(0), obj.Reference)
 
         Catch ex As Exception
@@ -309,7 +309,7 @@ Public Class ContactCollectionView
 
     Private Async Sub OnCopyContact(obj As FilteredContact)
         If obj IsNot Nothing Then
-            Dim c = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, SafeMode:=False)
+            Dim c = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, silentMode:=False)
             ' A Reference of 0 plus a fresh GUID make the editor treat the copy as a new record.
             ' Nothing is saved here; the copy goes out through OpenNewContact.
             c.Reference = 0     'New Contact
@@ -370,7 +370,7 @@ Public Class ContactCollectionView
 #Region " Local Helper Commands"
 
     Private Async Sub OnOpenContact(obj As FilteredContact)
-        Dim c = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, SafeMode:=False)
+        Dim c = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, silentMode:=False)
         ' No event is raised when the contact cannot be read.
         If c IsNot Nothing Then
             RaiseEvent OpenContact(Me, New DirectoryEventArgs(c, obj.Reference))
@@ -384,7 +384,7 @@ Public Class ContactCollectionView
         If item IsNot Nothing Then
             Dim FC = TryCast(item.Content, FilteredContact)
             If FC IsNot Nothing Then
-                Dim Contact = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(FC.Reference, SafeMode:=False)
+                Dim Contact = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(FC.Reference, silentMode:=False)
                 If Contact IsNot Nothing Then
                     RaiseEvent ContactDoubleClicked(Me, New DirectoryEventArgs(Contact, FC.Reference))
                 End If
@@ -419,7 +419,7 @@ Public Class ContactCollectionView
             End If
 
             Try
-                If Await Me.ViewModel.DirectoryDatabase.DeleteContactAsync(obj.Reference, SafeMode:=False) Then
+                If Await Me.ViewModel.DirectoryDatabase.DeleteContactAsync(obj.Reference, silentMode:=False) Then
                     ' The list row is removed only when the database reports the delete succeeded.
                     Me.ViewModel.FilteredContacts.Remove(obj)
                 End If
@@ -448,7 +448,7 @@ Public Class ContactCollectionView
             ' Call the ShowDialog method to show the dialog box.
             If SFD.ShowDialog Then
                 Try
-                    Dim Contact = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, SafeMode:=False)
+                    Dim Contact = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, silentMode:=False)
                     Dim vCard = Contact.GetVCard
 
                     ' An empty or whitespace vCard writes no file, so no empty file is left
@@ -478,7 +478,7 @@ Public Class ContactCollectionView
             PD.UserPageRangeEnabled = False
 
             If PD.ShowDialog Then
-                Dim Contact = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, SafeMode:=False)
+                Dim Contact = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, silentMode:=False)
                 Try
                     With Await Contact.GetPrintDocumentPaginator(Me.ViewModel.DirectoryDatabase)
                         PD.PrintDocument(.Paginator, .Title)

@@ -60,7 +60,7 @@ Partial Public Class DirectoryDatabase
     ''' </summary>
     ''' <param name="securityGroupReference">The reference of the Security Group to write</param>
     ''' <param name="thePermissions">The permissions to write</param>
-    Public Async Function WriteSecurityGroupPermissionsAsync(securityGroupReference As Integer, thePermissions As PermissionsList, silentMode As Boolean) As Task
+    Public Async Function WriteSecurityGroupPermissionsAsync(securityGroupReference As Integer, thePermissions As PermissionsList, Optional silentMode As Boolean = False) As Task
         Try
             If securityGroupReference <= 0 Then
                 Throw New ArgumentException("Security Group reference must be greater than zero.")

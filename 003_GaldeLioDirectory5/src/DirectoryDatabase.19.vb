@@ -155,8 +155,8 @@ Partial Public Class DirectoryDatabase
                                 .IsSystemEvent = myReader("SystemEvent")
                                 .LocationName = myReader("LocationName") & ""
                                 .StationName = myReader("StationName") & ""
-                                .DateTime1Utc = myReader("DateTime1Utc")
-                                .DateTime2Utc = myReader("DateTime2Utc")
+                                .DateTime1Utc = If(IsDBNull(myReader("DateTime1Utc")), Nothing, myReader("DateTime1Utc"))
+                                .DateTime2Utc = If(IsDBNull(myReader("DateTime2Utc")), Nothing, myReader("DateTime2Utc"))
                                 .Notes = myReader("Notes") & ""
                                 .Status = myReader("Status")
                             End With

@@ -114,7 +114,7 @@ Partial Public Class DirectoryDatabase
     ''' Failures are logged and not rethrown. Because the settings are assigned one at a time, a
     ''' failure partway leaves the earlier values new and the later ones as they were.
     ''' </summary>
-    Public Sub ReadSettings(silentMode As Boolean)
+    Public Sub ReadSettings(Optional silentMode As Boolean = False)
 
         DebugFn.EnterMethod(DebugMode.Normal)
 

@@ -42,7 +42,8 @@ Partial Public Class DirectoryDatabase
                             Dim newFlags As Contact.LoginFlagsEnum = Contact.LoginFlagsEnum.Empty
                             If contact.LoginDisabled Then newFlags += Contact.LoginFlagsEnum.Disabled
                             If contact.LoginCanChangePassword Then newFlags += Contact.LoginFlagsEnum.CanChangePassword
-                            If contact.LoginAllowAutoLogin Then newFlags += Contact.LoginFlagsEnum.AutoLogin
+                            If contact.LoginAllowAutoLogin Then newFlags += Contact.LoginFlagsEnum.AllowAutoLogin
+                            If contact.LoginDisableMFA Then newFlags += Contact.LoginFlagsEnum.DisableMFA
                             setFlagsCommand.Parameters.AddWithValue("@LoginFlags", newFlags)
                             Await setFlagsCommand.ExecuteNonQueryAsync
                         End Using

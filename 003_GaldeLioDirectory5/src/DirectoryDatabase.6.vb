@@ -150,7 +150,7 @@ Partial Public Class DirectoryDatabase
 
             Me.CurrentUser = _ContactToLogin
 
-            Dim _EventItem As New EventItem(EventTypes.ContactLogin, Contact.AccessLevels.User)
+            Dim _EventItem As New EventItem(DIRECTORY_APPAREA_ID, DirectoryDatabaseEventsEnum.ContactLogin)
             _EventItem.Notes = String.Format("Software Login - {0}", Me._ProductInfo.ProductName)
             _EventItem.Status = EventItem.DirectoryEventStatusEnum.Success
             _EventItem.IsSystemEvent = False
@@ -215,7 +215,7 @@ Partial Public Class DirectoryDatabase
 
                 Me.CurrentUser = _LoginViewModel.Contact
 
-                Dim _EventItem As New EventItem(EventTypes.ContactLogin, Contact.AccessLevels.User)
+                Dim _EventItem As New EventItem(DIRECTORY_APPAREA_ID, DirectoryDatabaseEventsEnum.ContactLogin)
                 _EventItem.Notes = String.Format("Software Login - {0}", Me._ProductInfo.ProductName)
                 _EventItem.Status = EventItem.DirectoryEventStatusEnum.Success
                 _EventItem.IsSystemEvent = False

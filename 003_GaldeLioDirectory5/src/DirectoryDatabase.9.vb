@@ -52,7 +52,7 @@ Partial Public Class DirectoryDatabase
     ''' On failure this returns the list as it stands, never Nothing. That can be empty, or partly
     ''' filled if the error comes mid-read.
     ''' </summary>
-    Public Async Function ReadSecurityGroupsAsync(ByVal silentMode As Boolean) As Task(Of ObservableCollection(Of SecurityGroup))
+    Public Async Function ReadSecurityGroupsAsync(Optional ByVal silentMode As Boolean = False) As Task(Of ObservableCollection(Of SecurityGroup))
         ___BRDebug.EnterMethod2(DebugMode.Normal, "", "ReadSecurityGroupsAsync", "D:\Developer\Repos\Directory5\Directory5\Database\DirectoryDatabase.vb", 2559)
         Dim list As New ObservableCollection(Of SecurityGroup)
         Try
