@@ -68,7 +68,7 @@ Public Class ContactCollectionView
     ''' otherwise format as en-US.
     ''' </summary>
     Private Sub ContactCollectionView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Me.Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         ' The starting sort has no adorner and no stored column, so the first header click always
         ' sorts ascending, even on Name.
@@ -424,7 +424,7 @@ Public Class ContactCollectionView
                     Me.ViewModel.FilteredContacts.Remove(obj)
                 End If
             Catch ex As Exception
-                ReportError($"deleting the Contact '{obj.Name}'", ex.Message, False)
+                ReportError($"deleting the Contact '{obj.Name}'", ex, False)
             End Try
         End If
     End Sub

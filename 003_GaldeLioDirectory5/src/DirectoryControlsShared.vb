@@ -98,7 +98,7 @@ Public Class DirectoryShared
 
 #Region "Directory Shared - Debug Methods"
     Public Shared Sub SetDebugMode(ByVal customFilePart As String, ByVal mode As DebugMode)
-        If mode <> DebugMode.None Then
+        If mode <> DebugMode.Off Then
             BRDebug.InitDebug(customFilePart, Nothing, mode)
             BRDebug.Append("Myriad Media Engine Debug Initialised", DebugMode.Normal, DebugIndent.None)
         End If

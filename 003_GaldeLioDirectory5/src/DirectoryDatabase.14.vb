@@ -76,7 +76,7 @@ Partial Public Class DirectoryDatabase
                             ' Inherited permissions are skipped unless they are always written.
                             ' Such a permission may have been deleted above and is reinserted here
                             ' in the same transaction.
-                            For Each perm As Permission In thePermissions.Items.Where(Function(p) Not p.IsInheritedFromSecurityGroup OrElse alwaysWritten.Contains(p))
+                            For Each perm As Permission In thePermissions.Items.Where(Function(p) Not p.IsInheritedFromSecurityGroup OrElse alwaysWritten.Contains(Tuple.Create(p.AppAreaId, p.PermissionId)))
 
                                 ' Inserts or updates the row keyed on ContactReference,
                                 ' ApplicationAreaId and PermissionId.
@@ -112,7 +112,7 @@ Partial Public Class DirectoryDatabase
 
         Catch ex As System.Exception
             ' The failure is logged and then rethrown, so the caller still sees it.
-            Debug(String.Format("Failed to write Contact Specific permissions : {0}", ex.Message), DebugMode.Normal)
+            Debug.Append(String.Format("Failed to write Contact Specific permissions : {0}", ex.Message), DebugMode.Normal)
             Throw
         End Try
 
@@ -143,7 +143,7 @@ Partial Public Class DirectoryDatabase
         Catch ex As System.Exception
             ' Read failures are only logged. The caller gets an empty or partial list and no
             ' exception.
-            Debug(String.Format("Failed to read contact names : {0}", ex.Message), DebugMode.Normal)
+            Debug.Append(String.Format("Failed to read contact names : {0}", ex.Message), DebugMode.Normal)
         End Try
 
         Return res

@@ -52,12 +52,14 @@ Partial Public Class DirectoryDatabase
     }
 
     ''' <summary>
-    ''' Creates the Directory tables that the open database lacks. Returns False, after reporting
+    ''' Creates the tables that the open Directory Database lacks. Returns False, after reporting
     ''' the error, when a table cannot be created.
     ''' </summary>
     Private Async Function ValidateDatabaseAsync(connection As SqlConnection, silentMode As Boolean) As Task(Of Boolean)
         ___BRDebug.EnterMethod2(DebugMode.Normal, "")
         Try
+            ' The common DescriptionV5 and SettingsV5 tables first, then the Directory's own.
+            If Not DatabaseFn.ValidateDatabase(connection, DatabaseDescription.DatabaseTypeEnum.Directory, "Directory Database", silentMode) Then Return False
             For Each tableSql As String In DIRECTORY_TABLES
                 Using command As New SqlCommand(tableSql, connection)
                     Await command.ExecuteNonQueryAsync()

@@ -32,7 +32,7 @@ Public Class DirectorySettingsWindow
 
     Private Sub AddGroupButton_Click(sender As Object, e As RoutedEventArgs) Handles AddGroupButton.Click
         Dim name As String = "New Security Group"
-        If GoodInputBox.Show("What do you want to call the new Security Group?", name, name, "Add Security Group", Me) AndAlso Not String.IsNullOrWhiteSpace(name) Then
+        If GoodInputbox.Show(Me, "What do you want to call the new Security Group?", name, name, "Add Security Group", Nothing) AndAlso Not String.IsNullOrWhiteSpace(name) Then
             ViewModel.SecurityGroups.Add(New SecurityGroupViewModel(New SecurityGroup With {.Description = name.Trim}) With {.IsNew = True, .GroupPermissions = New PermissionsList})
         End If
     End Sub
@@ -41,7 +41,7 @@ Public Class DirectorySettingsWindow
         Dim group = SelectedGroup
         If group Is Nothing Then Return
         Dim name As String = group.Model.Description
-        If GoodInputBox.Show("What do you want to rename the Security Group to?", name, name, "Rename Security Group", Me) AndAlso Not String.IsNullOrWhiteSpace(name) Then
+        If GoodInputbox.Show(Me, "What do you want to rename the Security Group to?", name, name, "Rename Security Group", Nothing) AndAlso Not String.IsNullOrWhiteSpace(name) Then
             group.Model.Description = name.Trim
             group.IsEdited = True
             SecurityGroupsListBox.Items.Refresh()
@@ -73,7 +73,7 @@ Public Class DirectorySettingsWindow
     End Sub
 
     Private Sub DirectorySettingsWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         EditPermissionsButton.IsEnabled = EditPermissionsDelegate IsNot Nothing
     End Sub
 

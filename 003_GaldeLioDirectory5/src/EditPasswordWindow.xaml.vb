@@ -24,6 +24,6 @@ Public Class EditPasswordWindow
     Private Sub EditPasswordWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' WPF formats bindings as en-US by default, whatever the user's culture; this makes the
         ' dialog follow the current thread culture.
-        Language = XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
     End Sub
 End Class

@@ -33,7 +33,7 @@ Public Class LoginWindow
     End Sub
 
     Private Sub LoginWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         If ViewModel IsNot Nothing AndAlso ViewModel.UsernameIsLocked Then PasswordBox.Focus() Else UsernameTextBox.Focus()
     End Sub
 

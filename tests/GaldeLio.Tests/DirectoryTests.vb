@@ -6,8 +6,12 @@ Imports OtpNet
 
 Public Class DirectoryLoginRulesTests
 
+    ''' <summary>
+    ''' The Directory's constructor starts its metrics watcher, which needs WPF (missing under
+    ''' Mono); the login rules need none of it, so they run on an instance made without it.
+    ''' </summary>
     Private Shared Function NewDirectory() As DirectoryDatabase
-        Return New DirectoryDatabase(New ProductInfo With {.ProductName = "Directory Tests", .ProductId = 201})
+        Return CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(DirectoryDatabase)), DirectoryDatabase)
     End Function
 
     Private Shared Function NewUser() As Contact
@@ -198,7 +202,7 @@ Public Class DirectoryLdapTests
 
     <Fact>
     Public Sub WrongPasswordIsRefused()
-        Assert.ThrowsAny(Of Exception)(Sub() New LdapAuthenticator().Authenticate(New Contact With {.LDAPUsername = USER_DN}, Settings(), "wrong"))
+        Assert.ThrowsAny(Of Exception)(Sub() Call New LdapAuthenticator().Authenticate(New Contact With {.LDAPUsername = USER_DN}, Settings(), "wrong"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
