@@ -674,7 +674,7 @@ Public Class PeakFile
     Public Function CreateRealtimePeakFile(ByVal audioFilename As String, audioFormat As AudioFormat, ByRef peakFilename As String) As PeakFileErrorEnum
         Return CreateRealtimePeakFile(audioFilename, audioFormat, peakFilename, "")
     End Function
-    Public Function CreateRealtimePeakFile(ByVal audioFilename As String, audioFormat As AudioFormat, ByRef peakFilename As String, ByVal temporaryFilename As String) As PeakFileErrorEnum
+    Public Function CreateRealtimePeakFile(ByVal audioFilename As String, audioFormat As AudioFormat, Optional ByRef peakFilename As String = "", Optional ByVal temporaryFilename As String = "") As PeakFileErrorEnum
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         ' create a realtime peakfile from the audioformat
@@ -1086,7 +1086,7 @@ Public Class PeakFile
 
                 ' The size field is an Integer, so sizes above Int32.MaxValue - 1 are stored as
                 ' that value.
-                AudioFileSize = ToRange(audioLength, 0, Int32.MaxValue - 1)
+                AudioFileSize = ModGeneral.ToRange(audioLength, 0, Int32.MaxValue - 1)
 
                 LastUpdatedUtc = Now.ToUniversalTime
 
