@@ -1,0 +1,11 @@
+' Stand-in for GaldeLio.HardwareServiceCore5.HardwareEvent (hardware server client): a line of a
+' device changed state.
+Namespace GaldeLio.HardwareServiceCore5
+    Public Class HardwareEvent
+        Inherits EventArgs
+        Public Property DeviceReference As Integer
+        Public Property LineIndex As Short
+        Public Property State As HardwareLineStateEnum
+        Public Property TimeStampUtc As Date = Date.UtcNow
+    End Class
+End Namespace
