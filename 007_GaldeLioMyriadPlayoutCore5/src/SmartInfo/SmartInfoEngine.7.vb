@@ -150,7 +150,7 @@ Namespace SmartInfo
                                     ' "<temp>\cover.jpg".
                                     Dim tempFile As String = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(imageUrl)) & "." & Context.Request.Engine._MyriadDatabaseBasic.DatabaseSettings.Media.DefaultImageFileExtension
                                     Dim message As String = String.Format("Requesting image file '{0}'", imageUrl)
-                                    ___BRDebug.Append(message, DebugMode.Maximum, DebugIndent.None)
+                                    ___BRDebug.Append(message, Common5.DebugMode.Maximum, Common5.DebugIndent.None)
                                     client.DownloadFile(Api.GetImageRequestUri(imageUrl), tempFile)
                                     Dim importImage As Boolean = True
                                     If checkContentType Then
@@ -235,7 +235,7 @@ Namespace SmartInfo
                             Next
                         End If
                     Catch ex As Exception
-                        ___BRDebug.AppendException(DebugMode.Normal, ex)
+                        ___BRDebug.AppendException(Common5.DebugMode.Normal, ex)
                         Context.Request.Engine.MetricsWatcher.TrackException(ex, "Parsing ISRC for SmartInfo", Nothing, Nothing)
                     End Try
                 End If

@@ -100,7 +100,7 @@ Partial Public Class SmartInfoEngine
         End Set
     End Property
 
-    Public Property TwitterHandler As TwitterHandler
+    Friend Property TwitterHandler As TwitterHandler
         Get
             Return _TwitterHandler
         End Get

@@ -709,6 +709,8 @@ Public Class SmartInfoItem
     NoResults = 1
     Loading = 2
     Results = 4
+    Local = 5
+    Internet = 6
     Disabled = 10
   End Enum
 

@@ -30,16 +30,16 @@ Public Class PriorityToBrushConverter
         If [Enum].TryParse(enumValue.ToString, priority) Then
             Select Case priority
                 Case TrafficIncident.PriorityEnum.Essential
-                    result = Media.Brushes.Red
+                    result = Windows.Media.Brushes.Red
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Urgent
-                    result = Media.Brushes.Orange
+                    result = Windows.Media.Brushes.Orange
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Important
-                    result = Media.Brushes.Yellow
+                    result = Windows.Media.Brushes.Yellow
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Routine
-                    result = Media.Brushes.LightGray
+                    result = Windows.Media.Brushes.LightGray
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Information
                     ' Nothing means no brush at all. UnsetValue instead lets the binding's

@@ -10,39 +10,39 @@ Public Class PriorityToGradientBrushConverter
     ''' This field is named Brushes, so inside this class the WPF brushes must be written as
     ''' Media.Brushes. It is filled on the first Convert and shared by every binding.
     ''' </summary>
-    Private Shared Brushes As Dictionary(Of TrafficIncident.PriorityEnum, Media.Brush)
+    Private Shared Brushes As Dictionary(Of TrafficIncident.PriorityEnum, Windows.Media.Brush)
     Private Shared Sub CreateBrushes()
         Brushes = New Dictionary(Of TrafficIncident.PriorityEnum, System.Windows.Media.Brush)
         ' Only these four priorities get an entry. A priority handled by the Select in Convert but
         ' missing here throws KeyNotFoundException.
         For Each priority In {TrafficIncident.PriorityEnum.Essential, TrafficIncident.PriorityEnum.Urgent, TrafficIncident.PriorityEnum.Important, TrafficIncident.PriorityEnum.Routine}
-            Dim startColor, endColor As Media.Color
+            Dim startColor, endColor As Windows.Media.Color
             Select Case priority
                 Case TrafficIncident.PriorityEnum.Essential
-                    startColor = Media.Colors.Red
+                    startColor = Windows.Media.Colors.Red
                     ' Each end colour is a slightly lighter shade of its start, e.g. red 255,0,0
                     ' fades to 255,63,63 and orange 255,165,0 to 255,175,0.
-                    endColor = Media.Color.FromArgb(255, 255, 63, 63)
+                    endColor = Windows.Media.Color.FromArgb(255, 255, 63, 63)
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Urgent
-                    startColor = Media.Colors.Orange
-                    endColor = Media.Color.FromArgb(255, 255, 175, 0)
+                    startColor = Windows.Media.Colors.Orange
+                    endColor = Windows.Media.Color.FromArgb(255, 255, 175, 0)
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Important
-                    startColor = Media.Colors.Yellow
-                    endColor = Media.Color.FromArgb(255, 255, 255, 63)
+                    startColor = Windows.Media.Colors.Yellow
+                    endColor = Windows.Media.Color.FromArgb(255, 255, 255, 63)
                     Exit Select
                 Case TrafficIncident.PriorityEnum.Routine
-                    startColor = Media.Colors.LightGray
+                    startColor = Windows.Media.Colors.LightGray
                     ' LightGray is 211,211,211, so this brightens it by 12 per channel.
-                    endColor = Media.Color.FromArgb(255, 223, 223, 223)
+                    endColor = Windows.Media.Color.FromArgb(255, 223, 223, 223)
                     Exit Select
             End Select
             ' In relative coordinates the blend covers only the right half. The left half is
             ' padded with the start colour.
-            Dim gradientBrush As New Media.LinearGradientBrush() With {.StartPoint = New Point(0.5, 0.5), .EndPoint = New Point(1, 0.5)}
-            gradientBrush.GradientStops.Add(New Media.GradientStop(startColor, 0.0))
-            gradientBrush.GradientStops.Add(New Media.GradientStop(endColor, 1.0))
+            Dim gradientBrush As New Windows.Media.LinearGradientBrush() With {.StartPoint = New Point(0.5, 0.5), .EndPoint = New Point(1, 0.5)}
+            gradientBrush.GradientStops.Add(New Windows.Media.GradientStop(startColor, 0.0))
+            gradientBrush.GradientStops.Add(New Windows.Media.GradientStop(endColor, 1.0))
             Brushes.Add(priority, gradientBrush)
         Next
     End Sub

@@ -25,9 +25,9 @@ Public Class PriorityToTextBrushConverter
         Dim priority As TrafficIncident.PriorityEnum = TrafficIncident.PriorityEnum.Other
         If [Enum].TryParse(enumValue.ToString, priority) Then
             If priority = TrafficIncident.PriorityEnum.Essential Then
-                result = Media.Brushes.White
+                result = Windows.Media.Brushes.White
             Else
-                result = Media.Brushes.Black
+                result = Windows.Media.Brushes.Black
             End If
         Else
             ' Names that are not in PriorityEnum give UnsetValue, so the binding falls back.
