@@ -10,4 +10,9 @@ Public Interface IViewTileNotification
     ''' </summary>
     Event SendEventNotification(ByVal sender As IViewTileNotification, ByVal notification As EventNotificationStructure)
 
+    ''' <summary>
+    ''' Receives the notifications of the other tiles
+    ''' </summary>
+    ReadOnly Property EventSubscriber As EventSubscriber
+
 End Interface
