@@ -318,8 +318,8 @@ Partial Public Class MediaGridView
                                     New List(Of SqlNotification.NotificationParameter)(
                                         New SqlNotification.NotificationParameter() {
                                     New SqlNotification.NotificationParameter("@StartId", newStartId),
-                                    New SqlNotification.NotificationParameter("@EndId", newEndId)}))
-                )
+                                    New SqlNotification.NotificationParameter("@EndId", newEndId)})),
+                False)
                 .StartNotificationDelayed(1250)
             End With
         Else

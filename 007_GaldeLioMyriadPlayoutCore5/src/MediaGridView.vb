@@ -301,7 +301,7 @@ Partial Public Class MediaGridView
 
     Public Property AppCallback As IAppCallback Implements IViewTilePlayout.AppCallback
 
-    Public ReadOnly Property MetricsWatcher As Metrics.ViewWatcher Implements IViewTileHardware.MetricsWatcher
+    Public ReadOnly Property MetricsWatcher As Metrics.ViewWatcher = New Metrics.ViewWatcher(Me) Implements IViewTileHardware.MetricsWatcher
 
     Public Event SendEventNotification As IViewTileNotification.SendEventNotificationEventHandler Implements IViewTileNotification.SendEventNotification
 
