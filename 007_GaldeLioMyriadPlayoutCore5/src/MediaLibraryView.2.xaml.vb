@@ -11,28 +11,6 @@ Imports Xceed.Wpf.DataGrid
 Partial Public Class MediaLibraryView
     Inherits System.Windows.Controls.UserControl
 
-    Friend WithEvents ThisMediaListView As MediaLibraryView
-    Friend WithEvents RibbonControl As DevComponents.WpfRibbon.Ribbon
-    Friend WithEvents HomeTab As DevComponents.WpfRibbon.RibbonTab
-    Friend WithEvents PlayGroup As DevComponents.WpfRibbon.RibbonBar
-    Friend WithEvents EditGroup As DevComponents.WpfRibbon.RibbonBar
-    Friend WithEvents SearchTextCombo As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents GeneralGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents TitleComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents ArtistNameComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents DescriptionComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents YearFromUpDown As Xceed.Wpf.Toolkit.IntegerUpDown
-    Friend WithEvents ItemTypeComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents EndingComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents DateRangesGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents SchedulingGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents CopyrightGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents CRTitleComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CRPerformerComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CRRecordingNoComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CRLabelComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CRComposerComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-
 #Region "Construction/Disposal"
 
     Public Event MediaItemLeftDoubleClicked As EventHandler(Of MediaItemLeftDoubleClickedArgs)

@@ -30,26 +30,6 @@ Imports PlaylistItem = GaldeLio.Common5.PlaylistItems.PlaylistItem
 Partial Public Class MediaLibraryView
     Inherits UserControl
 
-    Friend WithEvents FiltersTree As TreeView
-    Friend WithEvents AllItemsTreeViewItem As TreeViewItem
-    Friend WithEvents SearchResultsTreeViewItem As TreeViewItem
-
-    Friend WithEvents CRLyricistComboBox As WatermarkComboBox
-    Friend WithEvents CRPublisherComboBox As WatermarkComboBox
-    Friend WithEvents CRPromoterComboBox As WatermarkComboBox
-    Friend WithEvents CRAddressComboBox As WatermarkComboBox
-    Friend WithEvents CRISRCComboBox As WatermarkComboBox
-    Friend WithEvents CRPRSComboBox As WatermarkComboBox
-    Friend WithEvents CRLicenseComboBox As WatermarkComboBox
-    Friend WithEvents CRCustom1ComboBox As WatermarkComboBox
-    Friend WithEvents CRCustom2ComboBox As WatermarkComboBox
-    Friend WithEvents CRCustom3ComboBox As WatermarkComboBox
-    Friend WithEvents CRCustom4ComboBox As WatermarkComboBox
-
-    Friend WithEvents AdvancedGroupBox As GroupBox
-    Friend WithEvents NotesTextBox As WatermarkTextBox
-    Friend WithEvents AlbumTitleComboBox As WatermarkComboBox
-
 #Region "METADATA CONSTRUCTOR"
 
     ''' <summary>

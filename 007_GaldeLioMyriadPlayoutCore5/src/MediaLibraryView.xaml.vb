@@ -25,7 +25,6 @@ Partial Public Class MediaLibraryView
 
 #Region "Properties and backing fields"
 
-    Public WithEvents SearchResultsGrid As Xceed.Wpf.DataGrid.DataGridControl
 
     Private _DisplayItemInfoCommand As DelegateCommand
     Private _ImportFileCommand As DelegateCommand(Of MediaItemTypes?)
