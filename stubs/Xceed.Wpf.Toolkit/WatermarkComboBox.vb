@@ -1,5 +1,5 @@
 ' Stand-in for the Xceed Extended WPF Toolkit's WatermarkComboBox (not served on NuGet): a combo box
-' that shows its Watermark as its tooltip and, while nothing is chosen or typed, as its text hint.
+' that shows its Watermark (what the box is for) as its tooltip.
 Imports System.Windows
 Imports System.Windows.Controls
 
