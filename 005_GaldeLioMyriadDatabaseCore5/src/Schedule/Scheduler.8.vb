@@ -89,7 +89,7 @@ Partial Public Class Scheduler
               For Each defaultRule In defaultRuleSet.Rules
                 ' Rules are matched only on IsHybrid, so after this at most one rule per IsHybrid
                 ' value is kept for each clock rule.
-                Dim clonedRules As List(Of Rules.RuleBase) = uiRuleSet.Rules.Where(Function(rule) rule.IsHybrid = defaultRule.IsHybrid).ToList
+                Dim clonedRules As List(Of Rules.RuleBase) = uiRuleSet.Rules.Where(Function(rule) rule.RuleNumber = defaultRule.RuleNumber).ToList
                 ' The clock's own rule instance is added here.
                 If clonedRules.Count = 0 Then
                   'This is new, so add it
@@ -117,7 +117,7 @@ Partial Public Class Scheduler
           If clock.LinkCategoryRules.TryGetValue(uiRuleSet.AttributeNumber, defaultRuleSet) Then
             If defaultRuleSet.OverrideDefaultRules Then
               For Each defaultRule In defaultRuleSet.Rules
-                Dim clonedRules As List(Of Rules.RuleBase) = uiRuleSet.Rules.Where(Function(rule) rule.IsHybrid = defaultRule.IsHybrid).ToList
+                Dim clonedRules As List(Of Rules.RuleBase) = uiRuleSet.Rules.Where(Function(rule) rule.RuleNumber = defaultRule.RuleNumber).ToList
                 If clonedRules.Count = 0 Then
                   'This is new, so add it
                   uiRuleSet.Rules.Add(defaultRule)

@@ -163,7 +163,7 @@ Partial Public Class Storage
                     ' at the same time.
                     Dim SongCategoriesTask As Task(Of List(Of RuleSet)) = ReadRuleSetsAsync(loadedRules.StationId, MediaItemTypes.Song, RuleSet.SetTypeEnum.Standard, rulesReference, Nothing, False, silentMode)
                     ' Link category overrides are read with the Commercial item type.
-                    Dim LinkCategoriesTask As Task(Of List(Of RuleSet)) = ReadRuleSetsAsync(loadedRules.StationId, MediaItemTypes.Commercial, RuleSet.SetTypeEnum.Standard, rulesReference, Nothing, False, silentMode)
+                    Dim LinkCategoriesTask As Task(Of List(Of RuleSet)) = ReadRuleSetsAsync(loadedRules.StationId, MediaItemTypes.Link, RuleSet.SetTypeEnum.Standard, rulesReference, Nothing, False, silentMode)
 
                     Await Task.WhenAll(SongCategoriesTask, LinkCategoriesTask)
 

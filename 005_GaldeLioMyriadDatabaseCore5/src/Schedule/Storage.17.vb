@@ -15,10 +15,6 @@ Namespace Schedule
     Partial Public Class Storage
         Implements INotifyPropertyChanged
 
-        Public Enum ReadDeckItemsOrderEnum
-            ItemTitle
-            Position
-        End Enum
 
     End Class
 

@@ -290,29 +290,6 @@ order by ItemType,AttributeNumber"
             Return retVal
         End Function
         
-        Const WRITE_CLOCK_ASSIGNMENT_SQL As String = "
-IF NOT EXISTS(SELECT TOP 1 1 FROM [ClockAssignmentSets] WHERE SetReference=@SetReference  )
-   BEGIN 
-     INSERT INTO [dbo].[ClockAssignmentSets]
-           ([SetName]
-           ,[StationId]
-           ,[IsDefault])
-     VALUES
-           (@SetName
-           ,@StationId
-           ,@IsDefault)
-     SELECT CAST(SCOPE_IDENTITY() AS int)
-   END
-ELSE
-   BEGIN
-        UPDATE [dbo].[ClockAssignmentSets]
-            SET [SetName] = @SetName 
-               ,[StationId] = @StationId
-               ,[IsDefault] = @IsDefault
-        WHERE SetReference=@SetReference 
-      SELECT @SetReference
-   END
-"
         ''' <summary>
         ''' Returns the reference IDs and Names of all clocks
         ''' </summary>
