@@ -1,0 +1,261 @@
+Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadDatabaseCore5.ImporterGroups
+Imports GaldeLio.MyriadDatabaseCore5.Schedule
+Imports GaldeLio.MyriadDatabaseCore5.Schedule.Rules
+Imports GaldeLio.MyriadDatabaseCore5.Scheduling
+Imports GaldeLio.MyriadMediaEngineCore5
+Imports Newtonsoft.Json
+
+' The scheduling part of 005: log files read for import, the rules model and the settings kept as JSON.
+
+Public Class ScheduledLogFileTests
+    Implements IDisposable
+
+    Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "SchedulingTests" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(_Folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(_Folder, True)
+    End Sub
+
+    Private Function WriteFile(name As String, ParamArray lines As String()) As String
+        Dim fileName = Path.Combine(_Folder, name)
+        File.WriteAllLines(fileName, lines)
+        Return fileName
+    End Function
+
+    <Fact>
+    Public Sub DetectsEachLogFileTypeFromItsNameAndContent()
+        Dim log As New ScheduledLogFile()
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.MyriadMainLog, log.GetLogFileType(WriteFile("day.mml", "+|14:00|A|DRV|Drive")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.PlayoutOneMusicLog, log.GetLogFileType(WriteFile("day.dpl", "#HOURSTART 14")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.CSVAudio, log.GetLogFileType(WriteFile("list.csv", "id,length", "12,30")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.MusicLog, log.GetLogFileType(WriteFile("music.log", "+14:00 Drive", "1234")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.AdvertLog, log.GetLogFileType(WriteFile("traffic.log", "|1|14:00:00|5001|00:30|x|Spot|")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.BasicAudio, log.GetLogFileType(WriteFile("ids.txt", "1001", "1002")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLMyriadLogHours, log.GetLogFileType(WriteFile("hours.xml", "<log><logHour time=""14:00""/></log>")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLMyriadLogSection, log.GetLogFileType(WriteFile("sections.xml", "<log><logSection start=""2024-01-15T14:00:00""/></log>")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLRCSLog, log.GetLogFileType(WriteFile("rcs.xml", "<Schedule xmlns=""urn:ScheduleSchema.xml""><Event/></Schedule>")))
+    End Sub
+
+    <Fact>
+    Public Sub RefusesEmptyFilesAndForeignXml()
+        Dim log As New ScheduledLogFile()
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.Unknown, log.GetLogFileType(WriteFile("empty.txt")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.Unknown, log.GetLogFileType(WriteFile("other.xml", "<Schedule xmlns=""urn:other""/>")))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.Unknown, log.GetLogFileType(WriteFile("broken.xml", "<log>")))
+    End Sub
+
+    <Fact>
+    Public Async Function ReadsEveryTrafficLineLayout() As Task
+        Dim fixedWidth = "14:00:00 " & "Spot title".PadRight(30) & "Sub title".PadRight(30) & " " & "  AB5001" & " 30"
+        Dim advert = Await ScheduledLogFile.Adverts.GetLogFileItemAsync(fixedWidth, Nothing, False)
+        Assert.Equal(New TimeSpan(14, 0, 0), advert.ReferenceTime)
+        Assert.Equal(5001, advert.MediaId)
+        Assert.Equal("Spot title", advert.AdvertTitle)
+        Assert.Equal(TimeSpan.FromSeconds(30), advert.ReferenceLength)
+
+        advert = Await ScheduledLogFile.Adverts.GetLogFileItemAsync("|1|14:10:00|5002|00:45|x|Piped spot|", Nothing, False)
+        Assert.Equal(New TimeSpan(14, 10, 0), advert.ReferenceTime)
+        Assert.Equal(TimeSpan.FromSeconds(45), advert.ReferenceLength)
+        Assert.True(advert.IsReferenceTimeCumulative)
+
+        advert = Await ScheduledLogFile.Adverts.GetLogFileItemAsync("14:20:00" & vbTab & "5003" & vbTab & "x" & vbTab & "SCHED1" & vbTab & "20", Nothing, False)
+        Assert.Equal(5003, advert.MediaId)
+        Assert.Equal("SCHED1", advert.SchedulerReference)
+        Assert.Equal(TimeSpan.FromSeconds(20), advert.ReferenceLength)
+
+        advert = Await ScheduledLogFile.Adverts.GetLogFileItemAsync("14:30:00 5004 Converted spot", Nothing, False)
+        Assert.Equal(New TimeSpan(14, 30, 0), advert.ReferenceTime)
+        Assert.Equal(5004, advert.MediaId)
+        Assert.Equal("Converted spot", advert.AdvertTitle)
+    End Function
+
+    <Fact>
+    Public Async Function LoadsAnAdvertLogIntoBreaksByTime() As Task
+        Dim fileName = WriteFile("traffic.tpl",
+                                 "|1|14:00:00|5001|00:30|x|First|",
+                                 "|2|14:00:30|5002|00:30|x|Second|",
+                                 "|1|15:00:00|5003|00:20|x|Next hour|")
+        Dim log As New ScheduledLogFile()
+        Assert.True(Await log.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.All))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.AdvertLog, log.LogFileType)
+        Assert.Equal(3, log.LogItems.Count)
+        ' The second spot runs on from the first, so it belongs to the 14:00 break.
+        Assert.Equal(New TimeSpan(14, 0, 0), log.LogItems(1).ReferenceDateTimeUtc.TimeOfDay)
+        Assert.Equal(Date.MinValue.Date, log.LogItems(1).ReferenceDateTimeUtc.Date)
+
+        Dim oneHour As New ScheduledLogFile()
+        Assert.True(Await oneHour.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.SpecificHour, CSng(TimeSpan.FromHours(15).TotalSeconds)))
+        Assert.Equal(5003, oneHour.LogItems.Single.MediaId)
+    End Function
+
+    <Fact>
+    Public Async Function LoadsAnXmlLogByHour() As Task
+        Dim fileName = WriteFile("hours.xml",
+                                 "<log date=""2024-01-15"">",
+                                 "  <logHour time=""14:00"" title=""Drive"" mode=""LiveAssist""><item mediaId=""1001"" title=""Song"" artist=""Band"" chain=""Stop""/></logHour>",
+                                 "  <logHour time=""15:00"" title=""Evening""><item mediaId=""1002""/><item mediaId=""1003""/></logHour>",
+                                 "</log>")
+        Dim log As New ScheduledLogFile()
+        Assert.True(Await log.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.All))
+        Assert.Equal(5, log.LogItems.Count)
+        Assert.Equal(LogItemChainTypeEnum.Stop, log.LogItems(1).ChainType)
+
+        Dim oneHour As New ScheduledLogFile()
+        Assert.True(Await oneHour.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.SpecificHour, CSng(TimeSpan.FromHours(15).TotalSeconds)))
+        Assert.Equal({1002, 1003}, oneHour.LogItems.Skip(1).Select(Function(i) i.MediaId).ToArray)
+    End Function
+
+    <Fact>
+    Public Async Function LoadsAnRcsSchedule() As Task
+        Dim fileName = WriteFile("rcs.xml",
+                                 "<Schedule xmlns=""urn:ScheduleSchema.xml"" Date=""2024-01-15"">",
+                                 "  <Event AirTime=""14:03:00""><CutId>2001</CutId><Title>First</Title><Length>00:03:10</Length></Event>",
+                                 "  <Event AirTime=""14:06:10""><CutId>2002</CutId><Title>Second</Title></Event>",
+                                 "  <Event AirTime=""14:09:00""><Title>No cut</Title></Event>",
+                                 "</Schedule>")
+        Dim log As New ScheduledLogFile()
+        Assert.True(Await log.LoadFileAsync(fileName, Date.Today, True))
+        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLRCSLog, log.LogFileType)
+        Assert.Equal({2001, 2002}, log.LogItems.Select(Function(i) i.MediaId).ToArray)
+        Assert.Equal(New TimeSpan(0, 3, 10), log.LogItems(0).ReferenceLength)
+    End Function
+
+    <Fact>
+    Public Async Function LoadsPlainIdsAndCsvIntoMediaItems() As Task
+        Dim ids As New ScheduledLogFile()
+        Assert.True(Await ids.LoadFileAsync(WriteFile("ids.txt", "1001", "<PAUSE>", """1002"",x"), Date.Today, True))
+        Assert.Equal({1001, -2, 1002}, ids.MediaItems.Select(Function(m) m.MediaId).ToArray)
+
+        Dim csv As New ScheduledLogFile()
+        Assert.True(Await csv.LoadFileAsync(WriteFile("list.csv", "Title,CartNo", "Song,1005", "# comment", "Other,1006"), Date.Today, True))
+        Assert.Equal({1005, 1006}, csv.MediaItems.Select(Function(m) m.MediaId).ToArray)
+    End Function
+
+End Class
+
+Public Class SchedulingRulesTests
+
+    <Fact>
+    Public Sub DefaultSongRulesFollowTheScheduleFeatures()
+        Dim basic As New RuleSet(MyriadItemTypes.Song, RuleSet.SetTypeEnum.StationRules, 0, 1)
+        basic.SetToDefaults(MyriadItemTypes.Song, False)
+        Assert.Contains(basic.Rules, Function(r) r.RuleNumber = RuleBase.RuleNumberEnum.SongArtistSeparation)
+        Assert.DoesNotContain(basic.Rules, Function(r) r.RuleNumber = RuleBase.RuleNumberEnum.SongTypeMinMaxSep)
+
+        basic.EnsureHasAllRules(True)
+        Assert.Contains(basic.Rules, Function(r) r.RuleNumber = RuleBase.RuleNumberEnum.SongTypeMinMaxSep)
+        Assert.Equal(basic.Rules.OrderBy(Function(r) r.RuleNumber).ToList, basic.Rules.ToList)
+        Assert.Equal(TimeSpan.FromHours(1), DirectCast(basic.GetRule(RuleBase.RuleNumberEnum.SongArtistSeparation), SeparationRule).Settings.Separation)
+    End Sub
+
+    <Fact>
+    Public Sub CopiedRuleSetsAreIndependent()
+        Dim original As New RuleSet(MyriadItemTypes.Link, RuleSet.SetTypeEnum.ClockCategory, 4, 2) With {.OverrideDefaultRules = True}
+        original.SetToDefaults(MyriadItemTypes.Link)
+        Dim copy = original.GetCopy()
+        DirectCast(copy.GetRule(RuleBase.RuleNumberEnum.LinkSeparation), SeparationRule).Settings.Separation = TimeSpan.FromMinutes(45)
+        Assert.Equal(TimeSpan.Zero, DirectCast(original.GetRule(RuleBase.RuleNumberEnum.LinkSeparation), SeparationRule).Settings.Separation)
+        Assert.True(copy.OverrideDefaultRules)
+        Assert.Equal(original.Rules.Count, copy.Rules.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RuleNumbersCarryTheirAttributeType()
+        For Each ruleNumber In {RuleBase.RuleNumberEnum.SongGenderMinMaxSep, RuleBase.RuleNumberEnum.LinkEraFollow, RuleBase.RuleNumberEnum.SongTagMax}
+            Dim attributeType = CType((ruleNumber Mod 10000) \ 100, AttributeTypeInfo.AttributesTypeEnum)
+            Assert.Contains(attributeType, {AttributeTypeInfo.AttributesTypeEnum.Gender, AttributeTypeInfo.AttributesTypeEnum.Era, AttributeTypeInfo.AttributesTypeEnum.Tag})
+        Next
+        Assert.IsType(Of MinMaxRule)(AvailableRules.GetNewRule(New AvailableRuleItem(RuleBase.RuleNumberEnum.SongTagMax)))
+    End Sub
+
+    <Fact>
+    Public Sub StationRulesKeepCriteriaAndRuleSetsPerItemType()
+        Dim rules As New StationRules With {.RulesName = "Main"}
+        rules.Settings.SongCategoryCriteria.Add(3, New PerAttributeCriteria With {.AttributeNumber = 3, .Weighting = 40, .MaxInRow = 2, .PreventFollowBy = New List(Of Integer) From {5}})
+        rules.SongCategoriesRuleSet.Add(3, New RuleSet(MyriadItemTypes.Song, RuleSet.SetTypeEnum.Standard, 1, 3))
+
+        ' The plural and item variants of songs share the song criteria and rule sets.
+        Assert.Same(rules.Settings.SongCategoryCriteria, rules.Settings.GetAttributeTypeCriteria(MyriadItemTypes.Songs, AttributeTypeInfo.AttributesTypeEnum.Category))
+        Assert.NotNull(rules.GetRuleSet(MyriadItemTypes.SongItem, 3))
+        Assert.Null(rules.GetRuleSet(MyriadItemTypes.Link, 3))
+
+        Dim reloaded As New StationRules
+        reloaded.SetSettingsJson(rules.GetSettingsJson())
+        Dim criteria = reloaded.Settings.SongCategoryCriteria(3)
+        Assert.Equal(40, criteria.Weighting)
+        Assert.Equal(2, criteria.MaxInRow)
+        Assert.Equal({5}, criteria.PreventFollowBy.ToArray)
+        reloaded.SetSettingsJson("not json")
+        Assert.Empty(reloaded.Settings.SongCategoryCriteria)
+    End Sub
+
+    <Fact>
+    Public Sub AdjacentRunsCountRepeatsAndRestartOnChange()
+        Dim info As New AdjacentItemsInfo
+        info.TagsInARow.Add(9, New AdjacentItemAttributeInfo With {.AttributeNumber = 9})
+        info.SetAttributeNumber(AttributeTypeInfo.AttributesTypeEnum.Category, 3)
+        info.SetAttributeNumber(AttributeTypeInfo.AttributesTypeEnum.Category, 3)
+        info.SetTagsInARow(New List(Of Integer) From {9})
+        Assert.Equal(2, info.AttributeInARow(AttributeTypeInfo.AttributesTypeEnum.Category).Count)
+        info.SetAttributeNumber(AttributeTypeInfo.AttributesTypeEnum.Category, 4)
+        info.SetTagsInARow(Nothing)
+        Assert.Equal(1, info.AttributeInARow(AttributeTypeInfo.AttributesTypeEnum.Category).Count)
+        Assert.Equal(0, info.TagsInARow(9).Count)
+    End Sub
+
+    <Fact>
+    Public Sub DeckItemsAverageTheirTestsWhenChosen()
+        Dim deckItem As New GaldeLio.MyriadDatabaseCore5.Media.MediaDeckItem With {.AvgTimesTestedBeforeSchedule = 4, .NumTimesInAverage = 1}
+        deckItem.IncrementCurrentTimesTested()
+        deckItem.IncrementCurrentTimesTested()
+        deckItem.IncrementAverageTimesTested()
+        Assert.Equal(3, deckItem.AvgTimesTestedBeforeSchedule)
+        Assert.Equal(2, deckItem.NumTimesInAverage)
+        Assert.Equal(0, deckItem.CurTimesTested)
+    End Sub
+
+    <Fact>
+    Public Sub ClockAssignmentHoursMapOntoTheBaseWeek()
+        Dim wednesday2pm As New Date(2024, 1, 17, 14, 25, 0)
+        Assert.Equal(Schedule.Storage.GetHourDateTimeFromDayAndHour(2, 14), Schedule.Storage.ConvertHourDateTimeToDefaultBaseHourDateTime(wednesday2pm))
+        Dim assignments As New ClockAssignmentSet
+        assignments.ClockAssignmentItems.Add(New ClockAssignmentItem(1, Schedule.Storage.GetHourDateTimeFromDayAndHour(2, 14), New ClockInfo With {.ClockReference = 7}))
+        Assert.Equal(7, assignments.GetHourAssignment(wednesday2pm.AddDays(7)).ClockReference)
+        Assert.Null(assignments.GetHourAssignment(wednesday2pm.AddDays(1)))
+    End Sub
+
+End Class
+
+Public Class SchedulingSettingsTests
+
+    <Fact>
+    Public Sub ScheduleLogSettingsRoundTripThroughJson()
+        Dim settings As New ScheduleLogSettings With {.ScheduleLinks = False, .ShowWarnings = False}
+        settings.SongCategoryOrder.Add(New ScheduleLogSettings.ScheduleCategorySettings With {.CategoryNumber = 4, .IsActive = False})
+        Dim reloaded = JsonConvert.DeserializeObject(Of ScheduleLogSettings)(JsonConvert.SerializeObject(settings))
+        Assert.False(reloaded.ScheduleLinks)
+        Assert.True(reloaded.ScheduleSongs)
+        Assert.False(reloaded.ShowWarnings)
+        Assert.Equal(4, reloaded.SongCategoryOrder.Single.CategoryNumber)
+        Assert.False(reloaded.SongCategoryOrder.Single.IsActive)
+    End Sub
+
+    <Fact>
+    Public Sub GroupSettingsRoundTripAsTheGroupStorageWritesThem()
+        Dim settings As New GroupSettings With {.SourceType = GroupSettings.SourceTypeEnum.FTP, .SourceFileSelectionType = GroupSettings.SourceFileSelectionTypeEnum.AnyFile, .SourceFilenamePrefix = "NEWS", .SourceFilenameSuffix = "_final", .CheckInterval = TimeSpan.FromMinutes(5)}
+        Dim json = JsonConvert.SerializeObject(settings, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
+        Assert.Contains("""FTP""", json)
+        Dim reloaded = JsonConvert.DeserializeObject(Of GroupSettings)(json)
+        Assert.Equal(GroupSettings.SourceTypeEnum.FTP, reloaded.SourceType)
+        Assert.True(reloaded.RequiresCredentials)
+        Assert.Equal("NEWS*_final", reloaded.GetSourceFilenamePattern())
+        Assert.Equal(TimeSpan.FromMinutes(5), reloaded.CheckInterval)
+        Assert.Equal("wav,mp3", reloaded.SourceFilenameExtensions)
+    End Sub
+
+End Class
