@@ -276,6 +276,13 @@ Partial Public Class AutoSchedule
             CommandLineUtility
             Command
             ScheduleAhead
+            RemoteScheduleAhead
+            UserFixErrors
+            RemoteUserFixErrors
+            ManualAutoSchedule
+            TestingAutoSchedule
+            Request
+            Schedule
         End Enum
 
         Public Property Reason As ReasonEnum

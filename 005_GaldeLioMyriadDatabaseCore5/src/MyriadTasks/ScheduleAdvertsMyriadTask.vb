@@ -139,7 +139,7 @@ Namespace MyriadTasks
             ImportAdverts
         End Enum
         Private _WorkMode As WorkModeEnum
-        Private _SharedLog As Playout.MyriadLog
+        Private _SharedLog As MyriadLog
         Private _AdvertScheduler As AdvertScheduler
 
 #End Region
@@ -184,18 +184,18 @@ Namespace MyriadTasks
                         SetStatus(TaskStatusEnum.Running)
                         ' Breaks that already exist in the log are kept rather than overwritten by
                         ' the imported logs.
-                        Dim importParams As New Playout.MyriadLog.MergeAdvertLogsParams(_Params.FirstHourUtc, _Params.LastHourUtc, True, MyriadUser, Processing.AutoSchedule.AutoScheduleParams.ReasonEnum.RemoteUserAskedToFill) With {
+                        Dim importParams As New MyriadLog.MergeAdvertLogsParams(_Params.FirstHourUtc, _Params.LastHourUtc, True, MyriadUser, AutoSchedule.AutoScheduleParams.ReasonEnum.RemoteUserAskedToFill) With {
                     .OverWriteExistingBreaks = False
                     }
-                        Dim importResult = Await _SharedLog.MergeAdvertLogAsync(importParams, Playout.MyriadLog.ImportLogReportingEnum.ProgressActionOnly, Progress)
+                        Dim importResult = Await _SharedLog.MergeAdvertLogAsync(importParams, MyriadLog.ImportLogReportingEnum.ProgressActionOnly, Progress)
                         If importResult.Success Then
                             ' TaskResult keeps the full merge result for the caller, while the
                             ' return value only says whether it succeeded.
-                            TaskResult = New ObjectResult(Of Playout.MyriadLog.MergeAdvertLogResult)(importResult)
+                            TaskResult = New ObjectResult(Of MyriadLog.MergeAdvertLogResult)(importResult)
                             SetStatus(TaskStatusEnum.Finished)
                             Return BooleanResult.TrueResult
                         Else
-                            TaskResult = New ObjectResult(Of Playout.MyriadLog.MergeAdvertLogResult)(importResult)
+                            TaskResult = New ObjectResult(Of MyriadLog.MergeAdvertLogResult)(importResult)
                             SetStatus(TaskStatusEnum.Faulted)
                             Return BooleanResult.FalseResult
                         End If
