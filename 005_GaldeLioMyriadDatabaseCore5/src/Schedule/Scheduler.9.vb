@@ -128,6 +128,18 @@ Partial Public Class Scheduler
     ''' </summary>
     Public Class ReadNearestPlaysParams
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(historyType As HistoryTypeEnum, itemType As MyriadItemTypes?, database As MyriadDatabase, stationId As Integer, testDateTimeUtc As DateTime, nearestCount As Integer)
+            Me.HistoryType = historyType
+            Me.ItemType = itemType
+            Me.Database = database
+            Me.StationId = stationId
+            Me.TestDateTimeUtc = testDateTimeUtc
+            Me.NearestCount = nearestCount
+        End Sub
+
         Public Property Database As MyriadDatabase
         Public Property HistoryType As HistoryTypeEnum
         Public Property IgnoreLogReference As Long
@@ -135,7 +147,7 @@ Partial Public Class Scheduler
         ''' Only the ArtistHistory queries filter on this.
         ''' </summary>
         Public Property IgnoreMediaId As Integer
-        Public Property ItemType As MediaItemTypeEnum?
+        Public Property ItemType As MyriadItemTypes?
         Public Property MediaId As Integer
         Public Property ItemTitleId As Integer
         Public Property AlbumId As Integer

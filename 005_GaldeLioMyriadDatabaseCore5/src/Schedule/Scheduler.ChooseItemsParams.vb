@@ -18,6 +18,8 @@ Namespace Schedule
                 KeepClockFull
                 ''' <summary>A scheduled hour, headed by an hour start that remembers the clock.</summary>
                 HourSchedule
+                ''' <summary>Items chosen only to follow the clock's statistics over time.</summary>
+                LongTermStatsTracking
             End Enum
 
             Public Property Clock As Clock

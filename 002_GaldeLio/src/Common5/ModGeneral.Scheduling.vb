@@ -1,0 +1,20 @@
+Imports System.Runtime.CompilerServices
+
+Namespace Common5
+Partial Public Module ModGeneral
+
+    ''' <summary>
+    ''' Moves an item of the list to a new index (the list is shorter by the item while it moves, as
+    ''' in ObservableCollection.Move). Nothing happens when the item is not in the list.
+    ''' </summary>
+    <Extension>
+    Public Sub Move(Of T)(items As List(Of T), item As T, newIndex As Integer)
+        If items Is Nothing Then Return
+        Dim oldIndex = items.IndexOf(item)
+        If oldIndex < 0 OrElse oldIndex = newIndex Then Return
+        items.RemoveAt(oldIndex)
+        items.Insert(Math.Max(0, Math.Min(newIndex, items.Count)), item)
+    End Sub
+
+End Module
+End Namespace
