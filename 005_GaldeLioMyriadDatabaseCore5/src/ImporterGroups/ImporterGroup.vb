@@ -19,7 +19,7 @@ Imports CsvHelper.Configuration
 Imports System.Text.RegularExpressions
 Imports GaldeLio.MyriadDatabaseCore5.Notifications.ChannelBase
 Imports System.Net
-Imports MyriadMedia
+Imports GaldeLio.MyriadDatabaseCore5.MyriadMedia
 Imports System.Globalization
 Imports System.Security.Cryptography
 
