@@ -156,14 +156,14 @@ Namespace Schedule
                         ' That category then still adds its weight to the total but adds nothing
                         ' to the mean, which pulls the default length down.
                         wt.AverageLength = (From i As ItemCountStructure In itemCountStructureList
-                                            Where AttributeWeighting.IsMatchingMediaItemTypeAndMatchingAttributeType(wt.MediaItemType, wt.Information, i.ItemTypeEnum, i.AttributeTypeEnum, i.AttributesId)
+                                            Where i.ItemType = wt.ItemType AndAlso i.ItemCategory = wt.ItemCategory
                                             Select i.SchedulableAverageLength).FirstOrDefault
                     Next
                 End If
                 If linkCategoryWeightings IsNot Nothing Then
                     For Each wt As AttributeWeighting In linkCategoryWeightings
                         wt.AverageLength = (From i As ItemCountStructure In itemCountStructureList
-                                            Where AttributeWeighting.IsMatchingMediaItemTypeAndMatchingAttributeType(wt.MediaItemType, wt.Information, i.ItemTypeEnum, i.AttributeTypeEnum, i.AttributesId)
+                                            Where i.ItemType = wt.ItemType AndAlso i.ItemCategory = wt.ItemCategory
                                             Select i.SchedulableAverageLength).FirstOrDefault
                     Next
                 End If
@@ -236,7 +236,7 @@ Namespace Schedule
                             ' Zero or less uses the weighted default for all categories.
                             If ci.Information(2) > 0 Then
                                 length = (From x In songCategoryWeightings
-                                          Where x.Information = ci.Information(2)
+                                          Where x.ItemCategory = ci.Information(2)
                                           Select x.AverageLength).FirstOrDefault
                             Else
                                 length = songDefaultLength
@@ -244,7 +244,7 @@ Namespace Schedule
                         Case MyriadItemTypes.Link
                             If ci.Information(2) > 0 Then
                                 length = (From x In linkCategoryWeightings
-                                          Where x.Information = ci.Information(2)
+                                          Where x.ItemCategory = ci.Information(2)
                                           Select x.AverageLength).FirstOrDefault
                             Else
                                 length = linkDefaultLength
@@ -320,7 +320,7 @@ Namespace Schedule
             Dim clockInClock As Clock = databaseClass.ScheduleStorage.ReadClock(clockReference, attributesStationId, False, False)
             If clockInClock Is Nothing Then
                 Return TimeSpan.Zero
-            ElseIf clockInClock.ClockType = Clock.ClockTypeEnum.StaticLogClock Then
+            ElseIf clockInClock.ClockType = Clock.ClockTypeEnum.LogImportClock Then
                 ' A static log clock's lines are not timed. Only its minimum duration is returned,
                 ' and the running time is left unchanged.
                 Return clockInClock.Settings.MinimumDuration
