@@ -532,13 +532,13 @@ Partial Public Class MyriadAutoTrack4
                                             Dim clockReference As String = SafeItem(sqlDR, "ClockReference", "").Trim
 
                                             ' Get the assigned Clock for this hour, if any
-                                            Dim assignedClockInfo As ClockInfo = clockInfos.Where(Function(ci) ci.ClockReference.Trim.ToLower = clockReference.ToLower).FirstOrDefault
+                                            Dim assignedClockInfo As ClockInfo = clockInfos.Where(Function(ci) ci.ClockName.Split(":"c)(0).Trim.ToLower = clockReference.ToLower).FirstOrDefault
                                             If assignedClockInfo Is Nothing Then Continue Do
 
                                             ' The legacy Day is 1-based and is passed 0-based, so
                                             ' Day 1, Hour 7 becomes (0, 7).
                                             Dim startTime As Date = Storage.GetHourDateTimeFromDayAndHour(dayNum - 1, hour)
-                                            If Not mainGridSet.ClockAssignmentItems.Where(Function(c) c.StartDateTimeUtc.TimeOfDay = startTime.TimeOfDay).Any Then
+                                            If Not mainGridSet.ClockAssignmentItems.Where(Function(c) c.HourDateTimeUtc = startTime).Any Then
                                                 mainGridSet.ClockAssignmentItems.Add(New ClockAssignmentItem(mainGridSet.SetReference, startTime, Nothing) With {.ClockReference = assignedClockInfo.ClockReference})
                                             End If
 

@@ -197,12 +197,12 @@ ELSE
         ''' <summary>The first day (a Monday) of the week that clock assignments are stored in.</summary>
         Private Shared ReadOnly DefaultBaseWeekStart As New Date(2001, 1, 1)
 
-        ''' <summary>The stored hour of a clock assignment: day 0 is Monday.</summary>
+        ''' <summary>The stored hour (HourDateTimeUtc) of a clock assignment: the UTC time of that local hour in the base week, day 0 being Monday.</summary>
         Public Shared Function GetHourDateTimeFromDayAndHour(dayNumber As Integer, hourNumber As Integer) As Date
-            Return DefaultBaseWeekStart.AddDays(dayNumber).AddHours(hourNumber)
+            Return Date.SpecifyKind(DefaultBaseWeekStart.AddDays(dayNumber).AddHours(hourNumber), DateTimeKind.Local).ToUniversalTime()
         End Function
 
-        ''' <summary>The stored hour of the assignment that covers a date and time: same weekday and hour in the base week.</summary>
+        ''' <summary>The stored hour of the assignment that covers a local date and time: same weekday and hour in the base week.</summary>
         Public Shared Function ConvertHourDateTimeToDefaultBaseHourDateTime(hourDateTime As Date) As Date
             Return GetHourDateTimeFromDayAndHour(Weekday(hourDateTime, FirstDayOfWeek.Monday) - 1, hourDateTime.Hour)
         End Function
