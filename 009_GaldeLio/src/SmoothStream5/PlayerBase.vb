@@ -15,10 +15,16 @@ Public MustInherit Class PlayerBase
   <Flags()> Public Enum EngineFlags
     SupportsLooping = 16
     SupportsPlayRate = 32
+    SupportsTimeStretch = 64
+    ' The Digigram engine's name of the play rate change.
+    SupportsSpeedChange = SupportsPlayRate
   End Enum
   Public MustOverride ReadOnly Property Flags As EngineFlags
   Public Enum EngineTypeEnum
+    DigigramHigh = 2
     Smx = 3
+    ' The callers' earlier name of the SMX (WASAPI) engine.
+    DirectSound = Smx
   End Enum
 
   Public MustOverride Function LoadAudioEngine() As Boolean
