@@ -73,14 +73,9 @@ Partial Public Class ScheduledLogFile
             ' Encoding.Default is the system ANSI code page, not UTF-8.
             Using LogFileReader As New StreamReader(filename, System.Text.Encoding.Default)
 
-                Using CsvParser As New CsvReader(LogFileReader, CultureInfo.InvariantCulture)
-
-
-                    ' The file has no header row, so fields map by position. Missing trailing
-                    ' fields are tolerated, and the columns are separated by "|".
-                    CsvParser.Configuration.HasHeaderRecord = False
-                    CsvParser.Configuration.MissingFieldFound = Nothing
-                    CsvParser.Configuration.Delimiter = "|"
+                ' The file has no header row, so fields map by position. Missing trailing
+                ' fields are tolerated, and the columns are separated by "|".
+                Using CsvParser As New CsvReader(LogFileReader, New CsvConfiguration(CultureInfo.InvariantCulture) With {.HasHeaderRecord = False, .MissingFieldFound = Nothing, .Delimiter = "|"})
 
                     Dim percentReportIntervalZeroBased As Integer = 0
                     Dim LoadingHourLiveAssist As Boolean
