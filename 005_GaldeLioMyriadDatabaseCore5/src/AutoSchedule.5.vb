@@ -7,12 +7,12 @@ Imports GaldeLio.MyriadDatabaseCore5.Schedule
 
 Partial Public Class AutoSchedule
     Public Async Function PreScheduleCheckAsync(ByVal params As AutoScheduleParams) As Task(Of PreScheduleCheckResult)
-        Debug.EnterMethod()
+        ___BRDebug.EnterMethod()
         Dim result As New PreScheduleCheckResult
         Dim originalParams = params
         Dim progress As ProgressClass = params.Progress
 
-        Dim stationInfo As Station.StationInfo = MyriadDatabase.GetStationInfo(StationId)
+        Dim stationInfo As StationInfo = MyriadDatabase.GetStationInfo(StationId)
         Dim ourStationAttributesId As Integer = MyriadDatabase.GetStationAttributesId(stationInfo.FamilyStationId)
         Dim clockAssignmentSet As ClockAssignmentSet = Await MyriadDatabase.ScheduleStorage.ReadClockAssignmentSetAsync(0, stationInfo.FamilyStationId, params.SilentMode)
         If clockAssignmentSet Is Nothing Then
@@ -23,7 +23,7 @@ Partial Public Class AutoSchedule
                 MessageBox.Show("The Clock Assignment set could not be found, so scheduling could not continue", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
             End If
-            Debug.ExitMethod("Clock Assignment Set missing")
+            ___BRDebug.ExitMethod("Clock Assignment Set missing")
             Return New PreScheduleCheckResult() With {.FailMessage = "Clock Assignment Set could not be found"}
         End If
 
@@ -95,7 +95,7 @@ Partial Public Class AutoSchedule
         Loop
 
         originalParams = Nothing
-        Debug.ExitMethod()
+        ___BRDebug.ExitMethod()
         Return result
     End Function
 

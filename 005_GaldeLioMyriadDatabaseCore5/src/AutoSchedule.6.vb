@@ -456,7 +456,7 @@ Partial Public Class AutoSchedule
 
 									Dim ruleSets = If(itemType = MyriadItemTypes.Audio, activeRules.SongCategoriesRuleSet, activeRules.LinkCategoriesRuleSet)
 
-									If ruleSets IsNot Nothing Then doubX2traceData($"{itemType.ToString}CategoriesWithRuleOverridePercent") = Math.Round(If(ruleSets.Values.Count = 0, 0, 100 * ruleSets.Values.Count(Function(c) c.OverrideDefaultRules) / ruleSets.Values.Count), 0)
+									If ruleSets IsNot Nothing Then doubX2traceData($"{itemType.ToString}CategoriesWithRuleOverridePercent") = Math.Round(If(ruleSets.Values.Count = 0, 0, 100 * ruleSets.Values.Where(Function(c) c.OverrideDefaultRules).Count / ruleSets.Values.Count), 0)
 
 								Next
 
@@ -573,10 +573,10 @@ itemTypesLoop:
 
 				' A deck shift for this specific category wins. The one marked for all categories
 				' is used only when no specific one exists.
-				Dim categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.DecksShift AndAlso Not s.AllCategories AndAlso s.StationCategoryAttribute.AttributeNumber = categoryNumber))
+				Dim categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Shuffle AndAlso s.CategoryNumber = categoryNumber))
 				'if there are no specific DeckShifts for this attribute then use those with "all" set
 				If categoryDeckShifts Is Nothing Then
-					categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.DecksShift AndAlso s.AllCategories))
+					categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Shuffle AndAlso s.CategoryNumber = 0))
 				End If
 
 				Dim categoryDeckShiftsKicks As CategoryDeckShifts = Nothing
@@ -584,10 +584,10 @@ itemTypesLoop:
 				If deckShiftsList IsNot Nothing Then
 					' Kicks are looked up the same way, specific category first and then all
 					' categories. With no shift list there are no kicks.
-					categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.KicksShift AndAlso Not s.AllCategories AndAlso s.StationCategoryAttribute.AttributeNumber = categoryNumber)
+					categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Kick AndAlso s.CategoryNumber = categoryNumber)
 					'if there are no specific DeckShifts for this attribute then use those with "all" set
 					If categoryDeckShiftsKicks Is Nothing Then
-						categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.KicksShift AndAlso s.AllCategories)
+						categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Kick AndAlso s.CategoryNumber = 0)
 					End If
 				End If
 

@@ -122,7 +122,7 @@ Partial Public Class AutoSchedule
                             ' skipped. Each match is removed from song_tasks, so a duplicated
                             ' CategoryId in the preset is placed only once, at its first
                             ' position.
-                            Dim task As ScheduleLogParams.CategoryDisplayTask = song_tasks.FirstOrDefault(Function(a As ScheduleLogParams.CategoryDisplayTask) a.CategoryInfo.AttributeValueId = songSetting.CategoryId)
+                            Dim task As ScheduleLogParams.CategoryDisplayTask = song_tasks.FirstOrDefault(Function(a As ScheduleLogParams.CategoryDisplayTask) a.StationAttribute.AttributeNumber = songSetting.CategoryNumber)
                             If task IsNot Nothing Then
                                 ' With setAllSongsLinksActive, the preset's per-category
                                 ' IsActive flags are ignored and every matched category runs.
@@ -157,7 +157,7 @@ Partial Public Class AutoSchedule
                         For Each linkSetting As ScheduleLogSettings.ScheduleCategorySettings In schSettings.LinkCategoryOrder
                             ' Link categories follow the same matching, duplicate and
                             ' leftover-append rules as songs.
-                            Dim task As ScheduleLogParams.CategoryDisplayTask = link_tasks.FirstOrDefault(Function(a As ScheduleLogParams.CategoryDisplayTask) a.CategoryInfo.AttributeValueId = linkSetting.CategoryId)
+                            Dim task As ScheduleLogParams.CategoryDisplayTask = link_tasks.FirstOrDefault(Function(a As ScheduleLogParams.CategoryDisplayTask) a.StationAttribute.AttributeNumber = linkSetting.CategoryNumber)
                             If task IsNot Nothing Then
                                 task.IsActive = setAllSongsLinksActive OrElse linkSetting.IsActive
                                 link_tasks.Remove(task)

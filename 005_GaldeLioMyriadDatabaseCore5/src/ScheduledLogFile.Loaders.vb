@@ -133,7 +133,8 @@ Partial Public Class ScheduledLogFile
     Private Function NewMediaLogItem(mediaId As Integer, itemType As MyriadItemTypes, silentMode As Boolean) As LogItem
         Dim newItem As LogItem = Nothing
         If _MyriadDatabase IsNot Nothing AndAlso mediaId > 0 Then
-            newItem = _MyriadDatabase.GetSharedPlayoutLog(_StationId, silentMode)?.GetNewLogItemFromMediaId(mediaId)
+            Dim playoutLog As MyriadLog = _MyriadDatabase.GetSharedPlayoutLog(_StationId, silentMode)
+            newItem = playoutLog?.GetNewLogItemFromMediaId(mediaId)
         End If
         If newItem Is Nothing Then newItem = New LogItem With {.ItemType = itemType, .MediaId = mediaId}
         Return newItem

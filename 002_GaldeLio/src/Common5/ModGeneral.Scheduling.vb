@@ -16,5 +16,22 @@ Partial Public Module ModGeneral
         items.Insert(Math.Max(0, Math.Min(newIndex, items.Count)), item)
     End Sub
 
+    Private ReadOnly _ListRandom As New Random
+
+    ''' <summary>The items in a random order; the list itself is left as it was.</summary>
+    Public Function RandomizeList(Of T)(items As List(Of T)) As List(Of T)
+        If items Is Nothing Then Return Nothing
+        Dim shuffled = items.ToList
+        SyncLock _ListRandom
+            For index = shuffled.Count - 1 To 1 Step -1
+                Dim other = _ListRandom.Next(index + 1)
+                Dim swap = shuffled(index)
+                shuffled(index) = shuffled(other)
+                shuffled(other) = swap
+            Next
+        End SyncLock
+        Return shuffled
+    End Function
+
 End Module
 End Namespace

@@ -1050,7 +1050,7 @@ Namespace ImporterGroups
                         End Select
 
                         Select Case .SourceFileSelectionType
-                            Case GroupSettings.SourceFileSelectionTypeEnum.SpecificFile
+                            Case GroupSettings.SourceFileSelectionTypeEnum.SpecificFileOnly
                                 sourceFilenamePattern = .SpecificSourceFilename
                             Case Else
                                 sourceFilenamePattern = .GetSourceFilenamePattern & ".*"
@@ -1094,7 +1094,7 @@ Namespace ImporterGroups
                                 }
 
                                 Select Case .SourceFileSelectionType
-                                    Case GroupSettings.SourceFileSelectionTypeEnum.SpecificFile
+                                    Case GroupSettings.SourceFileSelectionTypeEnum.SpecificFileOnly
                                         If Not String.Equals(ftpFile.Name, .SpecificSourceFilename, StringComparison.InvariantCultureIgnoreCase) Then
                                             Continue For
                                         End If
@@ -1110,7 +1110,7 @@ Namespace ImporterGroups
                                 End Select
                                 ' Newer-only mode costs one modified-time request per matching
                                 ' file.
-                                If Settings.DownloadConstraint = GroupSettings.DownloadConstraintEnum.DownloadNewerOnly Then
+                                If Settings.DownloadConstraint = GroupSettings.DownloadConstraintEnum.NewOrChanged Then
                                     Dim lastModifedDate As DateTime = Nothing
                                     lastModifedDate = Await ftpConnection.GetModifiedTimeAsync(ftpFile.FullName)
                                     ' lastModifedDate is already UTC
@@ -1226,7 +1226,7 @@ Namespace ImporterGroups
                     ' Folder listings use a wildcard pattern, so the extension list is enforced
                     ' here. An empty list marks the source invalid and ends the whole check. FTP
                     ' entries were already filtered the same way.
-                    If .SourceType <> GroupSettings.SourceTypeEnum.HTTP AndAlso .SourceFileSelectionType <> GroupSettings.SourceFileSelectionTypeEnum.SpecificFile Then
+                    If .SourceType <> GroupSettings.SourceTypeEnum.HTTP AndAlso .SourceFileSelectionType <> GroupSettings.SourceFileSelectionTypeEnum.SpecificFileOnly Then
                         Dim certainExtension = IO.Path.GetExtension(sourceFile.AbsoluteOriginalPath)
                         If String.IsNullOrEmpty(.SourceFilenameExtensions.Trim()) Then
                             Status = StatusEnum.SourceIsInvalid
@@ -1248,7 +1248,7 @@ Namespace ImporterGroups
                     If .PostImportAction = GroupSettings.PostImportActionEnum.DeleteFile Then
                         ___BRDebug.Append("CheckForNewFilesToImportAsync:Ok to Import Transport File: File has not been deleted, so can't have been imported already")
 
-                    ElseIf .PostImportAction = GroupSettings.PostImportActionEnum.LeaveFile AndAlso
+                    ElseIf .PostImportAction = GroupSettings.PostImportActionEnum.ClearArchiveFlag AndAlso
                            isFileImport Then
                         Try
                             Dim sourceFileInfo = My.Computer.FileSystem.GetFileInfo(sourceFile.AbsoluteOriginalPath)
@@ -1460,10 +1460,7 @@ Namespace ImporterGroups
                                 ' to ImportItem.MediaId. With MissingFieldFound cleared, a row
                                 ' lacking a column gets the property's default (0 or Nothing)
                                 ' instead of throwing.
-                                Using reader As New CsvHelper.CsvReader(strmReader, CultureInfo.InvariantCulture)
-                                    CType(reader.Configuration, IParserConfiguration).Delimiter = ","
-                                    reader.Configuration.MissingFieldFound = Nothing 'do nothing
-                                    reader.Configuration.PrepareHeaderForMatch = Function(header, index) header.ToLower()
+                                Using reader As New CsvHelper.CsvReader(strmReader, New CsvHelper.Configuration.CsvConfiguration(CultureInfo.InvariantCulture) With {.Delimiter = ",", .MissingFieldFound = Nothing, .PrepareHeaderForMatch = Function(args) args.Header.ToLower()})
                                     reader.Read()
                                     reader.ReadHeader()
                                     Dim csvItems = reader.GetRecords(Of ImportItem)().ToList
@@ -1614,7 +1611,7 @@ Namespace ImporterGroups
                     End If
 
                     Select Case .PostImportAction
-                        Case GroupSettings.PostImportActionEnum.LeaveFile
+                        Case GroupSettings.PostImportActionEnum.ClearArchiveFlag
                             ' Clearing Archive stops the file from being imported again until it
                             ' is rewritten.
                             If isFileImport Then
@@ -1684,7 +1681,7 @@ Namespace ImporterGroups
 
                     ' Recorded only after the import and post-import action succeed. A failed file
                     ' skips this through Continue For and is fetched again at the next check.
-                    If isFTPImport AndAlso Settings.DownloadConstraint = GroupSettings.DownloadConstraintEnum.DownloadNewerOnly Then
+                    If isFTPImport AndAlso Settings.DownloadConstraint = GroupSettings.DownloadConstraintEnum.NewOrChanged Then
                         UpdateDALList(sourceFile.AbsoluteOriginalPath, sourceFile.LastModified)
                     End If
                 Next

@@ -149,15 +149,15 @@ Namespace ImporterGroups
 
             Using cmd As New SqlCommand(SQLText, cn)
 
-                cmd.Parameters.Add("@Reference", Data.SqlDbType.Int).Value = GroupToAdd.Reference
-                cmd.Parameters.Add("@GroupName", Data.SqlDbType.NVarChar).Value = GroupToAdd.GroupName
-                cmd.Parameters.Add("@LocationId", Data.SqlDbType.Int).Value = GroupToAdd.LocationID
-                cmd.Parameters.Add("@IsEnabled", Data.SqlDbType.Bit).Value = GroupToAdd.IsEnabled
+                cmd.Parameters.Add("@Reference", SqlDbType.Int).Value = GroupToAdd.Reference
+                cmd.Parameters.Add("@GroupName", SqlDbType.NVarChar).Value = GroupToAdd.GroupName
+                cmd.Parameters.Add("@LocationId", SqlDbType.Int).Value = GroupToAdd.LocationID
+                cmd.Parameters.Add("@IsEnabled", SqlDbType.Bit).Value = GroupToAdd.IsEnabled
 
-                cmd.Parameters.Add("@Settings", Data.SqlDbType.NVarChar).Value = JsonConvert.SerializeObject(GroupToAdd.Settings, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
+                cmd.Parameters.Add("@Settings", SqlDbType.NVarChar).Value = JsonConvert.SerializeObject(GroupToAdd.Settings, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
                 ' SqlDbType.DateTime stores time in steps of about 3.33 ms, so the value read back
                 ' can differ slightly from the one held in memory.
-                cmd.Parameters.Add("@LastModifiedDateUtc", Data.SqlDbType.DateTime).Value = GroupToAdd.LastModifiedDateUtc
+                cmd.Parameters.Add("@LastModifiedDateUtc", SqlDbType.DateTime).Value = GroupToAdd.LastModifiedDateUtc
 
                 Try
 
@@ -183,11 +183,11 @@ Namespace ImporterGroups
 
 
                         Dim newCmd As New SqlCommand(SQLText, cn)
-                        newCmd.Parameters.Add("@GroupName", Data.SqlDbType.NVarChar).Value = GroupToAdd.GroupName
-                        newCmd.Parameters.Add("@LocationId", Data.SqlDbType.Int).Value = GroupToAdd.LocationID
-                        newCmd.Parameters.Add("@IsEnabled", Data.SqlDbType.Bit).Value = GroupToAdd.IsEnabled
-                        newCmd.Parameters.Add("@Settings", Data.SqlDbType.NVarChar).Value = JsonConvert.SerializeObject(GroupToAdd.Settings, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
-                        newCmd.Parameters.Add("@LastModifiedDateUtc", Data.SqlDbType.DateTime).Value = GroupToAdd.LastModifiedDateUtc
+                        newCmd.Parameters.Add("@GroupName", SqlDbType.NVarChar).Value = GroupToAdd.GroupName
+                        newCmd.Parameters.Add("@LocationId", SqlDbType.Int).Value = GroupToAdd.LocationID
+                        newCmd.Parameters.Add("@IsEnabled", SqlDbType.Bit).Value = GroupToAdd.IsEnabled
+                        newCmd.Parameters.Add("@Settings", SqlDbType.NVarChar).Value = JsonConvert.SerializeObject(GroupToAdd.Settings, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
+                        newCmd.Parameters.Add("@LastModifiedDateUtc", SqlDbType.DateTime).Value = GroupToAdd.LastModifiedDateUtc
 
 
                         ' SCOPE_IDENTITY is cast to int in the SQL so that CInt receives the
@@ -225,7 +225,7 @@ Namespace ImporterGroups
                     Dim sqltext As String = "DELETE FROM  [dbo].[ImporterGroups] WHERE Reference=@Reference"
                     Using cmd As New SqlCommand(sqltext, cn)
 
-                        cmd.Parameters.Add("@Reference", Data.SqlDbType.Int).Value = reference
+                        cmd.Parameters.Add("@Reference", SqlDbType.Int).Value = reference
                         Try
                             Dim result = Await DatabaseFn.ExecuteNonQueryRetryAsync(cmd, 5, 10)
                             ' Subscriptions are only removed once the row delete has completed
@@ -564,11 +564,11 @@ Namespace ImporterGroups
 
                     Using cmd As New SqlCommand(sqltext, cn)
 
-                        cmd.Parameters.Add("@Reference", Data.SqlDbType.Int).Value = reference
+                        cmd.Parameters.Add("@Reference", SqlDbType.Int).Value = reference
                         ' ToUniversalTime leaves a Utc value unchanged and shifts a Local or
                         ' Unspecified value by the local offset. Passing a UTC time with Kind
                         ' Unspecified therefore shifts it a second time.
-                        cmd.Parameters.Add("@lastCheckedUtc", Data.SqlDbType.DateTime).Value = lastCheckedDateTimeUtc.ToUniversalTime
+                        cmd.Parameters.Add("@lastCheckedUtc", SqlDbType.DateTime).Value = lastCheckedDateTimeUtc.ToUniversalTime
 
                         Try
 
@@ -613,11 +613,11 @@ Namespace ImporterGroups
 
                     Using cmd As New SqlCommand(sqltext, cn)
 
-                        cmd.Parameters.Add("@Reference", Data.SqlDbType.Int).Value = reference
+                        cmd.Parameters.Add("@Reference", SqlDbType.Int).Value = reference
                         ' The same ToUniversalTime rule applies here: pass a value whose Kind is
                         ' Utc or Local, not Unspecified.
-                        cmd.Parameters.Add("@importDateUtc", Data.SqlDbType.DateTime).Value = importDateTimeUtc.ToUniversalTime
-                        cmd.Parameters.Add("@mediaId", Data.SqlDbType.Int).Value = mediaId
+                        cmd.Parameters.Add("@importDateUtc", SqlDbType.DateTime).Value = importDateTimeUtc.ToUniversalTime
+                        cmd.Parameters.Add("@mediaId", SqlDbType.Int).Value = mediaId
 
                         Try
                             Dim AddedRows As Integer = Await DatabaseFn.ExecuteNonQueryRetryAsync(cmd, 5, 10)

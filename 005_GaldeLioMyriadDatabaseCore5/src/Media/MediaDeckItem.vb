@@ -17,6 +17,8 @@ Namespace Media
         Public Property CurTimesTested As Integer
         Public Property AvgTimesTestedBeforeSchedule As Integer
         Public Property NumTimesInAverage As Integer
+        ''' <summary>Set when the item's place or counts changed and must be written back.</summary>
+        Public Property SaveNeeded As Boolean
 
         ''' <summary>The item was tested and not chosen.</summary>
         Public Sub IncrementCurrentTimesTested()

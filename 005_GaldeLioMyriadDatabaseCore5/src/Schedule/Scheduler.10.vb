@@ -47,7 +47,7 @@ Partial Public Class Scheduler
     ''' <param name="categoryNumber">Category Numer of the deck</param>
     ''' <param name="stationId">Station ID of the deck</param>
     ''' <param name="destinationDateTimeUtc">The Es->Us->Them UTC Date/Time of the item</param>
-    Friend Async Function ReadDeckItemsAsync(itemType As MediaItemTypes, categoryNumber As Integer, stationId As Integer, destinationDateTimeUtc As Date?, generator As Random, silentMode As Boolean) As Task(Of List(Of CategoryItem))
+    Friend Async Function ReadDeckItemsAsync(itemType As MediaItemTypes, categoryNumber As Integer, stationId As Integer, Optional destinationDateTimeUtc As Date? = Nothing, Optional generator As Random = Nothing, Optional silentMode As Boolean = False) As Task(Of List(Of CategoryItem))
         Const DebugThisMethod As DebugMode = DebugMode.Normal
 
         EnterMethod2(DebugThisMethod, "", "ReadDeckItemsAsync", "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\Scheduler.vb", 5931)

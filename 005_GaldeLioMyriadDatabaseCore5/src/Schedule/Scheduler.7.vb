@@ -26,30 +26,30 @@ Partial Public Class Scheduler
     ''' </summary>
     Friend Async Function ScheduleCopyAsync(ByVal params As ChooseItemsParams, schedulePlusMode As Boolean) As Task(Of LogItems)
 
-        Logger.EnterMethod(DebugMode.Normal, "")
+        ___BRDebug.EnterMethod(DebugMode.Normal, "")
 
         Dim DB = _ItStorage?.MyriadDatabase
         If DB Is Nothing Then
-            Logger.ExitMethod(DebugMode.Normal, "No database object")
+            ___BRDebug.ExitMethod(DebugMode.Normal, "No database object")
             Return Nothing
         End If
 
         If params Is Nothing Then
-            Logger.ExitMethod(DebugMode.Normal, "No params")
+            ___BRDebug.ExitMethod(DebugMode.Normal, "No params")
             Return Nothing
         End If
 
         If params.Clock Is Nothing Then
-            Logger.ExitMethod(DebugMode.Normal, "No params clock")
+            ___BRDebug.ExitMethod(DebugMode.Normal, "No params clock")
             Return Nothing
         End If
 
-        If params.Clock.ClockType = ClockTypeEnum.SimpleClock Then
-            Logger.ExitMethod(DebugMode.Normal, "Can't use Simple Clocks in Enhanced mode")
+        If params.Clock.ClockType = Clock.ClockTypeEnum.SimpleClock Then
+            ___BRDebug.ExitMethod(DebugMode.Normal, "Can't use Simple Clocks in Enhanced mode")
             Return Nothing
         End If
 
-        Logger.Append(DebugMode.Normal, String.Format("StationID: {0}, AttributesStationID: {1}, Clock: {2}", params.StationId, params.AttributesStationId, If(params.Clock?.ClockName, "")))
+        ___BRDebug.Append(DebugMode.Normal, String.Format("StationID: {0}, AttributesStationID: {1}, Clock: {2}", params.StationId, params.AttributesStationId, If(params.Clock?.ClockName, "")))
 
         ClearCachesAndRules()
 
@@ -86,7 +86,7 @@ Partial Public Class Scheduler
                     Next
                 End If
 
-                If params.ExpectedUse = ExpectedUseEnum.HourSchedule Then
+                If params.ExpectedUse = ChooseItemsParams.ExpectedUseEnum.HourSchedule Then
                     Dim item As ILog.HourStartItem = New ILog.HourStartItem
                     If String.IsNullOrWhiteSpace(params.Clock.ClockName) Then
                         item.ShowTitle = "Scheduled Hour"
@@ -121,7 +121,7 @@ Partial Public Class Scheduler
                     params.ChooseItemsProgress.Success = ProgressItem.SuccessEnum.None
                 End If
 
-                Logger.Append(DebugMode.Maximum, $"StationID: {params.StationId}, AttributesStationID: {params.AttributesStationId}, using Advanced '{params.Clock.ClockName}'")
+                ___BRDebug.Append(DebugMode.Maximum, $"StationID: {params.StationId}, AttributesStationID: {params.AttributesStationId}, using Advanced '{params.Clock.ClockName}'")
 
                 Dim _categoryAllItemsRead As List(Of GaldeLio.MyriadCore5.Splits.SplitGroup) = Nothing 'To lower the number of database reads
 
@@ -306,7 +306,7 @@ FOR XML PATH('a'),ROOT ('attrs')) as PerStationAttrs "
                             ' at this hour.
                             Dim itemCount = ItemCountObject <> 0
 
-                            Logger.Append(DebugMode.Maximum, $"Category Has Items? {itemCount}")
+                            ___BRDebug.Append(DebugMode.Maximum, $"Category Has Items? {itemCount}")
 
                             If itemCount AndAlso a.Value.Weighting > 0 Then
 
@@ -324,7 +324,7 @@ FOR XML PATH('a'),ROOT ('attrs')) as PerStationAttrs "
                             End If
 
                         Catch ex As Exception
-                            Logger.ReportError($"reading items in Song Category {a.Key} from the database", ex, params.SilentMode)
+                            ___BRDebug.ReportError($"reading items in Song Category {a.Key} from the database", ex, params.SilentMode)
                         End Try
 
                     Next
@@ -347,7 +347,7 @@ FOR XML PATH('a'),ROOT ('attrs')) as PerStationAttrs "
                     params.ReadItemsProgress.Success = ProgressItem.SuccessEnum.Success
                 End If
 
-                Logger.ExitMethod(DebugMode.Normal)
+                ___BRDebug.ExitMethod(DebugMode.Normal)
 
                 Return logItems
             End Using
@@ -355,8 +355,8 @@ FOR XML PATH('a'),ROOT ('attrs')) as PerStationAttrs "
         Catch ex As Exception
             ' Any failure inside the connection block returns Nothing rather than a partly built
             ' list.
-            Logger.ReportError("getting a connection to the database to choose Clock items", ex, params.SilentMode)
-            Logger.ExitMethod(DebugMode.Normal, $"StationID: {params.StationId}")
+            ___BRDebug.ReportError("getting a connection to the database to choose Clock items", ex, params.SilentMode)
+            ___BRDebug.ExitMethod(DebugMode.Normal, $"StationID: {params.StationId}")
             Return Nothing
         End Try
 

@@ -8,8 +8,6 @@ Namespace Schedule
     Partial Public Class Scheduler
         Implements INotifyPropertyChanged
 
-        Private ReadOnly _Random As New Random
-
         ''' <summary>
         ''' Reads what every choice needs: whether schedule-plus features are on, the station's
         ''' default rules (new default rules when it has none) and the station's attributes for the
@@ -59,18 +57,6 @@ Namespace Schedule
                 End SyncLock
             End If
             Return cached
-        End Function
-
-        ''' <summary>The items in a random order (the list itself is left as it was).</summary>
-        Private Function RandomizeList(Of T)(items As List(Of T)) As List(Of T)
-            Dim shuffled = items.ToList
-            For index = shuffled.Count - 1 To 1 Step -1
-                Dim other = _Random.Next(index + 1)
-                Dim swap = shuffled(index)
-                shuffled(index) = shuffled(other)
-                shuffled(other) = swap
-            Next
-            Return shuffled
         End Function
 
         Private Shared Sub AddToRejectedItems(rejectedItems As List(Of RejectedItem), rejection As RejectedItem)

@@ -131,8 +131,8 @@ Public Class UnScheduler
 				End If
 
 				If .RemoveAdverts Then
-					' preserveBreaks keeps the break slots while their adverts are removed.
-					Dim LogRemoveAdvertParams = New MyriadLog.RemoveAdvertsParams(.FirstHourUtc, .LastHourUtc, preserveBreaks:=True, asUser:=CurrentUser)
+					' Break removal is not forced, so a break whose adverts have started playing keeps them.
+					Dim LogRemoveAdvertParams = New MyriadLog.RemoveAdvertsParams(.FirstHourUtc, .LastHourUtc, forceBreakRemoval:=False, currentUser:=CurrentUser)
 					Dim logRemoveAdvertProgress = New ProgressItem("Remove Adverts")
 					' The advert step always gets its own progress item, even when the caller
 					' supplied no progress to attach it to.

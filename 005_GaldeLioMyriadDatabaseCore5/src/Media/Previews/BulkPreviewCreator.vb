@@ -89,7 +89,7 @@ Public Class BulkPreviewCreator
     ''' returned even after a stop, a disk-full abort or an unexpected error.
     ''' </summary>
     Function CreatePreviewFiles(database As MyriadDatabase, params As CreatePreviewFilesParams) As ObjectResult(Of CreatePreviewFilesResult)
-        Debug.EnterMethod()
+        ___BRDebug.EnterMethod()
         With params
             StopRequested = False
             If OverallProgress IsNot Nothing Then _
@@ -132,7 +132,7 @@ Public Class BulkPreviewCreator
                             ' Only items whose ContentExists equals 10 are processed. Any other
                             ' item is logged, skipped and counted nowhere.
                             If mi Is Nothing OrElse mi.ContentExists <> 10 Then
-                                Debug.Append($"Cannot create preview for Media Id {mi.MediaId} as source media file not found.")
+                                ___BRDebug.Append($"Cannot create preview for Media Id {mi.MediaId} as source media file not found.")
                             Else
                                 Dim previewFolder As String = database.FileLocations.GetMediaItemPreviewPath(mi.MediaId)
                                 sourceMediaFile = mi.MediaLocation
@@ -249,7 +249,7 @@ Public Class BulkPreviewCreator
                                     Catch ex As Exception
                                         ' Any other error for this part is logged and the run
                                         ' moves on. The part is not counted.
-                                        Debug.Append(DebugMode.ErrorReports, $"Could not delete destination preview file for re-creation: {ex.Message}")
+                                        ___BRDebug.Append(DebugMode.ErrorReports, $"Could not delete destination preview file for re-creation: {ex.Message}")
                                     Finally
                                         ' Also runs on Continue For and Exit While, so every
                                         ' attempted part advances w.
@@ -268,8 +268,8 @@ Public Class BulkPreviewCreator
             Catch ex As Exception
                 ' Errors outside a single part end the run. They are reported, and the partial
                 ' counts are still returned.
-                Debug.AppendException(ex)
-                Debug.ReportError("creating Previews", ex, False)
+                ___BRDebug.AppendException(ex)
+                ___BRDebug.ReportError("creating Previews", ex, False)
             Finally
                 ' Runs on completion, stop or failure alike, so overall progress always finishes
                 ' at 100.

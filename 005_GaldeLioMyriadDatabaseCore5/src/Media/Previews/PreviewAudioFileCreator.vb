@@ -37,7 +37,7 @@ Public Class PreviewAudioFileCreator
     ''' </summary>
     Function CreatePreview(params As CreatePreviewFileParams) As String
         With params
-            Debug.EnterMethod($"Converting {.SourceFile} to {.DestFile} from {.MediaStart.ToString} to {.MediaEnd.ToString}")
+            ___BRDebug.EnterMethod($"Converting {.SourceFile} to {.DestFile} from {.MediaStart.ToString} to {.MediaEnd.ToString}")
             Dim result As String = ""
             Dim tempPreviewName As String = ""
             Try
@@ -71,16 +71,16 @@ Public Class PreviewAudioFileCreator
 
                         End Try
                     End If
-                    Debug.Append($"Encoding {.SourceFile} to Opus")
+                    ___BRDebug.Append($"Encoding {.SourceFile} to Opus")
                     encoder.EncodeFileEx(.SourceFile, sourceIntroOffset, sourceExtroOffset, tempPreviewName, 2, 10, .BitRate)
 
                     ' RenameFile fails if the target exists, so an existing destination is removed
                     ' first.
                     If My.Computer.FileSystem.FileExists(.DestFile) Then
-                        Debug.Append($"Destination file {.DestFile} exists, deleting")
+                        ___BRDebug.Append($"Destination file {.DestFile} exists, deleting")
                         DFSDelete(.DestFile)
                     End If
-                    Debug.Append($"Renaming {tempPreviewName} to {.DestFile}")
+                    ___BRDebug.Append($"Renaming {tempPreviewName} to {.DestFile}")
                     My.Computer.FileSystem.RenameFile(tempPreviewName, Path.GetFileName(.DestFile))
                     Dim lastWriteTimeUtc As New FileInfo(.SourceFile)
                     Dim newFile As New FileInfo(.DestFile)
@@ -98,10 +98,10 @@ Public Class PreviewAudioFileCreator
                     My.Computer.FileSystem.DeleteFile(tempPreviewName)
                 Catch otherEx As Exception
                 End Try
-                Debug.AppendException(ex)
+                ___BRDebug.AppendException(ex)
                 Throw
             Finally
-                Debug.ExitMethod()
+                ___BRDebug.ExitMethod()
             End Try
             Return result
         End With
