@@ -163,7 +163,7 @@ Partial Public Class AutoSchedule
 
                                 If copyFromParentProgress IsNot Nothing Then
                                     copyFromParentProgress.Progress = 0
-                                    copyFromParentProgress.Success = ProgressItem.SuccessEnum.None
+                                    copyFromParentProgress.Success = ProgressItem.SuccessEnum.NotFinished
                                     copyFromParentProgress.Caption = "Reading from Parent Log"
                                 End If
 

@@ -615,7 +615,7 @@ itemTypesLoop:
 					If chooseItemsProgressItem IsNot Nothing Then chooseItemsProgressItem.Progress = 0
 
 					If readItemsProgressItem IsNot Nothing Then
-						readItemsProgressItem.Caption = $"'{scheduleCategory.StationAttribute.Description}' ({hourDateUtc.ToLocalTime.ToShortDateTimeString})"
+						readItemsProgressItem.Caption = $"'{scheduleCategory.StationAttribute.Description}' ({ToShortDateTimeString(hourDateUtc.ToLocalTime)})"
 						readItemsProgressItem.Progress = startPercentComplete + percentCompleteInOneHour * ((((itemTypesToSchedule.IndexOf(itemType)) / itemTypesToSchedule.Count) + 1) * (options.IndexOf(scheduleCategory) / options.Count))
 					End If
 
@@ -798,7 +798,7 @@ itemTypesLoop:
 													' A bound item with NoPosition goes in before the
 													' scheduled item, at the same list index. Any other
 													' bound position goes straight after it.
-													If thisLogItem.MediaItem.BoundItemPosition = MediaItem.BoundPositionEnum.NoPosition Then
+													If thisLogItem.MediaItem.BoundItemPosition = MediaItem.BoundItemPositionEnum.None Then
 														boundLogItem.ItemSequence = playoutLog.GetInsertSequenceBefore(thisLogItem.ItemSequence, False, True)
 														foundHourItem.LogItems.Insert(index, boundLogItem)
 													Else

@@ -46,7 +46,7 @@ Partial Public Class AutoSchedule
 
     Public Function LoadScheduleLogSettingsPreset(presetName As String) As ScheduleLogSettings
 
-        Dim schedulingLog As MyriadLog = MyriadDatabase.GetSharedPlayoutLog(Me.StationId)
+        Dim schedulingLog As MyriadLog = MyriadDatabase.GetSharedPlayoutLog(Me.StationId, True)
 
         If schedulingLog Is Nothing Then Return Nothing
 

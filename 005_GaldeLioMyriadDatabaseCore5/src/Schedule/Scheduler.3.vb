@@ -98,14 +98,14 @@ Partial Public Class Scheduler
 
                 If params.ReadItemsProgress IsNot Nothing Then
                     params.ReadItemsProgress.Progress = 0
-                    params.ReadItemsProgress.Success = ProgressItem.SuccessEnum.Unknown
+                    params.ReadItemsProgress.Success = ProgressItem.SuccessEnum.NotFinished
                     params.ReadItemsProgress.Caption = "Reading basic Clock details"
                 End If
 
                 If params.ChooseItemsProgress IsNot Nothing Then
                     params.ChooseItemsProgress.Caption = "Choosing items"
                     params.ChooseItemsProgress.Progress = 0
-                    params.ChooseItemsProgress.Success = ProgressItem.SuccessEnum.Unknown
+                    params.ChooseItemsProgress.Success = ProgressItem.SuccessEnum.NotFinished
                 End If
 
                 Dim finishingItem As LogItem = Nothing
@@ -273,7 +273,7 @@ FOR XML PATH('a'),ROOT ('attrs')) as PerStationAttrs "
                                                         End Function).ToList
                     relevantCats.RemoveAll(Function(kvpCatRule) ' need must be > 2 as we filter against it
                                                If Not kvpCatRule.Value.DefaultOrUnrelatedLevels.CanInclude Then Return True
-                                               If Not Threading.Thread.CurrentThread.IsAlive Then Return True ' thread aborted
+                                               If Not System.Threading.Thread.CurrentThread.IsAlive Then Return True ' thread aborted
                                                Return False
                                            End Function)
 

@@ -105,7 +105,7 @@ Partial Public Class Scheduler
                                     Dim indexOfItem As Integer = currentParams.LogItems.IndexOf(nextLogItem)
                                     Select Case nextLogItem.MediaItem.BoundItemPosition
                                         'Place standard (non-entry) bound item before selected item
-                                        Case MboundItemPositionEnum.Normal
+                                        Case MediaItem.BoundItemPositionEnum.Before
                                             ' Inserting at the item's own index shifts the item
                                             ' one place later, so the bound item plays first.
                                             currentParams.LogItems.Insert(indexOfItem, boundLogItem)
@@ -220,7 +220,7 @@ Partial Public Class Scheduler
                                     Dim indexOfItem As Integer = currentParams.LogItems.IndexOf(nextLogItem)
                                     Select Case nextLogItem.MediaItem.BoundItemPosition
                                         'Place standard (non-entry) bound item before selected item
-                                        Case MboundItemPositionEnum.Normal
+                                        Case MediaItem.BoundItemPositionEnum.Before
                                             currentParams.LogItems.Insert(indexOfItem, boundLogItem)
                                         Case Else 'After
                                             currentParams.LogItems.Insert(indexOfItem + 1, boundLogItem)

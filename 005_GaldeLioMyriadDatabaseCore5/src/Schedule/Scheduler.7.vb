@@ -111,14 +111,14 @@ Partial Public Class Scheduler
 
                 If params.ReadItemsProgress IsNot Nothing Then
                     params.ReadItemsProgress.Progress = 0
-                    params.ReadItemsProgress.Success = ProgressItem.SuccessEnum.None
+                    params.ReadItemsProgress.Success = ProgressItem.SuccessEnum.NotFinished
                     params.ReadItemsProgress.Caption = "Creating Hour Template"
                 End If
 
                 If params.ChooseItemsProgress IsNot Nothing Then
                     params.ChooseItemsProgress.Caption = ""
                     params.ChooseItemsProgress.Progress = 0
-                    params.ChooseItemsProgress.Success = ProgressItem.SuccessEnum.None
+                    params.ChooseItemsProgress.Success = ProgressItem.SuccessEnum.NotFinished
                 End If
 
                 ___BRDebug.Append(DebugMode.Maximum, $"StationID: {params.StationId}, AttributesStationID: {params.AttributesStationId}, using Advanced '{params.Clock.ClockName}'")
@@ -184,7 +184,7 @@ Partial Public Class Scheduler
                         If boundItem IsNot Nothing Then
                             boundItem.SaveNeeded = True
                             Dim index = logItems.IndexOf(item)
-                            If item.MediaItem.BoundItemPosition = BoundItemPositionEnum.Before Then
+                            If item.MediaItem.BoundItemPosition = MediaItem.BoundItemPositionEnum.Before Then
                                 logItems.Insert(index, boundItem)
                             Else
                                 logItems.Insert(index + 1, boundItem)

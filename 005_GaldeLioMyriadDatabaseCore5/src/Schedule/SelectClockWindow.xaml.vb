@@ -175,7 +175,7 @@ Public Class SelectClockWindow
   Private Sub Me_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
     ' WPF formats bound values as en-US unless Language is set, so this applies the thread culture
     ' to the caption.
-    Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+    Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
   End Sub
 
   Private Sub CancelButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles CancelButton.Click

@@ -12,7 +12,7 @@ Imports GaldeLio.MyriadDatabaseCore5.Logging
 Imports GaldeLio.MyriadDatabaseCore5.Schedule
 Imports GaldeLio.MyriadDatabaseCore5.Scheduler
 Imports GaldeLio.Common5.Logging
-Imports BARCore = GaldeLio.MyriadCore5
+Imports BARCore = GaldeLio.Common5
 
 Namespace Schedule
 

@@ -111,7 +111,7 @@ ELSE
                         'Remove the existing Clock Category RuleItems for this clock
                         Using sqlCommandDeleteCategoryRuleItems As New SqlCommand("DELETE FROM ScheduleRules WHERE StationId=@stationId AND SetType=@SetType AND SetReference=@SetReference AND ItemType=@ItemType", sqlConnection)
                            sqlCommandDeleteCategoryRuleItems.Parameters.AddWithValue("@StationId", .StationId)
-                           sqlCommandDeleteCategoryRuleItems.Parameters.AddWithValue("@SetType", CInt(RuleSetTypeEnum.ClockItemRules))
+                           sqlCommandDeleteCategoryRuleItems.Parameters.AddWithValue("@SetType", CInt(RuleSet.SetTypeEnum.ClockItemRules))
                            sqlCommandDeleteCategoryRuleItems.Parameters.AddWithValue("@SetReference", .ClockReference)
                            sqlCommandDeleteCategoryRuleItems.Parameters.AddWithValue("@ItemType", CInt(itemType))
 

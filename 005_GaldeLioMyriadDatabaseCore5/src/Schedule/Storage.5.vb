@@ -73,7 +73,7 @@ ELSE
                                     Dim result = CInt(DatabaseFn.ExecuteScalarRetry(cmd, MAX_RETRIES, 10))
                                     If result = 0 Then
                                         Append("failed to update/insert Clock assignment set somehow")
-                                        ReportError($"adding the new Clock assignment set '{ .SetName }' to the database", silent:=silentMode)
+                                        ReportError($"adding the new Clock assignment set '{ .SetName }' to the database", silentMode:=silentMode)
                                         MethodReturn("Failed to write", METHOD_NAME)
                                         Return False
                                     End If
@@ -128,7 +128,7 @@ ELSE
                                                         ' committed.
                                                         Dim NumRowsChanged As Boolean = DatabaseFn.ExecuteNonQueryRetry(addCmd, MAX_RETRIES, RETRY_DELAY_MS)
                                                     Catch ex As Exception
-                                                        ReportError($"adding Assignment for {.HourDateTimeUtc} to '{assignmentSet.SetName}'", ex, silent:=silentMode)
+                                                        ReportError($"adding Assignment for {.HourDateTimeUtc} to '{assignmentSet.SetName}'", ex, silentMode:=silentMode)
                                                     End Try
                                                 End If
                                             End With
@@ -152,13 +152,13 @@ ELSE
                     End Using
 
                 Catch ex As Exception
-                    ReportError($"getting an Async connection to the database to write the Clock Assignment Set '{ assignmentSet.SetName }'", ex, silent:=silentMode)
+                    ReportError($"getting an Async connection to the database to write the Clock Assignment Set '{ assignmentSet.SetName }'", ex, silentMode:=silentMode)
                     MethodReturn("Failed", METHOD_NAME)
                     Return False
                 End Try
             End Using
         Catch ex As Exception
-            ReportError($"creating a connection to the database to save the Clock Assignment Set '{assignmentSet.SetName}'", ex, silent:=silentMode)
+            ReportError($"creating a connection to the database to save the Clock Assignment Set '{assignmentSet.SetName}'", ex, silentMode:=silentMode)
             MethodReturn("Failed", METHOD_NAME)
             Return False
         End Try
@@ -333,7 +333,7 @@ ELSE
                         Try
                             Dim rowsChanged As Boolean = DatabaseFn.ExecuteNonQueryRetry(cmd, 5, 250)
                         Catch ex As Exception
-                            ReportError($"adding {EnumDescription(ruleSet.SetType)} Rule for {ruleSet.SetReference} ", ex, silent:=silentMode)
+                            ReportError($"adding {EnumDescription(ruleSet.SetType)} Rule for {ruleSet.SetReference} ", ex, silentMode:=silentMode)
                             ' A failure stops the whole write, so later rule sets are not
                             ' attempted.
                             Return False
@@ -352,7 +352,7 @@ ELSE
                             Try
                                 Dim rowsChanged As Boolean = DatabaseFn.ExecuteNonQueryRetry(cmd, 5, 250)
                             Catch ex As Exception
-                                ReportError($"adding {EnumDescription(ruleSet.SetType)} Rule for {ruleSet.SetReference} ", ex, silent:=silentMode)
+                                ReportError($"adding {EnumDescription(ruleSet.SetType)} Rule for {ruleSet.SetReference} ", ex, silentMode:=silentMode)
                                 Return False
                             End Try
 

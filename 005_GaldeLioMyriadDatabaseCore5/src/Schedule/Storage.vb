@@ -184,8 +184,8 @@ order by ItemType,AttributeNumber"
                                                ' building weightings.
                                                If CountIndex<0 Then
                                                    'allocate the entry for this 
-                                                   Dim statTionAttribute as StationAttribute=StationAttributes.FirstOrDefault(function(x) x.itemtype=sarReadType.itemtype AndAlso x.attributetype=Attributetypeinfo.AttributesTypeEnum.station AND x.attributeNumber=sarReadType.ItemCategory)
-                                                   countRecord.add(new ItemCountStructure with {.ItemType = sarReadType.ItemType, .ItemCategory = sarReadType.ItemCategory,.AttributeInfo = stationAttribute})
+                                                   Dim countAttribute as StationAttribute=StationAttributes.FirstOrDefault(function(x) x.itemtype=sarReadType.itemtype AndAlso x.attributetype=Attributetypeinfo.AttributesTypeEnum.station AND x.attributeNumber=sarReadType.ItemCategory)
+                                                   countRecord.add(new ItemCountStructure with {.ItemType = sarReadType.ItemType, .ItemCategory = sarReadType.ItemCategory,.AttributeInfo = countAttribute})
                                                    countIndex=countRecord.Count-1
                                                End If
                                                Dim readRec as ITemCountStructure = countRecord(CountIndex)

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows
 Imports GaldeLio.MyriadMediaEngineCore5
-Imports GaldeLio.MyriadDatabaseCore5.RuleBase
+Imports GaldeLio.MyriadDatabaseCore5.Schedule.Rules.RuleBase
 
 Namespace Schedule.Rules
 
