@@ -8,6 +8,8 @@ Imports System.Data.SqlClient
 Imports System.Windows
 Imports System.Windows.Input
 
+Namespace Stations.Attributes
+
 ''' <summary>
 ''' Dialog for editing one station's attributes, grouped by item type and then by attribute type.
 ''' Edits stay in memory until Ok, when blank-described attributes and removed ones are deleted and
@@ -544,3 +546,5 @@ Public Class StationAttributesWindow
     Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 
 End Class
+
+End Namespace
