@@ -45,23 +45,27 @@ Namespace Xceed.Wpf.DataGrid
             Set(value As String)
                 _FieldName = value
                 Binding = New Binding(value)
-                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(FieldName)))
+                ReportChange(NameOf(FieldName))
             End Set
         End Property
 
         ''' <summary>The grid's main column; kept for the callers, a plain WPF column has no such role.</summary>
         Public Property IsMainColumn As Boolean
 
+        Private Sub ReportChange(propertyName As String)
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+        End Sub
+
         Private Shared Sub OnTitleChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Dim changed = DirectCast(d, Column)
             changed.Header = e.NewValue
-            RaiseEvent changed.PropertyChanged(changed, New PropertyChangedEventArgs(NameOf(Title)))
+            changed.ReportChange(NameOf(Title))
         End Sub
 
         Private Shared Sub OnVisibleChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Dim changed = DirectCast(d, Column)
             changed.Visibility = If(CBool(e.NewValue), Visibility.Visible, Visibility.Collapsed)
-            RaiseEvent changed.PropertyChanged(changed, New PropertyChangedEventArgs(NameOf(Visible)))
+            changed.ReportChange(NameOf(Visible))
         End Sub
 
     End Class
