@@ -3,7 +3,7 @@
 Namespace Xceed.Wpf.DataGrid.Views
 
     Public MustInherit Class ViewBase
-        Inherits System.Windows.DependencyObject
+        Inherits System.Windows.FrameworkContentElement
 
     End Class
 
