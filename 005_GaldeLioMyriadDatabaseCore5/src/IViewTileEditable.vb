@@ -51,9 +51,9 @@ Public Interface IViewTileEditable
 
 
     ''' <summary>
-    ''' Defaults to Edit unless the raiser sets another mode before raising the event.
+    ''' Defaults to FullEdit unless the raiser sets another mode before raising the event.
     ''' </summary>
-    Public EditType As EditMediaTypeEnum = EditMediaTypeEnum.Edit
+    Public EditType As EditMediaTypeEnum = EditMediaTypeEnum.FullEdit
     Public RelatedIds As List(Of Integer)
   End Class
 

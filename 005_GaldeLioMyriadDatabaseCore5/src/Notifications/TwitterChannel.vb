@@ -1,6 +1,7 @@
 Imports System.Windows
 Imports LinqToTwitter
 Imports GaldeLio.Common5
+Imports GaldeLio.MyriadPlayoutCore5
 
 Namespace Notifications
 

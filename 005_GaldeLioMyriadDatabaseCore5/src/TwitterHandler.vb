@@ -3,12 +3,15 @@ Imports System.Windows
 Imports GaldeLio.Common5
 Imports LinqToTwitter
 
+' Moved down from 007 (which uses it too) for the notifications' Twitter channel; its namespace stays.
+Namespace Global.GaldeLio.MyriadPlayoutCore5
+
 ''' <summary>
 ''' Twitter link for playout. Every query runs on whichever authoriser last signed in successfully.
 ''' Public members report progress through Working and return Nothing or False on failure.
 ''' </summary>
 <ContractVerification(True)>
-Class TwitterHandler
+Public Class TwitterHandler
     Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region "Property changed"
@@ -426,3 +429,5 @@ Class TwitterHandler
         End Try
     End Function
 End Class
+
+End Namespace
