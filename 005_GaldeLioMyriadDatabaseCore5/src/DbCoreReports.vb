@@ -46,6 +46,21 @@ Partial Public Class DbCoreShared
         <EnumMember>
         AutoFade = 3
         <EnumMember>
+        Normal = 4
+        <EnumMember>
+        Hour = 5
+        <EnumMember>
+        OpenSegment = 6
+        <EnumMember>
+        VariableLogTimes = 7
+        ' From LivePick up, an hour's items may not be changed to Stop (MyriadLog).
+        <EnumMember>
+        LivePick = 8
+        <EnumMember>
+        Emergency = 9
+        <EnumMember>
+        LifeSafety = 10
+        <EnumMember>
         QueryLog = 255
     End Enum
 

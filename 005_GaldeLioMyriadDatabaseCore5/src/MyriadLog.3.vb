@@ -18,8 +18,6 @@ Imports GaldeLio.MyriadMediaEngineCore5
 Partial Public Class MyriadLog
     Implements ILog, System.ComponentModel.INotifyPropertyChanged
 
-    Public Property StationSettings As StationSettings Implements ILog.StationSettings
-
     ''' <summary>
     ''' Read down the hour, a list of just the titles and times of all Hours.
     ''' </summary>

@@ -10,8 +10,6 @@ Partial Public Class MyriadLog
 
 #Region "Control/Config Properties"
 
-    Public Property StationSettings As StationSettings Implements ILog.StationSettings
-
 #End Region
 
 #Region "Updates Methods"

@@ -78,7 +78,7 @@ Partial Public Class MyriadMedia
             sw.Stop()
             ' History is only logged when something was attempted. The entry is marked Fail if any
             ' single deletion failed.
-            If result.ItemsDeleted > 0 Or result.FailedCount > 0 Then mdb.LogActionToHistory(SecurityLogging.AppAreaIdsEnum.Media, ActionType.UpdateItems, startMediaId, endMediaId, ($"Deleted {result.ItemsDeleted}") & If(result.FailedCount > 0, $" Failed {result.FailedCount}", ""), If(result.FailedCount <> 0, Directory5.EventItem.DirectoryEventStatusEnum.Fail, Directory5.EventItem.DirectoryEventStatusEnum.Success))
+            If result.ItemsDeleted > 0 Or result.FailedCount > 0 Then mdb.LogActionToHistory(SecurityLogging.AppAreaIdsEnum.Media, SecurityLogging.MediaEventIdsEnum.UpdateItems, startMediaId, endMediaId, ($"Deleted {result.ItemsDeleted}") & If(result.FailedCount > 0, $" Failed {result.FailedCount}", ""), If(result.FailedCount <> 0, Directory5.EventItem.DirectoryEventStatusEnum.Fail, Directory5.EventItem.DirectoryEventStatusEnum.Success))
 
             mdb.MetricsWatcher.TrackMetric("DeleteExpiredMediaDuration", sw.ElapsedMilliseconds)
 

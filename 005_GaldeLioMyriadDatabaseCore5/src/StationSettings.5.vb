@@ -555,9 +555,6 @@ Partial Public Class StationSettings
     Partial Public Class AutoTrimSettings
         Implements INotifyPropertyChanged
 
-#Region "AutoTrimSettings Property Changed"
-        Public Event PropertyChanged As PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
-#End Region
 
 
 
