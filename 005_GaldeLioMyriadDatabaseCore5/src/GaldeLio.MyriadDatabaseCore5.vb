@@ -210,6 +210,7 @@ Partial Public Class MyriadMedia
 #End Region
 
 #Region "Class ImportMediaFileParams"
+    <Serializable>
     Public Class ImportMediaFileParams
         Inherits ImportItemBase
 

@@ -99,7 +99,7 @@ Partial Public Class MyriadDatabase
         End Try
     End Function
 
-    Public Async Function GetNewDbConnectionAsync(cancellationToken As Threading.CancellationToken) As Task(Of SqlConnection)
+    Public Async Function GetNewDbConnectionAsync(cancellationToken As System.Threading.CancellationToken) As Task(Of SqlConnection)
         Dim newConnection As New SqlConnection(_DatabaseConnectionString)
         Try
             Await newConnection.OpenAsync(cancellationToken)

@@ -120,7 +120,7 @@ Partial Public Class MyriadDatabase
     ''' white. Item types not listed in the outer Select fall through to
     ''' MediaItem.DefaultBackColor.
     ''' </summary>
-    Public Shared Function GetCategoryDefaultColours(ByVal itemType As MyriadItemTypes, ByVal categoryNumber As Integer) As Media.Color
+    Public Shared Function GetCategoryDefaultColours(ByVal itemType As MyriadItemTypes, ByVal categoryNumber As Integer) As System.Windows.Media.Color
         Select Case itemType
             Case MyriadItemTypes.Music, MyriadItemTypes.Interstitials, MyriadItemTypes.Commercials
                 Select Case categoryNumber

@@ -372,7 +372,6 @@ Partial Public Class MyriadDatabase
 
 #Region "Scheduler"
 
-    Private _ScheduleStorage As GaldeLio.MyriadDatabaseCore5.Schedule.Storage
     ''' <summary>
     ''' Where information about schedules is stored.
     ''' </summary>
@@ -491,17 +490,11 @@ Partial Public Class MyriadDatabase
 
 #Region "Metrics"
 
-    ''' <summary>
-    ''' ReadOnly, so it is set only during construction; ReadLiveReadScripts reports through it.
-    ''' </summary>
-    Friend ReadOnly MetricsWatcher As Metrics.ObjectWatcher
-
 #End Region
 
 
 #Region "Import Groups"
 
-    Private _ImporterGroupStorage As GaldeLio.MyriadDatabaseCore5.ImporterGroups.Storage
     ''' <summary>
     ''' Where information about Importer Groups is stored.
     ''' </summary>
@@ -527,7 +520,6 @@ Partial Public Class MyriadDatabase
 #Region "Adverts"
 
 
-    Private _AdvertsStorage As GaldeLio.MyriadDatabaseCore5.Adverts.Storage
     ''' <summary>
     ''' Where information about Accounts and Standing orders is stored.
     ''' </summary>
@@ -544,7 +536,6 @@ Partial Public Class MyriadDatabase
         End Set
     End Property
 
-    Private _AdvertBreaksStorage As GaldeLio.MyriadDatabaseCore5.AdvertBreaks.Storage
     ''' <summary>
     ''' Where information about Advert Breaks is stored.
     ''' </summary>
