@@ -461,10 +461,10 @@ Public Class LogItem
 
     Public Property SchedulerSettings As LogItemSchedulerSettings
 
-    Public Property RejectedItems As List(Of RejectedItem)
+    Public Property RejectedItems As List(Of Schedule.RejectedItem)
 
-    Public Sub AddRejectedItem(item As RejectedItem)
-        If RejectedItems Is Nothing Then RejectedItems = New List(Of RejectedItem)
+    Public Sub AddRejectedItem(item As Schedule.RejectedItem)
+        If RejectedItems Is Nothing Then RejectedItems = New List(Of Schedule.RejectedItem)
         RejectedItems.Add(item)
     End Sub
 

@@ -150,7 +150,7 @@ Public MustInherit Class MyriadDatabaseBase
     Public MustOverride Function GetStationSettings(stationId As Integer, silentMode As Boolean) As StationSettings
     Public MustOverride Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As ILog
     Public MustOverride Function GetStationLogoFilename(stationId As Integer) As String
-    Public MustOverride Function ReadLiveReadScripts() As List(Of LiveReadScriptInfo)
+    Public MustOverride Function ReadLiveReadScripts() As List(Of Live.LiveReadScriptInfo)
     Public MustOverride Function ReadLiveReadScript(reference As String) As String
 #End Region
 

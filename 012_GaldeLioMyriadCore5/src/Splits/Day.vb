@@ -1,3 +1,7 @@
+' Moved down from 005 so that MyriadCore5.Splits holds the one SplitBreak and SplitGroup that the
+' database, the playout engine and its remote clients share.
+Namespace Splits
+
 Public Class SplitBreak
     Sub New()
         ' Minus one second marks each length as unset.
@@ -27,6 +31,9 @@ Public Class SplitGroup
     Property PriorityLength As TimeSpan = TimeSpan.FromSeconds(-1)
     Property ShortestLength As TimeSpan = TimeSpan.FromSeconds(-1)
     Property LongestLength As TimeSpan = TimeSpan.FromSeconds(-1)
+    ''' <summary>The media item that plays for the group, or 0; IsSweeper when it is a sweeper.</summary>
+    Property MediaId As Integer
+    Property IsSweeper As Boolean
     Public ReadOnly Property EffectiveLength As TimeSpan
         Get
             If PriorityLength >= TimeSpan.Zero Then Return (PriorityLength)
@@ -39,3 +46,5 @@ Public Class SplitGroup
         GroupId = id
     End Sub
 End Class
+
+End Namespace
