@@ -12,6 +12,26 @@ Imports Newtonsoft.Json
 ''' </summary>
 Partial Public Class MyriadLog
 
+    ''' <summary>
+    ''' How FillLogItemFromMediaItem sets a new item's chain type. A media item's IsSweeper converts
+    ''' to it directly (True is -1, a sweeper; False is 0, decided as usual).
+    ''' </summary>
+    Public Enum FillLogItemChainTypeEnum
+        Auto = 0
+        Normal = Auto
+        ForceToSweeper = -1
+        Bed = ForceToSweeper
+    End Enum
+
+    ''' <summary>Which log rows GetItemSqlReader returns, around a sequence.</summary>
+    Public Enum ItemReaderPositionEnum
+        ExactItem
+        NextItem
+        NextMany
+        PreviousItem
+        PreviousMany
+    End Enum
+
     Public Delegate Sub PreviewHourStartTimesUpdatedEventHandler(sender As MyriadLog, e As HourStartTimesUpdatedEventArgs)
     Public Delegate Sub HourStartTimesUpdatedEventHandler(sender As MyriadLog, e As HourStartTimesUpdatedEventArgs)
 
