@@ -406,7 +406,7 @@ Partial Public Class AutoSchedule
                         ' In a non-normal QAE mode with a known current hour, adverts are locked
                         ' up to the last second of that hour. A current hour of 14:00 locks
                         ' everything before 14:59:59.
-                        If params.QAEState IsNot Nothing AndAlso params.QAEState.Mode <> Myriad.QAE.QAEStateData.QAEModeEnum.QAENormal AndAlso params.QAEState.CurrentHourDateTimeUtc > DateTime.MinValue Then
+                        If params.QAEState IsNot Nothing AndAlso params.QAEState.Mode <> DbCoreShared.QaeModeEnum.Normal AndAlso params.QAEState.CurrentHourDateTimeUtc > DateTime.MinValue Then
                             scheduleAdvertsParams.AdvertsLockedBeforeDateTimeUtc = params.QAEState.CurrentHourDateTimeUtc.AddHours(1).AddSeconds(-1)
                         End If
 
