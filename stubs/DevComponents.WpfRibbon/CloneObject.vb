@@ -1,7 +1,8 @@
-' Stand-in for DevComponents.WPF.Controls.CloneObject (DevComponents WPF controls): a deep copy of a
-' settings object through the data contract serializer, so the copy shares no objects, and no
-' change-notification listeners, with the original.
+' Stand-in for DevComponents.WPF.Controls.CloneObject and its Clone extension (DevComponents WPF
+' controls): a deep copy of a settings object through the data contract serializer, so the copy
+' shares no objects, and no change-notification listeners, with the original.
 Imports System.IO
+Imports System.Runtime.CompilerServices
 Imports System.Runtime.Serialization
 
 Namespace DevComponents.WPF.Controls
@@ -22,5 +23,13 @@ Namespace DevComponents.WPF.Controls
         End Function
 
     End Class
+
+    ''' <summary>The deep copy as an extension of any object.</summary>
+    Public Module CloneObjectExtensions
+        <Extension>
+        Public Function Clone(Of T)(source As T) As T
+            Return CloneObject.Clone(source)
+        End Function
+    End Module
 
 End Namespace
