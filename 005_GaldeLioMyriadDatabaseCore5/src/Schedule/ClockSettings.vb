@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports GaldeLio.MyriadMediaEngineCore5
+Imports Newtonsoft.Json
 
 Namespace Schedule
 
@@ -32,12 +33,14 @@ Namespace Schedule
 
         Public Property CategoryWeightings As New List(Of AttributeWeighting)
 
+        <JsonIgnore>
         Public ReadOnly Property SongCategoryWeightings As List(Of AttributeWeighting)
             Get
                 Return CategoryWeightings.Where(Function(w) w.ItemType = MediaItemTypes.Song).ToList
             End Get
         End Property
 
+        <JsonIgnore>
         Public ReadOnly Property LinkCategoryWeightings As List(Of AttributeWeighting)
             Get
                 Return CategoryWeightings.Where(Function(w) w.ItemType = MediaItemTypes.Link).ToList
