@@ -25,15 +25,9 @@ Namespace Schedule
 
         ''' <summary>Fills a StationRules row, its criteria coming from the JSON Settings column.</summary>
         Private Function FillStationRulesFromReader(rules As StationRules, reader As SqlDataReader) As Boolean
-            If rules Is Nothing OrElse reader Is Nothing Then Return False
-            With rules
-                .RulesReference = DatabaseFn.SafeItem(reader, "RulesReference", 0)
-                .StationId = DatabaseFn.SafeItem(reader, "StationId", 0)
-                .RulesName = DatabaseFn.SafeItem(reader, "RulesName", "")
-                .IsDefault = DatabaseFn.SafeItem(reader, "IsDefault", False)
-                .SetSettingsJson(DatabaseFn.SafeItem(reader, "Settings", ""))
-            End With
-            Return rules.RulesReference > 0
+            If Not FillStationRulesFromReader(CType(rules, StationRulesInformation), reader) Then Return False
+            rules.SetSettingsJson(DatabaseFn.SafeItem(reader, "Settings", ""))
+            Return True
         End Function
 
         ''' <summary>

@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports Newtonsoft.Json
 
@@ -10,42 +9,7 @@ Namespace Schedule.Rules
     ''' ScheduleRules with set type Standard and the rules reference as set reference.
     ''' </summary>
     Public Class StationRules
-        Implements INotifyPropertyChanged
-
-        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-        Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
-        End Sub
-
-        Private _RulesReference As Integer
-        Public Property RulesReference As Integer
-            Get
-                Return _RulesReference
-            End Get
-            Set(value As Integer)
-                If Not _RulesReference.Equals(value) Then
-                    _RulesReference = value
-                    NotifyPropertyChanged("RulesReference")
-                End If
-            End Set
-        End Property
-
-        Public Property StationId As Integer
-
-        Private _RulesName As String
-        Public Property RulesName As String
-            Get
-                Return _RulesName
-            End Get
-            Set(value As String)
-                If _RulesName Is Nothing OrElse Not _RulesName.Equals(value) Then
-                    _RulesName = value
-                    NotifyPropertyChanged("RulesName")
-                End If
-            End Set
-        End Property
-
-        Public Property IsDefault As Boolean
+        Inherits StationRulesInformation
 
         Private _Settings As AllItemTypeCategoryCriteria
         Public Property Settings As AllItemTypeCategoryCriteria
