@@ -98,6 +98,11 @@ Public Class MediaEngCoreShared
         Hardware = 9
         ClockAutoPlay = 10
         Splits = 11
+        DragAndDrop = 12
+        MediaGrid = 13
+        MediaLibraryGrid = 14
+        OnScreen = 15
+        Preview = 16
     End Enum
 
 #End Region

@@ -43,7 +43,7 @@ Public Class MediaEngineRemote
 
 #End Region 'Engine properties
 
-    Public Event PlayLogsAvailableEvent(remotePlayLogs As List(Of PlayLogItem))
+    Public Event PlayLogsAvailableEvent(remotePlayLogs As List(Of PlayHistory.PlayLogItem))
     Private WithEvents _PingTimer As Timer = New Timer(20000)
 
     Private _FallbackMediaListIsRunning As Boolean

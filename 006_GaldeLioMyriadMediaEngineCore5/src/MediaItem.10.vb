@@ -30,6 +30,9 @@ Partial Public Class MediaItem
         BasicOnly = 1
         SimpleMetadata = 1 << 3
         AdvancedMetadata = 1 << 4
+        ' Thresholds the chunk readers compare with: below them a chunk may still add its tags.
+        SimpleTags = SimpleMetadata
+        ExtendedTags = AdvancedMetadata
     End Enum
 
     Public Enum BoundItemPositionEnum
@@ -38,14 +41,6 @@ Partial Public Class MediaItem
         After
     End Enum
 
-    Public Enum ContentExistsEnum
-        ''' <summary>
-        ''' Unknown is zero, so it is the value of any field that has not been set.
-        ''' </summary>
-        Unknown = 0
-        No = -1
-        Yes = 10
-    End Enum
 
     <Flags>
     Public Enum AdditionalInfoEnum
@@ -98,31 +93,6 @@ Partial Public Class MediaItem
         SlowFade = &H8
     End Enum
 
-    ''' <summary>
-    ''' Bit &amp;H1000 marks streams and bit &amp;H2000 marks media lists. Within files and streams,
-    ''' &amp;H1 is audio and &amp;H2 is video.
-    ''' </summary>
-    Public Enum ContentTypesEnum
-        <Description("Audio file")>
-        AudioFile = &H1
-        <Description("Video file")>
-        VideoFile = &H2
-        <Description("Audio stream")>
-        AudioStream = &H1001
-        <Description("Video stream")>
-        VideoStream = &H1002
-        <Description("Media list")>
-        MediaListAll = &H2010
-        <Description("Rotating item")>
-        MediaListRotate = &H2020
-        <Description("Random item")>
-        MediaListRandom = &H2040
-        <Description("Split playout group")>
-        SplitGroup = &H2110
-        <Description("Network Split playout group")>
-        NetworkSplitGroup = &H2120
-        Command = &H8000
-    End Enum
 
 #End Region
 

@@ -35,7 +35,7 @@ Partial Public Class MediaItem
             ' a marker is reused for whichever loop now sits at its index.
             Dim ExistingMark As MediaItemMark = (From m In Markers Where m.MarkerType = MediaItemMark.MarkType.LoopInfo And m.MarkerTypeIndex = TheIndex Select m).FirstOrDefault
             If ExistingMark Is Nothing Then
-                ExistingMark = New MediaItemMark(MediaItemMark.MarkType.LoopInfo, count) With {.MarkerColor = MyriadCore5.MyriadTimingColors.LoopInfoWpf}
+                ExistingMark = New MediaItemMark(MediaItemMark.MarkType.LoopInfo, count) With {.MarkerColor = MyriadTimingColors.LoopInfoWpf}
                 NewMarker = True
             End If
             ExistingMark.StartTime = theLoop.Start
@@ -68,7 +68,7 @@ Partial Public Class MediaItem
             Dim TheIndex As Integer = count
             Dim ExistingMark As MediaItemMark = (From m In Markers Where m.MarkerType = MediaItemMark.MarkType.NowPlayingItem And m.MarkerTypeIndex = TheIndex Select m).FirstOrDefault
             If ExistingMark Is Nothing Then
-                ExistingMark = New MediaItemMark(MediaItemMark.MarkType.NowPlayingItem, count) With {.MarkerColor = MyriadCore5.MyriadTimingColors.NowPlayingInfoWpf}
+                ExistingMark = New MediaItemMark(MediaItemMark.MarkType.NowPlayingItem, count) With {.MarkerColor = MyriadTimingColors.NowPlayingInfoWpf}
                 NewMarker = True
             End If
             ExistingMark.StartTime = theLoop.Start

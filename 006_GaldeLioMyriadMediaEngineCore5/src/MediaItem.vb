@@ -132,6 +132,11 @@ Partial Public Class MediaItem
         MediaListRotate = 11
         MediaListRandom = 12
         ClassicProgram = 100
+        VideoFile = Video
+        AudioStream = &H1001
+        VideoStream = &H1002
+        SplitGroup = &H2110
+        Command = &H8000
     End Enum
 
     ''' <summary>

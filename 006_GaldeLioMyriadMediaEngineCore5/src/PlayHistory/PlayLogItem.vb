@@ -350,6 +350,7 @@ Public Class PlayLogItem
         OnAir = 1 'used for looking up an onair record played 
         AdvancedOnAir = 9
         AdvancedOnAirSplit = 25
+        NotPlayingOnSpot = None 'a play with no on-air record, as stored rows without a mode read
     End Enum
 
     Private _OnAirMode As OnAirModeFlags

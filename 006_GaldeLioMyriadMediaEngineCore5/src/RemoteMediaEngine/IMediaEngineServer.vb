@@ -43,7 +43,7 @@ Public Interface IMediaEngineServer
     Sub StopAndClearFallbackList()
 
     <OperationContract()>
-    Function GetPlayLogs(clearPlayLogCache As Boolean) As List(Of Common5.PlayLogItem)
+    Function GetPlayLogs(clearPlayLogCache As Boolean) As List(Of PlayHistory.PlayLogItem)
     '
     ' verify client/server connection is active
     '

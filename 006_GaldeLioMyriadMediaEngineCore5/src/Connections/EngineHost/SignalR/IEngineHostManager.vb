@@ -34,7 +34,7 @@ Namespace Connections.EngineHost.SignalR
         ''' <summary>
         ''' Get the play logs
         ''' </summary>
-        Function GetPlayLogs(clearPlayLogCache As Boolean) As ObjectResult(Of List(Of PlayLogItem))
+        Function GetPlayLogs(clearPlayLogCache As Boolean) As ObjectResult(Of List(Of PlayHistory.PlayLogItem))
     End Interface
 
     ''' <summary>
