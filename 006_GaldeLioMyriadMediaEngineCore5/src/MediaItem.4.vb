@@ -11,29 +11,6 @@ Partial Public Class MediaItem
     Implements INotifyPropertyChanged
 
     ''' <summary>
-    ''' Artist index attributes are 1-based list positions taken before blank entries are
-    ''' dropped, so indices can skip: with three artists where the second has no name and id 0,
-    ''' the output holds indices 1 and 3.
-    ''' </summary>
-    Private Property _Artists As ObservableCollection(Of ArtistInfo)
-
-    Private Property _MediaLength As MediaTiming
-    ''' <summary>
-    ''' The extro is written only when its start differs from the end of the media length, and
-    ''' then only its start.
-    ''' </summary>
-    Private Property _Extro As MediaTiming
-    Private Property _Intro As MediaTiming
-    Private Property _Hook As MediaTiming
-
-    ''' <summary>
-    ''' Related items are reduced to their MediaId.
-    ''' </summary>
-    Private Property _RelatedMediaItems As MediaItems
-
-    Private Property _Copyright As MediaCopyright
-
-    ''' <summary>
     ''' The _MediaLength, _Intro, _Hook and _Extro timings are dereferenced, and Artists, Loops,
     ''' RelatedMediaItems and NowPlayingItems are counted, without a null check; the other
     ''' collections may be Nothing.
