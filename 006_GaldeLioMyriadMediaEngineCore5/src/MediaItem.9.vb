@@ -157,7 +157,7 @@ Partial Public Class MediaItem
 				.Title = _ItemDescription
 			End If
 			If Not _Artists Is Nothing AndAlso _Artists.Count > 0 Then .Artist = _Artists.First.ArtistName
-			.Category = Me.ItemDescription(ItemDescriptionTypeEnum.Category)
+			.Category = Me.ItemTypeDescription(ItemDescriptionTypeEnum.Category)
 			.Classification = _IngestCategoryName
 			.CutID = ToInvariantString(_MediaId)
 			Try
