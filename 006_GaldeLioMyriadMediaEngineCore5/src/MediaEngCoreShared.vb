@@ -509,7 +509,7 @@ Public Class MediaEngCoreShared
 
     Public Shared Function GetMyriadLocalFilesDirectory(profileName As String) As String
         ' returns the full LOCAL directory path where Myriad 5 media files on this machine are located
-        Return BRGeneral.GetLocalFilesDirectory(profileName) & "\Myriad v5"
+        Return GetLocalFilesDirectory(profileName) & "\Myriad v5"
     End Function
 
     ''' <summary>

@@ -103,7 +103,7 @@ Partial Public Class MediaItem
                            <%= If(Notes IsNot Nothing AndAlso Notes.Count > 0,
                                <notes><%= Notes.Select(Function(n) n.Xml) %></notes>, Nothing) %>
                            <%= If(ImageLocations IsNot Nothing AndAlso ImageLocations.Count > 0,
-                               <images><%= ImageLocations.Select(Function(image) image.Xml(fieldContents)) %></images>, Nothing) %>
+                               <images><%= ImageLocations.Select(Function(image) image.GetXml(fieldContents)) %></images>, Nothing) %>
                            <%= If(ItemScheduling IsNot Nothing AndAlso ItemScheduling.Count > 0,
                                <scheduling><%= ItemScheduling.Values.Select(Function(s) s.GetXml()) %></scheduling>, Nothing) %>
                        </mediaItem>

@@ -57,7 +57,7 @@ Partial Public Class MediaItem
 
 
 	Public Function WriteToFile(filename As String, Optional silentMode as Boolean = False) As Boolean
-		EnterMethod(DebugMode.Detail, $"filename: {filename}")
+		EnterMethod(Common5.DebugMode.Detail, $"filename: {filename}")
 
 		'######## CHECKS #########
 		If GetFileLength(filename) <= 0 Then
@@ -114,7 +114,7 @@ Partial Public Class MediaItem
 
 		' The peak file header is refreshed only after a successful write.
 		If success Then
-			Append("Updating PeakFile Header for " & filename, DebugMode.Normal, DebugIndent.None)
+			Append("Updating PeakFile Header for " & filename, Common5.DebugMode.Normal, DebugIndent.None)
 			PeakFile.UpdatePeakFileHeader(filename, "")
 			ExitMethod("success")
 			Return True
@@ -126,12 +126,12 @@ Partial Public Class MediaItem
 	End Function
 
 	Private Function WriteToWAVFile(filename As String, ByVal silentMode as Boolean) As Boolean
-		EnterMethod2(DebugMode.Normal, $"Filename: {filename}")
+		EnterMethod2(Common5.DebugMode.Normal, $"Filename: {filename}")
 
 		Dim success As Boolean = False
 
 		If GetFileLength(filename) <= 0 Then
-			ExitMethod2(DebugMode.Normal, "File not found")
+			ExitMethod2(Common5.DebugMode.Normal, "File not found")
 			Return False
 		End If
 
@@ -238,7 +238,7 @@ Partial Public Class MediaItem
 		End With
 
 
-		Append("Writing CART Chunk", DebugMode.Normal, DebugIndent.None)
+		Append("Writing CART Chunk", Common5.DebugMode.Normal, DebugIndent.None)
 		' The result is True if either the CART or the BEXT chunk is written.
 		If WriteCartChunk(filename, cartChunk, xmlDocumentStr, True) Then success = True
 		Dim bextChunk As BEXTCHUNK = Nothing
@@ -251,9 +251,9 @@ Partial Public Class MediaItem
 		bextChunk.OriginationTime = Now.TimeOfDay.ToString("hh\:mm\:ss")
 		' The clamp keeps CShort from throwing OverflowException for revisions above 32767.
 		bextChunk.Version = CShort(Math.Min(_Revision, Short.MaxValue))
-		Append("Writing BEXT Chunk", DebugMode.Normal, DebugIndent.None)
+		Append("Writing BEXT Chunk", Common5.DebugMode.Normal, DebugIndent.None)
 		If WriteBEXTChunk(filename, bextChunk, True) Then success = True
-		ExitMethod2(DebugMode.Normal, "Result:" & success.ToString)
+		ExitMethod2(Common5.DebugMode.Normal, "Result:" & success.ToString)
 		Return success
 	End Function
 

@@ -108,6 +108,14 @@ Public Class MediaTiming
     End Sub
 
     ''' <summary>
+    ''' Takes the start and end of another timing (none when it is Nothing).
+    ''' </summary>
+    Public Sub SetStartAndEnd(other As MediaTiming)
+        If other Is Nothing Then Return
+        SetStartAndEnd(other.Start, other.End)
+    End Sub
+
+    ''' <summary>
     ''' The timing as child elements of a timing element; zero values are left out.
     ''' </summary>
     Public Overridable Function GetXml() As XElement

@@ -20,7 +20,7 @@ Public Class RadioHostFileReader
 
   Public Function ReadFromFile(file As String) As Boolean
 
-    DebugMode.Normal.EnterMethod2
+    EnterMethod2(DebugMode.Normal)
     Try
       _Info = Nothing
       Dim result As New InfoClass
@@ -113,7 +113,7 @@ Public Class RadioHostFileReader
       AppendException2(ex)
       Throw
     Finally
-      DebugMode.Normal.ExitMethod2
+      ExitMethod2(DebugMode.Normal)
     End Try
 
   End Function

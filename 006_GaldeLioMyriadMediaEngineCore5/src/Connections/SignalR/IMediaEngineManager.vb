@@ -252,7 +252,7 @@ Namespace Connections.SignalR
         ''' <summary>
         '''     The audio position or levels have changed
         ''' </summary>
-        Sub MediaPlayerPositionLevelsChanged(playerReference As Integer, e As PositionLevelChangedEventArgs)
+        Sub MediaPlayerPositionLevelsChanged(playerReference As Integer, e As RemoteMediaEngine.PositionLevelChangedEventArgs)
 
         ''' <summary>
         '''     The current volume has changed
