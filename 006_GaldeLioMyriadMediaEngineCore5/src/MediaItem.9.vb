@@ -57,7 +57,7 @@ Partial Public Class MediaItem
 
 
 	Public Function WriteToFile(filename As String, Optional silentMode as Boolean = False) As Boolean
-		EnterMethod(Common5.DebugMode.Detail, $"filename: {filename}")
+		EnterMethod(Common5.DebugMode.Maximum, $"filename: {filename}")
 
 		'######## CHECKS #########
 		If GetFileLength(filename) <= 0 Then
