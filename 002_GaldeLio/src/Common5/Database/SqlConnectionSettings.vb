@@ -12,6 +12,13 @@ Public Class SqlConnectionSettings
 
     Public Const XML_ELEMENT_NAME As String = "sqlConnectionSettings"
 
+    Public Enum AuthenticationModeEnum
+        ''' <summary>The Windows login of the user running the program.</summary>
+        Windows = 0
+        ''' <summary>A SQL Server login: UserName and Password.</summary>
+        SqlServer = 1
+    End Enum
+
     Private _Builder As New SqlConnectionStringBuilder With {.IntegratedSecurity = True}
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -38,7 +45,8 @@ Public Class SqlConnectionSettings
         End Set
     End Property
 
-    Public Property Server As String
+    ''' <summary>The server, with its instance when it has one, e.g. "studio1\SQLEXPRESS".</summary>
+    Public Property ServerNameInstance As String
         Get
             Return _Builder.DataSource
         End Get
@@ -48,12 +56,12 @@ Public Class SqlConnectionSettings
         End Set
     End Property
 
-    Public Property UseWindowsAuthentication As Boolean
+    Public Property AuthenticationMode As AuthenticationModeEnum
         Get
-            Return _Builder.IntegratedSecurity
+            Return If(_Builder.IntegratedSecurity, AuthenticationModeEnum.Windows, AuthenticationModeEnum.SqlServer)
         End Get
-        Set(value As Boolean)
-            _Builder.IntegratedSecurity = value
+        Set(value As AuthenticationModeEnum)
+            _Builder.IntegratedSecurity = value = AuthenticationModeEnum.Windows
             NotifyAllChanged()
         End Set
     End Property
@@ -81,7 +89,7 @@ Public Class SqlConnectionSettings
     ''' <summary>The server and login for messages, without the password.</summary>
     Public ReadOnly Property Description As String
         Get
-            Return $"{Server} ({If(UseWindowsAuthentication, "Windows authentication", "user " & UserName)})"
+            Return $"{ServerNameInstance} ({If(AuthenticationMode = AuthenticationModeEnum.Windows, "Windows authentication", "user " & UserName)})"
         End Get
     End Property
 
@@ -98,7 +106,8 @@ Public Class SqlConnectionSettings
 
     ''' <summary>True when a server is named and, for SQL Server authentication, a user name.</summary>
     Public Function CheckSettingsValid(silentMode As Boolean) As Boolean
-        Dim problem = If(Server = "", "no SQL Server is named", If(Not UseWindowsAuthentication AndAlso UserName = "", "no user name is given for SQL Server authentication", ""))
+        Dim problem = If(ServerNameInstance = "", "no SQL Server is named",
+                         If(AuthenticationMode = AuthenticationModeEnum.SqlServer AndAlso UserName = "", "no user name is given for SQL Server authentication", ""))
         If problem = "" Then Return True
         ___BRDebug.ReportError($"checking the SQL Server connection settings: {problem}", Nothing, silentMode)
         Return False
@@ -114,46 +123,50 @@ Public Class SqlConnectionSettings
 
     ''' <summary>An open connection to the server (no database), or Nothing after reporting why it failed.</summary>
     Public Function GetServerConnection(pooling As Boolean, silentMode As Boolean) As SqlConnection
-        Return OpenConnection("", pooling, 0, 0, silentMode).GetAwaiter().GetResult()
+        Return OpenConnection("", pooling, 0, 0, silentMode, False).GetAwaiter().GetResult()
     End Function
 
     Public Function GetServerConnectionAsync(pooling As Boolean, silentMode As Boolean) As Task(Of SqlConnection)
-        Return OpenConnection("", pooling, 0, 0, silentMode)
+        Return OpenConnection("", pooling, 0, 0, silentMode, True)
     End Function
 
     ''' <summary>An open (pooled) connection to the database, or Nothing after reporting why it failed.</summary>
     Public Function GetDatabaseConnection(databaseName As String, Optional silentMode As Boolean = False) As SqlConnection
-        Return OpenConnection(databaseName, True, 0, 0, silentMode).GetAwaiter().GetResult()
+        Return OpenConnection(databaseName, True, 0, 0, silentMode, False).GetAwaiter().GetResult()
     End Function
 
     Public Function GetDatabaseConnectionAsync(databaseName As String, Optional silentMode As Boolean = False) As Task(Of SqlConnection)
-        Return OpenConnection(databaseName, True, 0, 0, silentMode)
+        Return OpenConnection(databaseName, True, 0, 0, silentMode, True)
     End Function
 
     ''' <summary>As GetDatabaseConnectionAsync, trying to open the connection up to retries more times.</summary>
     Public Function GetDatabaseConnectionAsync(databaseName As String, retries As Integer, silentMode As Boolean) As Task(Of SqlConnection)
-        Return OpenConnection(databaseName, True, 0, retries, silentMode)
+        Return OpenConnection(databaseName, True, 0, retries, silentMode, True)
     End Function
 
     ''' <summary>True when the server can be reached within timeoutSeconds.</summary>
     Public Function TestServerConnection(timeoutSeconds As Integer, silentMode As Boolean) As Boolean
-        Return TestServerConnectionAsync(timeoutSeconds, silentMode).GetAwaiter().GetResult()
-    End Function
-
-    Public Async Function TestServerConnectionAsync(timeoutSeconds As Integer, silentMode As Boolean) As Task(Of Boolean)
-        Using connection = Await OpenConnection("", False, timeoutSeconds, 0, silentMode)
+        Using connection = OpenConnection("", False, timeoutSeconds, 0, silentMode, False).GetAwaiter().GetResult()
             Return connection IsNot Nothing
         End Using
     End Function
 
-    Private Async Function OpenConnection(databaseName As String, pooling As Boolean, timeoutSeconds As Integer, retries As Integer, silentMode As Boolean) As Task(Of SqlConnection)
+    Public Async Function TestServerConnectionAsync(timeoutSeconds As Integer, silentMode As Boolean) As Task(Of Boolean)
+        Using connection = Await OpenConnection("", False, timeoutSeconds, 0, silentMode, True)
+            Return connection IsNot Nothing
+        End Using
+    End Function
+
+    ' Opens and waits without Await when openAsync is False, so the synchronous callers never block
+    ' a thread that the error report needs.
+    Private Async Function OpenConnection(databaseName As String, pooling As Boolean, timeoutSeconds As Integer, retries As Integer, silentMode As Boolean, openAsync As Boolean) As Task(Of SqlConnection)
         If Not CheckSettingsValid(silentMode) Then Return Nothing
         Dim attempt = 0
         Do
             Dim connection As New SqlConnection(GetConnectionString(databaseName, pooling, timeoutSeconds))
             Dim failure As Exception
             Try
-                Await connection.OpenAsync().ConfigureAwait(False)
+                If openAsync Then Await connection.OpenAsync() Else connection.Open()
                 Return connection
             Catch ex As Exception
                 connection.Dispose()
@@ -164,7 +177,7 @@ Public Class SqlConnectionSettings
                 Return Nothing
             End If
             attempt += 1
-            Await Task.Delay(250).ConfigureAwait(False)
+            If openAsync Then Await Task.Delay(250) Else Threading.Thread.Sleep(250)
         Loop
     End Function
 
