@@ -102,6 +102,9 @@ Public Class AudioFormat
 		Mpeg2 = Mp2
 		Vorbis = Ogg
 		OggVorbis = Ogg
+		BroadcastWaveFormat = Wav
+		' MIDI (DigiTrax) files, which have no audio format to read.
+		MidiDigiTrax = 65536
 		' Every format the file dialogs know (see MultimediaApi.GetFormatFilter).
 		HiDefAF = 16384
 	End Enum

@@ -14,6 +14,7 @@ Public Class RiffReader
     ''' </summary>
     Public Function LoadFromFile(filename As String) As Boolean
         _HasScotChunk = False
+        ResetBroadcastChunks()
         Try
             Using reader As New BinaryReader(File.OpenRead(filename))
                 If Text.Encoding.ASCII.GetString(reader.ReadBytes(4)) <> "RIFF" Then Return False
@@ -34,6 +35,7 @@ Public Class RiffReader
                         End Try
                         _HasScotChunk = True
                     End If
+                    ReadBroadcastChunk(chunkId, reader, chunkSize)
                     ' Chunks are padded to an even length.
                     reader.BaseStream.Position = dataStart + chunkSize + (chunkSize And 1)
                 Loop

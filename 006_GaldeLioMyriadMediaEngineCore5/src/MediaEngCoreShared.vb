@@ -125,7 +125,7 @@ Public Class MediaEngCoreShared
         ' called at startup to initialise Myriad debug before anything else; subsequent re-calls just change the dbug mode on the fly
         ' NOTE : CALLING THIS CLEARS THE LOCK FLAG, SO ANY DEBUG FILES CREATED ARE OVERWRITTEN
         If debugMode = 0 Then
-            BRDebug.DebugMode = GaldeLio.Common5.DebugMode.Off
+            ___BRDebug.DebugMode = GaldeLio.Common5.DebugMode.Off
         Else
             ' set up debug cache and file
             Call BRDebug.InitDebug(customFilePart, Nothing, debugMode)

@@ -3,12 +3,6 @@ Imports System.Runtime.CompilerServices
 
 Namespace Common5
 Partial Public Module ModGeneral
-    ''' <summary>Limits a whole number to min..max (written as value.ToRange(min, max)).</summary>
-    <Extension>
-    Public Function ToRange(value As Integer, min As Integer, max As Integer) As Integer
-        Return Math.Max(min, Math.Min(max, value))
-    End Function
-
     ''' <summary>True when the number is set and lies within min..max, both ends included.</summary>
     Public Function IsInRange(value As Integer?, min As Integer, max As Integer) As Boolean
         Return value.HasValue AndAlso value.Value >= min AndAlso value.Value <= max

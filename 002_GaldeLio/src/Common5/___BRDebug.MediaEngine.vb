@@ -30,12 +30,6 @@ Partial Public Module ___BRDebug
         Append(If(args Is Nothing OrElse args.Length = 0, format, String.Format(format, args)), DebugMode.Normal, DebugIndent.None)
     End Sub
 
-    ''' <summary>
-    ''' Append for a value of any type, written as its text.
-    ''' </summary>
-    Public Sub Append(Of T)(value As T, Optional mode As DebugMode = DebugMode.Normal, Optional indent As DebugIndent = DebugIndent.None)
-        Append(Convert.ToString(value), mode, indent)
-    End Sub
 End Module
 
 ''' <summary>

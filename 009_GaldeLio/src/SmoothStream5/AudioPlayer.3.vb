@@ -293,15 +293,17 @@ Partial Public Class AudioPlayer
     End Function
 
     ''' <summary>Plays from the current position; a player that reached AudioEnd must be cued or seeked first.</summary>
-    Public Async Function PlayAudioAsync() As Task
-        If _CurrentEngine Is Nothing OrElse _AudioFilename = "" OrElse _AudioFinished Then Return
+    Public Async Function PlayAudioAsync() As Task(Of Boolean)
+        If _CurrentEngine Is Nothing OrElse _AudioFilename = "" OrElse _AudioFinished Then Return False
         Await _CurrentEngine.StartPlaybackAsync()
+        Return True
     End Function
 
-    Public Async Function PauseAudioAsync() As Task
-        If _CurrentEngine Is Nothing OrElse _AudioFilename = "" Then Return
+    Public Async Function PauseAudioAsync() As Task(Of Boolean)
+        If _CurrentEngine Is Nothing OrElse _AudioFilename = "" Then Return False
         Await _CurrentEngine.PausePlaybackAsync()
         UpdateAudioTimes(False)
+        Return True
     End Function
 
     ''' <summary>Moves to a position, kept within AudioStart to AudioEnd.</summary>

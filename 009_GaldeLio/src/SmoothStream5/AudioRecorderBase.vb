@@ -493,8 +493,10 @@ Public MustInherit Class AudioRecorderBase
         Closed = 0
         Closing = 1
         Open = &H10
+        PauseInitiated = &H14
         Paused = &H15   ' 21
         WaitingForLevel = &H16
+        RecordInitiated = 4095
         Recording = 4096
         Problem = &HFFFF
     End Enum

@@ -6,7 +6,7 @@ Namespace SmoothStream5
 ''' Runs actions on the WPF UI thread. They run directly when already on that thread or when there
 ''' is no dispatcher.
 ''' </summary>
-Friend Module DispatchService
+Public Module DispatchService
   Public Sub Invoke(action As Action)
     Dim currentDispatcher As System.Windows.Threading.Dispatcher = Application.Current?.Dispatcher
     If currentDispatcher Is Nothing OrElse currentDispatcher.CheckAccess() Then
