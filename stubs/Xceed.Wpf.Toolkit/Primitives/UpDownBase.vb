@@ -12,7 +12,7 @@ Namespace Xceed.Wpf.Toolkit.Primitives
         Public Shared ReadOnly ValueProperty As DependencyProperty =
             DependencyProperty.Register("Value", GetType(T), GetType(UpDownBase(Of T)),
                                         New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault,
-                                                                      AddressOf OnValueChanged, AddressOf OnCoerceValue))
+                                                                      AddressOf OnValuePropertyChanged, AddressOf OnCoerceValue))
 
         Private _SyncingText As Boolean
 
@@ -36,8 +36,15 @@ Namespace Xceed.Wpf.Toolkit.Primitives
             Return CType(d, UpDownBase(Of T)).CoerceValue(CType(baseValue, T))
         End Function
 
-        Private Shared Sub OnValueChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        ''' <summary>
+        ''' Called after Value has changed.
+        ''' </summary>
+        Protected Overridable Sub OnValueChanged(oldValue As T, newValue As T)
+        End Sub
+
+        Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Dim control = CType(d, UpDownBase(Of T))
+            control.OnValueChanged(CType(e.OldValue, T), CType(e.NewValue, T))
             If control._SyncingText Then Return
             control._SyncingText = True
             control.Text = If(e.NewValue Is Nothing, "", Convert.ToString(e.NewValue, Globalization.CultureInfo.CurrentCulture))
