@@ -17,7 +17,7 @@ Partial Public Class MediaItem
     Implements INotifyPropertyChanged
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Protected Friend Sub NotifyPropertyChanged(propName As String)
+    Protected Friend Sub NotifyPropertyChanged(<Runtime.CompilerServices.CallerMemberName> Optional propName As String = "")
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 
@@ -132,6 +132,11 @@ Partial Public Class MediaItem
         MediaListRotate = 11
         MediaListRandom = 12
         ClassicProgram = 100
+        VideoFile = Video
+        AudioStream = &H1001
+        VideoStream = &H1002
+        SplitGroup = &H2110
+        Command = &H8000
     End Enum
 
     ''' <summary>
