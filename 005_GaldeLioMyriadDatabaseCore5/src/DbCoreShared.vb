@@ -119,7 +119,7 @@ Partial Public Class DbCoreShared
 
     Public Shared Function ShowSharedMediaBrowser(database As MyriadDatabase, stationId As Integer, currentUser As MyriadUser, parentElement As FrameworkElement,
                                                   Optional initialMediaId As Integer = 0,
-                                                  Optional requiredContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.Music) As MediaBrowserDialog
+                                                  Optional requiredContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.AudioFile) As MediaBrowserDialog
         _SharedMediaBrowser = New MediaBrowserDialog(database, stationId, currentUser)
         With _SharedMediaBrowser
             Dim initialLoad As Integer = 1
@@ -132,7 +132,7 @@ Partial Public Class DbCoreShared
 
     Public Shared Function BrowseForMediaId(database As MyriadDatabaseBase, stationId As Integer, currentUser As MyriadUser, parentElement As FrameworkElement,
                                             Optional initialMediaId As Integer = 0,
-                                            Optional requiredContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.Music) As Integer
+                                            Optional requiredContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.AudioFile) As Integer
         Dim browsedItem = BrowseForMediaItem(database, stationId, currentUser, parentElement, initialMediaId, requiredContentType)
         If browsedItem Is Nothing Then Return Nothing
         Return browsedItem.MediaId
@@ -140,7 +140,7 @@ Partial Public Class DbCoreShared
 
     Public Shared Function BrowseForMediaItem(database As MyriadDatabaseBase, stationId As Integer, currentUser As MyriadUser, parentElement As FrameworkElement,
                                               Optional initialMediaId As Integer = 0,
-                                              Optional requiredContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.Music) As MediaItem
+                                              Optional requiredContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.AudioFile) As MediaItem
         If initialMediaId <= 0 And currentUser?.Preferences?.MediaItems IsNot Nothing Then initialMediaId = currentUser.Preferences.MediaItems.LastBrowsedMediaId
         Dim browser = New MediaBrowserDialog(database, stationId, currentUser, initialMediaId)
         With browser

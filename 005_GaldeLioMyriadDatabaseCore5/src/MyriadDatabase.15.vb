@@ -67,7 +67,7 @@ Partial Public Class MyriadDatabase
 	''' <param name="silentMode"></param>
 	''' <returns></returns>
 	Async Function ReadFeatureEnabledStationsAsync(stationType As StationInfo.StationTypeEnum, features As EnablerCodeFeaturesFlags, silentMode As Boolean) As Task(Of List(Of StationInfo))
-		DebugMode.EnterMethod(DebugMode.Normal)
+		___BRDebug.EnterMethod(DebugMode.Normal)
 		Try
 			Dim stationInfos As List(Of StationInfo) = Await ReadStationInfosAsync(stationType, True, silentMode)
 			' Nothing means the station read failed. An empty list means there were simply no
@@ -85,16 +85,16 @@ Partial Public Class MyriadDatabase
 					End If
 				End If
 			Next
-			DebugMode.Append($"returning {matchingStations.Count} matching stations")
+			___BRDebug.Append($"returning {matchingStations.Count} matching stations")
 			Return matchingStations
 		Catch ex As Exception
-			DebugMode.ReportError("reading the station informmations and enabler codes from the database", ex, silentMode)
+			___BRDebug.ReportError("reading the station informmations and enabler codes from the database", ex, silentMode)
 			' Any failure discards the partial match list and returns Nothing.
 			Return Nothing
 		Finally
 			' This runs on every exit path, including the early returns, so the debug trace
 			' stays balanced.
-			DebugMode.ExitMethod(DebugMode.Normal)
+			___BRDebug.ExitMethod(DebugMode.Normal)
 		End Try
 	End Function
 
@@ -172,17 +172,17 @@ Partial Public Class MyriadDatabase
 							' A failure while reading is reported but not rethrown, so the
 							' caller still gets the rows read before the failure rather than
 							' Nothing.
-							DebugMode.ReportError("reading the Station Attributes from the database", ex, silentMode)
+							___BRDebug.ReportError("reading the Station Attributes from the database", ex, silentMode)
 						End Try
 					End Using
 					Return records
 				Catch ex As Exception
-					DebugMode.ReportError("creating a SQL Command to read the Station Attributes from the database", ex, silentMode)
+					___BRDebug.ReportError("creating a SQL Command to read the Station Attributes from the database", ex, silentMode)
 					Return Nothing
 				End Try
 			End Using
 		Catch ex As Exception
-			DebugMode.ReportError("opening a connection to the database to read the Station Attributes ", ex, silentMode)
+			___BRDebug.ReportError("opening a connection to the database to read the Station Attributes ", ex, silentMode)
 			Return Nothing
 		End Try
 	End Function
@@ -194,7 +194,7 @@ Partial Public Class MyriadDatabase
 	''' StationAttributes row.
 	''' </summary>
 	Public Overrides Async Function ReadActiveStationAttributesAsync(stationId As Integer, silentMode As Boolean) As Task(Of List(Of AttributeType))
-		DebugMode.EnterMethod(DebugMode.Normal)
+		___BRDebug.EnterMethod(DebugMode.Normal)
 		' Same station mapping as in ReadStationAttributesAsync, so media attributes are
 		' matched against the shared attribute set.
 		If stationId > 0 Then
@@ -228,13 +228,13 @@ ORDER BY Media.ItemType, MediaAttributes.AttributeType,MediaAttributes.Attribute
 					End Using
 				End Using
 			End Using
-			DebugMode.Append($"Returning {items.Count} items")
+			___BRDebug.Append($"Returning {items.Count} items")
 			Return items
 		Catch ex As Exception
-			DebugMode.ReportError("reading the list of Station Attributes that are in use", ex, silentMode)
+			___BRDebug.ReportError("reading the list of Station Attributes that are in use", ex, silentMode)
 			Return Nothing
 		Finally
-			DebugMode.ExitMethod(DebugMode.Normal)
+			___BRDebug.ExitMethod(DebugMode.Normal)
 		End Try
 	End Function
 
