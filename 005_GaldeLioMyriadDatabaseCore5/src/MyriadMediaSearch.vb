@@ -229,7 +229,7 @@ Partial Public Class MyriadMedia
 
 					If p.RequiredAttributes.Any Then
 						'create a set of Ands with exists statements, 
-						Dim requiredAttributeseparator As String = If(params.RequiredAttributesMode <> SearchMediaParams.AttributeMode.And, " Or ", " And ")
+						Dim requiredAttributeseparator As String = If(params.RequiredAttributesMode <> SearchMediaParams.RequiredModeEnum.RequiresAll, " Or ", " And ")
 
 						selectMain.Append(" And (")
 						For Each vvv As ItemAttribute In p.RequiredAttributes
