@@ -142,6 +142,15 @@ Public MustInherit Class PreferencesBase
   ' <remarks>Use this rather than adding new properties for things that are used in fewer places.<para/>
   ' Purpose: so any begining developer can extend and modify the application without crafting the GUI or other components.<para/>
   ' This thing will only get used for rarely used tweaks & options.</remarks>
+  ' <summary>A custom preference's text, or "" when none is kept.</summary>
+  Default Public Property CustomPreference(preferenceName As String) As String
+    Get
+      Return CustomPreference(preferenceName, "")
+    End Get
+    Set(value As String)
+      CustomPreference(preferenceName, "") = value
+    End Set
+  End Property
   Default Public Property CustomPreference(preferenceName As String, defaultValue As String) As String
     Get
       ' A Nothing name makes ContainsKey throw, which returns the default. The setter has no
