@@ -220,8 +220,8 @@ Partial Public Class MyriadDatabase
     End Property
 
     Public Sub New()
-        If LicenseManager.CurrentContext.UsageMode = LicenseUsageMode.Designtime Then
-            If Not LicenseManager.IsLicensed(GetType(MyriadDatabase)) AndAlso LicenseManager.CurrentContext IsNot _lastDesignContext Then 'Special case so that we get only one designer dialog.
+        If ComponentModel.LicenseManager.CurrentContext.UsageMode = LicenseUsageMode.Designtime Then
+            If Not ComponentModel.LicenseManager.IsLicensed(GetType(MyriadDatabase)) AndAlso ComponentModel.LicenseManager.CurrentContext IsNot _lastDesignContext Then 'Special case so that we get only one designer dialog.
 
                 Dim encryptedLicense As WPF.EncryptedLicense = Nothing
                 ' Loops until the user agrees to evaluate, registers a licence, or declines.
@@ -239,13 +239,13 @@ Partial Public Class MyriadDatabase
                 Loop
                 ' Remembering the context stops the dialog from reappearing for every instance
                 ' placed in the same designer session.
-                _lastDesignContext = LicenseManager.CurrentContext
+                _lastDesignContext = ComponentModel.LicenseManager.CurrentContext
             End If
         Else
             ' _licenseChecked is Shared, so at run time the unlicensed warning shows at most
             ' once per process, for the first instance.
             If Not _licenseChecked Then
-                If Not LicenseManager.IsLicensed(GetType(MyriadDatabase)) Then
+                If Not ComponentModel.LicenseManager.IsLicensed(GetType(MyriadDatabase)) Then
                     MessageBox.Show("This application was created using an unlicensed version of the GaldeLio Myriad Database v5 Component Library" & vbCrLf & vbCrLf & "Please contact support@vendor.example immediately", "Unlicensed Application", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
             End If

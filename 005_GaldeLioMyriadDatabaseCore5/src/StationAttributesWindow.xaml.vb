@@ -298,7 +298,7 @@ Public Class StationAttributesWindow
                     Dim attrTypeItems = itemTypeAttributes.Items.Where(Function(t) t.dii.AttributeType = attr.Attribute.AttributeType).FirstOrDefault
                     If attrTypeItems IsNot Nothing Then
                         ' Deletion is refused while any item still uses this attribute number.
-                        Dim itemCount = _MyriadDatabase.FindItemCountUsingStationAttribute(_StationId, itemTypeAttributes.ItemType, attrTypeItems.dii.AttributeType, attr.Attribute.AttributeNumber, False)
+                        Dim itemCount = _MyriadDatabase.ReadItemCountUsingStationAttribute(_StationId, itemTypeAttributes.ItemType, attrTypeItems.dii.AttributeType, attr.Attribute.AttributeNumber, False)
                         If itemCount > 0 Then
                             MessageBox.Show(
                                 $"You cannot remove {EnumDescription(itemTypeAttributes.ItemType)} {attrTypeItems.dii.Description} {attr.Attribute.AttributeNumber.ToString} ('{attr.Attribute.Description}') from the database because it is currently in use by {itemCount.ToString} items.",
@@ -472,7 +472,7 @@ Public Class StationAttributesWindow
                         ' First pass: an attribute still used by items cannot be deleted, so a
                         ' blank Description is either re-created here or the save is abandoned.
                         If String.IsNullOrWhiteSpace(at.Attribute.Description) Then
-                            Dim itemCount = .FindItemCountUsingStationAttribute(_StationId,
+                            Dim itemCount = .ReadItemCountUsingStationAttribute(_StationId,
                                                                               iTypeAttrs.ItemType, atti.dii.AttributeType, at.Attribute.AttributeNumber, False)
                             If itemCount > 0 Then
                                 If MessageBox.Show($"{EnumDescription(iTypeAttrs.ItemType)} {atti.dii.Description} {at.Attribute.AttributeNumber.ToString} contains {itemCount.ToString} items so must have a Description.{vbNewLine}{vbNewLine}Do you want the Description to be re-created automatically?",
@@ -497,7 +497,7 @@ Public Class StationAttributesWindow
                     ' Delete the Deleted Attributes.
                     For Each aDel In _DeletedAttributes
                         ' Delete the whole line (aDel) in all its IDS (Media Item Id + Attribute Type Id).
-                        Dim deleted = Await .DeleteStationAttributeInternalAsync(connection, aDel.Attribute, False)
+                        Dim deleted = Await .DeleteStationAttributeByCnAsync(connection, aDel.Attribute, False)
                     Next
 
                     ' Delete the Attributes with no Description and update the rest (and any RuleSet).
@@ -508,11 +508,11 @@ Public Class StationAttributesWindow
                                 ' attributes blanked by DeleteAttribute. Any failed delete or
                                 ' write stops the remaining writes and leaves the window open.
                                 If String.IsNullOrWhiteSpace(at.Attribute.Description) Then
-                                    If Not Await .DeleteStationAttributeInternalAsync(connection, at.Attribute, False) Then
+                                    If Not Await .DeleteStationAttributeByCnAsync(connection, at.Attribute, False) Then
                                         Exit Sub
                                     End If
                                 Else
-                                    If Not .WriteStationAttributeInternal(connection, at.Attribute, False) Then
+                                    If Not .WriteStationAttributeByCn(connection, at.Attribute, False) Then
                                         Exit Sub
                                     Else
                                         ' A rule set is written only after its attribute has been
