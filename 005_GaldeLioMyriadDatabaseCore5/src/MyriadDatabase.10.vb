@@ -11,7 +11,6 @@ Imports GaldeLio.MyriadDatabaseCore5.Stations
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadMediaEngineCore5.AttributeTypeInfo
 
-<System.ComponentModel.LicenseProvider(GetType(DBCoreLicenseProvider))>
 Partial Public Class MyriadDatabase
     Inherits MyriadDatabaseBase
 
