@@ -560,7 +560,7 @@ Namespace ImporterGroups
                     _CheckingInProgress = value
                     ' CanExecuteChanged is raised through DispatchService because checks set this
                     ' flag from async continuations.
-                    DispatchService.Invoke(Sub() CheckNowCommand.RaiseCanExecuteChanged())
+                    Global.GaldeLio.SmoothStream5.DispatchService.Invoke(Sub() CheckNowCommand.RaiseCanExecuteChanged())
                     NotifyPropertyChanged(NameOf(CheckingInProgress))
                     ' TimeToNextCheck is announced again so bindings refresh when a check starts
                     ' or ends.
