@@ -279,7 +279,7 @@ FOR XML PATH('a'),ROOT ('attrs')) as PerStationAttrs "
 
                     If relevantCats.Count > 0 Then
                         totalWeights = Enumerable.Sum(From c In relevantCats Select c.Value.Weighting)
-                        Debug.Assert(totalWeights > 0)
+                        System.Diagnostics.Debug.Assert(totalWeights > 0)
                     End If
 
                     For Each csrCat In relevantCats
