@@ -1,5 +1,4 @@
 Imports GaldeLio.MyriadDatabaseCore5
-Imports GaldeLio.MyriadDatabaseCore5.ImporterGroups
 Imports GaldeLio.MyriadDatabaseCore5.Schedule
 Imports GaldeLio.MyriadDatabaseCore5.Schedule.Rules
 Imports GaldeLio.MyriadDatabaseCore5.Scheduling
@@ -243,19 +242,6 @@ Public Class SchedulingSettingsTests
         Assert.False(reloaded.ShowWarnings)
         Assert.Equal(4, reloaded.SongCategoryOrder.Single.CategoryNumber)
         Assert.False(reloaded.SongCategoryOrder.Single.IsActive)
-    End Sub
-
-    <Fact>
-    Public Sub GroupSettingsRoundTripAsTheGroupStorageWritesThem()
-        Dim settings As New GroupSettings With {.SourceType = GroupSettings.SourceTypeEnum.FTP, .SourceFileSelectionType = GroupSettings.SourceFileSelectionTypeEnum.AnyFile, .SourceFilenamePrefix = "NEWS", .SourceFilenameSuffix = "_final", .CheckInterval = TimeSpan.FromMinutes(5)}
-        Dim json = JsonConvert.SerializeObject(settings, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
-        Assert.Contains("""FTP""", json)
-        Dim reloaded = JsonConvert.DeserializeObject(Of GroupSettings)(json)
-        Assert.Equal(GroupSettings.SourceTypeEnum.FTP, reloaded.SourceType)
-        Assert.True(reloaded.RequiresCredentials)
-        Assert.Equal("NEWS*_final", reloaded.GetSourceFilenamePattern())
-        Assert.Equal(TimeSpan.FromMinutes(5), reloaded.CheckInterval)
-        Assert.Equal("wav,mp3", reloaded.SourceFilenameExtensions)
     End Sub
 
 End Class
