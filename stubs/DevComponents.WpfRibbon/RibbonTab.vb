@@ -1,5 +1,7 @@
-' Stand-in for DevComponents.WpfRibbon.RibbonTab (DevComponents WPF Ribbon): a ribbon tab, with its
-' Header and IsSelected, laying the groups (RibbonBar) written inside it side by side.
+' Stand-in for DevComponents.WpfRibbon.RibbonTab (DevComponents WPF Ribbon, not served on NuGet): a
+' ribbon tab, with its Header and IsSelected, laying the groups (RibbonBar) written inside it side by
+' side, the last filling the rest. Outside a Ribbon it shows its Header above its content.
+Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Markup
 
@@ -9,7 +11,7 @@ Namespace DevComponents.WpfRibbon
     Public Class RibbonTab
         Inherits TabItem
 
-        Private ReadOnly _Panel As New StackPanel With {.Orientation = Orientation.Horizontal}
+        Private ReadOnly _Panel As New DockPanel
 
         Public Sub New()
             Content = _Panel
@@ -21,6 +23,18 @@ Namespace DevComponents.WpfRibbon
                 Return _Panel.Children
             End Get
         End Property
+
+        Protected Overrides Sub OnVisualParentChanged(oldParent As DependencyObject)
+            MyBase.OnVisualParentChanged(oldParent)
+            If ItemsControl.ItemsControlFromItemContainer(Me) IsNot Nothing Then Return
+            Dim panel As New FrameworkElementFactory(GetType(DockPanel))
+            Dim header As New FrameworkElementFactory(GetType(ContentPresenter))
+            header.SetValue(ContentPresenter.ContentSourceProperty, "Header")
+            header.SetValue(DockPanel.DockProperty, Dock.Top)
+            panel.AppendChild(header)
+            panel.AppendChild(New FrameworkElementFactory(GetType(ContentPresenter)))
+            Template = New ControlTemplate(GetType(RibbonTab)) With {.VisualTree = panel}
+        End Sub
 
     End Class
 
