@@ -88,7 +88,7 @@ Public Class ClockView
 
     Public Property MyriadDatabaseBasic As MyriadDatabaseBase Implements IViewTileDatabaseBasic.MyriadDatabaseBasic
 
-    Public Property AppCallback As IAppCallback Implements IViewTile.AppCallback
+    Public Property AppCallback As IAppCallback Implements IViewTileDatabaseBasic.AppCallback
 
     Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTile.MetricsWatcher
         Get
@@ -504,7 +504,7 @@ Public Class ClockView
 #End Region
 
 #Region "Startup and shutdown"
-    Public Sub StartTile() Implements IViewTileBase.StartTile
+    Public Sub StartTile() Implements IViewTile.StartTile
         If _UpdateTimer Is Nothing Then
             ' The 50 ms interval keeps each displayed second change within about 50 ms of the real
             ' boundary. The Nothing check makes StartTile safe to call repeatedly, which
@@ -515,11 +515,11 @@ Public Class ClockView
         End If
     End Sub
 
-    Public Sub RestartTile() Implements IViewTileBase.RestartTile
+    Public Sub RestartTile() Implements IViewTile.RestartTile
         Call StartTile() '19 Oct 2017 replace with function rather than creating a separate piece of code
     End Sub
 
-    Public Sub StopTile(unloading As Boolean) Implements IViewTileBase.StopTile
+    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
         AutoPlayMediaItem = Nothing 'Note - clears the start time
         _AutoPlayItemStartTimeUtc = Date.MinValue 'expicitly clear the start time
         If _UpdateTimer IsNot Nothing Then

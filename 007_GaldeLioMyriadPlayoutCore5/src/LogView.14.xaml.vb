@@ -24,7 +24,6 @@ Imports GongSolutions.Wpf.DragDrop
 Imports GongSolutions.Wpf.DragDrop.Utilities
 Imports Microsoft.AspNet.SignalR.Client
 Imports Prism.Events
-Imports GaldeLio.MyriadDatabaseCore5.ILog
 
 Partial Public Class LogView
     Inherits UserControl

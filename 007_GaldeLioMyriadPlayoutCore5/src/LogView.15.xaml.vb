@@ -4,7 +4,6 @@ Imports GaldeLio.Common5
 Imports GaldeLio.MyriadMediaEngineCore5.MediaEngCoreShared
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
-Imports GaldeLio.MyriadDatabaseCore5.ILog
 Imports WriteableBitmapEx
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports Microsoft.VisualBasic.Strings

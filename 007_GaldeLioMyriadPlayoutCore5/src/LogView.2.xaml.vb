@@ -107,7 +107,7 @@ Partial Public Class LogView
 
     Private WithEvents _CurrentUser As MyriadUser
 
-    Public Property CurrentUser As MyriadUser Implements IViewTilePreferences.CurrentUser
+    Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
         Get
             Return _CurrentUser
         End Get
@@ -129,7 +129,7 @@ Partial Public Class LogView
     ''' <summary>
     ''' A common mediaList for logitems to add their media item to
     ''' </summary>
-    Public Property PadMediaList As MediaList Implements IViewTileNotification.PadMediaList
+    Public Property PadMediaList As MediaList Implements IViewTileEngine.PadMediaList
 
     ''' <summary>
     ''' Id of the Engine that contains a SmartInfoDisplay from which we can call
@@ -161,7 +161,7 @@ Partial Public Class LogView
 
     End Sub
 
-    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IViewTilePreferences.SetXml
+    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IViewTile.SetXml
         ' Nothing leaves all current settings untouched and reports failure.
         If x Is Nothing Then
             Return False
@@ -176,7 +176,7 @@ Partial Public Class LogView
         Return True
     End Function
 
-    Public Function GetXml() As XElement Implements IViewTilePreferences.GetXml
+    Public Function GetXml() As XElement Implements IViewTile.GetXml
         Dim retv = New XElement("logViewSettings")
         ' Element names must match the ones SetXml reads, or saved settings come back as defaults.
         retv.Add(ToXElement(LockToStationId, "lockToStationId"))

@@ -242,7 +242,7 @@ Partial Public Class LogView
         ___BRDebug.ExitMethod2(DebugMode.Normal, "")
     End Sub
 
-    Public Property RefreshDisplayCommand As DelegateCommand Implements IViewTile.RefreshDisplayCommand
+    Public Property RefreshDisplayCommand As DelegateCommand
 
     Private Sub RefreshDisplay()
         ' The caller type is taken from the stack trace so the metric records what triggered
@@ -310,7 +310,7 @@ Partial Public Class LogView
         End Set
     End Property
 
-    Public Sub UpdateUserLastActive() Implements IViewTile.UpdateUserLastActive
+    Public Sub UpdateUserLastActive()
         ' Any user activity stops following playback and stamps the activity time.
         IsFollowingPlayback = False
         _LastUserActivityUtc = DateTime.UtcNow

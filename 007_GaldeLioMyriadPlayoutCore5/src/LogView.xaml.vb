@@ -47,7 +47,7 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
 
 #Region " IViewTileMetaData "
 
-    Public ReadOnly Property TileTitle As String Implements IViewTileMetaData.TileTitle
+    Public ReadOnly Property TileTitle As String Implements IViewTile.TileTitle
         Get
             Return "Station Log"
         End Get
@@ -57,7 +57,7 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
 
 #Region " IViewTileWithRibbon "
 
-    Public ReadOnly Property HasRibbon As Boolean Implements IViewTileWithRibbon.HasRibbon
+    Public ReadOnly Property HasRibbon As Boolean Implements IViewTile.HasRibbon
         Get
             ' This tile always supplies a ribbon.
             Return True
@@ -65,7 +65,7 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
     End Property
 
     Private _IsRibbonMinimised As Boolean
-    Public Property IsRibbonMinimised As Boolean Implements IViewTileWithRibbon.IsRibbonMinimised
+    Public Property IsRibbonMinimised As Boolean Implements IViewTile.IsRibbonMinimised
         Get
             Return _IsRibbonMinimised
         End Get
@@ -79,7 +79,7 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
     End Property
 
     Private _LayoutEditingActive As Boolean
-    Public Property LayoutEditingActive As Boolean Implements IViewTileWithRibbon.LayoutEditingActive
+    Public Property LayoutEditingActive As Boolean Implements IViewTile.LayoutEditingActive
         Get
             Return _LayoutEditingActive
         End Get
@@ -92,7 +92,7 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
     End Property
 
     Private _SharedSettings As SharedSettings
-    Public Property SharedSettings As SharedSettings Implements IViewTileWithRibbon.SharedSettings
+    Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
         Get
             Return _SharedSettings
         End Get

@@ -65,7 +65,7 @@ Public Class MediaPlayersFadersView
         End Get
     End Property
 
-    Public ReadOnly Property MetricsWatcher As GaldeLio.Common5.Metrics.ViewWatcher Implements GaldeLio.Common5.Metrics.IMetricsTile.MetricsWatcher
+    Public ReadOnly Property MetricsWatcher As GaldeLio.Common5.Metrics.ViewWatcher Implements IViewTile.MetricsWatcher
         Get
             Return _MetricsWatcher
         End Get

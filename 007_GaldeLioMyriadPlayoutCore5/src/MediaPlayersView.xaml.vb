@@ -23,16 +23,16 @@ Public Class MediaPlayersView
 		RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
 	End Sub
 
-	Public ReadOnly Property HasRibbon As Boolean Implements ITileBase.HasRibbon
+	Public ReadOnly Property HasRibbon As Boolean Implements IViewTile.HasRibbon
 		Get
 			Return False
 		End Get
 	End Property
 
-	Public Property IsRibbonMinimised As Boolean Implements IViewTileBase.IsRibbonMinimised
+	Public Property IsRibbonMinimised As Boolean Implements IViewTile.IsRibbonMinimised
 
 	Private _LayoutEditingActive As Boolean
-	Public Property LayoutEditingActive As Boolean Implements IViewTileBase.LayoutEditingActive
+	Public Property LayoutEditingActive As Boolean Implements IViewTile.LayoutEditingActive
 		Get
 			Return _LayoutEditingActive
 		End Get
@@ -45,12 +45,12 @@ Public Class MediaPlayersView
 		End Set
 	End Property
 
-	Public Property SharedSettings As SharedSettings Implements IViewTileAdvanced.SharedSettings
-	Public Property MyriadDatabase As MyriadDatabase Implements IViewTileAdvanced.MyriadDatabase
-	Public Property AppCallback As IAppCallback Implements IViewTileAdvanced.AppCallback
+	Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
+	Public Property MyriadDatabase As MyriadDatabase Implements IViewTileDatabase.MyriadDatabase
+	Public Property AppCallback As IAppCallback Implements IViewTileDatabase.AppCallback
 
 	Private _CurrentUser As MyriadUser
-	Public Property CurrentUser As MyriadUser Implements IViewTileAdvanced.CurrentUser
+	Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
 		Get
 			Return _CurrentUser
 		End Get
@@ -63,12 +63,12 @@ Public Class MediaPlayersView
 	End Property
 
 #Region "For Sharing across a account boundary - to avoid vulnerability"
-	Public Sub ProcessUserLoggingOut() Implements IViewTileAdvanced.ProcessUserLoggingOut
+	Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
 
 	End Sub
 #End Region
 
-	Public ReadOnly Property TileTitle As String Implements ITileBase.TileTitle
+	Public ReadOnly Property TileTitle As String Implements IViewTile.TileTitle
 		Get
 			Return "Players"
 		End Get
@@ -76,7 +76,7 @@ Public Class MediaPlayersView
 
 #Region "Metrics related"
 	Private _MetricsWatcher As New ViewWatcher(Me)
-	Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewMetrics.MetricsWatcher
+	Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTile.MetricsWatcher
 		Get
 			Return _MetricsWatcher
 		End Get
@@ -126,7 +126,7 @@ Public Class MediaPlayersView
 	''' <summary>
 	''' A lock of 0 or more always wins over the stored station. -1 means the tile is not locked.
 	''' </summary>
-	Public Property StationId As Integer Implements IViewStationConfiguration.StationId
+	Public Property StationId As Integer Implements IViewTileStation.StationId
 		Get
 			If (_LockToStationId >= 0) Then
 				Return (_LockToStationId)
@@ -150,7 +150,7 @@ Public Class MediaPlayersView
 	End Property
 
 	Private _AttributesStationId As Integer
-	Public Property AttributesStationId As Integer Implements IViewStationConfiguration.AttributesStationId
+	Public Property AttributesStationId As Integer Implements IViewTileStation.AttributesStationId
 		Get
 			Return _AttributesStationId
 		End Get
@@ -177,11 +177,11 @@ Public Class MediaPlayersView
 		InitializeComponent()
 	End Sub
 
-	Public Sub StartTile() Implements ITileBase.StartTile
+	Public Sub StartTile() Implements IViewTile.StartTile
 		CreateViewModels()
 	End Sub
 
-	Public Sub RestartTile() Implements ITileBase.RestartTile
+	Public Sub RestartTile() Implements IViewTile.RestartTile
 		CreateViewModels()
 	End Sub
 
@@ -189,7 +189,7 @@ Public Class MediaPlayersView
 	''' The view models are disposed and cleared so that nothing bound to them stays live after the
 	''' tile stops. A later start rebuilds them.
 	''' </summary>
-	Public Sub StopTile(unloading As Boolean) Implements ITileBase.StopTile
+	Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
 		If (PlayersViewModel IsNot Nothing) Then
 			PlayersViewModel.Dispose()
 			PlayersViewModel = Nothing
@@ -205,7 +205,7 @@ Public Class MediaPlayersView
 	''' A missing element resets every setting to its default. This always returns True, whatever
 	''' the XML held.
 	''' </summary>
-	Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements ITileBase.SetXml
+	Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IViewTile.SetXml
 
 		If (x Is Nothing) Then
 			LockToStationId = -1
@@ -250,7 +250,7 @@ Public Class MediaPlayersView
 		Return (True)
 	End Function
 
-	Public Function GetXml() As XElement Implements ITileBase.GetXml
+	Public Function GetXml() As XElement Implements IViewTile.GetXml
 		Dim x As New XElement("mediaPlayersViewSettings")
 
 		x.Add(ToXElement(LockToStationId, "lockToStationId"))

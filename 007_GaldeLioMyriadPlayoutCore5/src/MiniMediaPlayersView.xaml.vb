@@ -130,7 +130,7 @@ Public Class MiniMediaPlayersView
 
 #End Region
 
-    Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTileMetrics.MetricsWatcher
+    Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTile.MetricsWatcher
         Get
             Return _MetricsWatcher
         End Get

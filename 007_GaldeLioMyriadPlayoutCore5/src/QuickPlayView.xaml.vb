@@ -193,7 +193,7 @@ Public Class QuickPlayView
         End Set
     End Property
 
-    Public Property AppCallback As IAppCallback Implements IViewTileEngine.AppCallback
+    Public Property AppCallback As IAppCallback Implements IViewTileDatabase.AppCallback
     Public Property LockToStationId As Integer Implements IViewTileStation.LockToStationId
         Get
             Return _LockToStationId

@@ -9,7 +9,7 @@ Imports GaldeLio.MyriadCore5.Connections.Messages
 Imports GaldeLio.MyriadCore5.Connections.Responses
 Imports GaldeLio.Common5
 Imports GaldeLio.MyriadMediaEngineCore5
-Imports GaldeLio.MyriadDatabaseCore5.IQae
+Imports ChangeModeParams = GaldeLio.MyriadDatabaseCore5.IQae.ChangeModeParams
 Imports System.ComponentModel
 
 Namespace Connections.SignalR

@@ -5,7 +5,6 @@ Imports System.Threading
 Imports GaldeLio.Common5
 Imports GaldeLio.MyriadCore5.Connections.Responses
 Imports GaldeLio.MyriadDatabaseCore5
-Imports GaldeLio.MyriadDatabaseCore5.ILog
 Imports GaldeLio.MyriadPlayoutCore5.Connections.SignalR.Proxies
 Imports GaldeLio.SmoothStream5
 Imports Microsoft.AspNet.SignalR.Client

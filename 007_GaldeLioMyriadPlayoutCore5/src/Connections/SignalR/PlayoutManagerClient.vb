@@ -7,7 +7,7 @@ Imports GaldeLio.LinqToTwitterExt5
 Imports GaldeLio.MyriadCore5.Connections
 Imports GaldeLio.MyriadCore5.Connections.Responses
 Imports GaldeLio.MyriadDatabaseCore5
-Imports GaldeLio.MyriadDatabaseCore5.ILog
+Imports ItemChangeTypeEnum = GaldeLio.MyriadDatabaseCore5.ILog.ItemChangeTypeEnum
 Imports GaldeLio.MyriadMediaEngineCore5.Connections.EngineHost.Responses
 Imports GaldeLio.MyriadMediaEngineCore5.Connections.EngineHost.SignalR
 Imports GaldeLio.MyriadMediaEngineCore5.Extensions
