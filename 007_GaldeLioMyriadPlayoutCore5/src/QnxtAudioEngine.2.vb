@@ -34,8 +34,6 @@ Partial Public Class QnxtAudioEngine
         End Set
     End Property
 
-    Public Property SilentMode As Boolean
-
 #Region "ModeChangedEvent"
 
 #End Region

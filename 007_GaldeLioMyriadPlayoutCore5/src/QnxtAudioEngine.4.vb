@@ -11,7 +11,7 @@ Partial Public Class QnxtAudioEngine
     ''' As an Async Sub, this returns to the raiser at its first Await. Later cases can run
     ''' while an earlier call is still awaiting.
     ''' </summary>
-    Private Async Sub _ActiveItems_QaeItemStateChangeEvent(sender As QaeBaseItem, e As QaeBaseItem.StateChangeEventArgs)
+    Private Async Sub _ActiveItems_QaeItemStateChangeEvent(sender As QaeBaseItem, e As QaeBaseItem.StateChangeEventArgs) Handles _ActiveItems.QaeItemStateChangeEvent
 
         Select Case e.ChangeType
             Case QaeBaseItem.StateChangeEventArgs.ChangeTypeEnum.RequestToBePlayed

@@ -41,8 +41,8 @@ Partial Public Class QnxtAudioEngine
     End Function
 
     Private _UpdatingLogItemTimingCts As CancellationTokenSource
-    Private ReadOnly _UpdatingLogItemTimingSemaphore As SemaphoreSlim
-    Public ReadOnly UpdateLogTimingInactiveResetEvent As ManualResetEventSlim
+    Private ReadOnly _UpdatingLogItemTimingSemaphore As New SemaphoreSlim(1)
+    Public ReadOnly UpdateLogTimingInactiveResetEvent As New ManualResetEventSlim(True)
 
     ''' <summary>
     ''' Picks the songs whose length may be stretched or shrunk to reach the next timed item.
@@ -267,7 +267,7 @@ Partial Public Class QnxtAudioEngine
 #End Region
 
 
-    Public ReadOnly ExternalConnections As List(Of IMyriadConnection)
+    Public ReadOnly ExternalConnections As New List(Of IMyriadConnection)
     Private _OcpSeConnection As MyriadSEConnectionBase
 
     Private Function HasActiveExternalConnections() As Boolean
@@ -355,7 +355,7 @@ Partial Public Class QnxtAudioEngine
 #Region "Private Threads"
 
     Private _SendingFallbackListToEngine As Boolean
-    Private ReadOnly _EngineWorkRequested As ManualResetEventSlim
+    Private ReadOnly _EngineWorkRequested As New ManualResetEventSlim(False)
 
 #Region "Start next item in progress"
 
@@ -366,7 +366,7 @@ Partial Public Class QnxtAudioEngine
     ''' Set when we are activeley starting the next item, and cleared when we have finsihed.. Intended to make sure this code is not entered more than once.
     ''' </summary>
     ''' <remarks></remarks>
-    Private ReadOnly _StartNextItemInProgress As SemaphoreSlim
+    Private ReadOnly _StartNextItemInProgress As New SemaphoreSlim(1)
 
 #End Region
 
@@ -386,11 +386,11 @@ Partial Public Class QnxtAudioEngine
     Private _EngineLoopTask As Task
 
     Private _IsChangingMode As Boolean
-    Private ReadOnly IsUpdatingActiveItemsFromDbSemaphore As SemaphoreSlim
+    Private ReadOnly IsUpdatingActiveItemsFromDbSemaphore As New SemaphoreSlim(1)
 
 #End Region
 
-    Private _PreCueCommand As DelegateCommand
+    Private _PreCueCommand As New DelegateCommand(Sub() RequestCheckEnoughMediaItemsFullyCued(True))
 
 #Region "Control Item/Search chain"
 
