@@ -40,6 +40,11 @@ Public Interface IViewTileSmartInfoSource
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The engine whose SmartInfo display shows this tile's items
+    ''' </summary>
+    Property SmartInfoEngineId As Integer
+
     Event DisplayItemInfo(ByVal sender As IViewTileSmartInfoSource, ByVal e As DisplayInfoItemEventArgs)
     Event DisplaySmartInfo(ByVal sender As IViewTileSmartInfoSource, ByVal e As DisplaySmartInfoItemEventArgs)
 End Interface

@@ -121,7 +121,7 @@ Partial Public Class LogView
         End Set
     End Property
 
-    Public Sub ProcessUserLoggingOut()
+    Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
 
     End Sub
 
@@ -140,12 +140,12 @@ Partial Public Class LogView
     Event DisplaySmartInfoEvent As IViewTileSmartInfoSource.DisplaySmartInfoEventHandler Implements IViewTileSmartInfoSource.DisplaySmartInfo
     Public Event DisplayItemInfo As IViewTileSmartInfoSource.DisplayItemInfoEventHandler Implements IViewTileSmartInfoSource.DisplayItemInfo
 
-    Public Sub RestartTile()
+    Public Sub RestartTile() Implements IViewTile.RestartTile
 
 
     End Sub
 
-    Public Sub StopTile(unloading As Boolean)
+    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
 
         LastTrashedLogItem = Nothing
         _IsTileStarted = False
@@ -191,6 +191,7 @@ Partial Public Class LogView
     Public Sub New()
 
         InitializeComponent()
+        InitialiseCommands()
 
         Dim pl As New PlayoutCoreLicenseChecker
 

@@ -32,19 +32,19 @@ Partial Public Class LogView
 
 #Region "Properties"
 
-    Private WithEvents _EventSubscriber As EventSubscriber
+    Private WithEvents _EventSubscriber As New EventSubscriber
 
-    Public ReadOnly Property EventSubscriber As EventSubscriber
+    Public ReadOnly Property EventSubscriber As EventSubscriber Implements IViewTileNotification.EventSubscriber
         Get
             Return _EventSubscriber
         End Get
     End Property
 
-    Public Property StationRecentInfo As StationRecentInformation
+    Public Property StationRecentInfo As StationRecentInformation Implements IViewTilePlayout.StationRecentInfo
 
     Private WithEvents _Qae As QnxtAudioEngine
 
-    Public Property Qae As QnxtAudioEngine
+    Public Property Qae As QnxtAudioEngine Implements IViewTileQae.Qae
         Get
             Return _Qae
         End Get

@@ -530,18 +530,28 @@ Partial Public Class QnxtAudioEngine
 #Region "Fallback list"
 
     ''' <summary>
-    ''' Gives the media engine the media items still to come, which it plays on if the QAE stops
-    ''' starting items
+    ''' The channel to the remote media engine server, which plays the fallback list on if the QAE
+    ''' stops starting items (Nothing for an engine on this computer, which stops with the QAE)
+    ''' </summary>
+    Private Function GetRemoteEngineChannel() As RemoteMediaEngine.IMediaEngineServer
+        Dim client As MediaEngineRemote = _MediaEngine?.RemoteMediaEngineClient
+        If client Is Nothing OrElse client.ConnectionState <> MediaEngineRemote.ConnectionStateEnum.Connected Then Return Nothing
+        Return client.RemoteEngineChannel
+    End Function
+
+    ''' <summary>
+    ''' Gives the remote media engine the media items still to come
     ''' </summary>
     Private Async Function SendFallbackListToEngineAsync() As Task
-        If _MediaEngine Is Nothing OrElse SegEditMode OrElse _SendingFallbackListToEngine Then Return
+        Dim channel As RemoteMediaEngine.IMediaEngineServer = GetRemoteEngineChannel()
+        If channel Is Nothing OrElse SegEditMode OrElse _SendingFallbackListToEngine Then Return
         _SendingFallbackListToEngine = True
         Try
             Dim fallbackList As New MediaList
             For Each item As QaeBaseItem In _ActiveItems.GetAllItems().Skip(1)
                 If item.IsAudioItem AndAlso item.LogItem?.MediaItem IsNot Nothing Then fallbackList.AddItem(item.LogItem.MediaItem)
             Next
-            Await Task.Run(Sub() _MediaEngine.SetFallbackMediaList(fallbackList))
+            Await Task.Run(Sub() channel.SetFallbackMediaList(fallbackList))
         Catch ex As Exception
             ___BRDebug.ReportError($"sending the fallback list of station {_StationId} to the media engine", ex, True)
         Finally
@@ -550,9 +560,10 @@ Partial Public Class QnxtAudioEngine
     End Function
 
     Private Async Function ClearFallbackListOnEngineAsync() As Task
-        If _MediaEngine Is Nothing Then Return
+        Dim channel As RemoteMediaEngine.IMediaEngineServer = GetRemoteEngineChannel()
+        If channel Is Nothing Then Return
         Try
-            Await Task.Run(Sub() _MediaEngine.ClearFallbackMediaList())
+            Await Task.Run(Sub() channel.ClearFallbackMediaList())
         Catch ex As Exception
             ___BRDebug.ReportError($"clearing the fallback list of station {_StationId} on the media engine", ex, True)
         End Try
