@@ -76,7 +76,7 @@ Public Class FavouritesSetView : Inherits UserControl : Implements INotifyProper
     End Property
 
     Private _StationId As Integer = -1
-    Public Property StationId() As Integer
+    Public Property StationId() As Integer Implements IViewTileStation.StationId
         Get
             If _LockToStationId < 0 Then
                 Return _StationId
@@ -98,7 +98,7 @@ Public Class FavouritesSetView : Inherits UserControl : Implements INotifyProper
     End Property
 
     Private _AttributesStationId As Integer
-    Public Property AttributesStationId() As Integer Implements IViewTileDatabase.AttributesStationId
+    Public Property AttributesStationId() As Integer Implements IViewTileStation.AttributesStationId
         Get
             Return Me._AttributesStationId
         End Get
@@ -113,7 +113,7 @@ Public Class FavouritesSetView : Inherits UserControl : Implements INotifyProper
     Public Property AppCallback() As IAppCallback Implements IViewTileDatabase.AppCallback
 
     Private _CurrentUser As MyriadUser
-    Public Property CurrentUser() As MyriadUser
+    Public Property CurrentUser() As MyriadUser Implements IViewTile.CurrentUser
         Get
             Return Me._CurrentUser
         End Get
@@ -125,7 +125,7 @@ Public Class FavouritesSetView : Inherits UserControl : Implements INotifyProper
         End Set
     End Property
 
-    Public Sub ProcessUserLoggingOut()
+    Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
     End Sub
 
     Private _MetricsWatcher As New GaldeLio.Common5.Metrics.ViewWatcher(Me)

@@ -205,7 +205,7 @@ Public Class MediaPlayersFadersView
     ''' A missing element resets every setting to the same defaults the reader uses, and the
     ''' result is always True. The lock goes through its property so StationId follows it.
     ''' </summary>
-    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IXmlSerialiser.SetXml
+    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IViewTile.SetXml
         If x Is Nothing Then
             LockToStationId = -1
             _FirstPlayerIndex = -1
@@ -230,7 +230,7 @@ Public Class MediaPlayersFadersView
     ''' An unset index is left out of the output. On load it reads back as -1, which
     ''' CreateViewModels treats the same as 0.
     ''' </summary>
-    Public Function GetXml() As XElement Implements IXmlSerialiser.GetXml
+    Public Function GetXml() As XElement Implements IViewTile.GetXml
         Dim x = New XElement(XName.Get("mediaPlayersFadersViewSettings", ""))
         x.Add(XmlFn.ToXElement(LockToStationId, "lockToStationId"))
         x.Add(If(_FirstPlayerIndex <= 0, Nothing, XmlFn.ToXElement(_FirstPlayerIndex, "firstPlayerIndex")))

@@ -132,7 +132,7 @@ Public Class QuickPlayView
 
         Return result
     End Function
-    Public Property TilePreferences As PreferencesBase Implements IViewTile.TilePreferences
+    Public Property TilePreferences As PreferencesBase
         Get
             Return _TilePreferences
         End Get
