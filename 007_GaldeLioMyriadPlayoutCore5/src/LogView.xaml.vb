@@ -260,7 +260,8 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
 
 #Region " Event Handlers "
 
-    Friend WithEvents LogViewControl As LogView
+    ' The element fields (ribbon, mode buttons, add-item drop-down, double-height box, Now and bin
+    ' buttons, the rows and the scroll borders) come from LogView.xaml's names.
 
 #Region " Attached Properties "
 
@@ -448,33 +449,13 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
     Private _PreCalculateHourTimingCommand As DelegateCommand(Of QaeLogItemViewModel)
     Private _ChangeRestOfHourChainTypeCommand As DelegateCommand(Of LogItemChainTypeEnum?)
 
-    Friend WithEvents RibbonControl As Ribbon
-    Friend WithEvents HomeTab As RibbonTab
-    Friend WithEvents NavigationGroup As RibbonBar
-    Friend WithEvents ModeGroup As RibbonBar
-    Friend WithEvents QaeToggleButton As ButtonDropDown
-    Friend WithEvents QaeLiveButton As ButtonDropDown
-    Friend WithEvents QaeAutoFadeButton As ButtonDropDown
-
 #End Region
 
 #Region " ItemNav "
 
-    Friend WithEvents AddItemDropDownButton As ButtonDropDown
-
-    Friend WithEvents DoubleHeightCheckBox As CheckBox
-    Friend WithEvents JumpToNowButton As Button
-
-    Friend WithEvents TrashCanButton As Button
-
 #End Region
 
 #Region " LogScroller "
-
-    Friend WithEvents LogItemsListBox As ItemsControl
-
-    Friend WithEvents LogScrollUpBorder As Border
-    Friend WithEvents LogScrollDownBorder As Border
 
 #End Region
 
