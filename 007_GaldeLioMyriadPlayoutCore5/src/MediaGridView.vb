@@ -42,7 +42,6 @@ Partial Public Class MediaGridView
     Private _StationSettings As StationSettings
     Private _AttributesStationId As Integer
 
-    Friend WithEvents SearchResultsGrid As Xceed.Wpf.DataGrid.DataGridControl
 
     Private Sub _MyriadMedia_ActionEvent(sender As MyriadMedia, e As MyriadMedia.MyriadMediaActionEventArgs)
         If e IsNot Nothing Then

@@ -1,5 +1,5 @@
 ' Stand-in for DevComponents.WpfRibbon.RibbonBar (DevComponents WPF Ribbon): a group of a ribbon
-' tab, its controls side by side above its GroupTitle.
+' tab, its controls side by side above its GroupTitle or Header.
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
@@ -7,7 +7,7 @@ Imports System.Windows.Data
 Namespace DevComponents.WpfRibbon
 
     Public Class RibbonBar
-        Inherits ItemsControl
+        Inherits HeaderedItemsControl
 
         Public Shared ReadOnly GroupTitleProperty As DependencyProperty = DependencyProperty.Register("GroupTitle", GetType(Object), GetType(RibbonBar))
 
@@ -31,6 +31,11 @@ Namespace DevComponents.WpfRibbon
             title.SetValue(ContentPresenter.HorizontalAlignmentProperty, HorizontalAlignment.Center)
             title.SetBinding(ContentPresenter.ContentProperty, New Binding("GroupTitle") With {.RelativeSource = RelativeSource.TemplatedParent})
             group.AppendChild(title)
+            Dim header As New FrameworkElementFactory(GetType(ContentPresenter))
+            header.SetValue(DockPanel.DockProperty, Dock.Bottom)
+            header.SetValue(ContentPresenter.HorizontalAlignmentProperty, HorizontalAlignment.Center)
+            header.SetValue(ContentPresenter.ContentSourceProperty, "Header")
+            group.AppendChild(header)
             group.AppendChild(New FrameworkElementFactory(GetType(ItemsPresenter)))
             Template = New ControlTemplate(GetType(RibbonBar)) With {.VisualTree = group}
         End Sub
