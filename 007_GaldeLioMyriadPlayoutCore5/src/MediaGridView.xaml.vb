@@ -611,9 +611,9 @@ Partial Public Class MediaGridView
 
             ' Display the edit window
             Dim editJumpWindow As New EditMediaItemJumpWindow
-            ' The window edits a separate MediaJumpItem built from the existing one. Values reach
+            ' The window edits a separate MediaItemJump built from the existing one. Values reach
             ' e.JumpVm only through the field-by-field copy below, after the dialog returns True.
-            Dim editJumpItem As New MediaJumpItemViewModel(New MediaJumpItem(.JumpVm.JumpItem))
+            Dim editJumpItem As New MediaJumpItemViewModel(New MediaItemJump(.JumpVm.JumpItem))
             With editJumpWindow
 
                 ' Pass context into edit window
@@ -674,7 +674,7 @@ Partial Public Class MediaGridView
             ' This starting item uses the last grid-selected id with a placeholder caption and an
             ' empty image key. The current selection overrides the id and caption when there is
             ' one.
-            Dim editJumpItem As New MediaJumpItemViewModel(New MediaJumpItem(_LastSelectedMediaId, "New Jump button", ""))
+            Dim editJumpItem As New MediaJumpItemViewModel(New MediaItemJump(_LastSelectedMediaId, "New Jump button", ""))
             If _AllViewModelItems.SelectedItem IsNot Nothing Then
                 ' Insert a new jump based on the current item 
                 With _AllViewModelItems.SelectedItem

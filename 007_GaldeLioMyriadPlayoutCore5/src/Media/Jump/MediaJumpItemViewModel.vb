@@ -20,23 +20,23 @@ Namespace Media.Jump
         ''' WithEvents moves the PropertyChanged handler to each newly assigned item, so a replaced
         ''' item stops raising HasImage and Image changes here.
         ''' </summary>
-        Private WithEvents _JumpItem As MediaJumpItem
+        Private WithEvents _JumpItem As MediaItemJump
         ''' <summary>
         ''' HasImage and Image are derived from ImageKey, so bindings must re-read both when it
         ''' changes.
         ''' </summary>
         Private Sub _JumpItem_PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles _JumpItem.PropertyChanged
-            If e.PropertyName = NameOf(MediaJumpItem.ImageKey) Then
+            If e.PropertyName = NameOf(MediaItemJump.ImageKey) Then
                 NotifyPropertyChanged(NameOf(HasImage))
                 NotifyPropertyChanged(NameOf(Image))
             End If
         End Sub
 
-        Public Property JumpItem As MediaJumpItem
+        Public Property JumpItem As MediaItemJump
             Get
                 Return _JumpItem
             End Get
-            Set(value As MediaJumpItem)
+            Set(value As MediaItemJump)
                 ' A null current item always takes the new value and notifies, even when that
                 ' value is also Nothing; otherwise an equal item is ignored, so bindings are not
                 ' refreshed needlessly.
@@ -76,12 +76,12 @@ Namespace Media.Jump
 
         End Sub
 
-        Public Sub New(jumpItem As MediaJumpItem)
+        Public Sub New(jumpItem As MediaItemJump)
             Me.JumpItem = jumpItem
         End Sub
 
         Public Sub New(mediaId As Integer, caption As String, imageKey As String)
-            Me.JumpItem = New MediaJumpItem(mediaId, caption, imageKey)
+            Me.JumpItem = New MediaItemJump(mediaId, caption, imageKey)
         End Sub
 
 
