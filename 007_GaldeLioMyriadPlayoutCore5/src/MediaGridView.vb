@@ -227,7 +227,7 @@ Partial Public Class MediaGridView
         End Set
     End Property
 
-    Public Property StationSettings As StationSettings Implements IViewTileStation.StationSettings
+    Public Property StationSettings As StationSettings
         Get
             Return _StationSettings
         End Get
@@ -239,7 +239,7 @@ Partial Public Class MediaGridView
         End Set
     End Property
 
-    Public Property AttributesStationId As Integer Implements IViewTileDatabase.AttributesStationId
+    Public Property AttributesStationId As Integer Implements IViewTileStation.AttributesStationId
         Get
             Return _AttributesStationId
         End Get

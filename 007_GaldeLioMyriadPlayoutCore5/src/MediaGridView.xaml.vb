@@ -143,7 +143,7 @@ Partial Public Class MediaGridView
     ' <summary>
     ' Search filters for media database.
     ' </summary>
-    Public Property SearchMediaParams As GaldeLio.MyriadDatabaseCore5.SearchMediaParams Implements IViewTileDatabase.SearchMediaParams
+    Public Property SearchMediaParams As GaldeLio.MyriadDatabaseCore5.SearchMediaParams
         Get
             Return _SearchMediaParams
         End Get
@@ -170,7 +170,7 @@ Partial Public Class MediaGridView
     ' <summary>
     ' Whether or not SearchMedia is executing.
     ' </summary>
-    Public Property IsSearching As Boolean Implements IViewTileDatabase.IsSearching
+    Public Property IsSearching As Boolean
         Get
             Return _IsSearching
         End Get
@@ -185,7 +185,7 @@ Partial Public Class MediaGridView
     End Property
 
     ' <summary> Search the media table using the media parameters. </summary>
-    Public Property SearchMediaCommand As Prism.Commands.DelegateCommand Implements IViewTileDatabase.SearchMediaCommand
+    Public Property SearchMediaCommand As Prism.Commands.DelegateCommand
         Get
             Return _SearchMediaCommand
         End Get
@@ -234,7 +234,7 @@ Partial Public Class MediaGridView
     End Function
 
     ' <summary> View model for records found by the search media command. </summary>
-    Public Property SearchResultsMediaItemsViewModel As GaldeLio.MyriadDatabaseCore5.MediaItemsViewModel Implements IViewTileDatabase.SearchResultsMediaItemsViewModel
+    Public Property SearchResultsMediaItemsViewModel As GaldeLio.MyriadDatabaseCore5.MediaItemsViewModel
         Get
             ' The getter creates the view model on first use, so it never returns Nothing.
             If _SearchResultsMediaItemsViewModel Is Nothing Then
@@ -260,7 +260,7 @@ Partial Public Class MediaGridView
 #Region "Search Similar Methods"
 
     ' <summary> Search the media table using one of the current media item's attributes. </summary>
-    Public Property SearchSimilarCommand As Prism.Commands.DelegateCommand(Of MediaGridViewSearchTypeEnum?) Implements IViewTileDatabase.SearchSimilarCommand
+    Public Property SearchSimilarCommand As Prism.Commands.DelegateCommand(Of MediaGridViewSearchTypeEnum?)
         Get
             Return _SearchSimilarCommand
         End Get
@@ -345,7 +345,7 @@ Partial Public Class MediaGridView
 #Region "Jump Home"
 
     ' <summary> Current database's Home Media Item Id. </summary>
-    Public Property JumpHomeCommand As Prism.Commands.DelegateCommand Implements IViewTileStation.JumpHomeCommand
+    Public Property JumpHomeCommand As Prism.Commands.DelegateCommand
         Get
             Return _JumpHomeCommand
         End Get
@@ -354,7 +354,7 @@ Partial Public Class MediaGridView
         End Set
     End Property
 
-    Public Sub JumpHome() Implements IViewTileStation.JumpHome
+    Public Sub JumpHome()
         ' Without a database nothing happens, and the event is not tracked either.
         If _MyriadDatabase Is Nothing Then Return
 
@@ -376,7 +376,7 @@ Partial Public Class MediaGridView
 #Region "Set Home Id"
 
     ' <summary> Set Home Media Item Id. </summary>
-    Public Property SetHomeIdCommand As Prism.Commands.DelegateCommand(Of Integer?) Implements IViewTileStation.SetHomeIdCommand
+    Public Property SetHomeIdCommand As Prism.Commands.DelegateCommand(Of Integer?)
         Get
             Return _SetHomeIdCommand
         End Get
@@ -386,7 +386,7 @@ Partial Public Class MediaGridView
     End Property
 
     ' <summary> Set Home Media Item Id. </summary>
-    Public Sub SetHomeId(id As Integer?) Implements IViewTileStation.SetHomeId
+    Public Sub SetHomeId(id As Integer?)
         ' Only the user preference is written here. The id is not checked against the database,
         ' and a Nothing id is ignored.
         If _MyriadDatabase Is Nothing Then Return
@@ -402,7 +402,7 @@ Partial Public Class MediaGridView
 #Region "Jump to Id"
 
     ' <summary> Show Jump to Id control. </summary>
-    Public Property ShowJumpToIdCommand As Prism.Commands.DelegateCommand Implements IViewTileStation.ShowJumpToIdCommand
+    Public Property ShowJumpToIdCommand As Prism.Commands.DelegateCommand
         Get
             Return _ShowJumpToIdCommand
         End Get
@@ -412,7 +412,7 @@ Partial Public Class MediaGridView
     End Property
 
     ' <summary> Jump to the selected media Id. </summary>
-    Public Property JumpToMediaIdCommand As Prism.Commands.DelegateCommand(Of Integer?) Implements IViewTileStation.JumpToMediaIdCommand
+    Public Property JumpToMediaIdCommand As Prism.Commands.DelegateCommand(Of Integer?)
         Get
             Return _JumpToMediaIdCommand
         End Get
@@ -422,7 +422,7 @@ Partial Public Class MediaGridView
     End Property
 
     ' <summary> Jump to the selected media Id. </summary>
-    Public Sub JumpToMediaId(mediaId As Integer?) Implements IViewTileStation.JumpToMediaId
+    Public Sub JumpToMediaId(mediaId As Integer?)
         ' A null id, a missing database or an id the database rejects makes the jump a silent
         ' no-op. Callers such as JumpHome and JumpToMostRecent rely on this instead of checking
         ' for themselves.
@@ -480,7 +480,7 @@ Partial Public Class MediaGridView
 #Region "Jump To Most Recent"
 
     ' <summary> Jump to the most recent media item. </summary>
-    Public Property JumpToMostRecentNewMedia As Prism.Commands.DelegateCommand Implements IViewTileStation.JumpToMostRecentNewMedia
+    Public Property JumpToMostRecentNewMedia As Prism.Commands.DelegateCommand
         Get
             Return _JumpToMostRecentNewMedia
         End Get
@@ -506,7 +506,7 @@ Partial Public Class MediaGridView
 #Region "Jump Back"
 
     ' <summary> Navigate to previous Media Item. </summary>
-    Public ReadOnly Property NavigationBackCommand As Prism.Commands.DelegateCommand Implements IViewTileStation.NavigationBackCommand
+    Public ReadOnly Property NavigationBackCommand As Prism.Commands.DelegateCommand
         Get
             Return _NavigationBackCommand
         End Get
@@ -526,7 +526,7 @@ Partial Public Class MediaGridView
 #Region "Properties"
 
     ' <summary> Show one of the Media Item record collections. </summary>
-    Public ReadOnly Property DisplayJumpSetCommand As Prism.Commands.DelegateCommand(Of MediaItemJumpSetTypeEnum?) Implements IViewTileStation.DisplayJumpSetCommand
+    Public ReadOnly Property DisplayJumpSetCommand As Prism.Commands.DelegateCommand(Of MediaItemJumpSetTypeEnum?)
         Get
             Return _DisplayJumpSetCommand
         End Get
@@ -544,7 +544,7 @@ Partial Public Class MediaGridView
     End Sub
 
     ' <summary> Selected user's personal Jump Set. </summary>
-    Public Property PersonalJumpSet As MediaItemJumpSet Implements IViewTileStation.PersonalJumpSet
+    Public Property PersonalJumpSet As MediaItemJumpSet
         Get
             Return _PersonalJumpSet
         End Get
@@ -559,7 +559,7 @@ Partial Public Class MediaGridView
     End Property
 
     ' <summary> User's shared Jump Set. </summary>
-    Public Property SharedJumpSet As MediaItemJumpSet Implements IViewTileStation.SharedJumpSet
+    Public Property SharedJumpSet As MediaItemJumpSet
         Get
             Return _SharedJumpSet
         End Get
@@ -572,7 +572,7 @@ Partial Public Class MediaGridView
     End Property
 
     ' <summary> User's local Jump Set. </summary>
-    Public Property LocalJumpSet As MediaItemJumpSet Implements IViewTileStation.LocalJumpSet
+    Public Property LocalJumpSet As MediaItemJumpSet
         Get
             Return _LocalJumpSet
         End Get
