@@ -15,6 +15,7 @@ Imports GaldeLio.MyriadMediaEngineCore5
 Imports DevComponents.Wpf
 Imports DevComponents.WpfRibbon
 Imports Prism.Commands
+Imports PlayoutCoreShared
 
 Partial Public Class LogView
     Inherits UserControl

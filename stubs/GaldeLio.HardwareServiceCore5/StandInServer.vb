@@ -43,12 +43,18 @@ Namespace GaldeLio.HardwareServiceCore5
         Public Function SetLineState(deviceReference As Integer, lineIndex As Short, newState As HardwareLineStateEnum, pulseDuration As TimeSpan) As HardwareReturnCodeEnum
             If Configuration.Devices.All(Function(d) d.DeviceReference <> deviceReference) Then Return HardwareReturnCodeEnum.DeviceUnavailable
             If FindLine(deviceReference, lineIndex) Is Nothing Then Return HardwareReturnCodeEnum.InvalidLine
-            If newState = HardwareLineStateEnum.Pulse Then
-                Store(deviceReference, lineIndex, HardwareLineStateEnum.On)
-                Task.Delay(pulseDuration).ContinueWith(Sub(t) Store(deviceReference, lineIndex, HardwareLineStateEnum.Off))
-            Else
-                Store(deviceReference, lineIndex, newState)
-            End If
+            Select Case newState
+                Case HardwareLineStateEnum.Pulse
+                    Store(deviceReference, lineIndex, HardwareLineStateEnum.On)
+                    Task.Delay(pulseDuration).ContinueWith(Sub(t) Store(deviceReference, lineIndex, HardwareLineStateEnum.Off))
+                Case HardwareLineStateEnum.Start, HardwareLineStateEnum.SetState
+                    ' A log event's start (or plain set) closes the line; its finish or pause opens it.
+                    Store(deviceReference, lineIndex, HardwareLineStateEnum.On)
+                Case HardwareLineStateEnum.Finish, HardwareLineStateEnum.Pause
+                    Store(deviceReference, lineIndex, HardwareLineStateEnum.Off)
+                Case Else
+                    Store(deviceReference, lineIndex, newState)
+            End Select
             Return HardwareReturnCodeEnum.Success
         End Function
 

@@ -1,5 +1,5 @@
 Imports GaldeLio.Common5
-Imports GaldeLio.MyriadPlayoutCore5.HardwareManagerBase
+Imports GaldeLio.MyriadPlayoutCore5.Hardware.HardwareManagerBase
 Imports Prism.Commands
 Imports System.Collections.ObjectModel
 Imports System.Windows
