@@ -169,7 +169,7 @@ Namespace Splits
 			' Cueing sets no start time and starts no timer, so a cued item reports no positions
 			' until PlayAsync is called.
 			State.MediaItem = newMediaItem
-			State.Status = StatusEnum.Cued
+			State.Status = MediaPlayerState.StatusEnum.Cued
 
 			Dim playArgs As New MediaPlayerState.PlayerEventArgs(MediaPlayerState.PlayerEventArgs.ActionEnum.Cue, _
 			                                                     newMediaItem, _
@@ -199,7 +199,7 @@ Namespace Splits
 			LogReference = params.LogReference
 
 			State.MediaItem = newMediaItem
-			State.Status = StatusEnum.Playing
+			State.Status = MediaPlayerState.StatusEnum.Playing
 
 			' Position is always counted from this moment. Each play restarts the item from zero.
 			FirstPlayStartDate = DateTime.UtcNow
@@ -220,7 +220,7 @@ Namespace Splits
 
 		Public Overrides Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
 			' set the state
-			State.Status = StatusEnum.Playing
+			State.Status = MediaPlayerState.StatusEnum.Playing
 			' Resetting the start time means a cued item is timed from when this call is made, not
 			' from when it was cued.
 			FirstPlayStartDate = DateTime.UtcNow
