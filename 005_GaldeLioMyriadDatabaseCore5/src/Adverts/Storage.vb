@@ -345,7 +345,7 @@ WHERE [Media].[ItemType] = @ItemType")
     ''' Returns Nothing when no connection is available or the command cannot be built; a failure
     ''' while reading is reported and the lines read so far are returned.
     ''' </summary>
-    Public Async Function ReadAllAdvertLinesAsync(ByVal mediaId As Integer, ByVal stationId As Integer?, ByVal silentMode As Boolean) As Task(Of List(Of AdvertLine))
+    Public Async Function ReadAllAdvertLinesAsync(ByVal mediaId As Integer, Optional ByVal stationId As Integer? = Nothing, Optional ByVal silentMode As Boolean = False) As Task(Of List(Of AdvertLine))
         Try
             Using conn = Await _MyriadDatabase.GetNewDbConnectionAsync(False)
                 If conn Is Nothing Then

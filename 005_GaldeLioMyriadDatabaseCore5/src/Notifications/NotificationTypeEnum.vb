@@ -64,5 +64,14 @@ Namespace Notifications
 		<Description("Myriad AutoImporter: Imported Successfully")> AutoImporterImportSuccess = AutoImporterBase + 101
 		<Description("Myriad AutoImporter: Import Failed (will retry)")> AutoImporterImportRetryable = AutoImporterBase + 111
 		<Description("Myriad AutoImporter: Import Failed (won't retry)")> AutoImporterImportFailed = AutoImporterBase + 121
+
+		''' <summary>
+		''' Names the log and the playout engine give to types above; each has the same value and
+		''' description as the type it names.
+		''' </summary>
+		<Description("Log Editing: Advert deleted")> DatabaseLogAdvertsDeleted = LogEditingAdvertDeleted
+		<Description("Log Playback: Stopped, ran out of Log")> AutomationEnded = LogPlaybackLogEndReached
+		<Description("Log Playback: Stopped, ran out of Log")> AutomationStopped = LogPlaybackLogEndReached
+		<Description("Log Playback: Autofill items added")> AutoFillStopRestored = LogAutoFilled
 	End Enum
 End Namespace
