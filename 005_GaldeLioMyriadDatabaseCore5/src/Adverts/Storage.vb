@@ -311,7 +311,7 @@ WHERE [Media].[ItemType] = @ItemType")
 
         searchResults = Await _MyriadDatabase.Media.SearchMediaAsync(searchParams)
         For Each result In searchResults.Items
-            Dim category = result.GetFirstAttribute(params.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.AttCategory)
+            Dim category = result.GetFirstAttribute(params.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.Category)
             ' The category is checked again against the first category attribute for the
             ' attributes station, dropping results whose category differs.
             If searchParams.UseCategory AndAlso category <> searchParams.Category Then
