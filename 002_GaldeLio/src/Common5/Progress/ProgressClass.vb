@@ -3,18 +3,13 @@ Imports System.ComponentModel
 
 Namespace Common5
 ''' <summary>
-''' The progress of a long job for a progress display: a caption, the overall progress and the
+''' The progress of a long job for a progress display: its own Caption, Progress and Success (as
+''' a ProgressItem) are the job's overall ones, followed by the
 ''' list of actions (ProgressItem) the job works through; the CurrentAction… members refer to
 ''' the last action added. The display sets Cancel to ask the job to stop.
 ''' </summary>
 Public Class ProgressClass
-    Implements INotifyPropertyChanged
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-
-    Protected Sub NotifyPropertyChanged(propertyName As String)
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
-    End Sub
+    Inherits ProgressItem
 
     Public Sub New()
         Me.New("", False)
@@ -26,22 +21,12 @@ Public Class ProgressClass
 
     ''' <param name="supportsStartedFinished">True when the job reports its start and end through SetStarted and SetFinished.</param>
     Public Sub New(newCaption As String, supportsStartedFinished As Boolean)
-        _Caption = newCaption
+        MyBase.New(newCaption)
         Me.SupportsStartedFinished = supportsStartedFinished
     End Sub
 
     Public ReadOnly Property SupportsStartedFinished As Boolean
     Public ReadOnly Property Actions As New ObservableCollection(Of ProgressItem)
-
-    Private _Caption As String
-    Public Property Caption As String
-        Get
-            Return _Caption
-        End Get
-        Set(value As String)
-            SetField(_Caption, value, NameOf(Caption))
-        End Set
-    End Property
 
     Private _MultiLineCaption As String = ""
     Public Property MultiLineCaption As String
@@ -53,24 +38,14 @@ Public Class ProgressClass
         End Set
     End Property
 
-    Private _Progress As Double
-    ''' <summary>Overall progress in percent.</summary>
-    Public Property Progress As Double
+    Private _MultiLine As Boolean
+    ''' <summary>When set, the display lists every action rather than only the current one.</summary>
+    Public Property MultiLine As Boolean
         Get
-            Return _Progress
+            Return _MultiLine
         End Get
-        Set(value As Double)
-            SetField(_Progress, value, NameOf(Progress))
-        End Set
-    End Property
-
-    Private _Success As ProgressItem.SuccessEnum
-    Public Property Success As ProgressItem.SuccessEnum
-        Get
-            Return _Success
-        End Get
-        Set(value As ProgressItem.SuccessEnum)
-            SetField(_Success, value, NameOf(Success))
+        Set(value As Boolean)
+            SetField(_MultiLine, value, NameOf(MultiLine))
         End Set
     End Property
 
@@ -129,6 +104,11 @@ Public Class ProgressClass
         Return Actions.Count - 1
     End Function
 
+    ''' <summary>Adds an action with the given caption (see the other overload).</summary>
+    Public Function AddAction(Optional newCaption As String = "") As Integer
+        Return AddAction(New ProgressItem(newCaption))
+    End Function
+
     ' The action the CurrentAction members refer to; one is added when the job has none yet.
     Private Function CurrentAction() As ProgressItem
         If Actions.Count = 0 Then AddAction(New ProgressItem(Caption))
@@ -165,16 +145,23 @@ Public Class ProgressClass
         End Set
     End Property
 
-    Private Sub SetField(Of T)(ByRef field As T, value As T, propertyName As String)
-        If Object.Equals(field, value) Then Return
-        field = value
-        NotifyPropertyChanged(propertyName)
-    End Sub
 End Class
 
 ''' <summary>One action of a job's progress (see ProgressClass).</summary>
 Public Class ProgressItem
     Implements INotifyPropertyChanged
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    Protected Sub NotifyPropertyChanged(propertyName As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+    End Sub
+
+    Protected Sub SetField(Of T)(ByRef field As T, value As T, propertyName As String)
+        If Object.Equals(field, value) Then Return
+        field = value
+        NotifyPropertyChanged(propertyName)
+    End Sub
 
     Public Enum SuccessEnum As Integer
         NotFinished = 0
@@ -183,8 +170,6 @@ Public Class ProgressItem
         ''' <summary>The same outcome as Failed.</summary>
         Failure = Failed
     End Enum
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Public Sub New()
         Me.New("")
@@ -200,9 +185,7 @@ Public Class ProgressItem
             Return _Caption
         End Get
         Set(value As String)
-            If _Caption = value Then Return
-            _Caption = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Caption)))
+            SetField(_Caption, value, NameOf(Caption))
         End Set
     End Property
 
@@ -213,9 +196,7 @@ Public Class ProgressItem
             Return _Progress
         End Get
         Set(value As Double)
-            If _Progress = value Then Return
-            _Progress = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Progress)))
+            SetField(_Progress, value, NameOf(Progress))
         End Set
     End Property
 
@@ -225,9 +206,7 @@ Public Class ProgressItem
             Return _Success
         End Get
         Set(value As SuccessEnum)
-            If _Success = value Then Return
-            _Success = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Success)))
+            SetField(_Success, value, NameOf(Success))
         End Set
     End Property
 
