@@ -1,5 +1,4 @@
 Imports GaldeLio.Common5
-Imports GaldeLio.MyriadDatabaseCore5.Schedule.Rules.RuleBase
 Imports GaldeLio.MyriadMediaEngineCore5
 
 Namespace Adverts
@@ -250,7 +249,7 @@ Public Class AdvertScheduler
                 If chosen Is Nothing Then
                     If lastRefusal Is Nothing Then
                         lastRefusal = carriers(hour)
-                        fail = New AdvertFailInfo With {.FailReason = RuleNumberEnum.AdvertNoBreakInHour}
+                        fail = New AdvertFailInfo With {.FailReason = AdvertRuleNumbers.AdvertNoBreakInHour}
                     End If
                     lastRefusal.Reject(stationId, info, fail)
                     info.RejectedForHour(hour) = True

@@ -1,5 +1,4 @@
 Imports GaldeLio.MyriadDatabaseCore5.Schedule
-Imports GaldeLio.MyriadDatabaseCore5.Schedule.Rules.RuleBase
 Imports GaldeLio.MyriadMediaEngineCore5
 
 Namespace Adverts
@@ -47,17 +46,17 @@ Friend Class AdvertSchedulerBreak
         For Each placed In Adverts
             If placed.Advert.MediaId = info.Advert.MediaId Then
                 If Not (placed.AdvertLine.AllowAdvertCollisions AndAlso info.AdvertLine.AllowAdvertCollisions) Then
-                    Return New AdvertFailInfo With {.FailReason = RuleNumberEnum.AdvertCollision, .RelatedId1 = placed.Advert.MediaId}
+                    Return New AdvertFailInfo With {.FailReason = AdvertRuleNumbers.AdvertCollision, .RelatedId1 = placed.Advert.MediaId}
                 End If
             ElseIf info.Collisions.ContainsKey(placed.Advert.MediaId) AndAlso info.Collisions(placed.Advert.MediaId) = CollisionTypeEnum.Hard Then
-                Return New AdvertFailInfo With {.FailReason = RuleNumberEnum.AdvertContactCollision, .RelatedId1 = placed.Advert.MediaId, .RelatedId2 = placed.Advert.Advertiser?.AdvertiserInfo?.ArtistId}
+                Return New AdvertFailInfo With {.FailReason = AdvertRuleNumbers.AdvertContactCollision, .RelatedId1 = placed.Advert.MediaId, .RelatedId2 = placed.Advert.Advertiser?.AdvertiserInfo?.ArtistId}
             End If
         Next
         If maxItems > 0 AndAlso ItemCount + If(info.IsTop, 2, 1) > maxItems Then
-            Return New AdvertFailInfo With {.FailReason = RuleNumberEnum.AdvertMaxItemsInBreak}
+            Return New AdvertFailInfo With {.FailReason = AdvertRuleNumbers.AdvertMaxItemsInBreak}
         End If
         If maxDuration > TimeSpan.Zero AndAlso Duration + info.TopDuration + If(info.IsTop, info.TailDuration, TimeSpan.Zero) > maxDuration Then
-            Return New AdvertFailInfo With {.FailReason = RuleNumberEnum.AdvertMaxBreakDuration}
+            Return New AdvertFailInfo With {.FailReason = AdvertRuleNumbers.AdvertMaxBreakDuration}
         End If
         Return Nothing
     End Function
