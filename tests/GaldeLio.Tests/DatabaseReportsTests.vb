@@ -112,10 +112,10 @@ Namespace DatabaseReportsTests
                 info.ClearPlayCounts()
                 info.RequiredPlayCountInfo(9) = New PlayCountInfo With {.Count = 1}
             Next
-            Dim single = NewBreaks(1)
-            AdvertScheduler.PlaceAdverts(infos, 9, single, carriers, 5, 0, TimeSpan.Zero, False)
-            Assert.Equal(2, single(0).Adverts.Count)
-            Dim rejected = Assert.Single(single(0).RejectedItems)
+            Dim oneBreak = NewBreaks(1)
+            AdvertScheduler.PlaceAdverts(infos, 9, oneBreak, carriers, 5, 0, TimeSpan.Zero, False)
+            Assert.Equal(2, oneBreak(0).Adverts.Count)
+            Dim rejected = Assert.Single(oneBreak(0).RejectedItems)
             Assert.Equal(AdvertRuleNumbers.AdvertContactCollision, rejected.RuleNumber)
             Assert.Equal(5, rejected.StationId)
             Assert.True(rejected.MediaId = 10 OrElse rejected.MediaId = 11)

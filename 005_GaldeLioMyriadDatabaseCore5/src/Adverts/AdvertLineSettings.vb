@@ -30,17 +30,17 @@ Public Class AdvertLineWeekAssignment
     ''' </summary>
     Public Sub CheckDaysAllExist()
         Dim allDays As New List(Of AdvertLineDayAssignment)
-        For Each dayOfWeek As DayOfWeek In [Enum].GetValues(GetType(DayOfWeek))
-            Dim day = Days?.FirstOrDefault(Function(d) d IsNot Nothing AndAlso d.DayOfWeek = dayOfWeek)
-            If day Is Nothing Then day = New AdvertLineDayAssignment With {.DayOfWeek = dayOfWeek}
+        For Each weekDay As DayOfWeek In [Enum].GetValues(GetType(DayOfWeek))
+            Dim day = Days?.FirstOrDefault(Function(d) d IsNot Nothing AndAlso d.DayOfWeek = weekDay)
+            If day Is Nothing Then day = New AdvertLineDayAssignment With {.DayOfWeek = weekDay}
             day.CheckHoursAllExist()
             allDays.Add(day)
         Next
         Days = New ReadOnlyCollection(Of AdvertLineDayAssignment)(allDays)
     End Sub
 
-    Public Function GetDay(dayOfWeek As DayOfWeek) As AdvertLineDayAssignment
-        Return Days.FirstOrDefault(Function(d) d.DayOfWeek = dayOfWeek)
+    Public Function GetDay(weekDay As DayOfWeek) As AdvertLineDayAssignment
+        Return Days.FirstOrDefault(Function(d) d.DayOfWeek = weekDay)
     End Function
 
     ''' <summary>
