@@ -177,7 +177,7 @@ Public Class AdvertLineControl
             ' items stay the same instances.
             Dim ThisWeekAssignment = AdvertLine.Settings.WeekAssignment
             With _dayAssignment
-                For Each Day In ThisWeekAssignment.Days
+                For Each Day As AdvertLineDayAssignment In ThisWeekAssignment.Days
                     ' First throws when the preset has no entry for a day. The Catch then ends the
                     ' apply with earlier days already copied and no Edited event.
                     Dim SrcDay = .Days.Where(Function(sd) sd.DayOfWeek = Day.DayOfWeek).First

@@ -46,7 +46,7 @@ Public Class Mp3FileWriter
 
             ' Two bytes per 16-bit sample. The division is exact because 16-bit reads return whole
             ' samples.
-            writeBuffer = CType(Array.CreateInstance(GetType(Short), bytesRead / 2), Short())
+            writeBuffer = CType(Array.CreateInstance(GetType(Short), bytesRead \ 2), Short())
             ' BlockCopy counts bytes, not elements.
             System.Buffer.BlockCopy(buffer, 0, writeBuffer, 0, bytesRead)
             mp3Writer.AddSamples(writeBuffer)

@@ -22,6 +22,16 @@ Public Class MultitrackItem
 
     Public VolumeInstructionPoints As New List(Of MediaVolumePoint)
 
+    ''' <summary>
+    ''' The samples (per channel, at the audio's own rate) from the start of the clip to its extro.
+    ''' </summary>
+    Public ReadOnly Property AudioSampleCountToExtro As Long
+        Get
+            If AudioFormat Is Nothing Then Return 0
+            Return CLng(Extro.TotalSeconds * AudioFormat.SampleRate)
+        End Get
+    End Property
+
 
     ''' <summary>
     ''' Returns copies of the track's volume points cut to this clip, with interpolated points at

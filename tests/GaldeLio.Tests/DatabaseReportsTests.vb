@@ -70,7 +70,7 @@ Namespace DatabaseReportsTests
             Dim info = NewAdvert(10, 1)
             Dim monday = info.AdvertLine.Settings.WeekAssignment.GetDay(DayOfWeek.Monday)
             monday.ARangeRequiredPlays = 5
-            For Each hour In {6, 7, 8}
+            For Each hour As Integer In {6, 7, 8}
                 monday(hour).RequiredPlays = "A"
                 info.RequiredPlayCountInfo(hour) = monday(hour).GetPlayCountInfo
             Next

@@ -101,7 +101,7 @@ Public Class AdvertScheduler
 
                     SetRequiredPlays(infos, dayLocal, breaksByHour)
                     Dim carriers As New Dictionary(Of Integer, AdvertSchedulerBreak)
-                    For hour = 0 To 23
+                    For hour As Integer = 0 To 23
                         If Not infos.Any(Function(i) Wanted(i, hour) > 0) Then Continue For
                         Dim hourStartUtc = dayLocal.AddHours(hour).ToUniversalTime
                         If hourStartUtc < firstHourUtc OrElse hourStartUtc > lastHourUtc Then Continue For
@@ -114,7 +114,7 @@ Public Class AdvertScheduler
                         PlaceAdverts(infos, hour, breaks, carriers, log.StationId, maxItems, maxDuration, diagnostics)
                     Next
 
-                    For Each hour In hoursUtc.Keys.OrderBy(Function(h) h)
+                    For Each hour As Integer In hoursUtc.Keys.OrderBy(Function(h) h)
                         Dim hourBreaks = If(breaksByHour.ContainsKey(hour), breaksByHour(hour), New List(Of AdvertSchedulerBreak))
                         If carriers.ContainsKey(hour) Then hourBreaks.Add(carriers(hour))
                         If Not WriteHour(log, hourBreaks, conn, silentMode) Then
@@ -171,7 +171,7 @@ Public Class AdvertScheduler
                     info.IsTop = info.TailMediaItem IsNot Nothing
                 End If
                 info.ClearPlayCounts()
-                For hour = 0 To 23
+                For hour As Integer = 0 To 23
                     info.RequiredPlayCountInfo(hour) = day(hour).GetPlayCountInfo
                 Next
                 result.Add(info)
@@ -207,7 +207,7 @@ Public Class AdvertScheduler
                 Dim dealt = True
                 Do While remaining > 0 AndAlso dealt
                     dealt = False
-                    For Each hour In hours
+                    For Each hour As Integer In hours
                         If remaining <= 0 Then Exit For
                         If shares(hour) >= If(breaksByHour.ContainsKey(hour), breaksByHour(hour).Count, 0) Then Continue For
                         shares(hour) += 1
@@ -215,7 +215,7 @@ Public Class AdvertScheduler
                         dealt = True
                     Next
                 Loop
-                For Each hour In hours
+                For Each hour As Integer In hours
                     info.RequiredPlayCountInfo(hour) = New PlayCountInfo With {.Range = range, .Count = shares(hour) + info.AlreadyScheduledInfo(hour)}
                 Next
             Next
@@ -272,8 +272,8 @@ Public Class AdvertScheduler
             For Each advertBreak In hourBreaks
                 If _Params.MergeIntoScheduleLog AndAlso advertBreak.Placeholder IsNot Nothing AndAlso advertBreak.Adverts.Count > 0 Then
                     Dim items As New LogItems
-                    For Each media In advertBreak.GetMediaInPlayOrder
-                        Dim item = log.GetNewLogItemFromMediaItem(media)
+                    For Each breakMedia In advertBreak.GetMediaInPlayOrder
+                        Dim item = log.GetNewLogItemFromMediaItem(breakMedia)
                         item.ItemType = MyriadItemTypes.Advert
                         item.ReferenceDateTimeUtc = advertBreak.BreakReferenceDateUtc
                         items.Add(item)

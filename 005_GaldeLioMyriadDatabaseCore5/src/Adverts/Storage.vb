@@ -18,6 +18,7 @@ Namespace Adverts
 Public Class Storage
     Implements INotifyPropertyChanged
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Private Const ITEMALLADDITIONALINFO As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.Full
 
     Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
@@ -154,7 +155,7 @@ Public Class Storage
                 ' earlier copies in place and returns False.
                 For Each dest In destStations
                     Dim newline As AdvertLine
-                    For Each line In advertLines
+                    For Each line As AdvertLine In advertLines
                         newline = line
                         newline.StationId = dest.StationId
                         Using cmd As New SqlCommand("INSERT INTO [AdvertLines] (MediaId,StationId,StartDateUtc,EndDateUtc,Settings,AllowContactCollisions,AllowAdvertCollisions,TailMediaId) 
@@ -450,7 +451,7 @@ WHERE [Media].[ItemType] = @ItemType")
                 End Select
 
                 Dim advertVM = New AdvertViewModel(thisAdvert)
-                SetMediaItemViewModelFromDatabase(advertVM, _MyriadDatabase, stationId, params.AttributesStationId)
+                DbCoreShared.SetMediaItemViewModelFromDatabase(advertVM, _MyriadDatabase, stationId, params.AttributesStationId)
 
                 ' Each date rule tests only the first line, which has the earliest start because
                 ' lines are read ordered by StartDateUtc.

@@ -1,3 +1,4 @@
+Imports GaldeLio.Common5
 Imports GaldeLio.Common5.Logging.SystemLog5
 Imports GaldeLio.Common5.Logging.SystemLog5.LogEvent
 Imports GaldeLio.MyriadCore5.Connections.Responses
@@ -78,7 +79,7 @@ Namespace Notifications
                             newChannel.SettingsBase = returnValue
 
                           Catch ex As Exception
-                            DebugMode.ReportError("reading the settings for a Email Notification Channel", ex, silentMode)
+                            ___BRDebug.ReportError("reading the settings for a Email Notification Channel", ex, silentMode)
                           End Try
 
                         End If
@@ -92,7 +93,7 @@ Namespace Notifications
                             newChannel.SettingsBase = returnValue
 
                           Catch ex As Exception
-                            DebugMode.ReportError("reading the settings for a Twitter Notification Channel", ex, silentMode)
+                            ___BRDebug.ReportError("reading the settings for a Twitter Notification Channel", ex, silentMode)
                           End Try
 
                         End If
@@ -106,7 +107,7 @@ Namespace Notifications
                             newChannel.SettingsBase = returnValue
 
                           Catch ex As Exception
-                            DebugMode.ReportError("reading the settings for a Pushover Notification Channel", ex, silentMode)
+                            ___BRDebug.ReportError("reading the settings for a Pushover Notification Channel", ex, silentMode)
                           End Try
 
                         End If
@@ -137,7 +138,7 @@ Namespace Notifications
               Catch ex As Exception
                 ' A failure while reading rows falls through to the return below. The caller gets
                 ' the channels read so far, not Nothing.
-                DebugMode.ReportError("reading the Notification Channels from the Database", ex, silentMode)
+                ___BRDebug.ReportError("reading the Notification Channels from the Database", ex, silentMode)
 
               End Try
 
@@ -147,7 +148,7 @@ Namespace Notifications
             End Using
 
           Catch ex As Exception
-            DebugMode.ReportError("reading the Notification Channels from the Database", ex, silentMode)
+            ___BRDebug.ReportError("reading the Notification Channels from the Database", ex, silentMode)
             ' Nothing is returned only when building or running the command fails, or when no
             ' connection could be had.
             Return Nothing
@@ -157,7 +158,7 @@ Namespace Notifications
         End Using
 
       Catch ex As Exception
-        DebugMode.ReportError("getting a connection to the databsae to read the Notification Channels", ex, silentMode)
+        ___BRDebug.ReportError("getting a connection to the databsae to read the Notification Channels", ex, silentMode)
         Return Nothing
 
       End Try
@@ -165,7 +166,7 @@ Namespace Notifications
     End Function
 
     Friend Async Function CheckChannelsExistAsync(ByVal silentMode As Boolean) As Task
-      DebugMode.EnterMethod()
+      ___BRDebug.EnterMethod()
 
       Dim theseChannels As New List(Of ChannelBase)
 
@@ -190,9 +191,9 @@ Namespace Notifications
         'save theseChannels
         Dim result As Boolean = Await WriteChannelsAsync(theseChannels, False, silentMode)
         If result = True Then
-          DebugMode.ExitMethod("Success")
+          ___BRDebug.ExitMethod("Success")
         Else
-          DebugMode.ExitMethod("", "Failed to write")
+          ___BRDebug.ExitMethod("", "Failed to write")
         End If
       End If
 
@@ -204,10 +205,10 @@ Namespace Notifications
 #Region " Writing "
 
     Public Async Function WriteChannelsAsync(ByVal items As List(Of ChannelBase), ByVal replaceAllExisting As Boolean, ByVal silentMode As Boolean) As Task(Of Boolean)
-      DebugMode.EnterMethod()
+      ___BRDebug.EnterMethod()
 
       If items Is Nothing Then
-        DebugMode.ExitMethod("No items supplied")
+        ___BRDebug.ExitMethod("No items supplied")
         Return False
       End If
 
@@ -215,7 +216,7 @@ Namespace Notifications
       ' of waiting. Every return below must clear the flag again, or all later writes would be
       ' refused.
       If _WritingChannelsInProgress Then
-        DebugMode.ExitMethod("already writing Channels")
+        ___BRDebug.ExitMethod("already writing Channels")
         Return False
       End If
       _WritingChannelsInProgress = True
@@ -234,9 +235,9 @@ Namespace Notifications
                 ' delete included.
                 Dim countDeleted As Integer = Await DatabaseFn.ExecuteNonQueryRetryAsync(New SqlClient.SqlCommand("DELETE FROM [NotificationChannels]", cn), 5, 250)
               Catch ex As Exception
-                DebugMode.ReportError("removing the old Notification Channels from the database", ex, silentMode)
+                ___BRDebug.ReportError("removing the old Notification Channels from the database", ex, silentMode)
                 _WritingChannelsInProgress = False
-                DebugMode.ExitMethod("Failed to remove old items from DB")
+                ___BRDebug.ExitMethod("Failed to remove old items from DB")
                 Return False
               End Try
             End If
@@ -249,13 +250,13 @@ Namespace Notifications
 
           transScope.Complete()
           _WritingChannelsInProgress = False
-          DebugMode.ExitMethod("success")
+          ___BRDebug.ExitMethod("success")
           Return True
 
         Catch ex As System.Exception
-          DebugMode.ReportError("getting a database connection to write the Notification Channels", ex, silentMode)
+          ___BRDebug.ReportError("getting a database connection to write the Notification Channels", ex, silentMode)
           _WritingChannelsInProgress = False
-          DebugMode.ExitMethod("failed")
+          ___BRDebug.ExitMethod("failed")
           Return False
 
         End Try
@@ -288,7 +289,7 @@ ELSE
     SELECT @ChannelReference
   END
 ")
-      DebugMode.Append($"Trying to update Notification Channel '{bAdded.ToString}'")
+      ___BRDebug.Append($"Trying to update Notification Channel '{bAdded.ToString}'")
       Using cmd As New SqlClient.SqlCommand(el.Value, cn) 'updated for parameters
         'work out the params
         cmd.Parameters.Add("@ChannelReference", SqlDbType.Int).Value = bAdded.ChannelReference
@@ -304,9 +305,9 @@ ELSE
           ' database.
           If result = 0 Then
             'error
-            DebugMode.Append($"failed to update/insert channel somehow")
+            ___BRDebug.Append($"failed to update/insert channel somehow")
             'log it
-            DebugMode.ReportError($"adding the new Notification Channel {bAdded.Description} to the database", Nothing, silentMode)
+            ___BRDebug.ReportError($"adding the new Notification Channel {bAdded.Description} to the database", Nothing, silentMode)
             Return False
           Else
             'update the unique id
@@ -319,7 +320,7 @@ ELSE
           End If
 
         Catch ex As Exception
-          DebugMode.ReportError($"adding the new Notification Channel {bAdded.Description} to the database", ex, silentMode)
+          ___BRDebug.ReportError($"adding the new Notification Channel {bAdded.Description} to the database", ex, silentMode)
           Return False
         End Try
 
@@ -381,7 +382,7 @@ ELSE
                           newItem.Recipients = recipients
 
                         Catch ex As Exception
-                          DebugMode.ReportError("reading the recipients for a Notification Subscription", ex, True)
+                          ___BRDebug.ReportError("reading the recipients for a Notification Subscription", ex, True)
                         End Try
 
                       End If
@@ -400,7 +401,7 @@ ELSE
               Catch ex As Exception
                 ' On failure the result carries the reported error text and the exception instead
                 ' of a list.
-                Return New ObjectResult(Of List(Of Subscription))(DebugMode.ReportError("reading the Notification Subscriptions from the Database", ex, True), ex)
+                Return New ObjectResult(Of List(Of Subscription))(___BRDebug.ReportError("reading the Notification Subscriptions from the Database", ex, True), ex)
 
               End Try
 
@@ -410,14 +411,14 @@ ELSE
             End Using
 
           Catch ex As Exception
-            Return New ObjectResult(Of List(Of Subscription))(DebugMode.ReportError("reading the Notification Subscriptions from the Database", ex, True), ex)
+            Return New ObjectResult(Of List(Of Subscription))(___BRDebug.ReportError("reading the Notification Subscriptions from the Database", ex, True), ex)
 
           End Try
 
         End Using
 
       Catch ex As Exception
-        Return New ObjectResult(Of List(Of Subscription))(DebugMode.ReportError("getting a connection to the database to read the Notification Subscriptions", ex, True), ex)
+        Return New ObjectResult(Of List(Of Subscription))(___BRDebug.ReportError("getting a connection to the database to read the Notification Subscriptions", ex, True), ex)
 
       End Try
 
@@ -453,14 +454,14 @@ ELSE
                 End If
 
               Catch ex As Exception
-                DebugMode.ReportError("reading the Notification Recipients from the Database", ex, silentMode)
+                ___BRDebug.ReportError("reading the Notification Recipients from the Database", ex, silentMode)
                 Return Nothing
               End Try
 
             End Using
 
           Catch ex As Exception
-            DebugMode.ReportError("reading the Notification Recipients from the Database", ex, silentMode)
+            ___BRDebug.ReportError("reading the Notification Recipients from the Database", ex, silentMode)
             Return Nothing
 
           End Try
@@ -468,7 +469,7 @@ ELSE
         End Using
 
       Catch ex As Exception
-        DebugMode.ReportError("getting a connection to the database to read the Notification Recipients", ex, silentMode)
+        ___BRDebug.ReportError("getting a connection to the database to read the Notification Recipients", ex, silentMode)
         Return Nothing
 
       End Try
@@ -482,16 +483,16 @@ ELSE
 
     Private _WritingSubscriptionsInProgress As Boolean = False
     Public Async Function WriteSubscriptionsAsync(ByVal notificationClass As NotificationClassEnum, ByVal items As List(Of Subscription), ByVal silentMode As Boolean) As Task(Of Boolean)
-      DebugMode.EnterMethod()
+      ___BRDebug.EnterMethod()
 
       If items Is Nothing Then
-        DebugMode.ExitMethod("No items supplied")
+        ___BRDebug.ExitMethod("No items supplied")
         Return False
       End If
 
       ' Same single-writer rule as for channels. The flag must be cleared on every way out.
       If _WritingSubscriptionsInProgress Then
-        DebugMode.ExitMethod("already writing Subscriptions")
+        ___BRDebug.ExitMethod("already writing Subscriptions")
         Return False
       End If
       _WritingSubscriptionsInProgress = True
@@ -542,13 +543,13 @@ ELSE
           ' returned False do not stop the commit.
           transScope.Complete()
           _WritingSubscriptionsInProgress = False
-          DebugMode.ExitMethod("success")
+          ___BRDebug.ExitMethod("success")
           Return True
 
         Catch ex As System.Exception
-          DebugMode.ReportError("getting a database connection to write the Notification Subscriptions", ex, silentMode)
+          ___BRDebug.ReportError("getting a database connection to write the Notification Subscriptions", ex, silentMode)
           _WritingSubscriptionsInProgress = False
-          DebugMode.ExitMethod("failed")
+          ___BRDebug.ExitMethod("failed")
           Return False
 
         End Try
@@ -582,7 +583,7 @@ ELSE
     SELECT @SubscriptionReference
   END
 ")
-      DebugMode.Append($"Trying to update Notification Subscription '{bAdded.ToString}'")
+      ___BRDebug.Append($"Trying to update Notification Subscription '{bAdded.ToString}'")
       Using cmd As New SqlClient.SqlCommand(el.Value, cn) 'updated for parameters
         'work out the params
         cmd.Parameters.Add("@SubscriptionReference", SqlDbType.Int).Value = bAdded.SubscriptionReference
@@ -604,9 +605,9 @@ ELSE
           Dim result As Integer = Await DatabaseFn.ExecuteScalarRetryAsync(cmd, 5, 10)
           If result = 0 Then
             'error
-            DebugMode.Append($"failed to update/insert Subscription somehow")
+            ___BRDebug.Append($"failed to update/insert Subscription somehow")
             'log it
-            DebugMode.ReportError($"adding the new Notification Subscription {bAdded.NotificationType} to the database", Nothing, silentMode)
+            ___BRDebug.ReportError($"adding the new Notification Subscription {bAdded.NotificationType} to the database", Nothing, silentMode)
             Return False
           Else
             'update the unique id
@@ -618,7 +619,7 @@ ELSE
           End If
 
         Catch ex As Exception
-          DebugMode.ReportError($"adding the new Notification Subscription {bAdded.NotificationType} to the database", ex, silentMode)
+          ___BRDebug.ReportError($"adding the new Notification Subscription {bAdded.NotificationType} to the database", ex, silentMode)
           Return False
         End Try
 
@@ -627,12 +628,12 @@ ELSE
     End Function
 
     Public Async Function DeleteSubscriptionsAsync(ByVal notificationClass As NotificationClassEnum, ByVal notificationReference As String, ByVal silentMode As Boolean) As Task(Of Boolean)
-      DebugMode.EnterMethod()
+      ___BRDebug.EnterMethod()
 
       ' A blank reference is refused before any connection is opened. The method then returns
       ' False and nothing is deleted.
       If String.IsNullOrWhiteSpace(notificationReference) Then
-        DebugMode.ExitMethod("No notificationReference supplied")
+        ___BRDebug.ExitMethod("No notificationReference supplied")
         Return False
       End If
 
@@ -650,20 +651,20 @@ ELSE
             Dim countDeleted As Integer = Await DatabaseFn.ExecuteNonQueryRetryAsync(cmd, 5, 250)
 
           Catch ex As Exception
-            DebugMode.ReportError("removing the Notification Subscriptions from the database", ex, silentMode)
+            ___BRDebug.ReportError("removing the Notification Subscriptions from the database", ex, silentMode)
             _WritingSubscriptionsInProgress = False
-            DebugMode.ExitMethod("Failed to remove old subscriptions from DB")
+            ___BRDebug.ExitMethod("Failed to remove old subscriptions from DB")
             Return False
 
           End Try
-          DebugMode.ExitMethod("success")
+          ___BRDebug.ExitMethod("success")
           Return True
 
         End Using
 
       Catch ex As Exception
-        DebugMode.ReportError("getting a database connection to delete the Notification Subscriptions", ex, silentMode)
-        DebugMode.ExitMethod("failed")
+        ___BRDebug.ReportError("getting a database connection to delete the Notification Subscriptions", ex, silentMode)
+        ___BRDebug.ExitMethod("failed")
         Return False
       End Try
 

@@ -292,7 +292,7 @@ ORDER BY    sys.databases.name ", dbc)
 
                     ' If MyriadDatabase is not a MyriadDatabase instance, the cast throws and the
                     ' report returns False.
-                    Dim availableLocations = Await (CType(MyriadDatabase, MyriadDatabase)).ReadLocationInfosAsync(silentMode:=SilentMode).ConfigureAwait(False)
+                    Dim availableLocations = Await (CType(MyriadDatabase, MyriadDatabase)).ReadLocationInfosAsync(Nothing, Nothing, SilentMode).ConfigureAwait(False)
                     If availableLocations IsNot Nothing AndAlso availableLocations.Any Then
 
                         ' The cutoff is local midnight 30 days ago, converted to UTC so it can be
@@ -304,19 +304,19 @@ ORDER BY    sys.databases.name ", dbc)
                         ' alphabetically.
                         Dim networks = (From l In LastMonth Group l By l.NetworkName Into Group Select NetworkName, locationSoftware = Group).OrderBy(Function(a) a.NetworkName)
 
-                        For Each net In networks
+                        For Each network In networks
 
-                            Dim item As New SoftwareVersionSummaryReportItem(net.NetworkName)
+                            Dim item As New SoftwareVersionSummaryReportItem(network.NetworkName)
                             With item
-                                .SoftwareInformation = net.locationSoftware.ToList
-                                If net.locationSoftware.Any Then
+                                .SoftwareInformation = network.locationSoftware.ToList
+                                If network.locationSoftware.Any Then
                                     ' Only the first entry's location is shown, even if the
                                     ' network's entries span several locations.
-                                    .LocationName = net.locationSoftware.First.LocationName
+                                    .LocationName = network.locationSoftware.First.LocationName
                                 End If
                                 Dim softlist As New List(Of String)
                                 Dim verlist As New List(Of String)
-                                For Each loc In net.locationSoftware
+                                For Each loc As LocationInfo In network.locationSoftware
                                     Dim summary = EnumDescription(loc.SoftwareType)
                                     ' VB treats Nothing as "" here, so a missing or empty version
                                     ' becomes "?". Every software entry adds exactly one version

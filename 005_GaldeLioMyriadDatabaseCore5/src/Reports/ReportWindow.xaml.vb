@@ -489,7 +489,7 @@ Public Class ReportWindow
         ' FilterIndex is 1-based, so -1 is mapped to the first filter.
         SaveAsDialog.FilterIndex = IIf(FilterIndex = -1, 1, FilterIndex)
 
-        If defaultDirectory > "" AndAlso CheckDirectoryIsValid(defaultDirectory, True) = BRCheckDirectoryResults.All_Ok Then SaveAsDialog.InitialDirectory = defaultDirectory
+        If defaultDirectory > "" AndAlso CheckDirectoryIsValid(defaultDirectory, True) = CheckDirectoryResultsEnum.Valid Then SaveAsDialog.InitialDirectory = defaultDirectory
         SaveAsDialog.Title = "Which file do you want to export the report to?"
         SaveAsDialog.OverwritePrompt = True
         SaveAsDialog.FileName = "*.csv"
