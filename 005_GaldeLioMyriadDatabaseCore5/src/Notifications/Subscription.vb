@@ -103,7 +103,7 @@ Public Class Subscription
 
     Public ReadOnly Property NotificationTypeGroupDescription As String
         Get
-            Return EnumDescription(NotificationType - (NotificationType Mod 1000))
+            Return EnumDescription(NotificationTypeGroup)
         End Get
     End Property
 

@@ -513,8 +513,7 @@ Public Class ReportWindow
             ' The whole CSV is built in memory first. The file is written only when every row
             ' succeeded, so no partial file is ever left behind.
             Using str = New StringWriter()
-                Using Csv As New CsvHelper.CsvWriter(str)
-                    Csv.Configuration.HasHeaderRecord = True
+                Using Csv As New CsvHelper.CsvWriter(str, New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.CurrentCulture) With {.HasHeaderRecord = True})
                     ' The header comes from the grid's six column titles, including hidden
                     ' columns. It lines up with the data only while the XAML column order matches
                     ' the declaration order of ReportItem's six properties.
