@@ -125,9 +125,9 @@ Public Class LogMixdown
         Dim tempFilename As String
         ' The temporary file's extension follows the output format.
         If AudioFormat.FormatType = Multimedia5.AudioFormat.FormatTypeEnum.PCM Then
-            tempFilename = GeneralEx.GetTempFilename(".wav")
+            tempFilename = ___BRGeneral.GetTempFilename(".wav")
         Else
-            tempFilename = GeneralEx.GetTempFilename(".mp3")
+            tempFilename = ___BRGeneral.GetTempFilename(".mp3")
         End If
         Dim disposableList As New List(Of Object)
         disposableList.Add(provider)
