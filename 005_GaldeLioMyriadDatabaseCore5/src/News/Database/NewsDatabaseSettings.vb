@@ -727,7 +727,7 @@ Public Class NewsDatabaseSettings
     ''' Tahoma, red, bold, not italic, not underlined, size 3. Color.Red.ToArgb is &amp;HFFFF0000,
     ''' which as an Integer is -65536.
     ''' </summary>
-    Private _StoryHighlightFont As New HtmlFont("Tahoma", Drawing.Color.Red.ToArgb, True, False, False, 3)
+    Private _StoryHighlightFont As New HtmlFont("Tahoma", System.Drawing.Color.Red.ToArgb, True, False, False, 3)
     ''' <summary>
     ''' The font used to highlight specified words in the story body
     ''' </summary>
@@ -897,7 +897,7 @@ Public Class NewsDatabaseSettings
     ''' <summary>
     ''' Color.White.ToArgb is &amp;HFFFFFFFF, which is -1 as an Integer.
     ''' </summary>
-    Private _ImageBackColour As Integer = Drawing.Color.White.ToArgb
+    Private _ImageBackColour As Integer = System.Drawing.Color.White.ToArgb
     ''' <summary>
     ''' The background for an image (transparency)
     ''' </summary>
