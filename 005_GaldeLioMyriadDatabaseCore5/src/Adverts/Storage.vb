@@ -18,6 +18,7 @@ Namespace Adverts
 Public Class Storage
     Implements INotifyPropertyChanged
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Private Const ITEMALLADDITIONALINFO As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.Full
 
     Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
@@ -154,7 +155,7 @@ Public Class Storage
                 ' earlier copies in place and returns False.
                 For Each dest In destStations
                     Dim newline As AdvertLine
-                    For Each line In advertLines
+                    For Each line As AdvertLine In advertLines
                         newline = line
                         newline.StationId = dest.StationId
                         Using cmd As New SqlCommand("INSERT INTO [AdvertLines] (MediaId,StationId,StartDateUtc,EndDateUtc,Settings,AllowContactCollisions,AllowAdvertCollisions,TailMediaId) 
@@ -311,7 +312,7 @@ WHERE [Media].[ItemType] = @ItemType")
 
         searchResults = Await _MyriadDatabase.Media.SearchMediaAsync(searchParams)
         For Each result In searchResults.Items
-            Dim category = result.GetFirstAttribute(params.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.AttCategory)
+            Dim category = result.GetFirstAttribute(params.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.Category)
             ' The category is checked again against the first category attribute for the
             ' attributes station, dropping results whose category differs.
             If searchParams.UseCategory AndAlso category <> searchParams.Category Then
@@ -345,7 +346,7 @@ WHERE [Media].[ItemType] = @ItemType")
     ''' Returns Nothing when no connection is available or the command cannot be built; a failure
     ''' while reading is reported and the lines read so far are returned.
     ''' </summary>
-    Public Async Function ReadAllAdvertLinesAsync(ByVal mediaId As Integer, ByVal stationId As Integer?, ByVal silentMode As Boolean) As Task(Of List(Of AdvertLine))
+    Public Async Function ReadAllAdvertLinesAsync(ByVal mediaId As Integer, Optional ByVal stationId As Integer? = Nothing, Optional ByVal silentMode As Boolean = False) As Task(Of List(Of AdvertLine))
         Try
             Using conn = Await _MyriadDatabase.GetNewDbConnectionAsync(False)
                 If conn Is Nothing Then
@@ -450,7 +451,7 @@ WHERE [Media].[ItemType] = @ItemType")
                 End Select
 
                 Dim advertVM = New AdvertViewModel(thisAdvert)
-                SetMediaItemViewModelFromDatabase(advertVM, _MyriadDatabase, stationId, params.AttributesStationId)
+                DbCoreShared.SetMediaItemViewModelFromDatabase(advertVM, _MyriadDatabase, stationId, params.AttributesStationId)
 
                 ' Each date rule tests only the first line, which has the earliest start because
                 ' lines are read ordered by StartDateUtc.
