@@ -138,7 +138,7 @@ Partial Public Class MediaGridView
     Private Async Sub ScrollPageLeft(jumpBy As Object)
         Await ScrollPageLeftAsync(jumpBy)
     End Sub
-    Public Async Function ScrollPageLeftAsync(jumpBy As Object) As Task(Of Boolean) Implements IViewTileEngine.ScrollPageLeftAsync
+    Public Async Function ScrollPageLeftAsync(jumpBy As Object) As Task(Of Boolean)
         Dim newBaseMediaId As Long
         ' Already at the first Id, so nothing moves and False is returned.
         If _BaseMediaId <= 1 Then Return False
@@ -167,7 +167,7 @@ Partial Public Class MediaGridView
     Private Async Sub ScrollPageRight(jumpBy As Object)
         Await ScrollPageRightAsync(jumpBy)
     End Sub
-    Public Async Function ScrollPageRightAsync(jumpBy As Object) As Task(Of Boolean) Implements IViewTileEngine.ScrollPageRightAsync
+    Public Async Function ScrollPageRightAsync(jumpBy As Object) As Task(Of Boolean)
         Dim newBaseMediaId As Long
 
         Dim jumpByValue As Integer = 0
