@@ -57,13 +57,16 @@ Public Interface IViewTileEditable
         End Sub
 
         ''' <summary>
-        ''' files must not be Nothing, because Select on it throws. Each name becomes a details
-        ''' object with only Filename set. The input order is kept and duplicates are not removed.
+        ''' Each name becomes a details object with only Filename set. The input order is kept and
+        ''' duplicates are not removed; no files (Nothing) leaves FilesToImport empty.
         ''' </summary>
         Public Sub New(startMediaId As Integer, files As List(Of String))
             MyBase.New(startMediaId)
-            FilesToImport.AddRange(files.Select(Function(f) New MyriadMedia.ImportFileDetailsClass With {.Filename = f}))
+            If files IsNot Nothing Then FilesToImport.AddRange(files.Select(Function(f) New MyriadMedia.ImportFileDetailsClass With {.Filename = f}))
         End Sub
+
+        ''' <summary>The host runs its import wizard (starting at StartMediaId) instead of importing FilesToImport.</summary>
+        Public Property UseImportWizard As Boolean
 
         Public ReadOnly Property StartMediaId As Integer
             Get

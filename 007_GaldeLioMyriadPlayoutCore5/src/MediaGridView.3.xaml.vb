@@ -17,6 +17,7 @@ Imports Prism.Commands
 Imports System.Threading
 Imports GaldeLio.MyriadCore5
 Imports Newtonsoft.Json
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 Partial Public Class MediaGridView
     Inherits UserControl

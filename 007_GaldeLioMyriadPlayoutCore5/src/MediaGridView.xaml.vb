@@ -12,6 +12,7 @@ Imports GaldeLio.MyriadCore5.BroadcastGuide
 Imports GaldeLio.MyriadCore5.Media.Jump
 Imports System.Windows.Markup
 Imports System.Windows.Input
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 Partial Public Class MediaGridView
     Inherits System.Windows.Controls.UserControl
@@ -767,7 +768,7 @@ Partial Public Class MediaGridView
 #Region "Delete/Move/Copy Media"
 
     ' <summary> Delete one of the MediaItem table's records. </summary>
-    Public Property DeleteMediaCommand As Prism.Commands.DelegateCommand Implements IViewTileEditable.DeleteItemCommand
+    Public Property DeleteMediaCommand As Prism.Commands.DelegateCommand
         Get
             Return _DeleteMediaCommand
         End Get
@@ -785,7 +786,7 @@ Partial Public Class MediaGridView
 
     ' <summary> Move one of the MediaItem table's records. </summary>
     ' <remarks> Just moving the single selected record. Could be extended to move them all in in the current view. </remarks>
-    Public Property MoveMediaCommand As Prism.Commands.DelegateCommand Implements IViewTileEditable.MoveItemCommand
+    Public Property MoveMediaCommand As Prism.Commands.DelegateCommand
         Get
             Return _MoveMediaCommand
         End Get
@@ -817,7 +818,7 @@ Partial Public Class MediaGridView
 
     ' <summary> Copy one of the MediaItem table's records. </summary>
     ' <remarks> Just copying the single selected record. Could be extended to move them all in in the current view. </remarks>
-    Public Property CopyMediaCommand As Prism.Commands.DelegateCommand Implements IViewTileEditable.CopyItemCommand
+    Public Property CopyMediaCommand As Prism.Commands.DelegateCommand
         Get
             Return _CopyMediaCommand
         End Get

@@ -26,6 +26,7 @@ Imports Xceed.Wpf.DataGrid
 Imports Xceed.Wpf.DataGrid.Export
 Imports Xceed.Wpf.DataGrid.Views
 Imports PlaylistItem = GaldeLio.Common5.PlaylistItems.PlaylistItem
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 Partial Public Class MediaLibraryView
     Inherits UserControl

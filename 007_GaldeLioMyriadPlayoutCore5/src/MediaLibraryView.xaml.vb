@@ -17,6 +17,7 @@ Imports DevComponents.WpfRibbon
 Imports Microsoft.Win32
 Imports Prism.Commands
 Imports Xceed.Wpf.DataGrid
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 
 Partial Public Class MediaLibraryView

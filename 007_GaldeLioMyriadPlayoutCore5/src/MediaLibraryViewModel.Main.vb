@@ -287,13 +287,13 @@ Partial Public Class MediaLibraryViewModel
         End Set
     End Property
 
-    ''' <summary>The one filter node picked in the tree.</summary>
+    ''' <summary>The one filter node picked in the tree; the tree's own heading stands for the results' root.</summary>
     Public Property SelectedFilter As Object
         Get
             Return _SelectedFilters?.FirstOrDefault
         End Get
         Set(value As Object)
-            SelectedFilters = If(value Is Nothing, New ObservableCollection(Of Object), New ObservableCollection(Of Object) From {value})
+            SelectedFilters = New ObservableCollection(Of Object) From {If(TryCast(value, FilterItemBase), SearchResultsTree)}
         End Set
     End Property
 

@@ -1409,7 +1409,7 @@ Public Class SegueEditorView
 
 #Region "IViewTilePreferences"
 	Private _TilePreferences As New SegEditTilePreferences
-	Public Property TilePreferences As PreferencesBase Implements IViewTilePreferences.TilePreferences
+	Public Property TilePreferences As PreferencesBase
 		Get
 			Return Me._TilePreferences
 		End Get
