@@ -389,7 +389,7 @@ Partial Public Class MediaProcessingWindow
                 Dim eh As String = ""
                 result = p.ScanAudioFile(item.MediaItem.MediaLocation, eh, True, px)
 
-                If result = PeakFile.PeakFileErrorEnum.Success Then
+                If result = PeakFile.PeakFileErrorEnum.Ok Then
                     item.Status = MassMediaProcessingItem.ProcessStatusEnum.Succeeded
                     item.ResultDescription = ""
                 Else

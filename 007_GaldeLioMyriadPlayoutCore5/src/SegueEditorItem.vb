@@ -4,6 +4,7 @@ Imports System.Threading
 Imports GaldeLio.Multimedia5
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadMediaEngineCore5
+Imports GaldeLio.SmoothStream5
 
 ''' <summary>
 ''' One log item of the segue being edited: where it sits in the segue's timeline, its waveform,

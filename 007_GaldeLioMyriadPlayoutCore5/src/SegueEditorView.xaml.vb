@@ -80,7 +80,7 @@ Public Class SegueEditorView
 	''' </summary>
 	''' <value></value>
 	''' <returns></returns>
-	Public Property LockToStationId As Integer
+	Public Property LockToStationId As Integer Implements IViewTileStation.LockToStationId
 		Get
 			Return Me._LockToStationId
 		End Get
@@ -142,13 +142,13 @@ Public Class SegueEditorView
 	''' </summary>
 	''' <value></value>
 	''' <returns></returns>
-	Public Property AppCallback As IAppCallback Implements IAppCallback.AppCallback
+	Public Property AppCallback As IAppCallback Implements IViewTileDatabaseBasic.AppCallback
 #End Region
 
 
 #Region "IViewTileUserBasic"
 	Private _CurrentUser As MyriadUser
-	Public Property CurrentUser As MyriadUser Implements IViewTileUserBasic.CurrentUser
+	Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
 		Get
 			Return Me._CurrentUser
 		End Get
@@ -164,7 +164,7 @@ Public Class SegueEditorView
 		End Set
 	End Property
 
-	Public Sub ProcessUserLoggingOut() Implements IViewTileUserBasic.ProcessUserLoggingOut
+	Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
 
 	End Sub
 #End Region
@@ -201,7 +201,7 @@ Public Class SegueEditorView
 			' A nonzero UseMainPlayers DWORD makes preview share the main engine; otherwise a
 			' separate preview engine is created from the main engine's settings. Nothing happens
 			' if the editor does not yet exist.
-			Dim useMainElngine As Long = BRRegistry.ReadDWord(BRRegistry.HiveConstants.Hkcu, PlayoutSettingsCore.SharedHkcuRegistryKey & "\SegueEditor", "UseMainPlayers")
+			Dim useMainElngine As Long = BRRegistry.ReadDWord(BRRegistry.HiveConstants.HKEY_CURRENT_USER, PlayoutSettingsCore.SharedHkcuRegistryKey & "\SegueEditor", "UseMainPlayers")
 			If useMainElngine Then
 				_SegueEditor.PreviewMediaEngine = value
 			Else
@@ -287,7 +287,7 @@ Public Class SegueEditorView
 												  Dim newPeakFile = New PeakFile
 												  ' A matching item whose peak file cannot be read is
 												  ' marked for a rescan.
-												  If newPeakFile.ReadAudioPeakFile(item.LogItem.MediaItem.MediaLocation, False) = PeakFile.PeakFileErrorEnum.NoErrors Then
+												  If newPeakFile.ReadAudioPeakFile(item.LogItem.MediaItem.MediaLocation, False) = PeakFile.PeakFileErrorEnum.Ok Then
 													  item.PeakFileScanNeeded = False
 													  item.PeakFile = newPeakFile
 													  item.HasDelayLoadedPeakFile = True
@@ -631,7 +631,7 @@ Public Class SegueEditorView
 		UpdateUserLastActive()
 		' Seeking is refused while the recorder is actively recording. It is also refused while an
 		' earlier seek from this view has not finished.
-		If _SegueEditor Is Nothing OrElse (_SegueEditor.Status = SegueEditor.StatusEnum.Recording AndAlso _SegueEditor.Recorder IsNot Nothing AndAlso _SegueEditor.Recorder.Status = MediaRecorder.StatusEnum.Recording) OrElse _SeekInProgress Then Return
+		If _SegueEditor Is Nothing OrElse (_SegueEditor.Status = SegueEditor.StatusEnum.Recording AndAlso _SegueEditor.Recorder IsNot Nothing AndAlso _SegueEditor.Recorder.Status = MediaRecorderAudio.StatusEnum.Recording) OrElse _SeekInProgress Then Return
 		_SeekInProgress = True
 		Dim c As FrameworkElement = CType(sender, FrameworkElement)
 		Dim cursor = e.GetPosition(c)
@@ -1397,7 +1397,7 @@ Public Class SegueEditorView
 
 		' The new point goes straight after the clicked instruction, keeping the collection in
 		' time order.
-		item.InsertVolumeInstructionBySyncLock(item.VolumeInstructions.IndexOf(v) + 1, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.Absolute, newPosition, CSng(volume), pointType, False))
+		item.InsertVolumeInstructionBySyncLock(item.VolumeInstructions.IndexOf(v) + 1, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.CustomReferenceBase, newPosition, CSng(volume), pointType, False))
 		Await item.SetVolumePointsIntoLogItemAsync()
 		item.LogItem.SaveNeeded = True
 		SegueEditor.IsEdited = True
