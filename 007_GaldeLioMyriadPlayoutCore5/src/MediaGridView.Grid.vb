@@ -406,4 +406,83 @@ Partial Public Class MediaGridView
 
 #End Region
 
+#Region "Grid, search and results events"
+
+    ''' <summary>Pressing a slot (either button) selects it, so its menu and the commands act on it.</summary>
+    Private Sub MediaItemMouseDown(sender As Object, e As MouseButtonEventArgs)
+        Dim slot = TryCast(TryCast(sender, FrameworkElement)?.DataContext, MediaItemViewModel)
+        If slot IsNot Nothing Then _AllViewModelItems.SelectedItem = slot
+    End Sub
+
+    ''' <summary>Releasing the left button over a slot gives the grid the keyboard (arrows, jog, Ctrl+Insert).</summary>
+    Private Sub MediaItemMouseUp(sender As Object, e As MouseButtonEventArgs)
+        If e.ChangedButton = MouseButton.Left Then Focus()
+    End Sub
+
+    ''' <summary>A double click previews the slot's item or plays it, as the user prefers.</summary>
+    Private Sub MediaItemMouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
+        If TryCast(TryCast(sender, FrameworkElement)?.DataContext, MediaItemViewModel)?.HasPlayableContent <> True Then Return
+        If _CurrentUser?.Preferences?.MediaItems?.PreviewItemsOnDoubleClick = True Then
+            PreviewMediaCommand.Execute(Nothing)
+        Else
+            PlayMediaCommand.Execute(Nothing)
+        End If
+    End Sub
+
+    ''' <summary>A slot's menu only opens over a selected slot.</summary>
+    Private Sub MediaGridItemsControl_ContextMenuOpening(sender As Object, e As ContextMenuEventArgs)
+        If _AllViewModelItems.SelectedItem Is Nothing Then e.Handled = True
+    End Sub
+
+    ''' <summary>The slots are sized to the room the scroller has whenever that changes.</summary>
+    Private Sub MediaGridScrollView_ScrollChanged(sender As Object, e As ScrollChangedEventArgs)
+        If e.ViewportWidthChange <> 0 OrElse e.ViewportHeightChange <> 0 Then UpdateMediaItemViewItemsSizes()
+    End Sub
+
+    ''' <summary>The library's advanced search, starting from the quick search text; the item picked is shown in the grid.</summary>
+    Private Async Sub AdvancedSearchButton_Click(sender As Object, e As RoutedEventArgs)
+        If _MyriadDatabase Is Nothing Then Return
+        Dim params As New PlayoutCoreShared.BrowseForLibraryItemParams With {.StationId = StationId, .SearchText = If(SearchTextCombo.Text, "")}
+        Dim picked = Await PlayoutCoreShared.BrowseForLibraryItemAsync(Me, _MyriadDatabase, _CurrentUser, MediaEngine, Qae, AppCallback, StationRecentInfo, params)
+        If picked IsNot Nothing Then JumpToMediaId(picked.MediaId)
+    End Sub
+
+    ''' <summary>A copied result cell holds its text.</summary>
+    Private Sub SearchResultsGrid_CopyingCellClipboardContent(sender As Object, e As DataGridCellClipboardEventArgs)
+        e.Content = If(e.Content?.ToString, "")
+    End Sub
+
+    ''' <summary>Only the results' text, number, date and time properties become columns.</summary>
+    Private Sub SearchResultsGrid_AutoCreatingColumn(sender As Object, e As DataGridAutoGeneratingColumnEventArgs)
+        Dim type = If(Nullable.GetUnderlyingType(e.PropertyType), e.PropertyType)
+        e.Cancel = Not (type.IsPrimitive OrElse type Is GetType(String) OrElse type Is GetType(Date) OrElse type Is GetType(TimeSpan) OrElse type.IsEnum)
+    End Sub
+
+    ''' <summary>A right click selects the result row under it, so its menu acts on that row.</summary>
+    Private Sub SearchResultsGrid_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
+        Dim row = HelperWpf.FindParent(Of Xceed.Wpf.DataGrid.DataRow)(e.OriginalSource)
+        Dim result = TryCast(row?.DataContext, MediaItemViewModel)
+        If result IsNot Nothing Then SearchResultsMediaItemsViewModel.SelectedItem = result
+    End Sub
+
+#End Region
+
+#Region "IDropTarget"
+
+    ''' <summary>A media item dragged from the results, the library or another grid may be dropped on a slot the user may edit.</summary>
+    Public Sub DragOver(dropInfo As GongSolutions.Wpf.DragDrop.IDropInfo) Implements GongSolutions.Wpf.DragDrop.IDropTarget.DragOver
+        Dim slot = TryCast(TryCast(dropInfo.VisualTarget, FrameworkElement)?.DataContext, MediaItemViewModel)
+        dropInfo.Effects = If(TypeOf dropInfo.Data Is MediaItemViewModel AndAlso slot IsNot Nothing AndAlso DbCoreShared.CanEditMediaItem(slot.MediaId, _CurrentUser),
+                              DragDropEffects.Copy, DragDropEffects.None)
+    End Sub
+
+    ''' <summary>The dropped item is copied to the slot's media id (after the copy's own checks and questions).</summary>
+    Public Sub Drop(dropInfo As GongSolutions.Wpf.DragDrop.IDropInfo) Implements GongSolutions.Wpf.DragDrop.IDropTarget.Drop
+        Dim slot = TryCast(TryCast(dropInfo.VisualTarget, FrameworkElement)?.DataContext, MediaItemViewModel)
+        Dim dropped = TryCast(dropInfo.Data, MediaItemViewModel)
+        If slot IsNot Nothing AndAlso dropped IsNot Nothing Then CopyMediaAsync(dropped.MediaId, slot.MediaId)
+    End Sub
+
+#End Region
+
 End Class
