@@ -20,6 +20,7 @@ Imports System.ComponentModel
 Imports System.Data.SqlClient
 Imports System.Runtime.CompilerServices
 Imports System.Threading
+Imports GaldeLio.SmoothStream5
 
 #End Region
 
