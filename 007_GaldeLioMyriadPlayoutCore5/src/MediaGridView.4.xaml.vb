@@ -12,6 +12,7 @@ Imports System.Net.Http
 Imports System.Web
 Imports GaldeLio.MyriadCore5
 Imports GaldeLio.MyriadMediaEngineCore5.Utils
+Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
 
 
 Partial Public Class MediaGridView

@@ -3,6 +3,7 @@ Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Xml.Linq
+Imports GaldeLio.Common5.Metrics
 
 Namespace Media.Jump
 ''' <summary>

@@ -6,6 +6,7 @@ Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.Common5.Metrics
 Imports Prism.Commands
+Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
 
 ''' <summary>
 ''' Hosts MediaLibraryView either modelessly through Show, where closing only hides the window so it

@@ -25,7 +25,7 @@ Partial Public Class MediaProcessingWindow
     ''' Starts signalled, so a wait with no run in progress returns at once. DoProcessingAsync
     ''' resets it at the start and sets it at the end.
     ''' </summary>
-    Private _event As New Threading.ManualResetEvent(True)
+    Private _event As New System.Threading.ManualResetEvent(True)
     Private _CopyAudioFileParams As CopyAudioFile.CopyAudioFileParams
 
     ''' <summary>
@@ -623,7 +623,7 @@ Partial Public Class MediaProcessingWindow
         saveF.Filter = "CSV File (*.csv)|*.csv"
 
         If currDir > "" Then
-            If CheckDirectoryIsValid(currDir, True) = DirectoryCheckResultEnum.Success Then
+            If CheckDirectoryIsValid(currDir, True) = CheckDirectoryResultsEnum.Valid Then
                 saveF.InitialDirectory = currDir
             End If
         End If
@@ -662,8 +662,7 @@ Partial Public Class MediaProcessingWindow
             ' Rows are built in memory first, so the file is written only if every row succeeded
             ' and a partial file is never left behind.
             Using sw As New IO.StringWriter
-                Using csv As New CsvHelper.CsvWriter(sw, Globalization.CultureInfo.InvariantCulture)
-                    csv.Configuration.HasHeaderRecord = True
+                Using csv As New CsvHelper.CsvWriter(sw, New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.InvariantCulture) With {.HasHeaderRecord = True})
                     ' Starts at 1 to leave out the unlabelled progress column. The five headers
                     ' then line up with the five ReportItem columns.
                     For n = 1 To Me.ResultsGrid.Columns.Count - 1
@@ -712,7 +711,7 @@ Partial Public Class MediaProcessingWindow
             ' DoProcessingAsync, whose continuations resume on the UI thread. Blocking the UI
             ' thread here would stop that code from ever running. The field is written directly,
             ' not through the property, so no PropertyChanged is raised from the worker.
-            Await Threading.Tasks.Task.Run(
+            Await Task.Run(
                 Sub()
                     Me._IsProcessing = False
                     _event.WaitOne()
@@ -815,7 +814,7 @@ Partial Public Class MediaProcessingWindow
 
                         ' Each action runs off the UI thread and is awaited before the next
                         ' starts, so actions never run concurrently.
-                        Await Threading.Tasks.Task.Run(
+                        Await Task.Run(
                             Async Function()
                                 item.ProcessingFunction.Invoke(item)
                                 Await Task.CompletedTask

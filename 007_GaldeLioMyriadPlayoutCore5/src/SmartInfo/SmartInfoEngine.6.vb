@@ -25,7 +25,7 @@ Partial Public Class SmartInfoEngine
         If Artists Is Nothing OrElse Artists.Count = 0 Then
 
             Artists = Await OneMusicApi.Api.GetArtistsAsync(item.SelectedArtistName, False,
-                                                           smartInfoEngine._Settings.SearchMinimumCertainty, cts, True)
+                                                           smartInfoEngine._Settings.SearchMinimumCertainty, cts.Token, True)
 
         End If
 
