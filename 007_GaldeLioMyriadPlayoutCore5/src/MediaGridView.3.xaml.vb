@@ -430,6 +430,5 @@ Partial Public Class MediaGridView
     ''' </summary>
     Private ReadOnly _JogSemaphore As New SemaphoreSlim(1)
 
-    Dim _CurrentOutControl As CoreControl
 
 End Class

@@ -938,7 +938,7 @@ Partial Public Class MediaGridView
                                      {"playMode", playMode.ToString}})
         ' Play
         AppCallback.QuickPlayMediaItemAsync(Me, _
-                                            New QuickPlayParams(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy, playMode.Value, PlayMediaSourceEnum.MediaLibraryGrid), _
+                                            New QuickPlayParams(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy, playMode.Value, PlayMediaSourceEnum.MediaLibraryGrid, PlayerOrderSettings.ItemTypesEnum.MediaWallItem), _
                                             False)
 
     End Sub
@@ -981,13 +981,13 @@ Partial Public Class MediaGridView
         If CurrentUser?.Preferences?.Players?.AutoStartPreviewedItems = True Then
             ' Play preview file if auto playing enabled
             AppCallback.QuickPlayMediaItemAsync(Me, _
-                                                New QuickPlayParams(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy, playMode.Value, PlayMediaSourceEnum.MediaLibraryGrid), _
+                                                New QuickPlayParams(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy, playMode.Value, PlayMediaSourceEnum.MediaLibraryGrid, PlayerOrderSettings.ItemTypesEnum.PreviewItem), _
                                                 False)
 
 
         Else
             AppCallback.QuickCueMediaItemAsync(Me, _
-                                               New QuickPlayParams(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy, playMode.Value, PlayMediaSourceEnum.MediaLibraryGrid), _
+                                               New QuickPlayParams(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy, playMode.Value, PlayMediaSourceEnum.MediaLibraryGrid, PlayerOrderSettings.ItemTypesEnum.PreviewItem), _
                                                False)
 
         End If
