@@ -49,7 +49,7 @@ Partial Public Class MediaLibraryViewModel
             For Each mediaItemType As MediaItemTypes In {MediaItemTypes.Category, MediaItemTypes.Type, MediaItemTypes.AVFile, MediaItemTypes.Credit, MediaItemTypes.Exception, MediaItemTypes.Playlist}
                 ' This is a deferred query: every HasItems, Any and For Each below runs it again
                 ' over _AllSearchResults.
-                Dim allItemsOfMediaItemType = _AllSearchResults.Where(Function(i) i.MediaItem.MediaItemType = mediaItemType)
+                Dim allItemsOfMediaItemType = _AllSearchResults.Where(Function(i) i.MediaItem.ItemType = mediaItemType)
                 If (HasItems(allItemsOfMediaItemType)) Then
                     ' The label is the enum description with "s" appended.
                     Dim filterItemTypeLevel As MediaFilterItemType = New MediaFilterItemType(mediaItemType, $"All {mediaItemType.EnumDescription}s") With {.IsSearchResults = True}
