@@ -98,6 +98,11 @@ Public Class MediaEngCoreShared
         Hardware = 9
         ClockAutoPlay = 10
         Splits = 11
+        DragAndDrop = 12
+        MediaGrid = 13
+        MediaLibraryGrid = 14
+        OnScreen = 15
+        Preview = 16
     End Enum
 
 #End Region
@@ -120,7 +125,7 @@ Public Class MediaEngCoreShared
         ' called at startup to initialise Myriad debug before anything else; subsequent re-calls just change the dbug mode on the fly
         ' NOTE : CALLING THIS CLEARS THE LOCK FLAG, SO ANY DEBUG FILES CREATED ARE OVERWRITTEN
         If debugMode = 0 Then
-            BRDebug.DebugMode = GaldeLio.Common5.DebugMode.Off
+            ___BRDebug.DebugMode = GaldeLio.Common5.DebugMode.Off
         Else
             ' set up debug cache and file
             Call BRDebug.InitDebug(customFilePart, Nothing, debugMode)
@@ -504,7 +509,7 @@ Public Class MediaEngCoreShared
 
     Public Shared Function GetMyriadLocalFilesDirectory(profileName As String) As String
         ' returns the full LOCAL directory path where Myriad 5 media files on this machine are located
-        Return BRGeneral.GetLocalFilesDirectory(profileName) & "\Myriad v5"
+        Return GetLocalFilesDirectory(profileName) & "\Myriad v5"
     End Function
 
     ''' <summary>
