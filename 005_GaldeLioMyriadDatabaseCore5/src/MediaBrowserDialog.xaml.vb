@@ -1,3 +1,4 @@
+Imports GaldeLio.MyriadMediaEngineCore5
 ''' <summary>
 ''' Browses the media items of a database (or a given list of items, such as split groups) and
 ''' gives back the one chosen: OK, Enter on the selected id, or a double-click.

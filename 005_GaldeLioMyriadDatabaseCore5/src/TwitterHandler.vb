@@ -45,6 +45,14 @@ Public Class TwitterHandler
     Private _AuthorizationToken As String
     Private _AuthorizationSecret As String
 
+    ''' <summary>
+    ''' The authoriser of the last successful sign-in (user or application), for a TwitterContext
+    ''' of the caller's own; Nothing before any sign-in.
+    ''' </summary>
+    Public Function GetAuth() As IAuthorizer
+        Return _TwitterAuth
+    End Function
+
     Public Property Working As Boolean
         Get
             Return _Working

@@ -13,17 +13,28 @@ Namespace LinqToTwitter
         Public Property StatusID As ULong
         Public Property IncludeEntities As Boolean
         Public Property IncludeRetweets As Boolean
+        Public Property SinceID As ULong
+        ''' <summary>Extended asks for the whole text of long tweets (FullText).</summary>
+        Public Property TweetMode As TweetMode
         ''' <summary>UTC.</summary>
         Public Property CreatedAt As DateTime
         Public Property Text As String = ""
+        ''' <summary>The whole text, when the query asked for TweetMode.Extended.</summary>
+        Public Property FullText As String = ""
+        Public Property RetweetCount As Integer
+        ''' <summary>The author.</summary>
+        Public Property User As User
         Public Property Entities As New Entities
 
         ''' <summary>Reads one status of the API's JSON.</summary>
         Friend Shared Function FromJson(Json As JToken) As Status
             Return New Status With {.StatusID = CULng(CStr(Json("id_str"))),
                                     .CreatedAt = ParseDate(CStr(Json("created_at"))),
-                                    .Text = CStr(Json("text")),
+                                    .Text = If(CStr(Json("text")), CStr(Json("full_text"))),
                                     .ScreenName = CStr(Json("user")("screen_name")),
+                                    .FullText = If(CStr(Json("full_text")), CStr(Json("text"))),
+                                    .RetweetCount = If(CType(Json("retweet_count"), Integer?), 0),
+                                    .User = User.FromJson(Json("user")),
                                     .Entities = Entities.FromJson(Json("entities"))}
         End Function
 

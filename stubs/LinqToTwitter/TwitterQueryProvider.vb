@@ -77,6 +77,13 @@ Namespace LinqToTwitter
                         ReadCondition(CType(Condition, BinaryExpression).Left)
                         ReadCondition(CType(Condition, BinaryExpression).Right)
                         Return
+                    Case ExpressionType.MemberAccess
+                        ' A Boolean member on its own (Where tweet.IncludeEntities) asks for True.
+                        Dim Flag = CType(Condition, MemberExpression)
+                        If Flag.Type Is GetType(Boolean) AndAlso TypeOf Flag.Expression Is ParameterExpression Then
+                            Filters(Flag.Member.Name) = "true"
+                            Return
+                        End If
                     Case ExpressionType.Equal, ExpressionType.GreaterThan
                         Dim Test = CType(Condition, BinaryExpression)
                         Dim Member As Expression = Test.Left
@@ -116,6 +123,8 @@ Namespace LinqToTwitter
 
             Private Shared Function FormatValue(Value As Object) As String
                 If TypeOf Value Is Boolean Then Return Value.ToString.ToLower
+                ' The API names these by word (tweet_mode=extended, result_type=mixed).
+                If TypeOf Value Is TweetMode OrElse TypeOf Value Is ResultType Then Return Value.ToString.ToLower
                 If TypeOf Value Is [Enum] Then Return Convert.ToInt64(Value).ToString
                 Return Convert.ToString(Value, CultureInfo.InvariantCulture)
             End Function
