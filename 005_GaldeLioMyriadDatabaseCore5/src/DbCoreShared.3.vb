@@ -55,7 +55,7 @@ Partial Public Class DbCoreShared
             If Not silentMode Then
                 MessageBox.Show("There are no Categories or other Attributes set in the source station, so there is nothing to copy", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             End If
-            If multiProgress IsNot Nothing Then multiProgress.CurrentActionSuccess = ProgressItem.SuccessEnum.Fail
+            If multiProgress IsNot Nothing Then multiProgress.CurrentActionSuccess = ProgressItem.SuccessEnum.Failed
             ExitMethod2(debugModeL, "No attributes found")
             'We need to continue here, because we want to remove any existing attributes from the other stations if we are copying the ones from this station.
             'If there aren't any, the code will just abort later, which I think is fine
@@ -84,7 +84,7 @@ Partial Public Class DbCoreShared
                             attributeL.StationId = stationL.StationId ' We simply change the station ID and we have the attribute we want to write
                             Dim successL As Boolean = databaseLocal.WriteStationAttributeByCn(dbc, attributeL, silentMode)
                             If Not successL Then
-                                If multiProgress IsNot Nothing Then multiProgress.CurrentActionSuccess = ProgressItem.SuccessEnum.Fail
+                                If multiProgress IsNot Nothing Then multiProgress.CurrentActionSuccess = ProgressItem.SuccessEnum.Failed
                                 ExitMethod2(debugModeL, "Failed to write attribute")
                                 Return False
                             End If
@@ -109,7 +109,7 @@ Partial Public Class DbCoreShared
                 ' Setting the source station ID limits the search to items that have attributes
                 ' for that station.
                 searchParamsL.AttributesStationId = sourceStation.StationId ' This will force it to filter for Media Items with attributes for the source station - and by default shows only Music, Solus, Jingles, jukebox and standalone attributes
-                searchParamsL.AdditionalInfo = MediaItem.AdditionalInfoEnum.ItemAttributes Or MediaItem.AdditionalInfoEnum.ItemScheduling
+                searchParamsL.AdditionalInfo = MediaItem.AdditionalInfoEnum.FullAttributes Or MediaItem.AdditionalInfoEnum.ItemScheduling
                 ' Without this, items outside their allowed dates or hours would be missed and
                 ' their attributes left uncopied.
                 searchParamsL.BypassDateHourRestrictions = True

@@ -47,7 +47,7 @@ Partial Public Class DbCoreShared
 
                         ExitMethod2(DebugMode.Normal, $"failed to register the Application Area '{EnumDescription(ai.AppAreaId)}'")
 
-                        Return ExitCodesEnum.NotOK
+                        Return ExitCodesEnum.OtherFailure
 
                     End Try
 
@@ -101,7 +101,7 @@ Partial Public Class DbCoreShared
 
                 ExitMethod2(DebugMode.Normal, $"failed to Query the registered Application Area '{EnumDescription(ai.AppAreaId)}'")
 
-                Return ExitCodesEnum.NotOK
+                Return ExitCodesEnum.OtherFailure
 
             End Try
 

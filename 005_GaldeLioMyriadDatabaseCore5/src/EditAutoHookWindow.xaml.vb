@@ -88,24 +88,24 @@ Partial Public Class EditAutoHookWindow
     End Sub
 
     Private Sub ChooseStartMediaItemButton_Click(sender As Object, e As RoutedEventArgs) Handles ChooseStartMediaItemButton.Click
-        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.StartMediaId, MediaItem.ContentTypesEnum.Song)
+        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.StartMediaId, MediaItem.ContentTypesEnum.AudioFile)
         ' A negative id means nothing was chosen, and the current id is kept. The current id is
         ' passed as the initial selection, and browsing is limited to songs.
         If mediaId >= 0 Then Me.Params.StartMediaId = mediaId
     End Sub
 
     Private Sub ChooseSeparatorMediaItemButton_Click(sender As Object, e As RoutedEventArgs) Handles ChooseSeparatorMediaItemButton.Click
-        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.SeparatorMediaId, MediaItem.ContentTypesEnum.Song)
+        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.SeparatorMediaId, MediaItem.ContentTypesEnum.AudioFile)
         If mediaId >= 0 Then Me.Params.SeparatorMediaId = mediaId
     End Sub
 
     Private Sub ChooseEndMediaItemButton_Click(sender As Object, e As RoutedEventArgs) Handles ChooseEndMediaItemButton.Click
-        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.EndMediaId, MediaItem.ContentTypesEnum.Song)
+        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.EndMediaId, MediaItem.ContentTypesEnum.AudioFile)
         If mediaId >= 0 Then Me.Params.EndMediaId = mediaId
     End Sub
 
     Private Sub ChooseAlternateMediaItemButton_Click(sAlternateer As Object, e As RoutedEventArgs) Handles ChooseAlternateMediaItemButton.Click
-        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.AlternateMediaId, MediaItem.ContentTypesEnum.Song)
+        Dim mediaId As Integer = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, 0, Nothing, Me, Me.Params.AlternateMediaId, MediaItem.ContentTypesEnum.AudioFile)
         If mediaId >= 0 Then Me.Params.AlternateMediaId = mediaId
     End Sub
 

@@ -51,7 +51,7 @@ Public Class FileLocationsView
 		Get
 			' This is read from the registry on every access and never announced through
 			' PropertyChanged. Any nonzero value counts as enabled.
-			Return BRRegistry.ReadDWord(BRRegistry.HiveConstants.LocalMachine, SharedSettings.SharedHkcuRegistryKeyBase, "ShowLocalCacheOptions", 0) <> 0
+			Return BRRegistry.ReadDWord(BRRegistry.HiveConstants.HKEY_LOCAL_MACHINE, SharedSettings.SharedHkcuRegistryKeyBase, "ShowLocalCacheOptions", 0) <> 0
 		End Get
 	End Property
 

@@ -566,7 +566,7 @@ Public Class MassChangeMediaParams
             NotifyPropertyChanged("HasAnyChanges")
         End Set
     End Property
-    Private _EndingType As MyriadMediaEngineCore5.MediaItem.MediaEndingEnum = MyriadMediaEngineCore5.MediaItem.MediaEndingEnum.TrackAudio
+    Private _EndingType As MyriadMediaEngineCore5.MediaItem.MediaEndingEnum = MyriadMediaEngineCore5.MediaItem.MediaEndingEnum.NonSpecific
     Property EndingType As MyriadMediaEngineCore5.MediaItem.MediaEndingEnum
         Get
             Return _EndingType

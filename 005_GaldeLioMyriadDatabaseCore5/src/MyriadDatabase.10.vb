@@ -76,7 +76,7 @@ Partial Public Class MyriadDatabase
 
                 ' Don't do checking if we only need to read the table content in.. as this can make things slower
 
-                If (Not ValidateDatabase(objConnect, DatabaseDescription.DatabaseTypeEnum.MyriadDatabaseVersion5, silentMode)) Then
+                If (Not ValidateDatabase(objConnect, DatabaseDescription.DatabaseTypeEnum.MyriadDB5, silentMode)) Then
                     ExitMethod2(DEBUG_THIS_ROUTINE, "Failed to validate database")
                     Return (False)
                 End If
@@ -142,7 +142,7 @@ Partial Public Class MyriadDatabase
                                        " VALUES (@Type,@SubType,@Description,@Version,@LastAccessedDateUtc," &
                                        "@LastAccessedSoftware)", objConnect)
                             With cmdWriteDescription.Parameters
-                                .Add("@Type", SqlDbType.Int).Value = DatabaseDescription.DatabaseTypeEnum.MyriadDatabaseVersion5
+                                .Add("@Type", SqlDbType.Int).Value = DatabaseDescription.DatabaseTypeEnum.MyriadDB5
                                 .Add("@SubType", SqlDbType.Int).Value = 0
                                 .Add("@Description", SqlDbType.NVarChar).Value = "My station's database"
                                 .Add("@Version", SqlDbType.Real).Value = 0

@@ -99,7 +99,7 @@ Partial Public Class MyriadDatabase
                         Using sig = New SqlCommand(MediaItemByContentTypeSQL, conn)
                             Using dr = Await sig.ExecuteReaderAsync()
                                 While Await dr.ReadAsync()
-                                    Dim ct = SafeItem(Of MediaItem.ContentTypesEnum)(dr, "ContentType", MediaItem.ContentTypesEnum.Undefined)
+                                    Dim ct = SafeItem(Of MediaItem.ContentTypesEnum)(dr, "ContentType", CType(-1, MediaItem.ContentTypesEnum))
                                     ' Negative enum values are left out. Add throws on a repeated
                                     ' key, and the Catch below then drops the remaining rows of
                                     ' this query.

@@ -61,7 +61,7 @@ Partial Public Class MyriadDatabase
                                 While reader.Read
                                     ' A missing field type falls back to General and a missing
                                     ' description to an empty string.
-                                    Dim fieldTypeItem As New MediaCustomFieldType(DatabaseFn.SafeItem(Of MediaCustomFieldType.FieldDefaultTypesEnum)(reader, NameOf(MediaCustomFieldType.FieldType), MediaCustomFieldType.FieldDefaultTypesEnum.General),
+                                    Dim fieldTypeItem As New MediaCustomFieldType(DatabaseFn.SafeItem(Of MediaCustomFieldType.FieldDefaultTypesEnum)(reader, NameOf(MediaCustomFieldType.FieldType), Nothing),
                                                                                   DatabaseFn.SafeItem(reader, NameOf(MediaCustomFieldType.Description), ""))
                                     newItems.Add(fieldTypeItem)
                                 End While

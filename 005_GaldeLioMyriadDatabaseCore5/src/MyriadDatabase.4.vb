@@ -229,11 +229,11 @@ Partial Public Class MyriadDatabase
                 Do While (encryptedLicense Is Nothing)
                     Dim evaluationMonitor As New Licensing5.WPF.RegistryEvaluationMonitor("MDB5CoreEvaluationPassword")
                     Dim result As WPF.EvaluationDialogResult = New Licensing5.WPF.EvaluationDialog(evaluationMonitor, PRODUCT_NAME).ShowDialog()
-                    If result = Licensing5.WPF.EvaluationDialogResult.No Then
+                    If result = Licensing5.WPF.EvaluationDialogResult.Exit Then
                         Throw New LicenseException(GetType(MyriadDatabase), Me, "GaldeLio Component Not Licensed")
-                    ElseIf result = Licensing5.WPF.EvaluationDialogResult.Agreed Then
+                    ElseIf result = Licensing5.WPF.EvaluationDialogResult.ContinueEvaluation Then
                         Exit Do
-                    ElseIf result = Licensing5.WPF.EvaluationDialogResult.Register Then
+                    ElseIf result = Licensing5.WPF.EvaluationDialogResult.Install Then
                         encryptedLicense = New WPF.EncryptedLicenseInstallForm().ShowDialog(New DBCoreLicenseProvider(), encryptedLicense, PRODUCT_NAME)
                     End If
                 Loop

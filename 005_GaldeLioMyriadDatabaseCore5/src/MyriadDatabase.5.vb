@@ -55,9 +55,9 @@ Partial Public Class MyriadDatabase
                 Dim ipsV4 = From i In ips.AddressList Where i.AddressFamily = AddressFamily.InterNetwork
                 Dim ipsSt = (From i In ipsV4 Select ip = i.ToString).ToArray
                 Dim selectSql = "SELECT LocationId,IPAddresses FROM [Locations] WHERE NetworkName=@NetworkName"
-                ' None also matches rows whose SoftwareType is NULL. Any other type must match
+                ' Playout also matches rows whose SoftwareType is NULL. Any other type must match
                 ' exactly, so the same machine seen with a different type gets a row of its own.
-                If softwareType = LocationInfo.SoftwareTypeEnum.None Then
+                If softwareType = LocationInfo.SoftwareTypeEnum.Playout Then
                     selectSql &= "  AND (SoftwareType=@SoftwareType OR SoftwareType IS NULL)"
                 Else
                     selectSql &= "  AND SoftwareType=@SoftwareType "

@@ -44,10 +44,10 @@ Partial Public Class MyriadDatabase
                             If i > 0 Then sqlStatement &= " OR "
                             Dim softwareType = uniqueSwTypes(i)
                             ' Each type becomes a bracketed clause holding its numeric enum value.
-                            ' Unspecified also matches rows where SoftwareType is NULL. For
-                            ' example, Unspecified plus one other type gives "( (SoftwareType=x OR
+                            ' Playout also matches rows where SoftwareType is NULL. For
+                            ' example, Playout plus one other type gives "( (SoftwareType=x OR
                             ' SoftwareType is NULL) OR (SoftwareType=y) )".
-                            sqlStatement &= "(SoftwareType=" & softwareType & If(softwareType = LocationInfo.SoftwareTypeEnum.Unspecified, " OR SoftwareType is NULL)", ")")
+                            sqlStatement &= "(SoftwareType=" & softwareType & If(softwareType = LocationInfo.SoftwareTypeEnum.Playout, " OR SoftwareType is NULL)", ")")
                         Next
                         sqlStatement &= " ) "
                     End If

@@ -365,7 +365,7 @@ Partial Public Class MyriadLog
 					LogActionWithDatesToHistory(ScheduledLogEventIdsEnum.LogAdded, params.StartDateUtc, params.EndDateUtc, If(skippedOrAbortedAnHour, "some errors", ""), EventItem.DirectoryEventStatusEnum.Success)
 				End If
 			ElseIf (skippedOrAbortedAnHour) Then
-				params.Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Errors
+				params.Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Failed
 			End If
 
 		End If

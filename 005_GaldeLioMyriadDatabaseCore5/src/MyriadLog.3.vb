@@ -94,9 +94,9 @@ Partial Public Class MyriadLog
                                 With MediaTiming
                                     .MediaId = SafeItem(Of Int32)(SqlDataReader1, "MediaMediaId", 0)
 
-                                    .ContentType = SafeItem(Of MediaItem.ContentTypesEnum)(SqlDataReader1, "MediaContentType", MediaItem.ContentTypesEnum.Music)
+                                    .ContentType = SafeItem(Of MediaItem.ContentTypesEnum)(SqlDataReader1, "MediaContentType", MediaItem.ContentTypesEnum.AudioFile)
                                     Select Case .ContentType
-                                        Case MediaItem.ContentTypesEnum.Voice, MediaItem.ContentTypesEnum.Messages, MediaItem.ContentTypesEnum.Commercials
+                                        Case MediaItem.ContentTypesEnum.MediaListAll, MediaItem.ContentTypesEnum.MediaListRotate, MediaItem.ContentTypesEnum.MediaListRandom
 
                                             Dim CartMediaItem As MediaItem = _MyriadDatabase.Media.ReadItem(.MediaId, silentMode)
                                             If CartMediaItem IsNot Nothing Then

@@ -151,7 +151,7 @@ Partial Public Class MyriadLog
             If ((additionalInfo And LogItem.AdditionalInfoEnum.MediaItem) = LogItem.AdditionalInfoEnum.MediaItem) Then
                 If (MediaEngCoreShared.IsMyriadTypeMediaItem(.ItemType) OrElse
                     .ItemType = MyriadItemTypes.Calculated) Then
-                    If (.MediaId <> 0) Then .MediaItem = _MyriadDatabase.Media.ReadItem(item.MediaId, _AttributesStationId, MediaItem.AdditionalInfoEnum.ExtendedInfo, True, silentMode)
+                    If (.MediaId <> 0) Then .MediaItem = _MyriadDatabase.Media.ReadItem(item.MediaId, _AttributesStationId, MediaItem.AdditionalInfoEnum.ExtraFields, True, silentMode)
                 End If
             End If
 
@@ -340,11 +340,11 @@ Partial Public Class MyriadLog
                     If (_MyriadDatabase IsNot Nothing) AndAlso (_MyriadDatabase.Media IsNot Nothing) Then
 
                         '== We just want the extended info inc the timings ...
-                        .MediaItem = _MyriadDatabase.Media.ReadItem(.MediaId, _AttributesStationId, MediaItem.AdditionalInfoEnum.ExtendedInfo Or MediaItem.AdditionalInfoEnum.LogTimingInfo, True, silentMode)
+                        .MediaItem = _MyriadDatabase.Media.ReadItem(.MediaId, _AttributesStationId, MediaItem.AdditionalInfoEnum.ExtraFields, True, silentMode)
                         If .MediaItem IsNot Nothing Then
 
                             Select Case .MediaItem.ContentType
-                                Case MediaItem.ContentTypesEnum.Bed, MediaItem.ContentTypesEnum.Bumper, MediaItem.ContentTypesEnum.Jingle
+                                Case MediaItem.ContentTypesEnum.MediaListAll, MediaItem.ContentTypesEnum.MediaListRotate, MediaItem.ContentTypesEnum.MediaListRandom
                                     .MediaItem.UpdateTimingFromRelated(.EstimatedStartDateTimeUtc, .SequenceIndex)
                             End Select
 

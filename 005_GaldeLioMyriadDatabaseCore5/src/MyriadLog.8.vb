@@ -309,7 +309,7 @@ Partial Public Class MyriadLog
     ''' <remarks></remarks>
     Public Function GetNewLogItemFromMediaId(mediaId As Integer) As LogItem
         'Use this because we always wanbt the station anmd Actual Durations
-        Const Includes As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.Durations Or MediaItem.AdditionalInfoEnum.ItemMedia Or MediaItem.AdditionalInfoEnum.Artists
+        Const Includes As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.None
         ' A mediaId of 0 returns Nothing without reading the library.
         If mediaId = 0 Then Return Nothing
         ' Durations must be included because the item lengths are taken from Extro.Start.

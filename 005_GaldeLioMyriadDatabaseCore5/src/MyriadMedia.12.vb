@@ -114,9 +114,9 @@ Partial Public Class MyriadMedia
                 ' Only Active and Reserved placeholders get a colour; other statuses keep the
                 ' default BackColor.
                 Select Case reservationStatus
-                    Case ItemStatusFlags.Active
+                    Case ItemStatusFlags.ReservedForRecording
                         .BackColor = Colors.Gold
-                    Case ItemStatusFlags.Reserved
+                    Case ItemStatusFlags.ReservedForImport
                         .BackColor = Colors.Red
                 End Select
             End With
@@ -177,7 +177,7 @@ Partial Public Class MyriadMedia
             Else
                 ' The empty reference is stored as NULL, which clears the reservation reference on
                 ' release.
-                Dim c = Await SetItemStatusAsync(mediaId, ItemStatusFlags.Pending, "", silentMode)
+                Dim c = Await SetItemStatusAsync(mediaId, ItemStatusFlags.Normal, "", silentMode)
                 ___BRDebug.ExitMethod2(DebugMode.Normal, "Result:" & c.ToString(), Context)
                 Return c
             End If

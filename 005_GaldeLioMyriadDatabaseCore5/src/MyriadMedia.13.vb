@@ -223,7 +223,7 @@ WHERE ((MediaId=@mediaId)
     Dim WriteFlags As WriteMediaItemFlags = WriteMediaItemFlags.None
     If silentMode Then WriteFlags = (WriteFlags Or WriteMediaItemFlags.SilentMode)
 
-    Dim Result = WriteItem(SourceMediaItem, MediaItem.AdditionalInfoEnum.All, WriteFlags)
+    Dim Result = WriteItem(SourceMediaItem, MediaItem.AdditionalInfoEnum.Full, WriteFlags)
     If Not Result Then
       LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Copied, sourceMediaId.ToString, destMediaId.ToString, "Failed to write to destination item", EventItem.DirectoryEventStatusEnum.Failed)
 
@@ -281,7 +281,7 @@ WHERE ((MediaId=@mediaId)
     RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs(sourceMediaId, MyriadMediaEventArgsBase.ActionFlags.ItemCopied) With {.ParamValue = destMediaId, .ParamObject = SourceMediaItem})
 
 
-    If Action1 IsNot Nothing Then Action1.Success = ProgressItem.SuccessEnum.Succeeded
+    If Action1 IsNot Nothing Then Action1.Success = ProgressItem.SuccessEnum.Success
 
     ExitMethod("Success")
     Return (True)

@@ -167,7 +167,7 @@ Partial Public Class MyriadMedia
             writeFlags = writeFlags Or WriteMediaItemFlags.SilentMode
         End If
 
-        If Not WriteItem(sourceItem, MediaItem.AdditionalInfoEnum.Everything, writeFlags) Then
+        If Not WriteItem(sourceItem, MediaItem.AdditionalInfoEnum.Full, writeFlags) Then
             LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Failed to write to destination item", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("Failed to write dest item")
             Return False

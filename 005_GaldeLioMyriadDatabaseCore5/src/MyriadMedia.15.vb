@@ -60,7 +60,7 @@ Partial Public Class MyriadMedia
                 If ct.IsCancellationRequested Then Exit For
 
                 If progress IsNot Nothing Then
-                    progress.CurrentActionSuccess = ProgressItem.SuccessEnum.NORESULT
+                    progress.CurrentActionSuccess = ProgressItem.SuccessEnum.NotFinished
                     progress.CurrentActionCaption = "Deleting Media item " & id.ToString
                 End If
                 If Await mdb.Media.DeleteItemAsync(id, progress, silentMode) Then
@@ -69,7 +69,7 @@ Partial Public Class MyriadMedia
 
                 Else
                     result.FailedCount += 1
-                    If progress IsNot Nothing Then progress.CurrentActionSuccess = ProgressItem.SuccessEnum.FAIL
+                    If progress IsNot Nothing Then progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Failed
 
                 End If
 

@@ -63,7 +63,7 @@ Partial Public Class MyriadMedia
 	''' Imports a media.list as a mixdown into the given media item
 	''' </summary>
 	Public Async Function ImportMediaListMixDownAsync(ByVal mediaId As Integer, ByVal params As ImportMediaListParams) As System.Threading.Tasks.Task(Of Boolean)
-		___BRDebug.EnterMethod(DebugMode.Debug2, $"mediaId: {ModGeneral.ToInvariantString(mediaId)}")
+		___BRDebug.EnterMethod(DebugMode.Maximum, $"mediaId: {ModGeneral.ToInvariantString(mediaId)}")
 		Dim lastMixDownParams As ImportMediaListParams
 		If _MyriadDatabase Is Nothing Then
 			___BRDebug.ExitMethod("No MyriadDatabase object")
@@ -122,7 +122,7 @@ Partial Public Class MyriadMedia
 		End If
 		' Release is attempted on the failure paths only when this reservation reported that it
 		' needs undoing.
-		Dim itemNeedsUnreserve = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.IsReservedWrite, "Importing", "", "Importing MixDown", "On " & My.Computer.Name, My.Computer.Name, lastMixDownParams.SilentMode)
+		Dim itemNeedsUnreserve = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.ReservedForImport, "Importing", "", "Importing MixDown", "On " & My.Computer.Name, My.Computer.Name, lastMixDownParams.SilentMode)
 		Dim newMixDown As MediaList.MixdownParams = New MediaList.MixdownParams()
 		With newMixDown
 			.AudioFormat = _MyriadDatabase.DatabaseSettings.Media.NewAudioFormat.GetCopy
@@ -201,7 +201,7 @@ Partial Public Class MyriadMedia
 			writeItemFlags = writeItemFlags Or WriteMediaItemFlags.SilentMode
 		End If
 
-		If Not WriteItem(lastMixDownParams.ResultingMediaItem, MediaItem.AdditionalInfoEnum.AllItems, writeItemFlags) Then
+		If Not WriteItem(lastMixDownParams.ResultingMediaItem, MediaItem.AdditionalInfoEnum.Full, writeItemFlags) Then
 			If itemNeedsUnreserve Then
 				Await ReleaseReservedItemAsync(mediaId, lastMixDownParams.SilentMode)
 			End If

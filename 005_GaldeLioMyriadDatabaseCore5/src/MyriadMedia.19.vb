@@ -93,7 +93,7 @@ Partial Public Class MyriadMedia
 			Return New ImportMediaFileResult(False, $"Media ID is already in use ({mediaId})")
 		End If
 
-		Dim fromLibraryId As String = RemoveFilenameExtension(GetItemFilename(mediaId, AudioFormat.FormatTypeEnum.SoundFileAudio))
+		Dim fromLibraryId As String = RemoveFilenameExtension(GetItemFilename(mediaId, AudioFormat.FormatTypeEnum.Wav))
 		' The match ignores the extension, so importing the library's own file for this ID under
 		' any extension counts as already in the library. No audio is copied in that case; only
 		' image links are created.
@@ -150,7 +150,7 @@ Partial Public Class MyriadMedia
 		' A status record that passed the check above is treated as already reserved. Every
 		' failure path below then releases it the same way as a fresh reservation.
 		If (status Is Nothing) Then
-			reservedExisting = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.ScanningFile Or MediaItem.ItemStatusFlags.ImportPending, "Importing", "", $"Importing '{Path.GetFileName(importFilename)}'", "On " & My.Computer.Name, My.Computer.Name, silentMode)
+			reservedExisting = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.ReservedForImport, "Importing", "", $"Importing '{Path.GetFileName(importFilename)}'", "On " & My.Computer.Name, My.Computer.Name, silentMode)
 		Else
 			reservedExisting = True
 		End If
@@ -207,7 +207,7 @@ Partial Public Class MyriadMedia
 			End If
 
 			' Audio deeper than 16 bits per sample is rejected before anything is copied.
-			If (vmcItem.ContentType = MediaItem.ContentTypesEnum.Audio AndAlso vmcItem.AudioFormat IsNot Nothing AndAlso vmcItem.AudioFormat.BitsPerSample > 16) Then
+			If (vmcItem.ContentType = MediaItem.ContentTypesEnum.AudioFile AndAlso vmcItem.AudioFormat IsNot Nothing AndAlso vmcItem.AudioFormat.BitsPerSample > 16) Then
 				If (reservedExisting) Then
 					Await ReleaseReservedItemAsync(mediaId, silentMode)
 					reservedExisting = False
@@ -281,7 +281,7 @@ Partial Public Class MyriadMedia
 					If (Val(valStr) > 0) Then vmcItem.Extro.Start = TimeSpan.FromMilliseconds(Val(valStr))
 					valStr = .ReadString("MARKERS", "Intro", "")
 					If (Val(valStr) > 0) Then vmcItem.Intro.End = TimeSpan.FromMilliseconds(Val(valStr))
-					readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromOriginalFile
+					readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.SimpleMetadata
 				Catch ex As Exception
 					ReportErrorTopMost($"reading the metadata from the file '{bcxFilename}'", ex, True)
 				End Try
@@ -326,7 +326,7 @@ Partial Public Class MyriadMedia
 										.ISRC = lm.ISRC
 										.PRS = lm.PRSTunecode
 									End With
-									readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromOriginalFile
+									readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.SimpleMetadata
 								End If
 							Catch ex As Exception
 							End Try
@@ -350,7 +350,7 @@ Partial Public Class MyriadMedia
 				' element is mediaItem. Any other root falls through to the TAKE/GENERIC layout.
 				Dim iXi As XElement = iXd.Elements(XName.Get("mediaItem")).FirstOrDefault
 				If (iXi IsNot Nothing) Then
-					If vmcItem.SetXml(iXi) Then readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromVmc
+					If vmcItem.SetXml(iXi) Then readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.AdvancedMetadata
 
 
 					' load advert lines if present
@@ -417,7 +417,7 @@ Partial Public Class MyriadMedia
 							.RecordingNumber = ReadSettingFromXml(ilTitle, "GENE_DISC_ID", .RecordingNumber)
 
 						End With
-						readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromOriginalFile
+						readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.SimpleMetadata
 					End If
 
 				End If
@@ -440,7 +440,7 @@ Partial Public Class MyriadMedia
 				vmcItem.Loops.Clear()
 
 				MyriadAudioWall4.FillMediaFromCart(legacyCartResponse, vmcItem, False)
-				readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromVmc
+				readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.AdvancedMetadata
 			End If
 		End If
 
@@ -646,7 +646,7 @@ Partial Public Class MyriadMedia
 
 		' After everything is loaded, we may have the media category already and not need the filename
 		' After all information has been read from the sources, set various settings for this item
-		If (readFromFileReturnCode >= MediaItem.ReadFromFileResultEnum.NoInformationSourceDetected) Then
+		If (readFromFileReturnCode >= MediaItem.ReadFromFileResultEnum.BasicOnly) Then
 
 			If (vmcItem.IngestCategoryName > "") Then
 
@@ -859,8 +859,8 @@ Partial Public Class MyriadMedia
 			If (CheckFileExists(libraryImagePath)) Then
 				Dim mItemImage As New MediaImage() With {
 					.Location = libraryImagePath,
-					.SmallThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.SmallImage),
-					.MediumThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.MediumImage)
+					.SmallThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.SmallThumbNail),
+					.MediumThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.MediumThumbnail)
 				}
 				Me.CreateItemImageThumbnails(mItemImage)
 				vmcItem.ImageLocations.Add(mItemImage)
@@ -1070,7 +1070,7 @@ Partial Public Class MyriadMedia
 
 			' On a failed write the reservation is released and the import fails. Advert lines,
 			' the waveform and previews are then not created.
-			If (Not WriteItem(vmcItem, MediaItem.AdditionalInfoEnum.Everything, writeMediaFlags)) Then
+			If (Not WriteItem(vmcItem, MediaItem.AdditionalInfoEnum.Full, writeMediaFlags)) Then
 				If (reservedExisting) Then
 					Await ReleaseReservedItemAsync(mediaId, silentMode)
 					reservedExisting = False

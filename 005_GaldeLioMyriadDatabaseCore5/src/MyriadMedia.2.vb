@@ -51,7 +51,7 @@ Partial Public Class MyriadMedia : Implements IMedia
                                                             mediaId:=mediaId,
                                                             locationType:=LocationTypeEnum.Local,
                                                             imageNumber:=imageNumber,
-                                                            imageType:=MediaImage.ImageTypeEnum.MainImage)
+                                                            imageType:=MediaImage.ImageTypeEnum.Standard)
                     ' The local cache only counts when its main image file exists. Otherwise the
                     ' private location is tried.
                     If IO.File.Exists(localImageLocation) Then
@@ -65,7 +65,7 @@ Partial Public Class MyriadMedia : Implements IMedia
                     '
                     ' not found in the cache, read from the database for the primary image
                     '
-                    imageLocationPrivate = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Private, imageNumber, MediaImage.ImageTypeEnum.MainImage)
+                    imageLocationPrivate = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Private, imageNumber, MediaImage.ImageTypeEnum.Standard)
 
                     '
                     ' if that doesn't exist, then there are no more images. 

@@ -331,21 +331,21 @@ Partial Public Class MyriadMedia
                                             ,BoundItemMediaId=@BoundItemMediaId, BoundItemPosition=@BoundItemPosition
                                         </sql>
                     Dim updateCommandSB As New StringBuilder(updateCommandText.Value)
-                    If (additionalInfo And MediaItem.AdditionalInfoEnum.ReleaseYear) <> 0 Then
+                    If (additionalInfo And MediaItem.AdditionalInfoEnum.FirstReleaseYear) <> 0 Then
                         updateCommandSB.Append(", FirstReleaseYear =@FirstReleaseYear")
                     End If
-                    If (additionalInfo And MediaItem.AdditionalInfoEnum.AlbumId) <> 0 Then
+                    If (additionalInfo And MediaItem.AdditionalInfoEnum.Album) <> 0 Then
                         updateCommandSB.Append(", AlbumId =@AlbumId")
                     End If
-                    If (additionalInfo And MediaItem.AdditionalInfoEnum.DeleteDateUtc) <> 0 Then
+                    If (additionalInfo And MediaItem.AdditionalInfoEnum.AllDates) <> 0 Then
                         updateCommandSB.Append(", DeleteDateUtc =@DeleteDateUtc")
                     End If
                     If (additionalInfo And MediaItem.AdditionalInfoEnum.OriginalMediaLocation) <> 0 Then
                         updateCommandSB.Append(", OriginalMediaLocation =@OriginalMediaLocation")
                     End If
-                    ' Revision and Guid are written only when additionalInfo equals All exactly,
+                    ' Revision and Guid are written only when additionalInfo equals Full exactly,
                     ' not merely when it includes other flags.
-                    If additionalInfo = MediaItem.AdditionalInfoEnum.All Then
+                    If additionalInfo = MediaItem.AdditionalInfoEnum.Full Then
                         updateCommandSB.Append(", Revision =@Revision")
                         updateCommandSB.Append(", [Guid]=@Guid")
                     End If
@@ -374,19 +374,19 @@ Partial Public Class MyriadMedia
                                 ' The optional columns here must be added under the same
                                 ' conditions and in the same order as the values below, or the
                                 ' values land in the wrong columns.
-                                If (additionalInfo And MediaItem.AdditionalInfoEnum.ReleaseYear) <> 0 Then
+                                If (additionalInfo And MediaItem.AdditionalInfoEnum.FirstReleaseYear) <> 0 Then
                                     insertCommandSB.Append(", FirstReleaseYear")
                                 End If
-                                If (additionalInfo And MediaItem.AdditionalInfoEnum.AlbumId) <> 0 Then
+                                If (additionalInfo And MediaItem.AdditionalInfoEnum.Album) <> 0 Then
                                     insertCommandSB.Append(", AlbumId")
                                 End If
-                                If (additionalInfo And MediaItem.AdditionalInfoEnum.DeleteDateUtc) <> 0 Then
+                                If (additionalInfo And MediaItem.AdditionalInfoEnum.AllDates) <> 0 Then
                                     insertCommandSB.Append(", DeleteDateUtc")
                                 End If
                                 If (additionalInfo And MediaItem.AdditionalInfoEnum.OriginalMediaLocation) <> 0 Then
                                     insertCommandSB.Append(", OriginalMediaLocation")
                                 End If
-                                If additionalInfo = MediaItem.AdditionalInfoEnum.All Then
+                                If additionalInfo = MediaItem.AdditionalInfoEnum.Full Then
                                     insertCommandSB.Append(", Revision")
                                     insertCommandSB.Append(", [Guid]")
                                 End If
@@ -399,19 +399,19 @@ Partial Public Class MyriadMedia
                                 insertCommandSB.Append(",@MediaStart,@IntroStart,@IntroMiddle,@IntroEnd,@HookStart,@HookEnd,@Loops,@ExtroStart,@MediaEnd,@TimeStretchOption")
                                 insertCommandSB.Append(",@MediaStartMediaId,@IntroStartMediaId,@IntroMiddleMediaId,@IntroEndMediaId,@HookStartMediaId,@HookEndMediaId,@ExtroStartMediaId,@MediaEndMediaId")
                                 insertCommandSB.Append(",@OutCue,@Ending,@BackColor,@TextColor, @BoundItemMediaId,@BoundItemPosition")
-                                If (additionalInfo And MediaItem.AdditionalInfoEnum.ReleaseYear) <> 0 Then
+                                If (additionalInfo And MediaItem.AdditionalInfoEnum.FirstReleaseYear) <> 0 Then
                                     insertCommandSB.Append(",@FirstReleaseYear")
                                 End If
-                                If (additionalInfo And MediaItem.AdditionalInfoEnum.AlbumId) <> 0 Then
+                                If (additionalInfo And MediaItem.AdditionalInfoEnum.Album) <> 0 Then
                                     insertCommandSB.Append(",@AlbumId")
                                 End If
-                                If (additionalInfo And MediaItem.AdditionalInfoEnum.DeleteDateUtc) <> 0 Then
+                                If (additionalInfo And MediaItem.AdditionalInfoEnum.AllDates) <> 0 Then
                                     insertCommandSB.Append(",@DeleteDateUtc")
                                 End If
                                 If (additionalInfo And MediaItem.AdditionalInfoEnum.OriginalMediaLocation) <> 0 Then
                                     insertCommandSB.Append(",@OriginalMediaLocation")
                                 End If
-                                If additionalInfo = MediaItem.AdditionalInfoEnum.All Then
+                                If additionalInfo = MediaItem.AdditionalInfoEnum.Full Then
                                     insertCommandSB.Append(",@Revision")
                                     insertCommandSB.Append(",@Guid")
                                 End If
@@ -498,30 +498,30 @@ Partial Public Class MyriadMedia
                     Dim mediaItemInfos As New List(Of MediaItemInfo)
                     'general infos
                     Select Case item.ContentType
-                        ' Only Note, Command and Playlist items store related items, and only Text
+                        ' Only media list items store related items, and only Command
                         ' items store CommandText. For any other content type, previously stored
                         ' infos of these kinds are simply removed.
-                        Case MediaItem.ContentTypesEnum.Note, MediaItem.ContentTypesEnum.Command, MediaItem.ContentTypesEnum.Playlist
+                        Case MediaItem.ContentTypesEnum.MediaListAll, MediaItem.ContentTypesEnum.MediaListRotate, MediaItem.ContentTypesEnum.MediaListRandom
                             For itemIndex = 0 To item.RelatedMediaItems.Count - 1
                                 Dim relatedItem = item.RelatedMediaItems.Item(itemIndex)
                                 ' InfoIndex is the 0-based position in RelatedMediaItems. The
                                 ' related item's MediaId goes in Value.
-                                Dim mItemInfo = New MediaItemInfo(MediaItemInfo.InfoTypeEnum.RelatedItem, itemIndex, relatedItem.MediaId)
+                                Dim mItemInfo = New MediaItemInfo(MediaItemInfo.InfoTypeEnum.MediaListMember, itemIndex, relatedItem.MediaId)
                                 ' Exactly the entry at SelectedRelatedMediaItemIndex is marked
                                 ' Selected. An index outside the list marks none.
                                 If itemIndex = mediaItem.SelectedRelatedMediaItemIndex Then
-                                    mItemInfo.InfoState = MediaItemInfo.InfoStateEnum.Selected
+                                    mItemInfo.InfoState = 1
                                 End If
                                 mediaItemInfos.Add(mItemInfo)
                                 relatedItem = Nothing
                             Next
-                        Case MediaItem.ContentTypesEnum.Text
+                        Case MediaItem.ContentTypesEnum.Command
                             mediaItemInfos.Add(New MediaItemInfo(MediaItemInfo.InfoTypeEnum.CommandText, 0, item.CommandText))
                     End Select
                     If item.NowPlayingItems.Any Then
                         ' IgnoreAndPopulate leaves properties holding their default values out of
                         ' the JSON.
-                        mediaItemInfos.Add(New MediaItemInfo(MediaItemInfo.InfoTypeEnum.NowPlayingItemJson, 0, JsonConvert.SerializeObject(item.NowPlayingItems, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})))
+                        mediaItemInfos.Add(New MediaItemInfo(MediaItemInfo.InfoTypeEnum.NowPlayingUpdate, 0, JsonConvert.SerializeObject(item.NowPlayingItems, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})))
                     End If
 
                     If mediaItemInfos.Count > 0 Then
@@ -563,7 +563,7 @@ Partial Public Class MyriadMedia
 
                     ' MediaAttributes and MediaDeck are only touched when the Attributes flag is
                     ' set. Without it, existing rows for both tables stay as they are.
-                    If (additionalInfo And MediaItem.AdditionalInfoEnum.Attributes) <> 0 Then
+                    If (additionalInfo And MediaItem.AdditionalInfoEnum.FullAttributes) <> 0 Then
 
                         'attributes
                         Dim deleteAttributesSqlText = "DELETE FROM [MediaAttributes] WHERE MediaId=@MediaId"
@@ -768,7 +768,7 @@ VALUES
                     End If
 
                     ' Notes are replaced as a whole set, and only when the Notes flag is set.
-                    If (additionalInfo And MediaItem.AdditionalInfoEnum.Notes) <> 0 Then
+                    If (additionalInfo And MediaItem.AdditionalInfoEnum.FullNotes) <> 0 Then
                         'Notes
                         Dim deleteNoteSqlText = "DELETE FROM [MediaNotes] WHERE MediaId=@MediaId"
                         Using deleteCommand = New SqlCommand(deleteNoteSqlText, dbConnection, dbTransaction)
@@ -992,7 +992,7 @@ VALUES
                     If (flags And WriteMediaItemFlags.WriteMetadataToFile) <> 0 Then
                         ' Metadata is written to the file only when the flag is set and the
                         ' content is known to exist.
-                        If mediaItem.ContentExists = MediaItem.ContentExistsEnum.Exists Then
+                        If mediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes Then
                             _DebugStream.Append("writing metadata to file")
                             mediaItem.WriteToFile(mediaItem.MediaLocation, silent)
                         End If

@@ -226,7 +226,7 @@ Partial Public Class MyriadMedia
 
         Dim attributesTypeId As Integer = _MyriadDatabase.GetStationAttributesId(actualStationId)
 
-        Dim mediaItem As MediaItem = ReadItem(mediaId, attributesTypeId, MediaItem.AdditionalInfoEnum.AttributesCategories, False, True)
+        Dim mediaItem As MediaItem = ReadItem(mediaId, attributesTypeId, MediaItem.AdditionalInfoEnum.FullAttributes, False, True)
 
         If mediaItem Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Media item not found")
@@ -296,7 +296,7 @@ Partial Public Class MyriadMedia
 
             End If
 
-            If Not WriteItem(mediaItem, MediaItem.AdditionalInfoEnum.AttributesCategories, WriteMediaItemFlags.WriteMetadataToFile) Then
+            If Not WriteItem(mediaItem, MediaItem.AdditionalInfoEnum.FullAttributes, WriteMediaItemFlags.WriteMetadataToFile) Then
                 ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed to write item")
                 Return New BooleanResult(False, "Failed to write the changes to the database")
             End If

@@ -232,9 +232,9 @@ Partial Public Class MyriadMedia
         With newimage
             ' All three target paths are fixed before copying, so the error message can name the
             ' target and the thumbnail step knows where to write.
-            .Location = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Original, imageIndex, MediaImage.ImageTypeEnum.Full)
-            .SmallThumbnailLocation = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Original, imageIndex, MediaImage.ImageTypeEnum.Small)
-            .MediumThumbnailLocation = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Original, imageIndex, MediaImage.ImageTypeEnum.Medium)
+            .Location = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Original, imageIndex, MediaImage.ImageTypeEnum.Standard)
+            .SmallThumbnailLocation = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Original, imageIndex, MediaImage.ImageTypeEnum.SmallThumbNail)
+            .MediumThumbnailLocation = GetMediaItemImageFilename(mediaId, LocationTypeEnum.Original, imageIndex, MediaImage.ImageTypeEnum.MediumThumbnail)
         End With
 
         Try
@@ -276,15 +276,15 @@ Partial Public Class MyriadMedia
             Else
                 Dim dbMediaSettings = _MyriadDatabase.DatabaseSettings.Media
 
-                For Each imagetype As MediaImage.ImageTypeEnum In {MediaImage.ImageTypeEnum.Small, MediaImage.ImageTypeEnum.Medium}
+                For Each imagetype As MediaImage.ImageTypeEnum In {MediaImage.ImageTypeEnum.SmallThumbNail, MediaImage.ImageTypeEnum.MediumThumbnail}
                     ' For any other image type the size stays 0x0, so nothing is written.
                     Dim thumbSize As New System.Windows.Size(0, 0)
                     Dim filename As String = mediaImage.GetLocation(imagetype)
                     If filename > "" And Not File.Exists(filename) Then
                         Select Case imagetype
-                            Case MediaImage.ImageTypeEnum.Small
+                            Case MediaImage.ImageTypeEnum.SmallThumbNail
                                 thumbSize = dbMediaSettings.SmallImageThumbnailSize
-                            Case MediaImage.ImageTypeEnum.Medium
+                            Case MediaImage.ImageTypeEnum.MediumThumbnail
                                 thumbSize = dbMediaSettings.MediumImageThumbnailSize
                         End Select
 

@@ -168,7 +168,7 @@ Partial Public Class MyriadMedia
                 End If
 
                 'export media file
-                If item.ContentExists = MediaItem.ContentExistsEnum.ContentExists Then
+                If item.ContentExists = MediaItem.ContentExistsEnum.Yes Then
 
                     ' workingFolder already ends with a backslash, so the file title is appended
                     ' directly.
@@ -285,7 +285,7 @@ Partial Public Class MyriadMedia
                             ' Only files whose extension is classed as audio are considered. Among
                             ' those, the sidecar extensions listed below are still left out of the
                             ' package.
-                            If AudioFormat.GetAudioFormatTypeFromFileExtension(itemFile) = AudioFormat.FormatTypeEnum.Audio Then
+                            If AudioFormat.GetAudioFormatTypeFromFileExtension(itemFile) <> AudioFormat.FormatTypeEnum.None Then
 
                                 Select Case ext
 

@@ -91,8 +91,8 @@ Partial Public Class MyriadMedia
 
     If mitm IsNot Nothing Then
       Select Case mitm.ContentType
-        ' Only Audio and CartWall items are checked for a file in use.
-        Case MyriadMediaEngineCore5.MediaItem.ContentTypesEnum.Audio, MyriadMediaEngineCore5.MediaItem.ContentTypesEnum.CartWall
+        ' Only audio and video file items are checked for a file in use.
+        Case MyriadMediaEngineCore5.MediaItem.ContentTypesEnum.AudioFile, MyriadMediaEngineCore5.MediaItem.ContentTypesEnum.VideoFile
           fn = mitm.MediaLocation
       End Select
     End If
@@ -362,7 +362,7 @@ ELSE
                               tran.Rollback()
 
                               If progItm IsNot Nothing Then
-                                progItm.Success = ProgressItem.SuccessEnum.ErrCode
+                                progItm.Success = ProgressItem.SuccessEnum.Failed
                               End If
 
 
@@ -379,7 +379,7 @@ ELSE
                             tran.Rollback()
 
                             If progItm IsNot Nothing Then
-                              progItm.Success = ProgressItem.SuccessEnum.ErrCode
+                              progItm.Success = ProgressItem.SuccessEnum.Failed
                             End If
 
                             If writeHistory Then LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Deleted, mediaId, "", $"Couldn't create recycle folder: '{ex.Message}'", EventItem.DirectoryEventStatusEnum.ErrorCode)
@@ -408,7 +408,7 @@ ELSE
                         tran.Rollback()
 
                         If progItm IsNot Nothing Then
-                          progItm.Success = ProgressItem.SuccessEnum.ErrCode
+                          progItm.Success = ProgressItem.SuccessEnum.Failed
                         End If
 
                         If writeHistory Then LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Deleted, mediaId, "", $"Couldn't delete file: '{ex.Message}'", EventItem.DirectoryEventStatusEnum.ErrorCode)
@@ -456,7 +456,7 @@ ELSE
               tran.Rollback()
 
               If progItm IsNot Nothing Then
-                progItm.Success = ProgressItem.SuccessEnum.ErrCode
+                progItm.Success = ProgressItem.SuccessEnum.Failed
               End If
 
 

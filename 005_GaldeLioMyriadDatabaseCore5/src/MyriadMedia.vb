@@ -82,7 +82,7 @@ Partial Public Class MyriadMedia
 
                 'unified handling for imported standard media files (audio, image video)
                 Select Case .ContentType
-                    Case MediaItem.ContentTypesEnum.AudioFile, MediaItem.ContentTypesEnum.ImageFile 'location is main location
+                    Case MediaItem.ContentTypesEnum.AudioFile, MediaItem.ContentTypesEnum.Image 'location is main location
                         ' For audio and image files, Location is relative to the item's base path,
                         ' for example base & "\" & "file.wav". .MediaId is not read from this row,
                         ' so it must already be set on mediaItem before this call.
@@ -92,14 +92,14 @@ Partial Public Class MyriadMedia
                         Else
                             ' LocalMediaLocation is left unset when the cache is off. The flag
                             ' records why.
-                            .LocalContentExists = MediaItem.ContentExistsEnum.LocalCacheDisabled
+                            .LocalContentExists = MediaItem.ContentExistsEnum.No
                         End If
 
                     Case Else
                         'unified handling for all other media types = location is actual path
                         If mediaLocation = "" Then mediaLocation = Nothing
                         .MediaLocation = mediaLocation
-                        .LocalContentExists = MediaItem.ContentExistsEnum.LocalCacheDisabled
+                        .LocalContentExists = MediaItem.ContentExistsEnum.No
 
                 End Select
 
@@ -120,7 +120,7 @@ Partial Public Class MyriadMedia
                 If lastModifiedDateUtc > Nothing Then
                     .LastModifiedDateTime = lastModifiedDateUtc.ToLocalTime
                 End If
-                .ItemStatus = SafeItem(Of MediaItem.ItemStatusFlags)(mediaItemReader, "ItemStatus", MediaItem.ItemStatusFlags.Unknown)
+                .ItemStatus = SafeItem(Of MediaItem.ItemStatusFlags)(mediaItemReader, "ItemStatus", MediaItem.ItemStatusFlags.Normal)
                 .ItemStatusReference = SafeItem(mediaItemReader, "ItemStatusReference", Nothing)
 
                 'handle medialength and any other media length stuff here
@@ -176,7 +176,7 @@ Partial Public Class MyriadMedia
 
 
                 .OutCue = SafeItem(mediaItemReader, "OutCue", Nothing)
-                .Ending = SafeItem(Of MediaItem.MediaEndingEnum)(mediaItemReader, "Ending", MediaItem.MediaEndingEnum.NotSet)
+                .Ending = SafeItem(Of MediaItem.MediaEndingEnum)(mediaItemReader, "Ending", MediaItem.MediaEndingEnum.NonSpecific)
 
                 ' The item's current colour is the default, so a missing column keeps it.
                 .BackColor = SafeItem(Of System.Windows.Media.Color)(mediaItemReader, "BackColor", .BackColor)
@@ -213,19 +213,19 @@ Partial Public Class MyriadMedia
                                                                                                        End Function).ToList
 
                         Select Case .ContentType
-                            Case MediaItem.ContentTypesEnum.Pulse
-                                Dim command As MediaItemInfo = infos.Where(Function(i) i.InfoType = MediaItemInfo.InfoTypeEnum.PulseCommandText And i.InfoIndex = 0).FirstOrDefault
+                            Case MediaItem.ContentTypesEnum.Command
+                                Dim command As MediaItemInfo = infos.Where(Function(i) i.InfoType = MediaItemInfo.InfoTypeEnum.CommandText And i.InfoIndex = 0).FirstOrDefault
                                 If command IsNot Nothing Then
                                     .CommandText = command.StringValue
                                 End If
 
 
-                            Case MediaItem.ContentTypesEnum.Playlist, MediaItem.ContentTypesEnum.VirtualPlaylist, MediaItem.ContentTypesEnum.ListGroup
+                            Case MediaItem.ContentTypesEnum.MediaListAll, MediaItem.ContentTypesEnum.MediaListRandom, MediaItem.ContentTypesEnum.MediaListRotate
 
 
                                 ' Related items keep InfoIndex order, which sets the playlist
                                 ' order.
-                                Dim relatedItemsList As List(Of Integer) = (From i In infos Where i.InfoType = MediaItemInfo.InfoTypeEnum.RelatedItemMediaId Order By i.InfoIndex Select i.Value).ToList
+                                Dim relatedItemsList As List(Of Integer) = (From i In infos Where i.InfoType = MediaItemInfo.InfoTypeEnum.MediaListMember Order By i.InfoIndex Select i.Value).ToList
 
                                 Dim readIdsStack As New List(Of Integer)
                                 If alreadyReadIdsStack IsNot Nothing Then readIdsStack.AddRange(alreadyReadIdsStack)
@@ -253,14 +253,14 @@ Partial Public Class MyriadMedia
                                 If .RelatedMediaItems IsNot Nothing AndAlso .RelatedMediaItems.Count > 0 Then
 
                                     Select Case .ContentType
-                                        Case MediaItem.ContentTypesEnum.Playlist, MediaItem.ContentTypesEnum.VirtualPlaylist 'all related items included (default 0 selected index)
+                                        Case MediaItem.ContentTypesEnum.MediaListAll, MediaItem.ContentTypesEnum.MediaListRandom 'all related items included (default 0 selected index)
                                             .UpdateTimingFromRelated()
-                                        Case MediaItem.ContentTypesEnum.ListGroup 'selected index
+                                        Case MediaItem.ContentTypesEnum.MediaListRotate 'selected index
                                             ' selectedIndex is the InfoIndex of the first related
                                             ' entry with InfoState 1, not a position within
                                             ' RelatedMediaItems. With no such entry,
                                             ' FirstOrDefault gives 0.
-                                            Dim selectedIndex As Integer = (From i In infos Where i.InfoType = MediaItemInfo.InfoTypeEnum.RelatedItemMediaId And i.InfoState = 1 Select i.InfoIndex).FirstOrDefault
+                                            Dim selectedIndex As Integer = (From i In infos Where i.InfoType = MediaItemInfo.InfoTypeEnum.MediaListMember And i.InfoState = 1 Select i.InfoIndex).FirstOrDefault
                                             .SelectedRelatedMediaItemIndex = selectedIndex
                                             .UpdateTimingFromRelated()
                                     End Select
@@ -271,7 +271,7 @@ Partial Public Class MyriadMedia
 
 
                         'New = playlist definition in MP5; Rest = per station definition (MP3)
-                        Dim playlistCategories As List(Of MediaItemInfo) = (From i In infos Where i.InfoType = MediaItemInfo.InfoTypeEnum.PlaylistCategoriesJson Select i).ToList
+                        Dim playlistCategories As List(Of MediaItemInfo) = (From i In infos Where i.InfoType = MediaItemInfo.InfoTypeEnum.NowPlayingUpdate Select i).ToList
 
                         If playlistCategories IsNot Nothing AndAlso playlistCategories.Any Then
                             Try
@@ -279,7 +279,7 @@ Partial Public Class MyriadMedia
                                 ' declared default values.
                                 Dim ss As New Json.JsonSerializerSettings With {.DefaultValueHandling = Json.DefaultValueHandling.IgnoreAndPopulate}
 
-                                ' Each PlaylistCategoriesJson entry is appended in turn. A failure
+                                ' Each NowPlayingUpdate entry is appended in turn. A failure
                                 ' stops the remaining entries, but those already added are kept.
                                 For Each allPcList In playlistCategories
                                     Dim allPC As List(Of MediaNowPlayingItem) = Json.JsonConvert.DeserializeObject(Of List(Of MediaNowPlayingItem))(allPcList.StringValue, ss)
@@ -364,7 +364,7 @@ Partial Public Class MyriadMedia
 
                 'attributes
 
-                If (additionalInfo And MediaItem.AdditionalInfoEnum.ItemAttributes) = MediaItem.AdditionalInfoEnum.ItemAttributes Then
+                If (additionalInfo And MediaItem.AdditionalInfoEnum.FullAttributes) = MediaItem.AdditionalInfoEnum.FullAttributes Then
                     ' A separate connection is opened because mediaItemReader is still open on the
                     ' caller's connection. Without MARS, SqlClient can't run another command on a
                     ' connection while a reader is active.
@@ -403,7 +403,7 @@ Partial Public Class MyriadMedia
 
                     End Try
 
-                ElseIf (additionalInfo And MediaItem.AdditionalInfoEnum.ItemStationAttributes) = MediaItem.AdditionalInfoEnum.ItemStationAttributes Then
+                ElseIf (additionalInfo And MediaItem.AdditionalInfoEnum.PerStationAllAttributes) = MediaItem.AdditionalInfoEnum.PerStationAllAttributes Then
 
                     ' Attribute sources are exclusive, with ItemAttributes taking precedence over
                     ' PerStationAttrs, which takes precedence over PerStationCategories. Only one
@@ -433,7 +433,7 @@ Partial Public Class MyriadMedia
                     End If
 
 
-                ElseIf (additionalInfo And MediaItem.AdditionalInfoEnum.ItemCategories) = MediaItem.AdditionalInfoEnum.ItemCategories Then
+                ElseIf (additionalInfo And MediaItem.AdditionalInfoEnum.FirstCategory) = MediaItem.AdditionalInfoEnum.FirstCategory Then
 
                     Dim allCategories As String = SafeItem(mediaItemReader, "PerStationCategories", "")
                     If allCategories > "" Then
@@ -467,7 +467,7 @@ Partial Public Class MyriadMedia
                     If categoryAttribute IsNot Nothing Then .IngestCategoryName = categoryAttribute.Description
                 End If
 
-                If (additionalInfo And MediaItem.AdditionalInfoEnum.Notes) = MediaItem.AdditionalInfoEnum.Notes Then
+                If (additionalInfo And MediaItem.AdditionalInfoEnum.FullNotes) = MediaItem.AdditionalInfoEnum.FullNotes Then
                     'get notes for media item
                     Try
                         Using newConnection As SqlConnection = _MyriadDatabase.GetNewDbConnection(False)
@@ -567,29 +567,29 @@ Partial Public Class MyriadMedia
 
                 End If
 
-                If (additionalInfo And MediaItem.AdditionalInfoEnum.ImageFiles) = MediaItem.AdditionalInfoEnum.ImageFiles _
-                Or (additionalInfo And MediaItem.AdditionalInfoEnum.ImageRefs) = MediaItem.AdditionalInfoEnum.ImageRefs Then
+                If (additionalInfo And MediaItem.AdditionalInfoEnum.AllImages) = MediaItem.AdditionalInfoEnum.AllImages _
+                Or (additionalInfo And MediaItem.AdditionalInfoEnum.FirstImage) = MediaItem.AdditionalInfoEnum.FirstImage Then
                     ' The second argument is True only when ImageFiles is not requested. ImageRefs
                     ' alone gives True, and ImageFiles with or without ImageRefs gives False.
-                    Dim mediaFileLocations As List(Of MediaImage) = ReadItemImages(.MediaId, CBool((additionalInfo And MediaItem.AdditionalInfoEnum.ImageFiles) <> MediaItem.AdditionalInfoEnum.ImageFiles))
+                    Dim mediaFileLocations As List(Of MediaImage) = ReadItemImages(.MediaId, CBool((additionalInfo And MediaItem.AdditionalInfoEnum.AllImages) <> MediaItem.AdditionalInfoEnum.AllImages))
                     If mediaFileLocations IsNot Nothing AndAlso mediaFileLocations.Count > 0 Then
                         .SetImageLocations(mediaFileLocations)
                     End If
                 End If
 
 
-                If (additionalInfo And MediaItem.AdditionalInfoEnum.AlbumInfo) = MediaItem.AdditionalInfoEnum.AlbumInfo Then 'annual charts only
+                If (additionalInfo And MediaItem.AdditionalInfoEnum.Album) = MediaItem.AdditionalInfoEnum.Album Then 'annual charts only
 
                     .AlbumId = SafeItem(Of Integer)(mediaItemReader, "AlbumId", 0) 'album id of track that was rated in chart
                     .AlbumTitle = SafeItem(mediaItemReader, "AlbumTitle", "") 'album title of track that was rated in chart
                 End If
 
-                If (additionalInfo And MediaItem.AdditionalInfoEnum.DeleteInfo) = MediaItem.AdditionalInfoEnum.DeleteInfo Then
+                If (additionalInfo And MediaItem.AdditionalInfoEnum.AllDates) = MediaItem.AdditionalInfoEnum.AllDates Then
                     Dim deleteDateUtc As Date = SafeItem(Of Date)(mediaItemReader, "DeleteDateUtc", Nothing)
                     If deleteDateUtc > Nothing Then .DeleteDateTime = deleteDateUtc.ToLocalTime
                 End If
 
-                If (additionalInfo And MediaItem.AdditionalInfoEnum.Scheduling) = MediaItem.AdditionalInfoEnum.Scheduling Then
+                If (additionalInfo And MediaItem.AdditionalInfoEnum.ItemScheduling) = MediaItem.AdditionalInfoEnum.ItemScheduling Then
                     .ItemScheduling = ReadItemScheduling(.MediaId, Nothing, silentMode)
                 End If
 

@@ -59,7 +59,7 @@ Partial Public Class MyriadMedia
         Dim itemStatus = Await ReadItemStatusAsync(mediaId, silentMode)
         ' A status of None with a non-negative length means the slot is occupied. Any other
         ' non-null status is treated further down as an existing reservation.
-        If itemStatus IsNot Nothing AndAlso itemStatus.ItemStatus = MediaItem.ItemStatusFlags.None AndAlso itemStatus.TotalLength >= TimeSpan.Zero Then
+        If itemStatus IsNot Nothing AndAlso itemStatus.ItemStatus = MediaItem.ItemStatusFlags.Normal AndAlso itemStatus.TotalLength >= TimeSpan.Zero Then
             If params.WriteHistory Then
                 LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedTransportFile, mediaId, transportFileName, "Media item is already in use", DirectoryEventStatusEnum.None)
             End If
@@ -109,7 +109,7 @@ Partial Public Class MyriadMedia
                 ' Find media files in the unpacking folder
                 Dim foundFiles As IEnumerable(Of Compression.ZipArchiveEntry) =
                     From f In zipArchive.Entries
-                    Where AudioFormat.GetAudioFormatTypeFromFileExtension(f.FullName) <> AudioFormat.FormatTypeEnum.Unused Or _
+                    Where AudioFormat.GetAudioFormatTypeFromFileExtension(f.FullName) <> AudioFormat.FormatTypeEnum.None Or _
                         Path.GetExtension(f.FullName).Equals(".xml", StringComparison.InvariantCultureIgnoreCase) Or _
                         Path.GetExtension(f.FullName).Equals(".lst", StringComparison.InvariantCultureIgnoreCase)
                     Select f
@@ -119,7 +119,7 @@ Partial Public Class MyriadMedia
                         LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedTransportFile, mediaId, transportFileName, "no media or information files in transport file", DirectoryEventStatusEnum.None)
                     End If
                     If params.CheckUnpackTransportFileProgress IsNot Nothing Then
-                        params.CheckUnpackTransportFileProgress.Success = ProgressItem.SuccessEnum.Error
+                        params.CheckUnpackTransportFileProgress.Success = ProgressItem.SuccessEnum.Failed
                     End If
                     If Not silentMode Then
                         HelperWpf.TopMostMessageBox.Show($"This is not a valid Transport File", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -131,7 +131,7 @@ Partial Public Class MyriadMedia
                 ' Only entries that are both an audio media type and a known audio format count as
                 ' importable. The .xml and .lst files are excluded here.
                 Dim formats = (From f In foundFiles
-                               Where MultimediaApi.GetMediaTypeFromFileExtension(f.FullName) = MultimediaApi.MediaTypeEnum.AudioFormat And AudioFormat.GetAudioFormatTypeFromFileExtension(f.FullName) <> AudioFormat.FormatTypeEnum.Unused
+                               Where MultimediaApi.GetMediaTypeFromFileExtension(f.FullName) = MultimediaApi.MediaTypeEnum.AudioFormat And AudioFormat.GetAudioFormatTypeFromFileExtension(f.FullName) <> AudioFormat.FormatTypeEnum.None
                                Select New Tuple(Of String, AudioFormat.FormatTypeEnum)(f.FullName, AudioFormat.GetAudioFormatTypeFromFileExtension(f.FullName))).ToArray
 
                 Select Case formats.Count
@@ -163,7 +163,7 @@ Partial Public Class MyriadMedia
                                     LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedTransportFile, mediaId, transportFileName, "user didn't choose a file to import", DirectoryEventStatusEnum.None)
                                 End If
                                 If params.CheckUnpackTransportFileProgress IsNot Nothing Then
-                                    params.CheckUnpackTransportFileProgress.Success = ProgressItem.SuccessEnum.Error
+                                    params.CheckUnpackTransportFileProgress.Success = ProgressItem.SuccessEnum.Failed
                                 End If
                                 ExitMethod2(DebugMode.Normal, "couldn't find a file to import in the transport file")
                                 Return New ImportMediaFileResult(False, $"Couldn't find a file to import in the transport file '{transportFileName}'")
@@ -187,7 +187,7 @@ Partial Public Class MyriadMedia
                 ' isItemReserved is set so that failure paths still release the item.
                 If itemStatus Is Nothing Then
                     ' Reserve the item in the database
-                    isItemReserved = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.Importing, "Importing", "", $"Importing '{Path.GetFileName(transportFileName)}'", "On " & My.Computer.Name, My.Computer.Name, silentMode)
+                    isItemReserved = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.ReservedForImport, "Importing", "", $"Importing '{Path.GetFileName(transportFileName)}'", "On " & My.Computer.Name, My.Computer.Name, silentMode)
                 Else
                     isItemReserved = True
                 End If
@@ -387,7 +387,7 @@ Partial Public Class MyriadMedia
                 If importSucceeded Then
                     params.TidyingUpProgress.Success = ProgressItem.SuccessEnum.Success
                 Else
-                    params.TidyingUpProgress.Success = ProgressItem.SuccessEnum.Error
+                    params.TidyingUpProgress.Success = ProgressItem.SuccessEnum.Failed
                 End If
             End If
 

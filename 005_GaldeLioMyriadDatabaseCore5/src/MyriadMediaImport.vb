@@ -242,7 +242,7 @@ Partial Public Class MyriadMedia
 
                 Select Case normaliseMode
                     Case NormaliseModeEnum.Peak
-                        copyFile.NormalisationMode = CopyAudioFile.NormaliseModeEnum.Normal
+                        copyFile.NormalisationMode = CopyAudioFile.NormaliseModeEnum.Peak
                     Case NormaliseModeEnum.RMS
                         copyFile.NormalisationMode = CopyAudioFile.NormaliseModeEnum.Rms
                 End Select
@@ -437,7 +437,7 @@ Partial Public Class MyriadMedia
                                                _MyriadDatabase.DatabaseSettings.Media.AutoExtroThresholdPercent, scanTimeOffsetExtro)
                     ' A cancelled or failed scan, or a zero offset, leaves the extro as it
                     ' was, and the import still returns success.
-                    If copyResult = CopyAudioFile.CopyResultEnum.UserCancelled Then
+                    If copyResult = CopyAudioFile.CopyResultEnum.Cancelled Then
                     ElseIf copyResult <> CopyAudioFile.CopyResultEnum.Success Then
 
                     ElseIf scanTimeOffsetExtro > TimeSpan.Zero Then

@@ -67,8 +67,8 @@ Partial Public Class MyriadMedia
             progress.CurrentActionProgress = (processedCount / mediaItems.Count) * 100
           End If
 
-          Dim getFlags As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.AttributeTag Or
-                                                         MediaItem.AdditionalInfoEnum.Custom
+          Dim getFlags As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.FullAttributes Or
+                                                         MediaItem.AdditionalInfoEnum.CustomFields
 
           If params.UseAlbumTitle Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Album
 
@@ -78,20 +78,20 @@ Partial Public Class MyriadMedia
              params.UseType Or
              params.UseGender Or
              params.UseEra Or
-             params.TagsMode <> MassChangeMediaParams.TagsModeEnum.[Nothing] Then
-            getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Attributes
+             params.TagsMode <> MassChangeMediaParams.TagsModeEnum.None Then
+            getFlags = getFlags Or MediaItem.AdditionalInfoEnum.FullAttributes
           End If
 
-          If params.HasNotesChanges Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Notes
+          If params.HasNotesChanges Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.FullNotes
 
           If params.HasCopyrightChanges Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Copyright
 
           If params.CustomFields IsNot Nothing AndAlso params.CustomFields.Count > 0 Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.CustomFields
 
-          If params.UseAllowScheduling Or params.UseApplyHourRestrictionsPreset Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Scheduling
+          If params.UseAllowScheduling Or params.UseApplyHourRestrictionsPreset Then getFlags = getFlags Or MediaItem.AdditionalInfoEnum.ItemScheduling
 
           ' Attributes and Fields are always read, whatever was requested above.
-          getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Attributes Or MediaItem.AdditionalInfoEnum.Fields
+          getFlags = getFlags Or MediaItem.AdditionalInfoEnum.FullAttributes Or MediaItem.AdditionalInfoEnum.ExtraFields
 
           Dim item As MediaItem = _MyriadDatabase.Media.ReadItem(sourceItem.MediaId, attributesStationId, getFlags, False, True)
           If item Is Nothing Then
@@ -151,7 +151,7 @@ Partial Public Class MyriadMedia
             If p.UseGender Then item.SetFirstAttribute(p.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.Gender, p.Gender)
             If p.UseEra Then item.SetFirstAttribute(p.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.Era, p.Era)
 
-            If p.TagsMode <> MassChangeMediaParams.TagsModeEnum.[Nothing] Then
+            If p.TagsMode <> MassChangeMediaParams.TagsModeEnum.None Then
               For Each stationTag As SelectableStationAttribute In p.StationTags.Where(Function(t) t.IsSelected)
                 Select Case p.TagsMode
                   Case MassChangeMediaParams.TagsModeEnum.Add
@@ -182,12 +182,12 @@ Partial Public Class MyriadMedia
                 End If
               End If
 
-              getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Scheduling
+              getFlags = getFlags Or MediaItem.AdditionalInfoEnum.ItemScheduling
             End If
           Else
             ' Items that can't be scheduled are written with empty scheduling.
             item.ItemScheduling = New Dictionary(Of Integer, MediaItemScheduling)
-            getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Scheduling
+            getFlags = getFlags Or MediaItem.AdditionalInfoEnum.ItemScheduling
           End If
 
           If p.NoteChangeType = MassChangeMediaParams.ChangeNoteTypeEnum.PurgeAll Then
@@ -207,7 +207,7 @@ Partial Public Class MyriadMedia
           End If
 
           If p.HasCopyrightChanges Then
-            getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Copyright Or MediaItem.AdditionalInfoEnum.Custom
+            getFlags = getFlags Or MediaItem.AdditionalInfoEnum.Copyright Or MediaItem.AdditionalInfoEnum.CustomFields
 
             Dim c As MediaCopyright = item.Copyright
             If p.UseCRTitle Then c.CopyrightTitle = p.Copyright.CopyrightTitle

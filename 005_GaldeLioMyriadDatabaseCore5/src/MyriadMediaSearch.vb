@@ -91,17 +91,17 @@ Partial Public Class MyriadMedia
 					sql_loadCopyrightInfo = sql_loadCopyrightInfo Or params.UseCRCustom3
 					sql_loadCopyrightInfo = sql_loadCopyrightInfo Or params.UseCRCustom4
 					If sql_loadCopyrightInfo Then
-						p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.CopyrightOnly
+						p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.Copyright
 					Else
-						p.AdditionalInfo = p.AdditionalInfo And (Not MediaItem.AdditionalInfoEnum.CopyrightOnly)
+						p.AdditionalInfo = p.AdditionalInfo And (Not MediaItem.AdditionalInfoEnum.Copyright)
 					End If
 					If params.SearchNotesAdvanced Then
 						p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.LoadMNNotes
 					Else
 						p.AdditionalInfo = p.AdditionalInfo And (Not MediaItem.AdditionalInfoEnum.LoadMNNotes)
 					End If
-					If p.UseDeleteDate Then p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.LoadDeleteDate
-					If p.SearchAlbumTitle Then p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.AlbumTitle
+					If p.UseDeleteDate Then p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.AllDates
+					If p.SearchAlbumTitle Then p.AdditionalInfo = p.AdditionalInfo Or MediaItem.AdditionalInfoEnum.Album
 
 					If p.UseSchedulingInhibited Then
 						sql_restrictSongSchedulingInhibitions = True

@@ -360,7 +360,7 @@ FROM PlayLogs LEFT OUTER JOIN
                                     .TitleOverride = SafeItem(Of String)(Reader, "TitleOverride", Nothing)
                                     .PlayedLocationId = SafeItem(Of Integer)(Reader, "PlayedLocationId", 0)
                                     .MyriadLoginName = SafeItem(Of String)(Reader, "MyriadLoginName", Nothing)
-                                    .ContentType = SafeItem(Of MediaItem.ContentTypesEnum)(Reader, "ContentType", MediaItem.ContentTypesEnum.Audio)
+                                    .ContentType = SafeItem(Of MediaItem.ContentTypesEnum)(Reader, "ContentType", MediaItem.ContentTypesEnum.AudioFile)
                                     .ItemType = SafeItem(Of MediaItemTypes)(Reader, "ItemType", MediaItemTypes.None)
                                     .OnAirMode = SafeItem(Of PlayLogItem.OnAirModeFlags)(Reader, "OnAirMode", PlayLogItem.OnAirModeFlags.NotPlayingOnSpot)
                                     .PreviewMode = SafeItem(Of Boolean)(Reader, "PreviewMode", False)

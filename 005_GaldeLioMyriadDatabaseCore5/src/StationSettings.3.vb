@@ -285,7 +285,7 @@ Partial Public Class StationSettings
                         Connections = New ObservableCollection(Of SettingsBase)(newConnectionList)
 
                     Catch ex As Exception       'This exception can take place if the verion of the settings has altered
-                        _BRDebug.ReportError("reading the Station Connections from the Database", ex, silentMode)
+                        ___BRDebug.ReportError("reading the Station Connections from the Database", ex, silentMode)
                     End Try
 
                     'Patch in Encoder connection for Sites that are not already converted to using the Connections.
@@ -491,11 +491,11 @@ Partial Public Class StationSettings
         Catch ex As SqlException
             ' SqlException is caught first so database errors are reported separately from other
             ' failures. silentMode is passed through to the error reporter.
-            _BRDebug.ReportError("reading the station settings from the connection (SqlException)", ex, silentMode)
+            ___BRDebug.ReportError("reading the station settings from the connection (SqlException)", ex, silentMode)
             Return False
 
         Catch ex As Exception
-            _BRDebug.ReportError("reading the station settings from the connection (Exception)", ex, silentMode)
+            ___BRDebug.ReportError("reading the station settings from the connection (Exception)", ex, silentMode)
             Return False
 
         End Try

@@ -64,11 +64,20 @@ Partial Public Class MediaItem
         ''' is true whenever the other is set.
         ''' </summary>
         ExtraFields = 1 << 13
+        ''' <summary>The database reads and writes the item's original media location.</summary>
+        OriginalMediaLocation = 1 << 0
+        ''' <summary>Read on its own for a database export: the revision and the audio format.</summary>
+        DatabaseExport = 1 << 1
         ''' <summary>
-        ''' Full sets bits 0 to 15, which covers every named flag as well as bits 0, 1 and 15, which
-        ''' have no name.
+        ''' Full sets bits 0 to 15, which covers every flag above as well as bit 15, which has no
+        ''' name.
         ''' </summary>
         Full = &HFFFF
+        ''' <summary>
+        ''' A media search joins the notes (as MN) so it can match their text. Outside Full, since
+        ''' the join repeats an item once per note.
+        ''' </summary>
+        LoadMNNotes = 1 << 16
     End Enum
 
     <Flags>
