@@ -133,7 +133,6 @@ Public Class DatabaseSettings
         Public Property AutoExtroThresholdPercent As Integer = 20
         Public Property AutoExtroRecordings As Boolean = True
         Public Property AlwaysAutoExtroOnImport As Boolean = True
-        Public Property AutoDetectAssociatedImages As Boolean = True
         Public Property CDDBEnabled As Boolean = True
         Public Property CDDBServer As String = "freedb.freedb.org"
         Public Property CDDBEmailAddress As String = "cddbsearch@radioplayout.example"
@@ -178,7 +177,6 @@ Public Class DatabaseSettings
             AutoExtroThresholdPercent = CInt(DatabaseFn.ReadSettingFromDataTable(table, "Media.AutoExtroThresholdPercent", 20.0))
             AutoExtroRecordings = DatabaseFn.ReadSettingFromDataTable(table, "Media.AutoExtroRecordings", True)
             AlwaysAutoExtroOnImport = DatabaseFn.ReadSettingFromDataTable(table, "Media.AlwaysAutoExtroOnImport", True)
-            AutoDetectAssociatedImages = DatabaseFn.ReadSettingFromDataTable(table, "Media.AutoDetectAssociatedImages", True)
             CDDBEnabled = DatabaseFn.ReadSettingFromDataTable(table, "Media.CDDBEnabled", True)
             CDDBServer = DatabaseFn.ReadSettingFromDataTable(table, "Media.CDDBServer", "freedb.freedb.org")
             CDDBEmailAddress = DatabaseFn.ReadSettingFromDataTable(table, "Media.CDDBEmailAddress", "cddbsearch@radioplayout.example")

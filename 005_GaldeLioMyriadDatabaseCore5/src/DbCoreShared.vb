@@ -21,11 +21,11 @@ Partial Public Class DbCoreShared
     Public Shared UseDFSCompatibility As Boolean = True
 
     Public Shared Sub SetDebugMode(customFilePart As String, debugMode As DebugMode)
-        If debugMode = Global.DebugMode.Off Then
-            ___BRDebug.DebugMode = Global.DebugMode.Off
+        If debugMode = Global.GaldeLio.MyriadDatabaseCore5.DebugMode.Off Then
+            ___BRDebug.DebugMode = Global.GaldeLio.MyriadDatabaseCore5.DebugMode.Off
         Else
             ___BRDebug.InitDebug(customFilePart, Nothing, debugMode)
-            ___BRDebug.Append("Myriad Shared Debug Initialised", Global.DebugMode.Normal, DebugIndent.None)
+            ___BRDebug.Append("Myriad Shared Debug Initialised", Global.GaldeLio.MyriadDatabaseCore5.DebugMode.Normal, DebugIndent.None)
         End If
     End Sub
 
@@ -211,7 +211,7 @@ Partial Public Class DbCoreShared
     Public Shared Function CheckValidationCode(validationCode As String) As Boolean
         If String.IsNullOrEmpty(validationCode) Then Return False
         For offset = -1 To 1
-            Dim code = GetMD5CheckSum(Format(DateTime.UtcNow.AddMinutes(offset), "MMHHddyyyymm"))
+            Dim code = Directory5.DirectoryControlsShared.CreateMd5Hash(Format(DateTime.UtcNow.AddMinutes(offset), "MMHHddyyyymm"))
             If validationCode.Equals(code, StringComparison.CurrentCultureIgnoreCase) Then Return True
         Next
         Return False

@@ -211,7 +211,7 @@ Partial Public Class MyriadMedia
 
 #Region "Class ImportMediaFileParams"
     <Serializable>
-    Public Class ImportMediaFileParams
+    Partial Public Class ImportMediaFileParams
         Inherits ImportItemBase
 
         ''' <summary>

@@ -263,7 +263,7 @@ Public Class LogItem
 
     Public Property CreatedDateTime As Date
     Public Property LastModifiedDateTime As Date
-    Public Property LastEditLocationId As Integer
+    Public Property LastEditLocationId As Integer?
     Public Property LastMajorEditAction As LastMajorEditActionEnum?
 
     ''' <summary>

@@ -816,7 +816,7 @@ Public Class LogItemViewModel
                     Return $"{ .ItemTypeDescriptionMedium }, Media ID:{ .MediaId.ToString }"
                 Else
                     ' Falls back to the name of the effective type, not the raw type.
-                    Return $"{MediaEngCoreShared.GetItemTypeName(ItemType)}"
+                    Return $"{MediaEngCoreShared.GetItemTypeName(ItemType, ItemDescriptionTypeEnum.Normal)}"
                 End If
             End With
         End Get

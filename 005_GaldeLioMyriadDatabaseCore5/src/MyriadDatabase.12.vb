@@ -141,7 +141,7 @@ Partial Public Class MyriadDatabase
 
     Private Async Sub UpdateDatabaseLastAccessedAsync(silentMode As Boolean)
         ' For example, product name "Player" and version "5.0" give "Player v5.0".
-        Dim applicationInfo = String.Format("{0} v{1}", BRGeneral.GetApplicationProductName, BRGeneral.GetApplicationVersionString)
+        Dim applicationInfo = String.Format("{0} v{1}", ___BRGeneral.GetApplicationProductName, ___BRGeneral.GetApplicationVersionString)
         If Await DatabaseFn.SetDatabaseLastAccessedAsync(_DatabaseConnectionString, 0, DateTime.UtcNow, applicationInfo, silentMode) = True Then _LastDatabaseAccessedTimer = Now()
     End Sub
 

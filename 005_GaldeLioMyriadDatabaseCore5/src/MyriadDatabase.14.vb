@@ -41,7 +41,7 @@ Partial Public Class MyriadDatabase
                                     Dim stationInfo = New StationInfo With {
                                         .StationId = SafeItem(Of Integer)(dataReader, "StationId", 0),
                                         .StationName = SafeItem(dataReader, "StationName", ""),
-                                                .StationType = SafeItem(Of StationInfo.StationTypeEnum)(dataReader, "StationType", StationInfo.StationTypeEnum.Playout),
+                                                .StationType = SafeItem(Of Global.GaldeLio.MyriadDatabaseCore5.StationInfo.StationTypeEnum)(dataReader, "StationType", Global.GaldeLio.MyriadDatabaseCore5.StationInfo.StationTypeEnum.Playout),
                                                 .StationReference = SafeItem(dataReader, "StationReference", ""),
                                                 .IsEnabled = SafeItem(Of Boolean)(dataReader, "IsEnabled", True),
                                                 .IsTrainingStation = SafeItem(Of Boolean)(dataReader, "IsTrainingStation", False)
@@ -151,7 +151,7 @@ Partial Public Class MyriadDatabase
                                     Dim stationInfo = New StationInfo With {
                                         .StationId = SafeItem(Of Integer)(dataReader, "StationId", 0),
                                         .StationName = SafeItem(dataReader, "StationName", ""),
-                                                .StationType = SafeItem(Of StationInfo.StationTypeEnum)(dataReader, "StationType", StationInfo.StationTypeEnum.Playout),
+                                                .StationType = SafeItem(Of Global.GaldeLio.MyriadDatabaseCore5.StationInfo.StationTypeEnum)(dataReader, "StationType", Global.GaldeLio.MyriadDatabaseCore5.StationInfo.StationTypeEnum.Playout),
                                                 .StationReference = SafeItem(dataReader, "StationReference", ""),
                                                 .IsEnabled = SafeItem(Of Boolean)(dataReader, "IsEnabled", True),
                                                 .IsTrainingStation = SafeItem(Of Boolean)(dataReader, "IsTrainingStation", False)

@@ -67,7 +67,7 @@ Partial Public Class MyriadDatabase
 	''' <param name="silentMode"></param>
 	''' <returns></returns>
 	Async Function ReadFeatureEnabledStationsAsync(stationType As StationInfo.StationTypeEnum, features As EnablerCodeFeaturesFlags, silentMode As Boolean) As Task(Of List(Of StationInfo))
-		___BRDebug.EnterMethod(DebugMode.Normal)
+		___BRDebug.EnterMethod2(DebugMode.Normal)
 		Try
 			Dim stationInfos As List(Of StationInfo) = Await ReadStationInfosAsync(stationType, True, silentMode)
 			' Nothing means the station read failed. An empty list means there were simply no
@@ -160,7 +160,7 @@ Partial Public Class MyriadDatabase
 											' A value the colour converter rejects leaves the
 											' record's default back colour, so one bad colour
 											' never drops the row.
-											record.BackColor = CType(ColorConverter.ConvertFromString(backColor), Media.Color)
+											record.BackColor = CType(ColorConverter.ConvertFromString(backColor), System.Windows.Media.Color)
 										Catch ex As Exception
 										End Try
 									End If
@@ -194,7 +194,7 @@ Partial Public Class MyriadDatabase
 	''' StationAttributes row.
 	''' </summary>
 	Public Overrides Async Function ReadActiveStationAttributesAsync(stationId As Integer, silentMode As Boolean) As Task(Of List(Of AttributeType))
-		___BRDebug.EnterMethod(DebugMode.Normal)
+		___BRDebug.EnterMethod2(DebugMode.Normal)
 		' Same station mapping as in ReadStationAttributesAsync, so media attributes are
 		' matched against the shared attribute set.
 		If stationId > 0 Then

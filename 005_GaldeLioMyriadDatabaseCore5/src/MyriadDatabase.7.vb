@@ -59,14 +59,14 @@ Partial Public Class MyriadDatabase
                     If Not p.IncludeHiddenStations Then
                         ' A NULL VisibilityFlags counts as not hidden. Only rows with the Hidden
                         ' bit set are dropped.
-                        sqlStatement &= String.Format(" AND ([VisibilityFlags] IS NULL OR ([VisibilityFlags] & {0}) = 0)", Convert.ToInt32(LocationInfo.VisibilityType.Hidden))
+                        sqlStatement &= String.Format(" AND ([VisibilityFlags] IS NULL OR ([VisibilityFlags] & {0}) = 0)", Convert.ToInt32(LocationInfo.LocationVisibilityFlags.Hidden))
                     End If
 
                     If p.ShowInRemoteOnly Then
                         ' Rows with NULL VisibilityFlags never pass this test, because NULL & n is
                         ' NULL and NULL <> 0 is not true. Only rows with the ShowInRemoteOnly bit
                         ' set are kept.
-                        sqlStatement &= $" AND ([VisibilityFlags] & {Convert.ToInt32(LocationInfo.VisibilityType.ShowInRemoteOnly)}) <> 0"
+                        sqlStatement &= $" AND ([VisibilityFlags] & {Convert.ToInt32(LocationInfo.LocationVisibilityFlags.ShowInRemote)}) <> 0"
                     End If
 
                     'complete the statement
@@ -134,7 +134,7 @@ Partial Public Class MyriadDatabase
                     ' Each location is a separate UPDATE with no enclosing transaction. If one
                     ' fails, the loop stops, rows already updated stay changed, and False is
                     ' returned. An empty list runs no updates and returns True.
-                    For Each loc In locations
+                    For Each loc As LocationInfo In locations
                         Dim l = loc
                         Append($"locationId: {l.LocationId}, name '{l.LocationName}'", DebugMode.Normal, DebugIndent.None)
                         ' An id with no matching row updates nothing. The affected-row count is

@@ -366,7 +366,7 @@ Partial Public Class MyriadDatabase
                 ' A row is inserted only for an enum value with no row at all. If the read
                 ' above failed, the list is empty, so every value is tried. Values that
                 ' already exist then fail one at a time, are reported, and the loop goes on.
-                If (From n In noteTypes Where n.Type = notesType Select n).FirstOrDefault() Is Nothing Then
+                If (From n In noteTypes Where n.NoteType = notesType Select n).FirstOrDefault() Is Nothing Then
                     insertCommand.Parameters("@NoteType").Value = notesType
                     insertCommand.Parameters("@Description").Value = EnumFunctions.GetEnumDescription(notesType)
                     Try
@@ -374,7 +374,7 @@ Partial Public Class MyriadDatabase
                     Catch ex As Exception
                         ___BRDebug.ReportError(String.Format("adding the note type {0} To the database", EnumFunctions.GetEnumDescription(notesType)), ex, silentMode)
                     End Try
-                ElseIf (From n In noteTypes Where n.Type = notesType AndAlso n.Description <> EnumFunctions.GetEnumDescription(notesType) Select n).FirstOrDefault() IsNot Nothing Then
+                ElseIf (From n In noteTypes Where n.NoteType = notesType AndAlso n.Description <> EnumFunctions.GetEnumDescription(notesType) Select n).FirstOrDefault() IsNot Nothing Then
                     updateCommand.Parameters("@NoteType").Value = notesType
                     updateCommand.Parameters("@Description").Value = EnumFunctions.GetEnumDescription(notesType)
                     Try

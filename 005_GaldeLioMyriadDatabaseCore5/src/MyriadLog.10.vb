@@ -142,8 +142,6 @@ Partial Public Class MyriadLog
         Public Property Success As Boolean
 
         Public Sub New(newSuccess As Boolean)
-            ' Resetting Me first gives every member its default before Success is set.
-            Me = New RemoveAdvertsResult
             Success = newSuccess
         End Sub
 
@@ -304,7 +302,7 @@ Partial Public Class MyriadLog
             ' A zero PlayedLength equals Nothing for a TimeSpan and is stored as NULL.
             .Item("@PlayedLength").Value = If(logItem.PlayedLength = Nothing,
                                                             DirectCast(DBNull.Value, Object),
-                                                            DirectCast(logItem.PlayedLength.TotalSeconds, Double))
+                                                            CDbl(logItem.PlayedLength.TotalSeconds))
             .Item("@PlayedLocation").Value = If(logItem.PlayedLocation = 0,
                                                       DirectCast(DBNull.Value, Object),
                                                       logItem.PlayedLocation)

@@ -141,9 +141,9 @@ Partial Public Class MyriadLog
                 ' Only the hour start gets a fixed index. Other items get -1.
                 logItems(currentLogItem).SequenceIndex = -1 'Set hour item to invalid
                 If params.ClearPlays = True Then
-                    logItem.PlayedLocation = DbCoreShared.PlayedLocationEnum.None
+                    logItem.PlayedLocation = 0
                     logItem.PlayedDateTime = Nothing
-                    logItem.PlayingLocation = DbCoreShared.PlayedLocationEnum.None
+                    logItem.PlayingLocation = 0
                     logItem.PlayingState = LogItemPlayingStateEnum.None
                     ' Clears only the ImportedFromSaved bit and leaves the other status flags.
                     logItem.ItemStatus = (logItem.ItemStatus And (Not LogItemStatusEnum.ImportedFromSaved))

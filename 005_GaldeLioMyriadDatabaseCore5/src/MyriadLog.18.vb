@@ -92,7 +92,7 @@ Partial Public Class MyriadLog
 				Await Task.Run(Async Function()
 								   ' The file is read off the calling thread. Its result stays in
 								   ' currentImportLog for later hours until the path changes.
-								   currentImportLog = ReadMainLogFile(currentImportLogFullPath)
+								   currentImportLog = ReadMainLogFile(currentImportLogFullPath, importDateTime)
 							   End Function)
 
 			End If
@@ -136,19 +136,19 @@ Partial Public Class MyriadLog
 										 }), Nothing)
 
 				Select Case currentImportLog.LogFileType
-					Case ScheduledLogFile.LogFileTypeEnum.SingleDayScheduledLog
+					Case ScheduledLogFile.LogFileTypeEnum.Unknown
 						' nothing else required
 						itemsForTheHour = Nothing
 
-					Case ScheduledLogFile.LogFileTypeEnum.DayLogFile
+					Case ScheduledLogFile.LogFileTypeEnum.XMLMyriadLogSection, ScheduledLogFile.LogFileTypeEnum.XMLMyriadLogHours, ScheduledLogFile.LogFileTypeEnum.XMLRCSLog
 						itemsForTheHour = currentImportLog.LogItems
 
-					Case ScheduledLogFile.LogFileTypeEnum.ScheduledLog
+					Case ScheduledLogFile.LogFileTypeEnum.CSVLog, ScheduledLogFile.LogFileTypeEnum.CSVAudio, ScheduledLogFile.LogFileTypeEnum.BasicAudio, ScheduledLogFile.LogFileTypeEnum.AdvertLog
 						itemsForTheHour = currentImportLog.LogItems
 
 					Case Else
 
-						Dim sequenceBaseTime As Date = LogItemSequence.GetSequenceBaseFromUtcDateTime(importDateTime)
+						Dim sequenceBaseTime As Date = LogItemSequence.GetUtcDateTimeFromSequenceBase(LogItemSequence.GetSequenceBaseFromUtcDateTime(importDateTime))
 
 						' Items are matched by the sequence base of the file time, which includes
 						' the hour offset, not of hourStartUtc.
@@ -158,7 +158,7 @@ Partial Public Class MyriadLog
 							' see if there are any entries for this time in the next hour from an ambiguous hour (where the hour starts twice) and the items are into the next hour
 							If (TimeZoneInfo.Local.IsAmbiguousTime(importDateTime)) Then
 
-								Dim nextHourSequenceBaseTime As Date = LogItemSequence.GetSequenceBaseFromUtcDateTime(importDateTime.AddHours(1))
+								Dim nextHourSequenceBaseTime As Date = LogItemSequence.GetUtcDateTimeFromSequenceBase(LogItemSequence.GetSequenceBaseFromUtcDateTime(importDateTime.AddHours(1)))
 								loggerItemsForHour = (From l As LogItem In currentImportLog.LogItems Select l Where l.SequenceBaseDateTimeUtc = nextHourSequenceBaseTime).ToList()
 
 								' is this from the "other" hour for an ambiguous hour?

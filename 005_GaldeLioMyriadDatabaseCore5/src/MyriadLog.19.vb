@@ -216,7 +216,7 @@ Partial Public Class MyriadLog
                 Else
                     '--------------- (see previous note) check if any item is played ----------
                     If (From i As MyriadLogItem In breakitems
-                             Where i.HasPlayed Or i.PlayingState <> PlayingStateEnum.NotPlaying
+                             Where i.HasPlayed Or i.PlayingState <> LogItemPlayingStateEnum.None
                              Select i).Count > 0 Then
                         remove = False
                     End If
@@ -329,9 +329,9 @@ Partial Public Class MyriadLog
 
 
                                 For i As Integer = 1 To 6
-                                    nItem.Information.Item(i) = 0
+                                    nItem.Information(i) = 0
 
-                                    nItem.InformationString.Item(i) = ""
+                                    nItem.InformationString(i) = ""
                                 Next
 
                                 nItem.StartOffset = Nothing

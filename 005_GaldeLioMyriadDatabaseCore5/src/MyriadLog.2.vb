@@ -174,7 +174,7 @@ Partial Public Class MyriadLog
             itemSequence = GetSequencesLastIndex(LogItemSequence.GetSequenceBaseFromUtcDateTime(thisdatetime))
         End If
 
-        Dim hourexists As QaeModeEnum
+        Dim hourexists As DbCoreShared.QaeModeEnum
         ' When ReadHourMode returns False, the hour is only created if the caller allowed it.
         ' Otherwise no insertion sequence is offered.
         If ReadHourMode(itemSequence.SequenceBase, hourexists, silentMode) = False Then
@@ -234,7 +234,7 @@ Partial Public Class MyriadLog
 
         End If
 
-        Dim hourexists As QaeModeEnum
+        Dim hourexists As DbCoreShared.QaeModeEnum
         If ReadHourMode(itemSequence.SequenceBase, hourexists, silentMode) = False Then
             If allowEmptyHourCreation = False Then Return Nothing
             If AddEmptyHour(thisdatetime, silentMode) = False Then Return Nothing

@@ -30,10 +30,10 @@ Partial Public Class MyriadLog
         Dim result As New MergeAdvertLogResult
         ' A missing params gives back an empty result, not Nothing.
         If params Is Nothing Then
-            Debug.Print("no params supplied")
+            System.Diagnostics.Debug.Print("no params supplied")
             Return result
         End If
-        Debug.Print($"stationId:{StationId},startDateUtc {params.FirstHourUtc}, endDateUtc {params.LastHourUtc}")
+        System.Diagnostics.Debug.Print($"stationId:{StationId},startDateUtc {params.FirstHourUtc}, endDateUtc {params.LastHourUtc}")
 
         Dim substituteParams = params
 
@@ -88,7 +88,7 @@ Partial Public Class MyriadLog
                 ' value is shifted by the local offset.
                 Dim currentHour = substituteParams.FirstHourUtc.ToUniversalTime
                 While currentHour <= substituteParams.LastHourUtc
-                    Debug.Print($"CurrentHour '{currentHour}'")
+                    System.Diagnostics.Debug.Print($"CurrentHour '{currentHour}'")
 
                     ' Share of the range already covered when this hour starts. With a 10:00 to
                     ' 13:59:59 range, at 12:00 this is about 50. The denominator cannot be zero,
@@ -116,7 +116,7 @@ Partial Public Class MyriadLog
                     Dim doHourExist = ReadHourStartItem(currentHour, noMessages)
                     If doHourExist Is Nothing Then
                         If progressStep2 IsNot Nothing Then progressStep2.Success = ProgressItem.SuccessEnum.Failure
-                        Debug.Print($"Hour not found in log '{currentHour}'")
+                        System.Diagnostics.Debug.Print($"Hour not found in log '{currentHour}'")
                         If (reporting And ImportLogReportingEnum.Messageboxes) <> 0 Then
                             If progressStep2 IsNot Nothing Then progressStep2.Success = ProgressItem.SuccessEnum.Failure
                             'we need to correct that here than prevents any analysis. If a whole day fails, then we can ask here if continue???
@@ -298,7 +298,7 @@ Partial Public Class MyriadLog
 
                                             ' Breaks that have played or are not queued are left
                                             ' alone.
-                                            If Not advertBreakFromLog.HasPlayed AndAlso advertBreakFromLog.PlayingState = PlayingStates.Queued Then
+                                            If Not advertBreakFromLog.HasPlayed AndAlso advertBreakFromLog.PlayingState = LogItemPlayingStateEnum.Cued Then
 
                                                 newSuccess.TotalBreaksFound += 1
 

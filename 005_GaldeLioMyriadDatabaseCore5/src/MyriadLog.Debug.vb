@@ -29,6 +29,11 @@ Partial Public Class MyriadLog
         Return ___BRDebug.ReportError(message, ex, silentMode)
     End Function
 
+    ''' <summary>Reports a failure that has a reason rather than an exception.</summary>
+    Private Function _ReportError(message As String, reason As String, silentMode As Boolean) As String
+        Return ___BRDebug.ReportError(message, reason, silentMode)
+    End Function
+
     ''' <summary>A detail line, named after the calling method.</summary>
     Private Sub _D(text As String, <CallerMemberName> Optional method As String = "")
         ___BRDebug.Append($"{method}: {text}")

@@ -336,61 +336,47 @@ Partial Public Class MyriadLog
             ___BRDebug.Append($"Auto hook settings not readable: {ex.Message}", DebugMode.Normal, DebugIndent.None)
         End Try
         If hookParams Is Nothing Then hookParams = If(_StationSettings?.AutoHooks?.Defaults, New AutoHookParams)
-        Dim kinds As StationSettings.AutoHookSettingsClass = If(_StationSettings?.AutoHooks, New StationSettings.AutoHookSettingsClass)
 
         Dim startSequence As LogItemSequence = item.ItemSequence
         If startSequence.SequenceBase = 0 Then startSequence = GetSequenceWithHourStartIndex(item.ReferenceDateTimeUtc)
-        Dim lastHourUtc As Date = LogItemSequence.GetUtcDateTimeFromSequenceBase(startSequence.SequenceBase).AddHours(Math.Max(hookParams.NumberHours, 1) - 1)
-        Dim following As LogItems = ReadItems(startSequence, GetSequenceWithLastIndex(lastHourUtc), LogItem.AdditionalInfoEnum.MediaItem, "", silentMode)
-        If following Is Nothing Then Return False
-
-        Dim hooked As New List(Of MediaItem)
-        For Each candidate In following
-            If candidate.Reference = item.Reference AndAlso item.Reference <> 0 Then Continue For
-            If candidate.SequenceBase = startSequence.SequenceBase AndAlso candidate.SequenceIndex <= startSequence.SequenceIndex Then Continue For
-            If candidate.ItemType = MyriadItemTypes.AutoHook Then
-                If hookParams.StopAtNextHook Then Exit For
-                Continue For
-            End If
-            If candidate.MediaItem Is Nothing OrElse Not candidate.MediaItem.Hook.HasLength Then Continue For
-            If IsHookedKind(candidate.ItemType, kinds) Then hooked.Add(candidate.MediaItem)
-        Next
-
-        Select Case hookParams.SelectionMode
-            Case AutoHookParams.SelectionModeEnum.Random
-                Dim random As New Random
-                hooked = hooked.OrderBy(Function(m) random.Next).ToList
-            Case AutoHookParams.SelectionModeEnum.NextReverse
-                hooked = hooked.Take(CInt(hookParams.NumberItems)).Reverse.ToList
-        End Select
-        hooked = hooked.Take(CInt(hookParams.NumberItems)).ToList
-        If hooked.Count = 0 Then
+        Dim hookedItems As MediaList = ReadItemsWithHooks(startSequence.SequenceBase, startSequence.SequenceIndex, hookParams.StopAtNextHook, hookParams.NumberHours, silentMode)
+        If hookedItems Is Nothing Then
             ___BRDebug.Append($"No items to hook after {startSequence}", DebugMode.Normal, DebugIndent.None)
             Return False
         End If
 
-        Dim hookList As New MediaList With {.HookMode = True}
-        AddHookMedia(hookList, hookParams.StartMediaId, MediaListItem.ListItemTypeEnum.Full, silentMode)
-        For index As Integer = 0 To hooked.Count - 1
-            If index > 0 Then
-                ' Alternate separators, when one is set, take every other gap.
-                Dim separatorId As Integer = If(index Mod 2 = 0 AndAlso hookParams.AlternateMediaId > 0, hookParams.AlternateMediaId, hookParams.SeparatorMediaId)
-                AddHookMedia(hookList, separatorId, MediaListItem.ListItemTypeEnum.Separator, silentMode)
-            End If
-            hookList.AddItem(hooked(index), MediaListItem.ListItemTypeEnum.Hook)
-        Next
-        AddHookMedia(hookList, hookParams.EndMediaId, MediaListItem.ListItemTypeEnum.Full, silentMode)
-
+        Dim hookList As MediaList = _MyriadDatabase.Media.CreateAutoHookList(hookedItems, hookParams, startSequence.SequenceBase, item.EstimatedStartDateTimeUtc, silentMode)
+        If hookList Is Nothing Then Return False
         item.MediaList = hookList
         item.ActualLength = hookList.TotalLength
         Return True
     End Function
 
-    Private Sub AddHookMedia(hookList As MediaList, mediaId As Integer, itemType As MediaListItem.ListItemTypeEnum, silentMode As Boolean)
-        If mediaId <= 0 Then Return
-        Dim media As MediaItem = _MyriadDatabase.Media.ReadItem(mediaId, _AttributesStationId, MediaItem.AdditionalInfoEnum.None, True, silentMode)
-        If media IsNot Nothing Then hookList.AddItem(New MediaListItem(itemType, media))
-    End Sub
+    ''' <summary>
+    ''' The media of the items after a sequence (within numberHours hours of its hour, and up to the
+    ''' next auto hook when stopAtNextHook) whose kind the station hooks and whose media has a
+    ''' hook, in log order; Nothing when there are none.
+    ''' </summary>
+    Private Function ReadItemsWithHooks(sequenceBase As Integer, sequenceIndex As Integer, stopAtNextHook As Boolean, numberHours As Integer, silentMode As Boolean) As MediaList
+        Dim kinds As StationSettings.AutoHookSettingsClass = If(_StationSettings?.AutoHooks, New StationSettings.AutoHookSettingsClass)
+        Dim firstSequence As New LogItemSequence With {.SequenceBase = sequenceBase, .SequenceIndex = sequenceIndex}
+        Dim lastHourUtc As Date = LogItemSequence.GetUtcDateTimeFromSequenceBase(sequenceBase).AddHours(Math.Max(numberHours, 1) - 1)
+        Dim following As LogItems = ReadItems(firstSequence, GetSequenceWithLastIndex(lastHourUtc), LogItem.AdditionalInfoEnum.MediaItem, "", silentMode)
+        If following Is Nothing Then Return Nothing
+
+        Dim hooked As New MediaList With {.HookMode = True}
+        For Each candidate In following
+            If Not candidate.ItemSequence.IsAfter(sequenceBase, sequenceIndex) Then Continue For
+            If candidate.ItemType = MyriadItemTypes.AutoHook Then
+                If stopAtNextHook Then Exit For
+                Continue For
+            End If
+            If candidate.MediaItem Is Nothing OrElse Not candidate.MediaItem.Hook.HasLength Then Continue For
+            If IsHookedKind(candidate.ItemType, kinds) Then hooked.AddItem(New MediaListItem(MediaListItem.ListItemTypeEnum.Hook, candidate.MediaItem, candidate.Reference))
+        Next
+        If hooked.Items.Count = 0 Then Return Nothing
+        Return hooked
+    End Function
 
     Private Shared Function IsHookedKind(itemType As MyriadItemTypes, kinds As StationSettings.AutoHookSettingsClass) As Boolean
         Select Case itemType
@@ -408,6 +394,60 @@ Partial Public Class MyriadLog
                 Return False
         End Select
     End Function
+
+#End Region
+
+#Region "Hour flags"
+
+    ''' <summary>
+    ''' Sets edit flags on an hour's header row (SequenceIndex 0), keeping its other flags, as
+    ''' ClearHourEditFlagsAsync clears them. False (after reporting) when it could not be written.
+    ''' </summary>
+    Public Function SetHourEditFlags(sequenceBase As Integer, flagsToSet As LogItemFlagsEnum, Optional silentMode As Boolean = True) As Boolean
+        If sequenceBase <= 0 Then Return False
+        Try
+            Using cn = _MyriadDatabase.GetNewDbConnection(False)
+                Using cm As New SqlCommand("UPDATE [" & _TableName & "] SET ItemFlags=ItemFlags | @FlagsToSet, LastEditLocationId=@LastEditLocationId,LastModifiedDateUtc=GETUTCDATE()" &
+                                           " WHERE SequenceBase=@SequenceBase AND SequenceIndex=0", cn)
+                    cm.Parameters.Add("@SequenceBase", SqlDbType.Int).Value = sequenceBase
+                    cm.Parameters.Add("@FlagsToSet", SqlDbType.Int).Value = flagsToSet
+                    cm.Parameters.Add("@LastEditLocationId", SqlDbType.Int).Value = _MyriadDatabase.LocationId
+                    DatabaseFn.ExecuteNonQueryRetry(cm, 5, 10)
+                End Using
+            End Using
+            Return True
+        Catch ex As Exception
+            ___BRDebug.ReportError($"updating the hour flags for '{LogItemSequence.GetUtcDateTimeFromSequenceBase(sequenceBase).ToLocalTime.ToString("g")}'", ex, silentMode)
+            Return False
+        End Try
+    End Function
+
+#End Region
+
+#Region "Main log files"
+
+    ''' <summary>
+    ''' Reads a main log file of the station (any kind ScheduledLogFile knows), with fileDateTime
+    ''' as the date of logs whose lines carry only times. Nothing when the file is missing or
+    ''' cannot be read.
+    ''' </summary>
+    Private Function ReadMainLogFile(fileName As String, fileDateTime As Date) As ScheduledLogFile
+        If String.IsNullOrEmpty(fileName) OrElse Not File.Exists(fileName) Then Return Nothing
+        Dim logFile As New ScheduledLogFile(_MyriadDatabase, StationId, False)
+        If Not logFile.LoadFileAsync(fileName, fileDateTime.Date, True, ScheduledLogFile.LoadPeriodEnum.All).GetAwaiter.GetResult() Then Return Nothing
+        Return logFile
+    End Function
+
+#End Region
+
+#Region "Results"
+
+    Partial Public Structure MergeAdvertLogResult
+        ''' <summary>What the merge did, for a progress caption.</summary>
+        Public Function GetResultsString() As String
+            Return $"{TotalBreaksFound} breaks found, {TotalBreaksFilled} filled, {TotalAdvertsMerged} adverts merged"
+        End Function
+    End Structure
 
 #End Region
 

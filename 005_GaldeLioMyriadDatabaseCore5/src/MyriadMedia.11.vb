@@ -99,13 +99,13 @@ WHERE ((MediaId=@mediaId)
                     ' bind the same parameter names and values.
                     Dim CopyrightMaker = Sub(cmd As SqlClient.SqlCommand, isInsert As Boolean)
                                              cmd.Parameters.AddWithValue("@MediaId", mediaId)
-                                             cmd.Parameters.AddWithValue("@StartOffset", p.StartOffset)
+                                             cmd.Parameters.AddWithValue("@StartOffset", 0)
                                              If p.HasISRC Then
                                                  cmd.Parameters.AddWithValue("@ISRC", p.ISRC)
                                              End If
                                          End Sub
 
-                    Dim SQL = "UPDATE [MediaCopyright] SET [MediaId] = @MediaId,[StartOffset]=@StartOffset"
+                    Dim SQL = "UPDATE [MediaCopyright] SET [MediaId] = @MediaId"
                     If p.HasISRC Then
                         SQL &= ",[ISRC] = @ISRC"
                     End If

@@ -256,14 +256,12 @@ WHERE ((MediaId=@mediaId)
                               'if is one is a URL and another is on a LAN then it can be abandoned here
                               If SourceBasePath Like "http[s]*://*" = False Then
                                 'can't do these checks on a URL (won't connect to the folder)
-                                Dim DestBasePathDrive As DataLocations.DriveLocationItem = MyriadDrives.DriveByLetter(DestBasePath)
-                                ' For a source not matched as a URL, the destination drive must be
-                                ' known and already hold the item, otherwise the copy is
-                                ' abandoned.
-                                If DestBasePathDrive Is Nothing OrElse Not DestBasePathDrive.DoesItemExist(destMediaId) Then Return False
+                                ' For a source not matched as a URL, the destination folder must be reachable,
+                                ' otherwise the copy is abandoned.
+                                If Not IO.Directory.Exists(DestBasePath) Then Return False
                               End If
 
-                              FileIO.CopyFolder(SourceBasePath, DestBasePath, SourceFileTitle, DestFileTitle, silentMode, Action1, , , CopyAllFiles:=True)
+                              If Not CopyItemFiles(SourceBasePath, DestBasePath, SourceFileTitle, DestFileTitle, silentMode, Action1, copyAllFiles:=True) Then Return False
                               Return True
                             End Function) Then
         'Delete the destination file if it was created AND NOTHING ELSE

@@ -80,7 +80,7 @@ Partial Public Class MyriadMedia
             ' single deletion failed.
             If result.ItemsDeleted > 0 Or result.FailedCount > 0 Then mdb.LogActionToHistory(SecurityLogging.AppAreaIdsEnum.Media, SecurityLogging.MediaEventIdsEnum.UpdateItems, startMediaId, endMediaId, ($"Deleted {result.ItemsDeleted}") & If(result.FailedCount > 0, $" Failed {result.FailedCount}", ""), If(result.FailedCount <> 0, Directory5.EventItem.DirectoryEventStatusEnum.Fail, Directory5.EventItem.DirectoryEventStatusEnum.Success))
 
-            mdb.MetricsWatcher.TrackMetric("DeleteExpiredMediaDuration", sw.ElapsedMilliseconds)
+            mdb.MetricsWatcher.TrackMetric("DeleteExpiredMediaDuration", sw.ElapsedMilliseconds, Nothing)
 
 
             ' A run with nothing to delete still shows as a success.

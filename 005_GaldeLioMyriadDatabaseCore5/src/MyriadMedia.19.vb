@@ -185,9 +185,7 @@ Partial Public Class MyriadMedia
 		If (Not params.IsHeaderOnlyImport) Then
 			' This may take a while as it can read in the VMC, VMF and MF files and various other info files
 			readFromFileReturnCode = Await Task.Run(Of MediaItem.ReadFromFileResultEnum)(
-				Function() vmcItem.ReadFromFileEx(params.InformationFilename, True, Me.MyriadDatabase, params.WaveOutData, New MediaItem.ReadFromFileInstructions With {
-					.ReadGraphicImages = Me._MyriadDatabase.DatabaseSettings.Media.AutoDetectAssociatedImages
-				}))
+				Function() vmcItem.ReadFromFile(params.InformationFilename, True, silentMode))
 
 			' The zero/default result means the header could not be read at all, so the
 			' reservation is released before returning.
@@ -294,11 +292,9 @@ Partial Public Class MyriadMedia
 			historyFiles.Add(bcsvFilename)
 			Try
 				Using fs As New StreamReader(bcsvFilename)
-					Using reader As New CsvHelper.CsvReader(fs, Globalization.CultureInfo.InvariantCulture)
+					Using reader As New CsvHelper.CsvReader(fs, New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.InvariantCulture) With {.MissingFieldFound = Nothing, .Delimiter = ","})
 						' With no MissingFieldFound handler, CsvHelper does not throw for columns
 						' absent from the file.
-						reader.Configuration.MissingFieldFound = Nothing
-						reader.Configuration.Delimiter = ","
 						' The first read positions on the header row, which ReadHeader then
 						' consumes; data rows follow.
 						Await reader.ReadAsync
@@ -792,7 +788,7 @@ Partial Public Class MyriadMedia
 		' station is removed.
 		For Each itemAttribute As ItemAttribute In vmcItem.ItemAttributes.ToList
 			' Is this stationattribute requested within the list of applicable attribute IDs?
-			If (Not (From s As StationInfo In applicableStations Where s.AttributeId = itemAttribute.AttributeId).Any) Then
+			If (Not (From s As StationInfo In applicableStations Where s.StationId = itemAttribute.StationId).Any) Then
 				' No - Remove it
 				vmcItem.ItemAttributes.Remove(itemAttribute)
 			End If
@@ -895,7 +891,7 @@ Partial Public Class MyriadMedia
 							.ImageLocations.Add(newImageItem)
 						End If
 						Try
-							If UseDFSCompatibility Then
+							If DbCoreShared.UseDFSCompatibility Then
 								DFSDelete(tf)
 							Else
 								File.Delete(tf)
@@ -980,7 +976,7 @@ Partial Public Class MyriadMedia
 
 				If (File.Exists(importFilename)) Then
 					Try
-						If UseDFSCompatibility Then
+						If DbCoreShared.UseDFSCompatibility Then
 							DFSDelete(importFilename)
 						Else
 							File.Delete(importFilename)
@@ -994,7 +990,7 @@ Partial Public Class MyriadMedia
 				For Each imp As String In historyFiles
 					If File.Exists(imp) Then
 						Try
-							If UseDFSCompatibility Then
+							If DbCoreShared.UseDFSCompatibility Then
 								DFSDelete(imp)
 							Else
 								File.Delete(imp)
@@ -1007,7 +1003,7 @@ Partial Public Class MyriadMedia
 				Dim abcFilename As String = Path.ChangeExtension(importFilename, "cue")
 				If File.Exists(abcFilename) Then
 					Try
-						If UseDFSCompatibility Then
+						If DbCoreShared.UseDFSCompatibility Then
 							DFSDelete(abcFilename)
 						Else
 							File.Delete(abcFilename)
@@ -1045,7 +1041,7 @@ Partial Public Class MyriadMedia
 			Try
 				' Exceptions thrown by the validation delegate are swallowed, so it cannot stop
 				' the write.
-				If (.MediaWriteValidationDelegate IsNot Nothing) Then .MediaWriteValidationDelegate(vmcItem)
+				If (.MediaWriteValidationDelegate IsNot Nothing) Then .MediaWriteValidationDelegate.Invoke(vmcItem)
 			Catch ex As Exception
 
 			End Try
@@ -1131,7 +1127,7 @@ Partial Public Class MyriadMedia
 			End If
 
 			If (.Settings.ForceGenerateRemotePreviews) Then
-				Dim previewCreator As Previews.BulkPreviewCreator = New Previews.BulkPreviewCreator With {.CurrentProgress = .GenerateRemotePreviewsProgress}
+				Dim previewCreator As Previews.BulkPreviewCreator = New Previews.BulkPreviewCreator With {.CurrentProgress = params.GenerateRemotePreviewsProgress}
 				previewCreator.CreatePreviewFiles(Me._MyriadDatabase, New Previews.BulkPreviewCreator.CreatePreviewFilesParams With {.StartId = mediaId, .EndId = mediaId, .SilentMode = True})
 			End If
 

@@ -913,7 +913,7 @@ VALUES
                             Using updateCommand = New SqlCommand(updateCopyrightText.Value, dbConnection, dbTransaction)
                                 ' The third argument is False for the UPDATE statement and True
                                 ' for the INSERT.
-                                commandSetParams(mediaItem.Copyright, updateCommand, False)
+                                commandSetParams(mediaItem, updateCommand, False)
                                 Try
                                     Dim numAffected = updateCommand.ExecuteNonQuery()
                                     If numAffected = 0 Then
@@ -939,7 +939,7 @@ VALUES
                                                                                            ,@Custom1,@Custom2,@Custom3,@Custom4)
                                                                                    </sql>
                                         Using insertCommand = New SqlCommand(insertCopyrightText.Value.Trim, dbConnection, dbTransaction)
-                                            commandSetParams(mediaItem.Copyright, insertCommand, True)
+                                            commandSetParams(mediaItem, insertCommand, True)
 
                                             Try
                                                 _DebugStream.Append(DatabaseFn.ExecuteNonQueryRetry(insertCommand, 5, 250) & " INSERTed")

@@ -278,7 +278,7 @@ Partial Public Class MyriadMedia
 
                         'try to find first one with the moveFromCategoryNumber as the value
                         Dim attributes As List(Of ItemAttribute) = .ItemAttributes.
-                            Where(Function(a) (a.AttributesTypeId = attributesTypeId) AndAlso (a.AttributesType = AttributeTypeInfo.AttributesTypeEnum.Categories) AndAlso (a.AttributeNumber = moveFromCategoryNumber)).
+                            Where(Function(a) (a.StationId = attributesTypeId) AndAlso (a.AttributeType = AttributeTypeInfo.AttributesTypeEnum.Categories) AndAlso (a.AttributeNumber = moveFromCategoryNumber)).
                             ToList
 
                         ' Only the first matching category is renumbered; if the item is not in

@@ -284,7 +284,7 @@ BRDebug.ExitMethod(err)
             End If
 
             ' Only an explicit False stops the export; an unknown state goes on to the copy.
-            If mediaFile.ContentExists = BlnTriState.False Then
+            If mediaFile.ContentExists = MediaItem.ContentExistsEnum.No Then
                 If .WriteHistory Then
                     LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ExportedMediaFile, mediaId, exportFilename, "No media file to export", EventItem.DirectoryEventStatusEnum.Unknown)
                 End If
@@ -405,7 +405,7 @@ BRDebug.Append("export to format '" & .AudioFormat.ToString & "'")
                 Try
                     ' Any exception from the conversion counts as a failed copy, with no error
                     ' report; the history entry below still records the failure.
-                    RVal = (copyAudio.CopyAudioFile(mediaFile.MediaLocation, exportFilename, params2, silentMode) = CopyAudioFile.CopyResultEnum.Success)
+                    RVal = (copyAudio.CopyAudioFile(mediaFile.MediaLocation, exportFilename, params2, silentMode) = Global.GaldeLio.Multimedia5.CopyAudioFile.CopyResultEnum.Success)
                 Catch ex As Exception
                     RVal = False
                 End Try
@@ -473,10 +473,8 @@ BRDebug.ExitMethod("result:" & RVal.ToString)
         If items Is Nothing OrElse items.Count = 0 Then Return False
         Try
             Using sw As StreamWriter = File.CreateText(filename)
-BRDebug_CheckBreak()
                 For count = 1 To items.Count
                     With items(count - 1)
-BRDebug_CheckBreak()
                         sw.WriteLine("ITEM " & count.ToInvariantString & " " & .ItemType.ToString.ToUpper)
                         sw.WriteLine("TITLE " & .ItemTitle)
                         sw.WriteLine("ARTISTS " & String.Join("|", .Artists))

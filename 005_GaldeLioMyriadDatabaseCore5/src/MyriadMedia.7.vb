@@ -315,7 +315,7 @@ Partial Public Class MyriadMedia
     ''' Does nothing when there is no database. A mediaId of 0 is logged with an empty reference
     ''' rather than "0".
     ''' </summary>
-    Public Sub LogActionToHistory(eventId As SecurityLogging.MediaWallEventIdsEnum, mediaId As Integer, secondReference As String, notes As String, success As GaldeLio.Directory5.EventItem.DirectoryEventStatusEnum)
+    Public Sub LogActionToHistory(eventId As SecurityLogging.MediaWallEventIdsEnum, mediaId As Integer, secondReference As String, notes As String, Optional success As GaldeLio.Directory5.EventItem.DirectoryEventStatusEnum = GaldeLio.Directory5.EventItem.DirectoryEventStatusEnum.Failed)
         If _MyriadDatabase IsNot Nothing Then
             Dim refstring As String = ""
             If mediaId <> 0 Then

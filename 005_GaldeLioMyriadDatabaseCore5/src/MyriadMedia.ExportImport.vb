@@ -233,8 +233,8 @@ Partial Public Class MyriadMedia
                     Dim filename = workingFolder & "\" & GetMediaItemFileTitle(mediaId) & ".xml"
                     Try
 
-                        ' ValueOnly gives the field values for the package metadata.
-                        Dim xml = item.Xml(FieldContentsTypeEnum.ValueOnly)
+                        ' DeLocalised keeps only file names, for the package metadata.
+                        Dim xml = item.Xml(FieldContentsTypeEnum.DeLocalised)
                         'add advert lines to xml
                         If advertlines IsNot Nothing AndAlso advertlines.Any Then
                             ' The advertLines element is inserted after the item's last node, so

@@ -39,6 +39,25 @@ Partial Public Class MyriadMedia
         Return ReadItem(mediaId, 0, MediaItem.AdditionalInfoEnum.Full, False, silentMode)
     End Function
 
+    ''' <summary>
+    ''' ReadItem off the calling thread; the result holds the item, or Nothing with a message when it
+    ''' could not be read.
+    ''' </summary>
+    Public Async Function ReadItemAsync(mediaId As Integer, attributesStationId As Integer, additionalInfo As MediaItem.AdditionalInfoEnum, silentMode As Boolean) As Task(Of ObjectResult(Of MediaItem))
+        Try
+            Dim item = Await Task.Run(Function() ReadItem(mediaId, attributesStationId, additionalInfo, True, silentMode))
+            If item Is Nothing Then Return New ObjectResult(Of MediaItem)(Nothing, $"Media item {mediaId} could not be read")
+            Return New ObjectResult(Of MediaItem)(item)
+        Catch ex As Exception
+            Return New ObjectResult(Of MediaItem)(ex)
+        End Try
+    End Function
+
+    ''' <summary>True for an id within the database's media id range.</summary>
+    Public Function IsMediaIdValid(mediaId As Integer) As Boolean
+        Return _MyriadDatabase.IsMediaIdValid(mediaId)
+    End Function
+
     Public Async Function ReadItemsRangeAsync(firstMediaId As Integer, lastMediaId As Integer, attributesStationId As Integer, populateMissingSequences As Boolean, additionalInfo As MediaItem.AdditionalInfoEnum, silentMode As Boolean) As Task(Of MediaItems) Implements IMedia.ReadItemsRangeAsync
         Return Await Task.Run(Function() ReadItemsRange(firstMediaId, lastMediaId, attributesStationId, populateMissingSequences, additionalInfo, silentMode))
     End Function
@@ -61,19 +80,19 @@ Partial Public Class MyriadMedia
     Private Shared ReadOnly CacheLifetime As TimeSpan = TimeSpan.FromSeconds(60)
 
     Private Class CachedItem
-        Public Item As MediaItem
+        Public MediaItem As MediaItem
         Public ReadUtc As Date
     End Class
 
-    Private ReadOnly _Cache As New Dictionary(Of Tuple(Of Integer, Integer), CachedItem)
+    Private ReadOnly _ReadItemCache As New Dictionary(Of Tuple(Of Integer, Integer), CachedItem)
 
     ''' <summary>A copy of the cached item when it holds at least additionalInfo and is fresh; else Nothing.</summary>
     Private Function GetFromCache(mediaId As Integer, attributesStationId As Integer, additionalInfo As MediaItem.AdditionalInfoEnum) As MediaItem
-        SyncLock _Cache
+        SyncLock _ReadItemCache
             Dim cached As CachedItem = Nothing
-            If Not _Cache.TryGetValue(Tuple.Create(mediaId, attributesStationId), cached) Then Return Nothing
-            If Date.UtcNow - cached.ReadUtc > CacheLifetime OrElse (cached.Item.InformationLevel And additionalInfo) <> additionalInfo Then Return Nothing
-            Return cached.Item
+            If Not _ReadItemCache.TryGetValue(Tuple.Create(mediaId, attributesStationId), cached) Then Return Nothing
+            If Date.UtcNow - cached.ReadUtc > CacheLifetime OrElse (cached.MediaItem.InformationLevel And additionalInfo) <> additionalInfo Then Return Nothing
+            Return cached.MediaItem
         End SyncLock
     End Function
 
@@ -87,24 +106,24 @@ Partial Public Class MyriadMedia
             CacheRemove(item.MediaId)
             Return
         End If
-        SyncLock _Cache
-            _Cache(Tuple.Create(item.MediaId, attributesStationId)) = New CachedItem With {.Item = item.DeepCopy, .ReadUtc = Date.UtcNow}
+        SyncLock _ReadItemCache
+            _ReadItemCache(Tuple.Create(item.MediaId, attributesStationId)) = New CachedItem With {.MediaItem = item.DeepCopy, .ReadUtc = Date.UtcNow}
         End SyncLock
     End Sub
 
     Private Sub CacheRemove(mediaId As Integer)
-        SyncLock _Cache
-            For Each key In _Cache.Keys.Where(Function(k) k.Item1 = mediaId).ToList
-                _Cache.Remove(key)
+        SyncLock _ReadItemCache
+            For Each key In _ReadItemCache.Keys.Where(Function(k) k.Item1 = mediaId).ToList
+                _ReadItemCache.Remove(key)
             Next
         End SyncLock
     End Sub
 
     ''' <summary>Drops the items that are too old to be served.</summary>
     Private Sub CacheCleanup()
-        SyncLock _Cache
-            For Each key In _Cache.Where(Function(c) Date.UtcNow - c.Value.ReadUtc > CacheLifetime).Select(Function(c) c.Key).ToList
-                _Cache.Remove(key)
+        SyncLock _ReadItemCache
+            For Each key In _ReadItemCache.Where(Function(c) Date.UtcNow - c.Value.ReadUtc > CacheLifetime).Select(Function(c) c.Key).ToList
+                _ReadItemCache.Remove(key)
             Next
         End SyncLock
     End Sub
@@ -205,7 +224,8 @@ Partial Public Class MyriadMedia
 
     ''' <summary>
     ''' The folder an item's files of a kind are in: its media location (by the range of its id),
-    ''' the Originals or Images folders within it, or the local cache.
+    ''' which also holds its originals and its Recycle folder, the Images folder within it, or the
+    ''' local cache.
     ''' </summary>
     Public Function GetMediaItemBasePath(mediaId As Integer, Optional locationType As DataLocations.LocationTypeEnum = DataLocations.LocationTypeEnum.Main) As String
         Dim locations = _MyriadDatabase.FileLocations
@@ -213,8 +233,6 @@ Partial Public Class MyriadMedia
         Select Case locationType
             Case DataLocations.LocationTypeEnum.Local, DataLocations.LocationTypeEnum.LocalCache
                 Return If(locations.GetMediaItemBaseLocation(mediaId, DataLocations.LocationTypeEnum.Local), "")
-            Case DataLocations.LocationTypeEnum.Original
-                Return Path.Combine(locations.GetMediaItemBaseLocation(mediaId, DataLocations.LocationTypeEnum.Media), "Originals")
             Case DataLocations.LocationTypeEnum.Private, DataLocations.LocationTypeEnum.ManageImageLocation
                 Return Path.Combine(locations.GetMediaItemBaseLocation(mediaId, DataLocations.LocationTypeEnum.Media), "Images")
             Case Else
@@ -228,19 +246,44 @@ Partial Public Class MyriadMedia
     End Function
 
     ''' <summary>
-    ''' The files of an item in a kind of folder (All: the media, originals and images folders):
+    ''' The files of an item in a kind of folder (All: the media and images folders):
     ''' every file of its title, or only its media files (named just by the title).
     ''' </summary>
     Public Function GetMediaItemFiles(mediaId As Integer, Optional locationType As DataLocations.LocationTypeEnum = DataLocations.LocationTypeEnum.Main, Optional allFiles As Boolean = True) As List(Of String)
         Dim title As String = GetMediaItemFileTitle(mediaId)
         Dim folders As IEnumerable(Of String) = If(locationType = DataLocations.LocationTypeEnum.All,
-            {GetMediaItemBasePath(mediaId), GetMediaItemBasePath(mediaId, DataLocations.LocationTypeEnum.Original), GetMediaItemBasePath(mediaId, DataLocations.LocationTypeEnum.Private)},
+            {GetMediaItemBasePath(mediaId), GetMediaItemBasePath(mediaId, DataLocations.LocationTypeEnum.Private)},
             {GetMediaItemBasePath(mediaId, locationType)})
         Dim files As New List(Of String)
         For Each folder In folders.Where(Function(f) f > "" AndAlso Directory.Exists(f))
             files.AddRange(Directory.GetFiles(folder, title & If(allFiles, "*", ".*")))
         Next
         Return files
+    End Function
+
+    ''' <summary>
+    ''' Copies an item's files from one folder to another under a new title: every file whose name
+    ''' starts with the title (copyAllFiles), or only the title's media files (title.ext). Existing
+    ''' files are overwritten. False (after reporting) when a file could not be copied.
+    ''' </summary>
+    Private Function CopyItemFiles(sourceFolder As String, destFolder As String, sourceTitle As String, destTitle As String, silentMode As Boolean, progress As ProgressItem, copyAllFiles As Boolean) As Boolean
+        Dim files As String() = Directory.GetFiles(sourceFolder, sourceTitle & If(copyAllFiles, "*", ".*"))
+        For index As Integer = 0 To files.Length - 1
+            Dim fileName As String = Path.GetFileName(files(index))
+            Dim destination As String = Path.Combine(destFolder, destTitle & fileName.Substring(sourceTitle.Length))
+            If progress IsNot Nothing Then
+                progress.Caption = $"Copying '{fileName}'"
+                progress.Progress = 100 * index / files.Length
+            End If
+            Try
+                File.Copy(files(index), destination, True)
+            Catch ex As Exception
+                ___BRDebug.ReportError($"copying '{files(index)}' to '{destination}'", ex, silentMode)
+                Return False
+            End Try
+        Next
+        If progress IsNot Nothing Then progress.Progress = 100
+        Return True
     End Function
 
     ''' <summary>The file of an item's image (numbered from 1) or of one of its thumbnails.</summary>

@@ -202,7 +202,7 @@ Partial Public Class MyriadMedia
           ' and deletion continues without the XML.
           Dim fullPath As String = recyclePath & "\" & GetMediaItemFileTitle(mediaId) & ".xml"
           Try
-            File.WriteAllText(fullPath, mitm.Xml(MyriadMediaEngineCore5.FieldContentsTypeEnum.Compact).ToString)
+            File.WriteAllText(fullPath, mitm.Xml(MyriadMediaEngineCore5.FieldContentsTypeEnum.Full).ToString)
             If progItm IsNot Nothing Then
               progItm.Progress = 10.0#
             End If

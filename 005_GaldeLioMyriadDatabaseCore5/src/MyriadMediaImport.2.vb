@@ -148,7 +148,7 @@ Partial Public Class MyriadMedia
                             ' The files are offered in archive order. Yes picks the file, No moves
                             ' to the next, and Cancel stops asking. Answering No to every file
                             ' leaves no choice, which is handled as a failure.
-                            For Each format In formats
+                            For Each format As Tuple(Of String, AudioFormat.FormatTypeEnum) In formats
                                 Dim answer = HelperWpf.TopMostMessageBox.Show($"Do you want to import '{format.Item1}'", GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
                                 If answer = MessageBoxResult.Cancel Then
                                     Exit For
@@ -173,7 +173,7 @@ Partial Public Class MyriadMedia
 
                             'Get the preferred format to use when multiple File Import formats are found - use the Primary Format (should be .M4A)
                             primaryImportFile = (From f In formats
-                                                 Where f.Item2 = AudioFormat.FormatTypeEnum.Primary
+                                                 Where f.Item2 = AudioFormat.FormatTypeEnum.MfCompatible
                                                  Select f.Item1).FirstOrDefault
 
                             If String.IsNullOrWhiteSpace(primaryImportFile) Then

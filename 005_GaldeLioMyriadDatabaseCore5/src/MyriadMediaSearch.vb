@@ -159,7 +159,7 @@ Partial Public Class MyriadMedia
 					If sql_restrictSongSchedulingInhibitions Then
 						Dim joinMediaSchedulingStr As String = " LEFT OUTER JOIN MediaScheduling ON Media.MediaId = MediaScheduling.MediaId " &
 																   "AND ((MediaScheduling.StationId=@StationID) "
-						joinMediaSchedulingStr &= " AND (MediaScheduling.SchedulingItemType = " & MediaSchedulingItemAttributeType.Bookings & ")"
+						joinMediaSchedulingStr &= " AND (MediaScheduling.SchedulingItemType = " & CInt(MediaItemScheduling.SchedulingItemTypeEnum.General) & ")"
 
 						joinMediaSchedulingStr &= ")"
 
@@ -448,7 +448,7 @@ Partial Public Class MyriadMedia
 					If params.SearchTimeStretchAllowed Then
 						If params.TimeStretchAllowed Then
 							ConcatSql(adSqlR, "AND", " (TimeStretchOption IS NULL or TimeStretchOption = @TimeStretchOption)")
-							adparams.Add(New SqlParameter("@TimeStretchOption", Data.SqlDbType.Int) With {.Value = CInt(MediaItem.TimeStretchOptionEnum.Automatic)})
+							adparams.Add(New SqlParameter("@TimeStretchOption", Data.SqlDbType.Int) With {.Value = 0})
 						Else
 							ConcatSql(adSqlR, "AND", $" (TimeStretchOption = @TimeStretchOption)")
 							adparams.Add(New SqlParameter("@TimeStretchOption", Data.SqlDbType.Int) With {.Value = -1})
@@ -621,7 +621,7 @@ Partial Public Class MyriadMedia
 							' Missing-media mode keeps only items that should have a length and
 							' whose file existence is still Unknown.
 							If params.AdvancedMode AndAlso params.UseMissingMedia Then
-								If mi.ShouldHaveMediaLength AndAlso mi.ContentExists = MediaItem.MediaFileExistsEnum.Unknown Then
+								If mi.ShouldHaveMediaLength AndAlso mi.ContentExists = MediaItem.ContentExistsEnum.Unknown Then
 									mis.Add(mi)
 								End If
 							ElseIf params.AdvancedMode AndAlso params.UseTimingDiscrepancies Then

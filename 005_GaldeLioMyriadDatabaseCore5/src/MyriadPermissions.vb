@@ -21,7 +21,7 @@ Public Class MyriadPermissions
 	''' <summary>
 	''' Reads every area from the Directory permissions list.
 	''' </summary>
-	Public Sub SyncFromPermissions(permissions As PermissionsList)
+	Public Sub SyncMyriadPermissionsFromPermissions(permissions As PermissionsList)
 		If permissions Is Nothing Then Return
 		For Each area In Areas
 			area.SyncFromPermissions(permissions)
@@ -31,7 +31,7 @@ Public Class MyriadPermissions
 	''' <summary>
 	''' Writes every area into the Directory permissions list.
 	''' </summary>
-	Public Sub SyncToPermissions(permissions As PermissionsList)
+	Public Sub SyncMyriadPermissionsToPermissions(permissions As PermissionsList)
 		If permissions Is Nothing Then Return
 		For Each area In Areas
 			area.SyncToPermissions(permissions)

@@ -20,7 +20,7 @@ Public Class MyriadUser
 	''' Fills MyriadPermissions from the contact's Directory permissions.
 	''' </summary>
 	Public Sub FillMyriadPermissions()
-		MyriadPermissions.SyncFromPermissions(PermissionsCollection)
+		MyriadPermissions.SyncMyriadPermissionsFromPermissions(PermissionsCollection)
 	End Sub
 
 	''' <summary>

@@ -79,7 +79,7 @@ Public Class Preferences
       If Not Directory.Exists(preferencesFolder) Then
         Directory.CreateDirectory(preferencesFolder)
         Dim templateFolder = Path.Combine(settingsBaseFolder, "_Template")
-        If CheckDirectoryIsValid(templateFolder, True) = BaseError.Success Then 'copy the folder
+        If CheckDirectoryIsValid(templateFolder, True) = CheckDirectoryResultsEnum.Valid Then 'copy the folder
           Try
             ' A failed copy is reported, but loading continues with whatever was copied,
             ' possibly nothing.

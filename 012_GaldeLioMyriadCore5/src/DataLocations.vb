@@ -15,7 +15,7 @@ Public Class DataLocations
         ''' <summary>The local cache's media folder for this profile.</summary>
         Local = 2
         LocalCache = Local
-        ''' <summary>Where the originals of imported files are kept.</summary>
+        ''' <summary>Where the originals of imported files are kept (the media location itself).</summary>
         Original = 3
         LocationTypeOriginals = Original
         ''' <summary>Where an item's images are kept.</summary>

@@ -4,6 +4,21 @@ Namespace Common5
 Partial Public Module DatabaseFn
 
     ''' <summary>
+    ''' The named column of the current row as it is stored, or defaultValue when it is NULL or
+    ''' missing: for callers whose default (Nothing) gives no type to read it as.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension>
+    Public Function SafeItem(record As IDataRecord, name As String, defaultValue As Object) As Object
+        Try
+            Dim ordinal = record.GetOrdinal(name)
+            If record.IsDBNull(ordinal) Then Return defaultValue
+            Return record.GetValue(ordinal)
+        Catch ex As IndexOutOfRangeException
+            Return defaultValue
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Stores the schema version of the database part (its SubType row of DescriptionV5).
     ''' Returns False (after reporting) when the row could not be written.
     ''' </summary>

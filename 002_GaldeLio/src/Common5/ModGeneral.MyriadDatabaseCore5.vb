@@ -9,5 +9,11 @@ Partial Public Module ModGeneral
         Return items.Any(Function(item) String.Equals(item, value, comparisonType))
     End Function
 
+    ''' <summary>True when value lies in the range (first, last), both ends included.</summary>
+    Public Function IsInRange(value As Integer, range As Tuple(Of Integer, Integer)) As Boolean
+        If range Is Nothing Then Return False
+        Return value >= range.Item1 AndAlso value <= range.Item2
+    End Function
+
 End Module
 End Namespace

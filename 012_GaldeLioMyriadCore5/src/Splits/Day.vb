@@ -9,6 +9,17 @@ Public Class SplitBreak
         LongestLength = TimeSpan.FromSeconds(-1)
         PriorityLength = TimeSpan.FromSeconds(-1)
     End Sub
+    ''' <summary>A break at the given time whose lengths are still unset.</summary>
+    Sub New(breakDateTimeUtc As DateTime)
+        Me.New()
+        Me.BreakDateTimeUtc = breakDateTimeUtc
+    End Sub
+    ''' <summary>A break of one known length: its shortest and longest lengths are both that length.</summary>
+    Sub New(breakDateTimeUtc As DateTime, length As TimeSpan)
+        Me.New(breakDateTimeUtc)
+        ShortestLength = length
+        LongestLength = length
+    End Sub
     Property BreakDateTimeUtc As DateTime
     Property ShortestLength As TimeSpan
     Property LongestLength As TimeSpan
