@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Data.SqlClient
 Imports System.IO
 Imports GaldeLio.Common5
@@ -67,6 +68,36 @@ Public Class DatabaseSettings
             End SyncLock
         End Set
     End Property
+
+    ''' <summary>When the clean-up of the media recycle folders last started (UTC); Nothing when never.</summary>
+    Public ReadOnly Property LastMediaRecycleCleanupStartedUtc As Date
+        Get
+            Return ReadUtcSetting("Housekeeping.LastMediaRecycleCleanupStartedUtc")
+        End Get
+    End Property
+
+    ''' <summary>Stores now as the start of the clean-up of the media recycle folders.</summary>
+    Public Sub SetLastMediaRecycleCleanupStartedDate()
+        Me("Housekeeping.LastMediaRecycleCleanupStartedUtc", "") = Date.UtcNow.ToString("o", CultureInfo.InvariantCulture)
+    End Sub
+
+    ''' <summary>When the deletion of expired media last started (UTC); Nothing when never.</summary>
+    Public ReadOnly Property LastDeleteExpiredMediaStartedUtc As Date
+        Get
+            Return ReadUtcSetting("Housekeeping.LastDeleteExpiredMediaStartedUtc")
+        End Get
+    End Property
+
+    ''' <summary>Stores now as the start of the deletion of expired media.</summary>
+    Public Sub SetLastDeleteExpiredMediaStartedDate()
+        Me("Housekeeping.LastDeleteExpiredMediaStartedUtc", "") = Date.UtcNow.ToString("o", CultureInfo.InvariantCulture)
+    End Sub
+
+    Private Function ReadUtcSetting(key As String) As Date
+        Dim value As Date
+        If Date.TryParse(Me(key, ""), CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal, value) Then Return value
+        Return Nothing
+    End Function
 
     ''' <summary>Reads every setting again, and the groups from them.</summary>
     Public Sub LoadSettings(connection As SqlConnection)

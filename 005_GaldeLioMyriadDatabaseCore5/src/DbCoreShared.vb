@@ -211,7 +211,7 @@ Partial Public Class DbCoreShared
     Public Shared Function CheckValidationCode(validationCode As String) As Boolean
         If String.IsNullOrEmpty(validationCode) Then Return False
         For offset = -1 To 1
-            Dim code = Directory5.DirectoryControlsShared.CreateMd5Hash(Format(DateTime.UtcNow.AddMinutes(offset), "MMHHddyyyymm"))
+            Dim code = Directory5.DirectoryShared.CreateMd5Hash(Format(DateTime.UtcNow.AddMinutes(offset), "MMHHddyyyymm"))
             If validationCode.Equals(code, StringComparison.CurrentCultureIgnoreCase) Then Return True
         Next
         Return False

@@ -29,7 +29,6 @@ Partial Public Class MyriadDatabase
             ' With no Window ancestor found, or no parent element, the dialog stays unowned.
             stationAttributesWindow.Owner = HelperWpf.FindParent(Of Window)(parentElement)
         End If
-        Await stationAttributesWindow.LoadStationsAsync
         ' ShowDialog returns a nullable Boolean; only an explicit True counts as saved, and only
         ' then is the attribute cache reloaded.
         If stationAttributesWindow.ShowDialog = True Then

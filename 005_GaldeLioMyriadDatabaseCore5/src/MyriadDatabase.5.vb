@@ -461,7 +461,7 @@ Partial Public Class MyriadDatabase
                     Catch ex As Exception
                         ' Passing True keeps this error silent whatever the caller wants; the
                         ' failure goes back in the result instead.
-                        Dim failMessage = ___BRDebug.ReportError(String.Format("adding the Rejected item '{0}' for Log item {1}", itm.ToString, .Reference), ex, True)
+                        Dim failMessage = ___BRDebug.ReportError(String.Format("adding the Rejected item '{0}' for Log item {1}", itm.ToString, .LogReference), ex, True)
                         ___BRDebug.ExitMethod2(DebugLevel, "failed to insert into ScheduledRejectedItems", Me_Name)
                         Return New BooleanResult(False, ex) With {.FailMessage = failMessage}
                     End Try

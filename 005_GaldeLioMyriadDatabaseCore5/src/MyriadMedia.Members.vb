@@ -130,6 +130,27 @@ Partial Public Class MyriadMedia
 
 #End Region
 
+#Region "Artists"
+
+    ''' <summary>
+    ''' Finds the artist by name (the database compares without case) and stores the name as given,
+    ''' so its case follows the latest writer, or adds the artist; returns the artist's id.
+    ''' </summary>
+    Private Shared ReadOnly InsertOrUpdateArtistsSql As XElement =
+        <sql>
+            DECLARE @ArtistId int = (SELECT TOP 1 ArtistId FROM [Artists] WHERE ArtistName=@ArtistName ORDER BY ArtistId)
+            IF @ArtistId IS NULL
+            BEGIN
+                INSERT INTO [Artists] (ArtistName) VALUES (@ArtistName)
+                SET @ArtistId = CAST(SCOPE_IDENTITY() AS int)
+            END
+            ELSE
+                UPDATE [Artists] SET ArtistName=@ArtistName WHERE ArtistId=@ArtistId
+            SELECT @ArtistId
+        </sql>
+
+#End Region
+
 #Region "SQL"
 
     ''' <summary>

@@ -308,7 +308,7 @@ Partial Public Class MyriadMedia
                         ' Each name is used both as the property name on the item and as the
                         ' column name in the reader. Names without a writable property are
                         ' skipped.
-                        Dim prop As System.Reflection.PropertyInfo = .GetProperty(fieldName)
+                        Dim prop As System.Reflection.PropertyInfo = .GetType.GetProperty(fieldName)
                         If prop IsNot Nothing AndAlso prop.CanWrite Then
                             prop.SetValue(mediaItem, SafeItem(mediaItemReader, fieldName, Nothing))
                         End If

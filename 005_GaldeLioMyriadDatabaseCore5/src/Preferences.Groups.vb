@@ -323,6 +323,48 @@ End Class
 Public Class SocialMediaPreferences
     Inherits PreferencesBase
 
+    Private _EditorPostToFacebook As Boolean?
+    ''' <summary>Whether the post editor last sent to Facebook (Nothing until it has been used).</summary>
+    Public Property EditorPostToFacebook As Boolean?
+        Get
+            Return _EditorPostToFacebook
+        End Get
+        Set(value As Boolean?)
+            If Not Equals(_EditorPostToFacebook, value) Then
+                _EditorPostToFacebook = value
+                NotifyPropertyChanged(NameOf(EditorPostToFacebook))
+            End If
+        End Set
+    End Property
+
+    Private _EditorPostToTwitter As Boolean?
+    ''' <summary>Whether the post editor last sent to Twitter (Nothing until it has been used).</summary>
+    Public Property EditorPostToTwitter As Boolean?
+        Get
+            Return _EditorPostToTwitter
+        End Get
+        Set(value As Boolean?)
+            If Not Equals(_EditorPostToTwitter, value) Then
+                _EditorPostToTwitter = value
+                NotifyPropertyChanged(NameOf(EditorPostToTwitter))
+            End If
+        End Set
+    End Property
+
+    Private _EditorInAppNotification As Boolean?
+    ''' <summary>Whether the post editor last sent to an in-app notification (Nothing until it has been used).</summary>
+    Public Property EditorInAppNotification As Boolean?
+        Get
+            Return _EditorInAppNotification
+        End Get
+        Set(value As Boolean?)
+            If Not Equals(_EditorInAppNotification, value) Then
+                _EditorInAppNotification = value
+                NotifyPropertyChanged(NameOf(EditorInAppNotification))
+            End If
+        End Set
+    End Property
+
     Public Overrides Sub GetPreferenceMetrics(props As Dictionary(Of String, String), metrics As Dictionary(Of String, Double))
         ' Nothing of this group is measured.
     End Sub

@@ -275,7 +275,9 @@ Public Class StationAttributesWindow
                     If ewa.ShowDialog.GetValueOrDefault Then
                         With arg.RuleSet
                             .OverrideDefaultRules = editedRuleSet.OverrideDefaultRules
-                            .Rules = editedRuleSet.Rules
+                            Dim editedRules = editedRuleSet.Rules.ToList
+                            .Rules.Clear()
+                            For Each rule In editedRules : .Rules.Add(rule) : Next
                         End With
                     End If
             End Select
@@ -355,8 +357,8 @@ Public Class StationAttributesWindow
         '   1. RuleSets (music and video).
         '   2. My Station Attributes.
         '   3. AttributeTypes.
-        Dim musicRuleSetsTask = _MyriadDatabase.ScheduleStorage.ReadRuleSetsAsync(0, MyriadItemTypes.music, RuleSet.SetTypeEnum.CategoryDefault, Nothing, Nothing, False)
-        Dim videoRuleSetsTask = _MyriadDatabase.ScheduleStorage.ReadRuleSetsAsync(0, MyriadItemTypes.Video, RuleSet.SetTypeEnum.CategoryDefault, Nothing, Nothing, False)
+        Dim musicRuleSetsTask = _MyriadDatabase.ScheduleStorage.ReadRuleSetsAsync(0, MyriadItemTypes.music, RuleSet.SetTypeEnum.CategoryDefault, Nothing, Nothing, False, False)
+        Dim videoRuleSetsTask = _MyriadDatabase.ScheduleStorage.ReadRuleSetsAsync(0, MyriadItemTypes.Video, RuleSet.SetTypeEnum.CategoryDefault, Nothing, Nothing, False, False)
         ' -1 is passed for station, item type and attribute type. The rows are then filtered on
         ' all three below.
         Dim attributesTask = _MyriadDatabase.ReadStationAttributesAsync(-1, CType(-1, MediaItemTypes), CType(-1, AttributeTypeInfo.AttributesTypeEnum), False)
@@ -371,7 +373,7 @@ Public Class StationAttributesWindow
             Exit Sub
         End Try
 
-        _AllAttributeTypes = atTask.Result
+        _AllAttributeTypes = New ObservableCollection(Of AttributeTypeInfo)(atTask.Result)
         Dim allItemTypes As New ObjectModel.ObservableCollection(Of ItemTypeAttributes)
 
         ' For each ItemType.

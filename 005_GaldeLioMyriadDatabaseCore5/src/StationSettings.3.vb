@@ -262,7 +262,7 @@ Partial Public Class StationSettings
                                     ' Any row for which the factory returns Nothing is skipped,
                                     ' not added.
                                     Dim newConnection As SettingsBase = Factory.GetNewConnectionSettings(SafeItem(Of ConnectionTypeEnum)(reader, "ConnectionType", ConnectionTypeEnum.None),
-                                                                                               SafeItem(reader, NameOf(SettingsBase.Settings), ""))
+                                                                                               SafeItem(reader, "Settings", ""))
                                     If newConnection IsNot Nothing Then
                                         'And set the other connection properties
                                         newConnection.StationId = settingsStationId

@@ -285,7 +285,7 @@ Partial Public Class StationSettings
            ''' The value is set per class and is read-only, so an instance always reports
            ''' LocalTextTransfer.
            ''' </summary>
-           Public Overrides ReadOnly Property ConnectionType As Connections.ConnectionTypeEnum = Connections.ConnectionTypeEnum.LocalTextTransfer
+           Public Overrides ReadOnly Property ConnectionType As Connections.ConnectionTypeEnum = Global.GaldeLio.MyriadCore5.Connections.ConnectionTypeEnum.LocalTextTransfer
 
            Private _Summary As String = ""
 
@@ -377,7 +377,7 @@ Partial Public Class StationSettings
            ''' The value is set per class and is read-only, so an instance always reports
            ''' NetworkSplit.
            ''' </summary>
-           Public Overrides ReadOnly Property ConnectionType As Connections.ConnectionTypeEnum = Connections.ConnectionTypeEnum.NetworkSplit
+           Public Overrides ReadOnly Property ConnectionType As Connections.ConnectionTypeEnum = Global.GaldeLio.MyriadCore5.Connections.ConnectionTypeEnum.NetworkSplit
 
            Private _Summary As String = ""
 

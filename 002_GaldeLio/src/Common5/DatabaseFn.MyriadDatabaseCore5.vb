@@ -18,6 +18,13 @@ Partial Public Module DatabaseFn
         End Try
     End Function
 
+    ''' <summary>The column at an ordinal of the current row as a T, or defaultValue when it is NULL, missing or not a T.</summary>
+    <Runtime.CompilerServices.Extension>
+    Public Function SafeItem(Of T)(record As IDataRecord, ordinal As Integer, Optional defaultValue As T = Nothing) As T
+        If ordinal < 0 OrElse ordinal >= record.FieldCount OrElse record.IsDBNull(ordinal) Then Return defaultValue
+        Return ToType(record.GetValue(ordinal), defaultValue)
+    End Function
+
     ''' <summary>
     ''' Stores the schema version of the database part (its SubType row of DescriptionV5).
     ''' Returns False (after reporting) when the row could not be written.
