@@ -373,7 +373,7 @@ Public Class StationAttributesWindow
             Exit Sub
         End Try
 
-        _AllAttributeTypes = New ObservableCollection(Of AttributeTypeInfo)(atTask.Result)
+        _AllAttributeTypes = New ObjectModel.ObservableCollection(Of AttributeTypeInfo)(atTask.Result)
         Dim allItemTypes As New ObjectModel.ObservableCollection(Of ItemTypeAttributes)
 
         ' For each ItemType.

@@ -18,11 +18,11 @@ Partial Public Module DatabaseFn
         End Try
     End Function
 
-    ''' <summary>The column at an ordinal of the current row as a T, or defaultValue when it is NULL, missing or not a T.</summary>
+    ''' <summary>The text of the column at an ordinal of the current row, or defaultValue when it is NULL or missing.</summary>
     <Runtime.CompilerServices.Extension>
-    Public Function SafeItem(Of T)(record As IDataRecord, ordinal As Integer, Optional defaultValue As T = Nothing) As T
+    Public Function SafeItem(record As IDataRecord, ordinal As Integer, defaultValue As String) As String
         If ordinal < 0 OrElse ordinal >= record.FieldCount OrElse record.IsDBNull(ordinal) Then Return defaultValue
-        Return ToType(record.GetValue(ordinal), defaultValue)
+        Return Convert.ToString(record.GetValue(ordinal), Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
