@@ -376,6 +376,7 @@ Partial Public Class MyriadMedia
             DeleteOriginal = 1 << 1
             PromptToConvert = 1 << 3
             SetFileAttrTemporary = 1 << 6
+            AutoTop = 1 << 8
         End Enum 'ImportFlags
 
         Public Overridable Property Flags As ImportTransportFileParams.ImportFlags = ImportTransportFileParams.ImportFlags.StraightImport

@@ -21,6 +21,16 @@ Partial Public Class MyriadLog
         Normal = Auto
         ForceToSweeper = -1
         Bed = ForceToSweeper
+        ''' <summary>
+        ''' The item keeps the chain type it has: the scheduler's and editors' fills, which chain
+        ''' the item themselves (or leave it be).
+        ''' </summary>
+        None = 1
+        Full = 2
+        PreviousAndNext = 3
+        LeaveIntact = 4
+        ReplaceSingle = 5
+        UpdateWithIntroIfNotFoundOrObjectExisted = 6
     End Enum
 
     ''' <summary>Which log rows GetItemSqlReader returns, around a sequence.</summary>

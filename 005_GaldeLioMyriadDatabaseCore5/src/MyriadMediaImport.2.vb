@@ -344,6 +344,9 @@ Partial Public Class MyriadMedia
                 If params.Flags.HasFlag(ImportTransportFileParams.ImportFlags.SetFileAttrTemporary) Then
                     .Flags = .Flags Or ImportMediaFileParams.ImportFlags.SetFileAttrTemporary
                 End If
+                If params.Flags.HasFlag(ImportTransportFileParams.ImportFlags.AutoTop) Then
+                    .Flags = .Flags Or ImportMediaFileParams.ImportFlags.AutoTop
+                End If
                 .Settings = params.Settings
             End With
 

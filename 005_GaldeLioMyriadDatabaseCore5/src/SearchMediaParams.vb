@@ -85,6 +85,28 @@ Public Class SearchMediaParams
         End Set
     End Property
 
+    ''' <summary>
+    ''' Whether the results are wanted in one category (Category) of the attributes station; the
+    ''' caller keeps the results whose first category is that one.
+    ''' </summary>
+    Public Property UseCategory As Boolean
+        Get
+            Return GetValue(Of Boolean)(False)
+        End Get
+        Set(value As Boolean)
+            SetValue(value)
+        End Set
+    End Property
+
+    Public Property Category As Integer
+        Get
+            Return GetValue(Of Integer)(0)
+        End Get
+        Set(value As Integer)
+            SetValue(value)
+        End Set
+    End Property
+
     Public Property AttributesStationId As Integer
         Get
             Return GetValue(Of Integer)(Nothing)
