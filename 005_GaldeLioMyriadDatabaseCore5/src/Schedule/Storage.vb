@@ -184,8 +184,8 @@ order by ItemType,AttributeNumber"
                                                ' building weightings.
                                                If CountIndex<0 Then
                                                    'allocate the entry for this 
-                                                   Dim statTionAttribute as StationAttribute=StationAttributes.FirstOrDefault(function(x) x.itemtype=sarReadType.itemtype AndAlso x.attributetype=Attributetypeinfo.AttributesTypeEnum.station AND x.attributeNumber=sarReadType.ItemCategory)
-                                                   countRecord.add(new ItemCountStructure with {.ItemType = sarReadType.ItemType, .ItemCategory = sarReadType.ItemCategory,.AttributeInfo = stationAttribute})
+                                                   Dim countAttribute as StationAttribute=StationAttributes.FirstOrDefault(function(x) x.itemtype=sarReadType.itemtype AndAlso x.attributetype=Attributetypeinfo.AttributesTypeEnum.station AND x.attributeNumber=sarReadType.ItemCategory)
+                                                   countRecord.add(new ItemCountStructure with {.ItemType = sarReadType.ItemType, .ItemCategory = sarReadType.ItemCategory,.AttributeInfo = countAttribute})
                                                    countIndex=countRecord.Count-1
                                                End If
                                                Dim readRec as ITemCountStructure = countRecord(CountIndex)
@@ -290,29 +290,6 @@ order by ItemType,AttributeNumber"
             Return retVal
         End Function
         
-        Const WRITE_CLOCK_ASSIGNMENT_SQL As String = "
-IF NOT EXISTS(SELECT TOP 1 1 FROM [ClockAssignmentSets] WHERE SetReference=@SetReference  )
-   BEGIN 
-     INSERT INTO [dbo].[ClockAssignmentSets]
-           ([SetName]
-           ,[StationId]
-           ,[IsDefault])
-     VALUES
-           (@SetName
-           ,@StationId
-           ,@IsDefault)
-     SELECT CAST(SCOPE_IDENTITY() AS int)
-   END
-ELSE
-   BEGIN
-        UPDATE [dbo].[ClockAssignmentSets]
-            SET [SetName] = @SetName 
-               ,[StationId] = @StationId
-               ,[IsDefault] = @IsDefault
-        WHERE SetReference=@SetReference 
-      SELECT @SetReference
-   END
-"
         ''' <summary>
         ''' Returns the reference IDs and Names of all clocks
         ''' </summary>
