@@ -35,17 +35,17 @@ Public Class SelectDatabaseWindow
 
     Private Async Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         StatusText.Text = "Looking for databases..."
-        Dim databases As List(Of DatabaseDescription)
+        Dim found As List(Of DatabaseDescription)
         Using New WaitCursor
-            databases = Await Databases.ReadAllDatabaseDescriptionsAsync(_ConnectionString, _DatabaseType, CancellationToken.None, -1, True)
+            found = Await Databases.ReadAllDatabaseDescriptionsAsync(_ConnectionString, _DatabaseType, CancellationToken.None, -1, True)
         End Using
-        If databases Is Nothing Then
+        If found Is Nothing Then
             StatusText.Text = "The server could not be reached."
             Return
         End If
-        DatabasesList.ItemsSource = databases
-        StatusText.Text = If(databases.Count = 0, "No databases of this kind were found.", "")
-        DatabasesList.SelectedItem = databases.FirstOrDefault(Function(d) String.Equals(d.DBName, _Params.SelectedDatabase, StringComparison.InvariantCultureIgnoreCase))
+        DatabasesList.ItemsSource = found
+        StatusText.Text = If(found.Count = 0, "No databases of this kind were found.", "")
+        DatabasesList.SelectedItem = found.FirstOrDefault(Function(d) String.Equals(d.DBName, _Params.SelectedDatabase, StringComparison.InvariantCultureIgnoreCase))
     End Sub
 
     Private Sub DatabasesList_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles DatabasesList.SelectionChanged
