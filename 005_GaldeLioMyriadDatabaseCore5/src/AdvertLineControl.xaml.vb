@@ -293,7 +293,7 @@ Public Class AdvertLineControl
     End Property
 
     Private Sub BrowseForMediaId()
-        Dim TheMedia = DbCoreShared.BrowseForMediaItem(MyriadDatabase, -1, MyriadDatabase.CurrentUser, Me, Me._advertLine.TailMediaId, MediaItem.ContentTypesEnum.All)
+        Dim TheMedia = DbCoreShared.BrowseForMediaItem(MyriadDatabase, -1, MyriadDatabase.CurrentUser, Me, Me._advertLine.TailMediaId, MediaItem.ContentTypesEnum.AudioFile)
 
         If TheMedia IsNot Nothing Then
             ' Assigning TailMediaId raises PropertyChanged and starts the timer. The flag covers

@@ -72,7 +72,7 @@ Public Class HindenburgExport
     Else
       Select Case track.AudioFormat.FormatType
         Case AudioFormat.FormatTypeEnum.WAV,
-             AudioFormat.FormatTypeEnum.VBR_UNCOMPRESSED,
+             AudioFormat.FormatTypeEnum.PCM,
              AudioFormat.FormatTypeEnum.WMA
           ' All Good.
         Case Else
@@ -202,25 +202,25 @@ Public Class HindenburgExport
             ' Offset is written only when playback starts after the beginning of the file.
             If item.AudioOffset.Start > TimeSpan.Zero Then RegionElement.Add(New XAttribute("Offset", item.AudioOffset.Start.ToString("hh\:mm\:ss\.fff")))
 
-            ' StartPoint is the first MyriadDerived point in list order. EndPoint is the
-            ' MyriadAudioEnd point with the latest position, so duplicate end points resolve
+            ' StartPoint is the first ItemStart point in list order. EndPoint is the
+            ' ItemEnd point with the latest position, so duplicate end points resolve
             ' to the last one.
             Dim StartPoint As MediaVolumePoint = (
               From vp In item.VolumeInstructionPoints
-              Where vp.Reference = MediaVolumePoint.ReferenceEnum.MyriadDerived
+              Where vp.Reference = MediaVolumePoint.ReferenceEnum.ItemStart
               Take 1).FirstOrDefault
             Dim EndPoint As MediaVolumePoint = (
               From vp In item.VolumeInstructionPoints
-              Where vp.Reference = MediaVolumePoint.ReferenceEnum.MyriadAudioEnd
+              Where vp.Reference = MediaVolumePoint.ReferenceEnum.ItemEnd
               Order By vp.Position.Ticks Descending
               Take 1).FirstOrDefault
-            ' When no end point exists, a Pen point at 100% volume is made at the log item's
+            ' When no end point exists, an End point at 100% volume is made at the log item's
             ' effective media end and added to the item's own point list. The item is changed,
             ' and every later Count check below includes this point.
             If EndPoint Is Nothing Then
               ' The end VP might not exist if the source item length was expanded.
-              Dim HasEndPoint As Boolean = track.HasAnyEditedVolumeInstructionPointsByType(MediaVolumePoint.PointTypeEnum.Pen)
-              EndPoint = New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.MyriadAudioEnd, track.LogItem.EffectiveAbsoluteMediaEnd, 100, MediaVolumePoint.PointTypeEnum.Pen, Not HasEndPoint)
+              Dim HasEndPoint As Boolean = track.HasAnyEditedVolumeInstructionPointsByType(MediaVolumePoint.PointTypeEnum.[End])
+              EndPoint = New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd, track.LogItem.EffectiveAbsoluteMediaEnd, 100, MediaVolumePoint.PointTypeEnum.[End], Not HasEndPoint)
               item.VolumeInstructionPoints.Add(EndPoint)
             End If
 

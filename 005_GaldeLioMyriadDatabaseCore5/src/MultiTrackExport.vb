@@ -207,7 +207,7 @@ Public Class MultiTrackExport
                                 ' Only plain Item entries carry an ExtroOffset. Others keep
                                 ' zero, so they advance the layout by their full extro.
                                 If mItem.ListItemType = MediaListItem.ListItemTypeEnum.Item Then
-                                    session.Items.Add(New MultitrackItem With {.MediaItem = mItem.MediaItem, .ExtroOffset = mItem.ExtroLength})
+                                    session.Items.Add(New MultitrackItem With {.MediaItem = mItem.MediaItem, .ExtroOffset = mItem.MediaItem.Extro.Length})
                                 Else
                                     session.Items.Add(New MultitrackItem With {.MediaItem = mItem.MediaItem})
                                 End If
@@ -217,15 +217,15 @@ Public Class MultiTrackExport
 
                 Else
                     Select Case item.MediaItem.ContentType
-                        Case MediaItem.ContentTypesEnum.Audio
+                        Case MediaItem.ContentTypesEnum.AudioFile
                             ' Audio whose content is missing gives no track.
                             item.MediaItem.CheckContentExists()
-                            If item.MediaItem.ContentExists = MediaItem.ContentExistsEnum.Good Then
+                            If item.MediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes Then
                                 session = New MultiTrackTrack(False, False) With {.Title = item.ItemTitle}
                                 session.Items.Add(New MultitrackItem With {.MediaItem = item.MediaItem})
                             End If
 
-                        Case MediaItem.ContentTypesEnum.Link
+                        Case MediaItem.ContentTypesEnum.MediaListRotate
                             ' item.MediaItem is swapped for the resolved item, so later Ending
                             ' and Extro reads use it. A link needs a resolved list to produce
                             ' a track.
@@ -236,7 +236,7 @@ Public Class MultiTrackExport
                                 session.Items.AddRange(result.ItemsList.Items.Select(Function(mli) New MultitrackItem With {.MediaItem = mli.MediaItem}))
                             End If
 
-                        Case MediaItem.ContentTypesEnum.RandomCollection
+                        Case MediaItem.ContentTypesEnum.MediaListRandom
                             Dim result = MediaEngCoreShared.ResolveActualMediaToPlay(item.MediaItem, item.EstimatedStartDateTimeUtc, item.SequenceIndex)
                             ' Collections may resolve to a single item or to a list. Which one
                             ' decides IsMediaList.
@@ -250,7 +250,7 @@ Public Class MultiTrackExport
                                 End If
                             End If
 
-                        Case MediaItem.ContentTypesEnum.SequentialCollection
+                        Case MediaItem.ContentTypesEnum.MediaListAll
                             Dim result = MediaEngCoreShared.ResolveActualMediaToPlay(item.MediaItem, item.EstimatedStartDateTimeUtc, item.SequenceIndex)
                             If result.ItemToPlay IsNot Nothing OrElse result.ItemsList IsNot Nothing Then
                                 item.MediaItem = result.ItemToPlay
@@ -375,18 +375,18 @@ Public Class MultiTrackExport
                 trackItem.Track = track
 
                 ' The automatic fade applies only to non-hook tracks whose log item has no
-                ' fade-out of its own and whose media ends with Fade or FadeForce.
+                ' fade-out of its own and whose media ends with Fades or SlowFade.
                 If track.LogItem.ItemType <> MyriadItemTypes.AutoHook AndAlso Not track.LogItem.HasFadeOut Then
                     Select Case track.LogItem.MediaItem.Ending
-                        Case MediaItem.MediaEndingEnum.Fade, MediaItem.MediaEndingEnum.FadeForce
+                        Case MediaItem.MediaEndingEnum.Fades, MediaItem.MediaEndingEnum.SlowFade
 
                             'add in the fade at the end
                             Dim fadeDownOffset = TimeSpan.FromSeconds(_NormalFadeDuration.TotalSeconds * ((100 - _FadeFirePercent) / 100))
                             ' Fade timing: with a 4 s fade fired at 65%, the fade begins 4 ×
                             ' 0.35 = 1.4 s before the extro and reaches 0 at 2.6 s after it.
                             track.VolumeInstructionPoints.Add(New MediaVolumePoint(
-                            MediaVolumePoint.ReferenceEnum.JumpEndMediaStart, track.LogItem.MediaItem.Extro.Start - fadeDownOffset, _SessionVolume * 100, MediaVolumePoint.PointTypeEnum.Segue, True))
-                            Dim fadeEnd As New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.JumpEndStart, track.LogItem.MediaItem.Extro.Start - fadeDownOffset + _NormalFadeDuration, 0, MediaVolumePoint.PointTypeEnum.Finish, True)
+                            MediaVolumePoint.ReferenceEnum.ManualFadeOutBegin, track.LogItem.MediaItem.Extro.Start - fadeDownOffset, _SessionVolume * 100, MediaVolumePoint.PointTypeEnum.Start, True))
+                            Dim fadeEnd As New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ManualFadeOutFinish, track.LogItem.MediaItem.Extro.Start - fadeDownOffset + _NormalFadeDuration, 0, MediaVolumePoint.PointTypeEnum.[End], True)
                             track.VolumeInstructionPoints.Add(fadeEnd)
                             'the Fade item's position is beyond the end of the audio.  So trim the fade down to the end of the audio
                             If fadeEnd.Position > track.AudioDuration Then
@@ -399,7 +399,7 @@ Public Class MultiTrackExport
                             Else
                                 ' When the fade fits, an extra silent point is added at the
                                 ' audio's end.
-                                track.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd, track.AudioDuration, 0, MediaVolumePoint.PointTypeEnum.Finish, False))
+                                track.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd, track.AudioDuration, 0, MediaVolumePoint.PointTypeEnum.[End], False))
                             End If
                     End Select
                 End If
@@ -684,18 +684,18 @@ Public Class MultiTrackExport
                         If secondSweepableItem Then
                             ' If the log item carries edited segue points, only the missing
                             ' start and end points are added, and no ducking is generated.
-                            Dim overlapByLogItem As Boolean = item.HasAnyEditedVolumeInstructionPointsByType(MediaVolumePoint.PointTypeEnum.Segue)
-                            If Not item.HasVolumePoint(MediaVolumePoint.ReferenceEnum.Start) Then
-                                item.VolumeInstructionPoints.Insert(0, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.Start, item.LogItem.EffectiveAbsoluteMediaStart, 100, MediaVolumePoint.PointTypeEnum.Segue, Not overlapByLogItem))
-                                item.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd, item.LogItem.EffectiveAbsoluteMediaEnd, 100, MediaVolumePoint.PointTypeEnum.Finish, Not overlapByLogItem))
+                            Dim overlapByLogItem As Boolean = item.HasAnyEditedVolumeInstructionPointsByType(MediaVolumePoint.PointTypeEnum.Start)
+                            If Not item.HasVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart) Then
+                                item.VolumeInstructionPoints.Insert(0, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart, item.LogItem.EffectiveAbsoluteMediaStart, 100, MediaVolumePoint.PointTypeEnum.Start, Not overlapByLogItem))
+                                item.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd, item.LogItem.EffectiveAbsoluteMediaEnd, 100, MediaVolumePoint.PointTypeEnum.[End], Not overlapByLogItem))
                             End If
 
                             If Not overlapByLogItem Then
                                 'Segue is not overridden on this item so remove the bits of the default points that may not be used on this segued item
-                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.DownStart)
-                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.DownEnd)
-                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.FadeStart)
-                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.FadeEnd)
+                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.IntroDuckDownBegin)
+                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.IntroDuckDownFinish)
+                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.IntroDuckUpBegin)
+                                item.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.IntroDuckUpFinish)
                                 Dim segueCount As Integer = 0
                                 ' Distances up to 0.5 s, including the -1 s marker, get no
                                 ' ramp. The start point is simply set ducked when the sweeper
@@ -703,7 +703,7 @@ Public Class MultiTrackExport
                                 ' method are raw PlayerVolumes percentages, not the fractions
                                 ' held in the fields.
                                 If sweeperStartDistance <= TimeSpan.FromSeconds(0.5) Then
-                                    Dim voiceLinkStart = item.GetVolumePoint(MediaVolumePoint.ReferenceEnum.Start)
+                                    Dim voiceLinkStart = item.GetVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart)
                                     If voiceLinkStart.IsAutoGenerated Then
                                         If currentOversweepLength > TimeSpan.Zero Then
                                             'volume ducked by sweeper
@@ -714,7 +714,7 @@ Public Class MultiTrackExport
                                         End If
                                     End If
                                 Else
-                                    Dim voiceLinkStart = item.GetVolumePoint(MediaVolumePoint.ReferenceEnum.Start)
+                                    Dim voiceLinkStart = item.GetVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart)
                                     If voiceLinkStart.IsAutoGenerated Then
                                         voiceLinkStart.Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume
                                     End If
@@ -724,10 +724,10 @@ Public Class MultiTrackExport
                                     ' media start + 2.5 s and the ducked point at + 3 s.
                                     ' segueCount keeps the points in order after the start
                                     ' point at index 0.
-                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.DownStart, True) With {
+                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.IntroDuckDownBegin, True) With {
                             .Position = item.LogItem.EffectiveAbsoluteMediaStart + sweeperStartDistance - TimeSpan.FromSeconds(0.5), .Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume})
                                     segueCount += 1
-                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.DownEnd, True) With {
+                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.IntroDuckDownFinish, True) With {
                             .Position = item.LogItem.EffectiveAbsoluteMediaStart + sweeperStartDistance, .Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.DuckedVolume})
                                 End If
 
@@ -739,22 +739,22 @@ Public Class MultiTrackExport
                                 Dim currentVoiceEnd = item.LogItem.EffectiveAbsoluteMediaStart + Max(sweeperStartDistance, TimeSpan.Zero) + currentOversweepLength
                                 If currentOversweepLength > TimeSpan.FromSeconds(0.5) Then
                                     segueCount += 1
-                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.FadeStart, True) With {
+                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.IntroDuckUpBegin, True) With {
                             .Position = ToRange(currentVoiceEnd, item.LogItem.EffectiveAbsoluteMediaStart, item.LogItem.EffectiveAbsoluteMediaEnd), .Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.DuckedVolume})
                                 End If
                                 If currentOversweepLength > TimeSpan.Zero Then
                                     segueCount += 1
-                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.FadeEnd, True) With {
+                                    item.VolumeInstructionPoints.Insert(segueCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.IntroDuckUpFinish, True) With {
                             .Position = ToRange(currentVoiceEnd + TimeSpan.FromSeconds(0.5), item.LogItem.EffectiveAbsoluteMediaStart, item.LogItem.EffectiveAbsoluteMediaEnd), .Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume})
                                 End If
                             End If
                         ElseIf item.LogItem.HasLength AndAlso item.VolumeInstructionPoints IsNot Nothing Then
                             'Add in the proper negative and positive points
-                            If Not item.HasVolumePoint(MediaVolumePoint.ReferenceEnum.Start) Then
-                                item.VolumeInstructionPoints.Insert(0, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.Start, item.LogItem.EffectiveAbsoluteMediaStart, 100, MediaVolumePoint.PointTypeEnum.Segue, True))
+                            If Not item.HasVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart) Then
+                                item.VolumeInstructionPoints.Insert(0, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart, item.LogItem.EffectiveAbsoluteMediaStart, 100, MediaVolumePoint.PointTypeEnum.Start, True))
                             End If
-                            If Not item.HasVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd) Then
-                                item.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd, item.LogItem.EffectiveAbsoluteMediaEnd, 100, MediaVolumePoint.PointTypeEnum.Finish, True))
+                            If Not item.HasVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd) Then
+                                item.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd, item.LogItem.EffectiveAbsoluteMediaEnd, 100, MediaVolumePoint.PointTypeEnum.[End], True))
                             End If
                         End If
                         'value standarised for every item
@@ -775,21 +775,21 @@ Public Class MultiTrackExport
                         If CBool(previousTrack.LogItem?.MediaItem IsNot Nothing) Then
                             ' A previous track with edited finish points keeps its ending as
                             ' is.
-                            If Not previousTrack.HasAnyEditedVolumeInstructionPointsByType(MediaVolumePoint.PointTypeEnum.Finish) Then
+                            If Not previousTrack.HasAnyEditedVolumeInstructionPointsByType(MediaVolumePoint.PointTypeEnum.[End]) Then
 
                                 'For items without a length defined, ensure that first and last volume instruction points exist
-                                If Not previousTrack.HasVolumePoint(MediaVolumePoint.ReferenceEnum.Start) Then
-                                    previousTrack.VolumeInstructionPoints.Insert(0, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.Start, previousTrack.LogItem.EffectiveAbsoluteMediaStart, myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume, MediaVolumePoint.PointTypeEnum.Segue, True))
+                                If Not previousTrack.HasVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart) Then
+                                    previousTrack.VolumeInstructionPoints.Insert(0, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemStart, previousTrack.LogItem.EffectiveAbsoluteMediaStart, myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume, MediaVolumePoint.PointTypeEnum.Start, True))
                                 End If
-                                If Not previousTrack.HasVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd) Then
-                                    previousTrack.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd, previousTrack.LogItem.EffectiveAbsoluteMediaEnd, myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume, MediaVolumePoint.PointTypeEnum.Finish, True))
+                                If Not previousTrack.HasVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd) Then
+                                    previousTrack.VolumeInstructionPoints.Add(New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd, previousTrack.LogItem.EffectiveAbsoluteMediaEnd, myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume, MediaVolumePoint.PointTypeEnum.[End], True))
                                 End If
                                 'remove the overridden relative points of the previous item (it needs to be standardised)
-                                previousTrack.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.RelativeStart)
-                                previousTrack.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.RelativeEnd)
+                                previousTrack.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.EndingDuckDownBegin)
+                                previousTrack.RemoveVolumeInstructionPoint(MediaVolumePoint.ReferenceEnum.EndingDuckDownFinish)
 
                                 'if the volume point at the end is auto generated then set it to the general volume
-                                Dim endItem = previousTrack.GetVolumePoint(MediaVolumePoint.ReferenceEnum.MediaEnd)
+                                Dim endItem = previousTrack.GetVolumePoint(MediaVolumePoint.ReferenceEnum.ItemEnd)
                                 If endItem IsNot Nothing AndAlso endItem.IsAutoGenerated Then endItem.Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume
 
                                 'Initialise the previous track's fadeout values
@@ -827,10 +827,10 @@ Public Class MultiTrackExport
                                     Dim currentInstructionCount As Integer = previousTrack.VolumeInstructionPoints.Count - 1
                                     If currentInstructionCount = -1 Then currentInstructionCount = 0
 
-                                    previousTrack.VolumeInstructionPoints.Insert(currentInstructionCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.RelativeStart, True) With {
+                                    previousTrack.VolumeInstructionPoints.Insert(currentInstructionCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.EndingDuckDownBegin, True) With {
                                             .Position = previousTrack.LogItem.EffectiveAbsoluteExtro - TimeSpan.FromSeconds(0.5), .Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.GeneralVolume})
                                     currentInstructionCount += 1
-                                    previousTrack.VolumeInstructionPoints.Insert(currentInstructionCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.RelativeEnd, True) With {
+                                    previousTrack.VolumeInstructionPoints.Insert(currentInstructionCount, New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.EndingDuckDownFinish, True) With {
                                             .Position = previousTrack.LogItem.EffectiveAbsoluteExtro, .Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.DuckedVolume})
                                     If previousTrack.VolumeInstructionPoints.Last.IsAutoGenerated Then previousTrack.VolumeInstructionPoints.Last.Volume = myriadDatabase.DatabaseSettings.PlayerVolumes.DuckedVolume
 
@@ -838,7 +838,7 @@ Public Class MultiTrackExport
                                     'Add in the fade down to the beginning of the end segue set of items
                                     If addFadeOut Then
                                         Dim positions As Integer = previousTrack.VolumeInstructionPoints.Count - 1
-                                        Dim fadePreStart As New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.RelativeStart, True)
+                                        Dim fadePreStart As New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.EndingDuckDownBegin, True)
                                         Dim fadePreOffset As TimeSpan = TimeSpan.Zero
                                         With myriadDatabase.DatabaseSettings.PlayerVolumes
                                             fadePreOffset = .GetFadePreOffset(_MyriadLog.StationSettings.AutoTrim.AudioNormalFadeDuration,
@@ -850,7 +850,7 @@ Public Class MultiTrackExport
                                         previousTrack.VolumeInstructionPoints.Insert(positions, fadePreStart)
 
                                         positions += 1
-                                        Dim fadePreEnd As New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.RelativeEnd, True)
+                                        Dim fadePreEnd As New MediaVolumePoint(MediaVolumePoint.ReferenceEnum.EndingDuckDownFinish, True)
 
                                         fadePreEnd.Position = fadePreStart.Position + _MyriadLog.StationSettings.AutoTrim.AudioNormalFadeDuration
                                         fadePreEnd.Volume = 0

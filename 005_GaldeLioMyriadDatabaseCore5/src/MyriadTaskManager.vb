@@ -353,7 +353,7 @@ Public Class MyriadTaskManager
         ' Statuses other than Faulted, Finished and Cancelled are ignored here.
         Select Case e.Status
             Case MyriadTasks.MyriadTaskBase.TaskStatusEnum.Faulted
-                Dim logFault As New MyriadMediaEngineCore5.AppLogItemStruct(MyriadMediaEngineCore5.AppLogItemStruct.SourceTypeEnum.Info, "",
+                Dim logFault As New MyriadMediaEngineCore5.AppLogItemStruct(MyriadMediaEngineCore5.AppLogItemStruct.SourceTypeEnum.General, "",
                     $"'{sender.CreatorLoginName}': FAULTED: {sender.Title} {sender.SubTitle} {sender?.TaskResult?.ToString()}")
                 _AppLog?.Add(logFault)
                 ' Automatic removal goes through RemoveTaskAsync, so the same status check,
@@ -362,14 +362,14 @@ Public Class MyriadTaskManager
                     Await RemoveTaskAsync(sender.TaskGuid)
                 End If
             Case MyriadTasks.MyriadTaskBase.TaskStatusEnum.Finished
-                Dim logComp As New MyriadMediaEngineCore5.AppLogItemStruct(MyriadMediaEngineCore5.AppLogItemStruct.SourceTypeEnum.Info, "",
+                Dim logComp As New MyriadMediaEngineCore5.AppLogItemStruct(MyriadMediaEngineCore5.AppLogItemStruct.SourceTypeEnum.General, "",
                     $"'{sender.CreatorLoginName}': Finished {sender.Title} {sender.SubTitle} {sender?.TaskResult?.ToString()}")
                 _AppLog?.Add(logComp)
                 If sender.AutoRemoveOnCompletion Then
                     Await RemoveTaskAsync(sender.TaskGuid)
                 End If
             Case MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelled
-                Dim logComp As New MyriadMediaEngineCore5.AppLogItemStruct(MyriadMediaEngineCore5.AppLogItemStruct.SourceTypeEnum.Info, "",
+                Dim logComp As New MyriadMediaEngineCore5.AppLogItemStruct(MyriadMediaEngineCore5.AppLogItemStruct.SourceTypeEnum.General, "",
                     $"'{sender.CreatorLoginName}': CANCELLED: {sender.Title} {sender.SubTitle} {sender?.TaskResult?.ToString()}")
                 _AppLog?.Add(logComp)
                 If sender.AutoRemoveOnCancelled Then

@@ -1067,7 +1067,7 @@ Public Class GroupSettings
     ''' <summary>
     ''' At class level, Dim declares a Private field, the same as the Private fields above.
     ''' </summary>
-    Dim _OverrideEnding As MediaItem.MediaEndingEnum = MediaItem.MediaEndingEnum.SongFinishUnknown
+    Dim _OverrideEnding As MediaItem.MediaEndingEnum = MediaItem.MediaEndingEnum.NonSpecific
     Public Property OverrideEnding As MediaItem.MediaEndingEnum
         Get
             Return _OverrideEnding

@@ -370,7 +370,7 @@ Namespace ImporterGroups
                 ' downloaded again.
                 ReadDALFile()
 
-                Logging.SetupLogging(logPath, Nothing, AppLog.FileFlags.All, silentMode)
+                Logging.SetupLogging(logPath, Nothing, AppLog.FileFlags.UseUniqueFileIndex Or AppLog.FileFlags.UseFilePerDay Or AppLog.FileFlags.UseComputerName, silentMode)
 
                 ' Handlers are attached on every call. ShutdownGroup must run before another
                 ' InitialiseGroup, or each countdown would start the check twice.
@@ -792,7 +792,7 @@ Namespace ImporterGroups
                 End If
                 If Settings.RemoveAdvertRequestedPlays Then .IgnoreSourceItemAdvertLines = True
 
-                If Settings.PreventTimeStretching Then .ForceTimeStretchOption = MediaItem.TimeStretchOptionsEnum.DisableTimeStretch
+                If Settings.PreventTimeStretching Then .ForceTimeStretchOption = -1
                 If Settings.GenerateRemotePreviews Then .ForceGenerateRemotePreviews = True
             End With
             ___BRDebug.ExitMethod()
@@ -1740,8 +1740,8 @@ Namespace ImporterGroups
 
             ' A locked current file is reported as retryable and the source is left in place, not
             ' moved to Failed!, so the next check tries again.
-            If (currentMediaItem.ContentType = MediaItem.ContentTypesEnum.Audio OrElse currentMediaItem.ContentType = MediaItem.ContentTypesEnum.Video) AndAlso
-               currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.Exists Then
+            If (currentMediaItem.ContentType = MediaItem.ContentTypesEnum.AudioFile OrElse currentMediaItem.ContentType = MediaItem.ContentTypesEnum.Video) AndAlso
+               currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes Then
                 ___BRDebug.Append($"Checking if media item location is locked '{If(currentMediaItem.MediaLocation, "")}'", DebugMode.Maximum)
                 If GeneralEx.IsFileLocked(currentMediaItem.MediaLocation) Then
                     AddToLog("Cannot import '" & filename & "' into Media " & mediaId & " - the current Media is in use/locked by an application.")
@@ -1846,11 +1846,11 @@ Namespace ImporterGroups
                         ' content file is gone, the length is zeroed to match.
                         If currentMediaItem.TotalLength >= TimeSpan.Zero Then
                             currentMediaItem.CheckContentExists()
-                            If currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.DoesNotExist Then
+                            If currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.No Then
                                 currentMediaItem.MediaLength.SetStartAndEnd(TimeSpan.Zero, TimeSpan.Zero)
                                 currentMediaItem.CheckTimings()
                             End If
-                            _MyriadDatabase.Media.WriteItem(currentMediaItem, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.BypassSecurity Or MyriadMedia.WriteMediaItemFlags.SilentMode)
+                            _MyriadDatabase.Media.WriteItem(currentMediaItem, MediaItem.AdditionalInfoEnum.Full, MyriadMedia.WriteMediaItemFlags.BypassSecurity Or MyriadMedia.WriteMediaItemFlags.SilentMode)
                             For imageIndex As Integer = 0 To savedImages.Count - 1
                                 _MyriadDatabase.Media.ImportImageForMediaItem(mediaId, savedImages(imageIndex), imageIndex, True)
                                 Try
@@ -1981,11 +1981,11 @@ Namespace ImporterGroups
                             SendNotification(NotificationTypeEnum.AutoImporterImportFailed, filename, mediaId, If(importResult.FailureReason, ""))
                             If currentMediaItem.TotalLength >= TimeSpan.Zero Then
                                 currentMediaItem.CheckContentExists()
-                                If currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.DoesNotExist Then
+                                If currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.No Then
                                     currentMediaItem.MediaLength.SetStartAndEnd(TimeSpan.Zero, TimeSpan.Zero)
                                     currentMediaItem.CheckTimings()
                                 End If
-                                _MyriadDatabase.Media.WriteItem(currentMediaItem, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.BypassSecurity Or MyriadMedia.WriteMediaItemFlags.SilentMode)
+                                _MyriadDatabase.Media.WriteItem(currentMediaItem, MediaItem.AdditionalInfoEnum.Full, MyriadMedia.WriteMediaItemFlags.BypassSecurity Or MyriadMedia.WriteMediaItemFlags.SilentMode)
                                 For imageIndex As Integer = 0 To savedImages.Count - 1
                                     _MyriadDatabase.Media.ImportImageForMediaItem(mediaId, savedImages(imageIndex), imageIndex, True)
                                     Try
@@ -2065,7 +2065,7 @@ Namespace ImporterGroups
         ''' </summary>
         Private Function AddToLog(ByVal message As String) As String
             ___BRDebug.Append($"ImporterGroup({GroupName}).AddToLog: '{message}'")
-            Dim logItem As New AppLogItemStruct(AppLogItemStruct.SourceTypeEnum.AutoImport, GroupName, message)
+            Dim logItem As New AppLogItemStruct(AppLogItemStruct.SourceTypeEnum.General, GroupName, message)
             Logging.Add(logItem)
             RaiseEvent LogItemAdded(Me, logItem)
             Return message

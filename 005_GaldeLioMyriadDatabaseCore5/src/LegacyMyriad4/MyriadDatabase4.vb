@@ -22,11 +22,11 @@ Public Class MyriadDatabase4
         ___BRDebug.EnterMethod2(DebugMode.Normal, "")
 
         'look for a Myriad v4/SE Database
-        Dim desiredDbType As DatabaseDescription.DatabaseTypeEnum = DatabaseDescription.DatabaseTypeEnum.MyriadSE
+        Dim desiredDbType As DatabaseDescription.DatabaseTypeEnum = DatabaseDescription.DatabaseTypeEnum.StationDB4
         ' An AdvertBreak item type makes the picker list advertising break databases. A Nothing
         ' item type compares as not equal, so the picker stays on MyriadSE.
         If specificItemType = MediaItemTypes.AdvertBreak Then
-            desiredDbType = DatabaseDescription.DatabaseTypeEnum.MyriadAdvertisingBreaks
+            desiredDbType = DatabaseDescription.DatabaseTypeEnum.Adverts
         End If
         Dim dbname As String = SelectDatabaseWindow.Show(parentWindow, database.FileLocations.SqlConnectionSettings.ConnectionString, desiredDbType, "Import Category/Type/Style etc. names from a Myriad v4 or SE Database", New SelectDatabaseParams With {.AllowEditing = False})
         ' A blank name means the user closed the picker without choosing a database.

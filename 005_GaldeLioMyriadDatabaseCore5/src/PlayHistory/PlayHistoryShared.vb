@@ -606,7 +606,7 @@ Namespace PlayHistory
                     'Need to retrieve from the database itself. This will be slow.
                     'KL-149: Need to use attributes of the computer
                     Dim attrId As Integer = database.GetStationAttributesId(pl.PlayLog.StationId)
-                    Dim response As ObjectResult(Of MediaItem) = Await database.Media.ReadItemAsync(pl.PlayLog.MediaId, attrId, MediaItem.AdditionalInfoEnum.Copyright Or MediaItem.AdditionalInfoEnum.Artists Or MediaItem.AdditionalInfoEnum.CustomFields, True)
+                    Dim response As ObjectResult(Of MediaItem) = Await database.Media.ReadItemAsync(pl.PlayLog.MediaId, attrId, MediaItem.AdditionalInfoEnum.Copyright Or MediaItem.AdditionalInfoEnum.CustomFields, True)
                     result = response?.Result
 
                     ' A Nothing response gives a Nothing result with no message.

@@ -173,7 +173,7 @@ Namespace Schedule
 			With Settings
 				' set start of clock to media item, if not null
 				If .UseStartWithMediaId Then
-					Dim startMedia = database.Media.ReadItem(.StartWithMediaId, attributesStationId, MediaItem.AdditionalInfoEnum.LoadItemSpecificInfo, True, False)
+					Dim startMedia = database.Media.ReadItem(.StartWithMediaId, attributesStationId, MediaItem.AdditionalInfoEnum.None, True, False)
 					Dim firstItem = log.GetNewLogItemFromMediaItem(startMedia)
 
 					If firstItem IsNot Nothing Then
@@ -213,7 +213,7 @@ Namespace Schedule
 				' the remaining time, but the item is appended after the loop so it ends the
 				' clock.
 				If .UseFinishWithMediaId Then
-					Dim finishMedia = database.Media.ReadItem(.FinishWithMediaId, attributesStationId, MediaItem.AdditionalInfoEnum.LoadItemSpecificInfo, True, False)
+					Dim finishMedia = database.Media.ReadItem(.FinishWithMediaId, attributesStationId, MediaItem.AdditionalInfoEnum.None, True, False)
 					lastItem = log.GetNewLogItemFromMediaItem(finishMedia)
 
 					If lastItem IsNot Nothing Then

@@ -87,7 +87,7 @@ Namespace Schedule
 
                 Dim tmp As MediaItem.ContentTypesEnum = SafeItem(Of MediaItem.ContentTypesEnum)(reader, "MediaContentType", Nothing)
                 Select Case tmp
-                    Case MediaItem.ContentTypesEnum.Linear, MediaItem.ContentTypesEnum.PrivilegedMusic, MediaItem.ContentTypesEnum.Spot
+                    Case MediaItem.ContentTypesEnum.MediaListAll, MediaItem.ContentTypesEnum.MediaListRotate, MediaItem.ContentTypesEnum.MediaListRandom
 #Region "Spot or Music"
                         Dim tmpMedia As MediaItem = GetOrReadMediaItemFromCache(.MediaId, attributesStationId, silentMode)
                         If tmpMedia IsNot Nothing Then

@@ -306,7 +306,7 @@ Partial Public Class Scheduler
                     If currLogItem.MediaItem Is Nothing Then
                         ' Read only when not already loaded. A failed read leaves it Nothing, and
                         ' the line is then marked Bad below.
-                        currLogItem.MediaItem = (Await Me._ItStorage.MyriadDatabase.Media.ReadItemAsync(currLogItem.MediaId, cip.PlayoutLog.AttributesStationId, MediaItem.AdditionalInfoEnum.Attributes Or MediaItem.AdditionalInfoEnum.Media Or MediaItem.AdditionalInfoEnum.InfoBin, True))?.Result
+                        currLogItem.MediaItem = (Await Me._ItStorage.MyriadDatabase.Media.ReadItemAsync(currLogItem.MediaId, cip.PlayoutLog.AttributesStationId, MediaItem.AdditionalInfoEnum.FullAttributes, True))?.Result
                     End If
 
                     ' Sweepers are filled without following chains; other items use the full
@@ -327,7 +327,7 @@ Partial Public Class Scheduler
                                 ' The bound item goes before or after this line in the shared
                                 ' list. Its length is added to the running time, so later lines
                                 ' start after it.
-                                If li.MediaItem.BoundItemPosition = MediaItem.PositionType.Before Then
+                                If li.MediaItem.BoundItemPosition = MediaItem.BoundItemPositionEnum.Before Then
                                     cip.LogItems.Insert(liIndex, boundLogItem)
                                 Else
                                     cip.LogItems.Insert(liIndex + 1, boundLogItem)

@@ -171,7 +171,7 @@ Partial Public Class Scheduler
                     End Select
 
                     If (MediaEngCoreShared.IsMyriadTypeMediaItem(item.ItemType) AndAlso (item.MediaId <> 0)) Then
-                        item.MediaItem = (Await DB.Media.ReadItemAsync(item.MediaId, params.AttributesStationId, MediaItem.AdditionalInfoEnum.All, True))?.Result
+                        item.MediaItem = (Await DB.Media.ReadItemAsync(item.MediaId, params.AttributesStationId, MediaItem.AdditionalInfoEnum.Full, True))?.Result
                     End If
 
                     logItems.Add(item)

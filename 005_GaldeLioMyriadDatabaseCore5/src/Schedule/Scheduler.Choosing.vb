@@ -50,7 +50,7 @@ Namespace Schedule
             SyncLock _MediaItemCache
                 If _MediaItemCache.TryGetValue(mediaId, cached) Then Return cached
             End SyncLock
-            cached = _ItStorage.MyriadDatabase.Media.ReadItem(mediaId, attributesStationId, MediaItem.AdditionalInfoEnum.All, True, silentMode)
+            cached = _ItStorage.MyriadDatabase.Media.ReadItem(mediaId, attributesStationId, MediaItem.AdditionalInfoEnum.Full, True, silentMode)
             If cached IsNot Nothing Then
                 SyncLock _MediaItemCache
                     _MediaItemCache(mediaId) = cached

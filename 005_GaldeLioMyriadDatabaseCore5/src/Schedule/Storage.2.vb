@@ -205,7 +205,7 @@ Namespace Schedule
                     ' Media is read, and the attributes cleaned up, only when no item is already
                     ' attached to the line.
                     If ci.MediaItem Is Nothing Then
-                        Dim mi As MediaItem = databaseClass.Media.ReadItem(ci.MediaId, clockStationAttributesId, MediaItem.AdditionalInfoEnum.ItemAttributes, True, True)
+                        Dim mi As MediaItem = databaseClass.Media.ReadItem(ci.MediaId, clockStationAttributesId, MediaItem.AdditionalInfoEnum.FullAttributes, True, True)
                         If mi IsNot Nothing Then
                             'there was an error at one point in the schedule, where song #3 in the current clock's categories were at positions #2, #1, and #3.  The clock editor would show that they had the correct AttributeId's in song #3 and song #4, but the correct AttributeId's information had song #1 or song #2.  It would drop the name of the category, but not the song itself.  I cannot exactly reproduce what the state was but I believe that Clock 511 may have become changed when the Clock Scheduling Rules were not being loaded for it, so it was saved with a CategoryWeighting having AttributeId=14 for positions #1 and #2 which do not exist was causing the issue that the Category had been removed.  I cannot guarantee that this is the exact way it got messed up but this cleanup code at least will fix it in the future.
                             For at As AttributeTypeInfo.AttributesTypeEnum = AttributeTypeInfo.AttributesTypeEnum.Category To AttributeTypeInfo.AttributesTypeEnum.Style

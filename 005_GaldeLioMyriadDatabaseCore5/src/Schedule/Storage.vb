@@ -176,7 +176,7 @@ order by ItemType,AttributeNumber"
                                            
                                            ' Only these four item types are counted. Rows for any
                                            ' other type are read and discarded.
-                                           Case MediaItemTypes.adAudio,  MediaItemTypes.NetworkItem, MediaItemTypes.LiveAssist , mediaItemTypes.NewsItem
+                                           Case MediaItemTypes.adAudio,  MediaItemTypes.NetworkItem, MediaItemTypes.LiveAssist , mediaItemTypes.NewsMedia
                                                Dim CountIndex As Integer= countRecord.FindIndex(Function(x) x.ItemType = SarReadType.ItemType AndAlso x.ItemCategory=sarReadType.ItemCategory)
                                                ' A category that has media but no matching station
                                                ' attribute gets a record whose AttributeInfo is
