@@ -805,7 +805,7 @@ Public Class MultiTrackExport
                                             addFadeOut = True
                                             standardSegue = False
                                         Case StationSettings.AutoTrimRulesEnum.AlwaysFade
-                                            If previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fade OrElse previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeForce Then
+                                            If previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fades OrElse previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.SlowFade Then
                                                 addFadeOut = True
                                                 standardSegue = False
                                             End If
@@ -815,7 +815,7 @@ Public Class MultiTrackExport
                                                 standardSegue = False
                                             End If
                                         Case StationSettings.AutoTrimRulesEnum.AutoAndForceFade
-                                            If previousTrack.LogItem.ParentSectionHourMode = DbCoreShared.QaeModeEnum.AutoFade AndAlso (previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fade OrElse previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeForce) Then
+                                            If previousTrack.LogItem.ParentSectionHourMode = DbCoreShared.QaeModeEnum.AutoFade AndAlso (previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fades OrElse previousTrack.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.SlowFade) Then
                                                 addFadeOut = True
                                                 standardSegue = False
                                             End If

@@ -252,13 +252,13 @@ Namespace Schedule
                         Case MyriadItemTypes.Mic
                             length = messageDefaultLength
                         Case MyriadItemTypes.SplitItem
-                            ' A split takes the link default length unless its ItemId matches a
+                            ' A split takes the link default length unless its group id (Information 1) matches a
                             ' split group read for this station.
                             length = linkDefaultLength
                             If splitGroups IsNot Nothing Then
                                 'see if the ItemId points to a Split Group, then set the length based on the Split Group
                                 Dim sg As Splits.SplitGroup = (From x In splitGroups
-                                                               Where x.SplitGroupId = ci.ItemId
+                                                               Where x.GroupId = ci.Information(1)
                                                                Select x).FirstOrDefault
                                 If sg IsNot Nothing Then
                                     length = Max(sg.EffectiveLength, TimeSpan.Zero)

@@ -112,7 +112,7 @@ Public Class BulkPreviewCreator
                     Dim ids As List(Of Integer) = Enumerable.Range(mediaId, Math.Min(500, params.EndId - mediaId + 1)).ToList
                     If StopRequested Then Exit While
 
-                    Dim mediaItems = database.Media.ReadItemsRange(ids(0), ids(ids.Count - 1), , , , SilentMode:=.SilentMode)
+                    Dim mediaItems = database.Media.ReadItemsRange(ids(0), ids(ids.Count - 1), 0, False, MediaItem.AdditionalInfoEnum.None, .SilentMode)
                     If mediaItems Is Nothing OrElse mediaItems.Count = 0 Then
                         mediaId += ids.Count
                         If OverallProgress IsNot Nothing Then
