@@ -1,5 +1,6 @@
-' Stand-in for Xceed.Wpf.DataGrid.DataRow (Xceed DataGrid for WPF): the row a DataGridControl shows
-' for one item, drawn as a WPF DataGrid row.
+' Stand-in for Xceed.Wpf.DataGrid.DataRow (Xceed DataGrid for WPF): the row container the grid
+' makes for each item, drawn as a WPF DataGrid row, so that styles and FindParent calls for
+' DataRow find it.
 Imports System.Windows
 
 Namespace Xceed.Wpf.DataGrid

@@ -5,6 +5,9 @@ Namespace Xceed.Wpf.DataGrid.Views
     Public MustInherit Class ViewBase
         Inherits System.Windows.FrameworkContentElement
 
+        ''' <summary>Sets the grid up to draw rows the way this view says.</summary>
+        Friend MustOverride Sub Apply(grid As DataGridControl)
+
     End Class
 
 End Namespace
