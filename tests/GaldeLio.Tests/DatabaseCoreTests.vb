@@ -1,0 +1,71 @@
+Imports GaldeLio.Directory5
+Imports GaldeLio.MyriadDatabaseCore5
+
+' The core of 005 that runs without a database or WPF: where a station's log files are found, the
+' players' fade timing, and the media rights kept in a user's permissions. (The edit check itself,
+' DbCoreShared.CanEditMediaItem, sits in a class that holds WPF windows, so it is checked by
+' reading.)
+
+Public Class LogFilesLocationTests
+
+    <Fact>
+    Public Sub MainLogOfAnHourIsNamedByItsDateInTheFirstFolderOnly()
+        Dim mainLogs As New LogFilesLocation(Nothing, 1, "MainLogs", False, False) With {.Prefix = "M", .Suffix = ".log", .FilenameFormat = "yyMMdd"}
+        mainLogs.FilePaths.Add("main")
+        mainLogs.FilePaths.Add("spare")
+
+        Assert.Equal({Path.Combine("main", "M240115.log")}, mainLogs.GetFilenames(New Date(2024, 1, 15, 14, 0, 0)))
+    End Sub
+
+    <Fact>
+    Public Sub AdvertLogsComeFromEveryFolderThatIsSet()
+        Dim advertLogs As New LogFilesLocation(Nothing, 1, "AdvertsLogs", True, True) With {.FilenameFormat = "yyyyMMdd", .Suffix = ".txt"}
+        advertLogs.FilePaths.Add("north")
+        advertLogs.FilePaths.Add(" ")
+        advertLogs.FilePaths.Add("south")
+
+        Assert.Equal({Path.Combine("north", "20240115.txt"), Path.Combine("south", "20240115.txt")}, advertLogs.GetFilenames(New Date(2024, 1, 15)))
+    End Sub
+
+End Class
+
+Public Class PlayerFadeTests
+
+    <Fact>
+    Public Sub FadeLetsTheNextItemStartAtItsFirePercent()
+        Dim volumes As New DatabaseSettings.PlayerVolumesSettings With {.GeneralVolume = 100, .FadeFirePercent = 65}
+
+        ' A 4 s fade from 100% reaches 65% after 35% of it: 1.4 s, leaving 2.6 s.
+        Assert.Equal(TimeSpan.FromSeconds(1.4), volumes.GetFadePreOffset(TimeSpan.FromSeconds(4)))
+        Assert.Equal(TimeSpan.FromSeconds(2.6), volumes.GetFadePostDuration(TimeSpan.FromSeconds(4)))
+    End Sub
+
+    <Fact>
+    Public Sub FadeFiringAtOrAboveTheGeneralVolumeFiresAtOnce()
+        Dim volumes As New DatabaseSettings.PlayerVolumesSettings With {.GeneralVolume = 60, .FadeFirePercent = 65}
+        Assert.Equal(TimeSpan.Zero, volumes.GetFadePreOffset(TimeSpan.FromSeconds(4)))
+        Assert.Equal(TimeSpan.Zero, volumes.GetFadePreOffset(TimeSpan.FromSeconds(4), 0, 65))
+    End Sub
+
+End Class
+
+Public Class MediaPermissionsTests
+
+    <Fact>
+    Public Sub WriteRangesAndRightsAreKeptInTheDirectoryPermissions()
+        Dim permissions As New MyriadPermissions
+        permissions.MediaItems.WriteRanges.Add(Tuple.Create(1000, 1999))
+        permissions.MediaItems.WriteRanges.Add(Tuple.Create(5000, 5009))
+        permissions.MediaItems.CanPublishItems = False
+        Dim stored As New PermissionsList
+        permissions.SyncMyriadPermissionsToPermissions(stored)
+
+        Dim readBack As New MyriadPermissions
+        readBack.SyncMyriadPermissionsFromPermissions(stored)
+
+        Assert.Equal({Tuple.Create(1000, 1999), Tuple.Create(5000, 5009)}, readBack.MediaItems.WriteRanges)
+        Assert.False(readBack.MediaItems.CanPublishItems)
+        Assert.True(readBack.MediaItems.CanImportRemotely)
+    End Sub
+
+End Class
