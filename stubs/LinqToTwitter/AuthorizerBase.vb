@@ -51,9 +51,19 @@ Namespace LinqToTwitter
             End Using
         End Function
 
-        ''' <summary>An OAuth 1.0a header of the given values (unsigned: the stand-in API checks tokens only).</summary>
-        Friend Shared Function OAuthHeader(Values As Dictionary(Of String, String)) As String
-            Return "OAuth " & String.Join(", ", Values.Select(Function(h) h.Key & "=""" & Uri.EscapeDataString(If(h.Value, "")) & """"))
+        ''' <summary>
+        ''' An OAuth 1.0a header of a consumer key and, when there is one, a token, with any values
+        ''' of the request's own put over them (unsigned: the stand-in API checks tokens only).
+        ''' </summary>
+        Friend Shared Function OAuthHeader(ConsumerKey As String, Token As String, OAuth As Dictionary(Of String, String)) As String
+            Dim Header As New Dictionary(Of String, String) From {{"oauth_consumer_key", ConsumerKey}, {"oauth_version", "1.0"}}
+            If Not String.IsNullOrEmpty(Token) Then Header("oauth_token") = Token
+            If OAuth IsNot Nothing Then
+                For Each Item In OAuth
+                    Header(Item.Key) = Item.Value
+                Next
+            End If
+            Return "OAuth " & String.Join(", ", Header.Select(Function(h) h.Key & "=""" & Uri.EscapeDataString(If(h.Value, "")) & """"))
         End Function
 
         Friend Shared Function FormText(Values As Dictionary(Of String, String)) As String

@@ -72,14 +72,7 @@ Namespace LinqToTwitter
         ''' replace them.
         ''' </summary>
         Friend Overrides Function GetAuthorizationHeader(OAuth As Dictionary(Of String, String)) As String
-            Dim Header As New Dictionary(Of String, String) From {{"oauth_consumer_key", Credentials.ConsumerKey}, {"oauth_version", "1.0"}}
-            If Not String.IsNullOrEmpty(Credentials.OAuthToken) Then Header("oauth_token") = Credentials.OAuthToken
-            If OAuth IsNot Nothing Then
-                For Each Item In OAuth
-                    Header(Item.Key) = Item.Value
-                Next
-            End If
-            Return OAuthHeader(Header)
+            Return OAuthHeader(Credentials.ConsumerKey, Credentials.OAuthToken, OAuth)
         End Function
 
     End Class

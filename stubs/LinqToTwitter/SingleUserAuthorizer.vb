@@ -14,14 +14,7 @@ Namespace LinqToTwitter
         End Function
 
         Friend Overrides Function GetAuthorizationHeader(OAuth As Dictionary(Of String, String)) As String
-            Dim Header As New Dictionary(Of String, String) From {
-                {"oauth_consumer_key", CredentialStore.ConsumerKey}, {"oauth_token", CredentialStore.OAuthToken}, {"oauth_version", "1.0"}}
-            If OAuth IsNot Nothing Then
-                For Each Item In OAuth
-                    Header(Item.Key) = Item.Value
-                Next
-            End If
-            Return OAuthHeader(Header)
+            Return OAuthHeader(CredentialStore.ConsumerKey, CredentialStore.OAuthToken, OAuth)
         End Function
 
     End Class
