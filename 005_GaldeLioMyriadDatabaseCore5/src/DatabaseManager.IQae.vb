@@ -7,6 +7,12 @@ Public Interface IQae
 
     Function ChangeModeAsync(params As ChangeModeParams) As Task(Of Boolean)
 
+    ''' <summary>
+    ''' Stops playing the log (Standby) for a reason; with clearNonRunningItems the players' items
+    ''' that are not running are cleared.
+    ''' </summary>
+    Sub ChangeToStandbyMode(reason As ChangeModeReasonEnum, clearNonRunningItems As Boolean)
+
     Class ChangeModeParams
 
         ''' <summary>
@@ -58,6 +64,12 @@ Public Interface IQae
         LogEnd
         StationClosed
         TransferringToComputer
+        Unknown
+        StartOfHour
+        HourChangeOver
+        CrashStart
+        EndAtHour
+        ListEnded
     End Enum
 
 End Interface
