@@ -168,7 +168,7 @@ Partial Public Class MyriadMedia
                 End If
 
                 'export media file
-                If item.ContentExists = MediaItem.ContentExistsEnum.ContentExists Then
+                If item.ContentExists = MediaItem.ContentExistsEnum.Yes Then
 
                     ' workingFolder already ends with a backslash, so the file title is appended
                     ' directly.
@@ -233,8 +233,8 @@ Partial Public Class MyriadMedia
                     Dim filename = workingFolder & "\" & GetMediaItemFileTitle(mediaId) & ".xml"
                     Try
 
-                        ' ValueOnly gives the field values for the package metadata.
-                        Dim xml = item.Xml(FieldContentsTypeEnum.ValueOnly)
+                        ' DeLocalised keeps only file names, for the package metadata.
+                        Dim xml = item.Xml(FieldContentsTypeEnum.DeLocalised)
                         'add advert lines to xml
                         If advertlines IsNot Nothing AndAlso advertlines.Any Then
                             ' The advertLines element is inserted after the item's last node, so
@@ -285,7 +285,7 @@ Partial Public Class MyriadMedia
                             ' Only files whose extension is classed as audio are considered. Among
                             ' those, the sidecar extensions listed below are still left out of the
                             ' package.
-                            If AudioFormat.GetAudioFormatTypeFromFileExtension(itemFile) = AudioFormat.FormatTypeEnum.Audio Then
+                            If AudioFormat.GetAudioFormatTypeFromFileExtension(itemFile) <> AudioFormat.FormatTypeEnum.None Then
 
                                 Select Case ext
 
