@@ -29,7 +29,6 @@ Partial Public Class MyriadDatabase
             ' With no Window ancestor found, or no parent element, the dialog stays unowned.
             stationAttributesWindow.Owner = HelperWpf.FindParent(Of Window)(parentElement)
         End If
-        Await stationAttributesWindow.LoadStationsAsync
         ' ShowDialog returns a nullable Boolean; only an explicit True counts as saved, and only
         ' then is the attribute cache reloaded.
         If stationAttributesWindow.ShowDialog = True Then
@@ -61,7 +60,7 @@ Partial Public Class MyriadDatabase
                                 While reader.Read
                                     ' A missing field type falls back to General and a missing
                                     ' description to an empty string.
-                                    Dim fieldTypeItem As New MediaCustomFieldType(DatabaseFn.SafeItem(Of MediaCustomFieldType.FieldDefaultTypesEnum)(reader, NameOf(MediaCustomFieldType.FieldType), MediaCustomFieldType.FieldDefaultTypesEnum.General),
+                                    Dim fieldTypeItem As New MediaCustomFieldType(DatabaseFn.SafeItem(Of MediaCustomFieldType.FieldDefaultTypesEnum)(reader, NameOf(MediaCustomFieldType.FieldType), Nothing),
                                                                                   DatabaseFn.SafeItem(reader, NameOf(MediaCustomFieldType.Description), ""))
                                     newItems.Add(fieldTypeItem)
                                 End While

@@ -93,7 +93,7 @@ Partial Public Class MyriadMedia
 			Return New ImportMediaFileResult(False, $"Media ID is already in use ({mediaId})")
 		End If
 
-		Dim fromLibraryId As String = RemoveFilenameExtension(GetItemFilename(mediaId, AudioFormat.FormatTypeEnum.SoundFileAudio))
+		Dim fromLibraryId As String = RemoveFilenameExtension(GetItemFilename(mediaId, AudioFormat.FormatTypeEnum.Wav))
 		' The match ignores the extension, so importing the library's own file for this ID under
 		' any extension counts as already in the library. No audio is copied in that case; only
 		' image links are created.
@@ -150,7 +150,7 @@ Partial Public Class MyriadMedia
 		' A status record that passed the check above is treated as already reserved. Every
 		' failure path below then releases it the same way as a fresh reservation.
 		If (status Is Nothing) Then
-			reservedExisting = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.ScanningFile Or MediaItem.ItemStatusFlags.ImportPending, "Importing", "", $"Importing '{Path.GetFileName(importFilename)}'", "On " & My.Computer.Name, My.Computer.Name, silentMode)
+			reservedExisting = Await ReserveItemAsync(mediaId, MediaItem.ItemStatusFlags.ReservedForImport, "Importing", "", $"Importing '{Path.GetFileName(importFilename)}'", "On " & My.Computer.Name, My.Computer.Name, silentMode)
 		Else
 			reservedExisting = True
 		End If
@@ -185,9 +185,7 @@ Partial Public Class MyriadMedia
 		If (Not params.IsHeaderOnlyImport) Then
 			' This may take a while as it can read in the VMC, VMF and MF files and various other info files
 			readFromFileReturnCode = Await Task.Run(Of MediaItem.ReadFromFileResultEnum)(
-				Function() vmcItem.ReadFromFileEx(params.InformationFilename, True, Me.MyriadDatabase, params.WaveOutData, New MediaItem.ReadFromFileInstructions With {
-					.ReadGraphicImages = Me._MyriadDatabase.DatabaseSettings.Media.AutoDetectAssociatedImages
-				}))
+				Function() vmcItem.ReadFromFile(params.InformationFilename, True, silentMode))
 
 			' The zero/default result means the header could not be read at all, so the
 			' reservation is released before returning.
@@ -207,7 +205,7 @@ Partial Public Class MyriadMedia
 			End If
 
 			' Audio deeper than 16 bits per sample is rejected before anything is copied.
-			If (vmcItem.ContentType = MediaItem.ContentTypesEnum.Audio AndAlso vmcItem.AudioFormat IsNot Nothing AndAlso vmcItem.AudioFormat.BitsPerSample > 16) Then
+			If (vmcItem.ContentType = MediaItem.ContentTypesEnum.AudioFile AndAlso vmcItem.AudioFormat IsNot Nothing AndAlso vmcItem.AudioFormat.BitsPerSample > 16) Then
 				If (reservedExisting) Then
 					Await ReleaseReservedItemAsync(mediaId, silentMode)
 					reservedExisting = False
@@ -281,7 +279,7 @@ Partial Public Class MyriadMedia
 					If (Val(valStr) > 0) Then vmcItem.Extro.Start = TimeSpan.FromMilliseconds(Val(valStr))
 					valStr = .ReadString("MARKERS", "Intro", "")
 					If (Val(valStr) > 0) Then vmcItem.Intro.End = TimeSpan.FromMilliseconds(Val(valStr))
-					readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromOriginalFile
+					readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.SimpleMetadata
 				Catch ex As Exception
 					ReportErrorTopMost($"reading the metadata from the file '{bcxFilename}'", ex, True)
 				End Try
@@ -294,11 +292,9 @@ Partial Public Class MyriadMedia
 			historyFiles.Add(bcsvFilename)
 			Try
 				Using fs As New StreamReader(bcsvFilename)
-					Using reader As New CsvHelper.CsvReader(fs, Globalization.CultureInfo.InvariantCulture)
+					Using reader As New CsvHelper.CsvReader(fs, New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.InvariantCulture) With {.MissingFieldFound = Nothing, .Delimiter = ","})
 						' With no MissingFieldFound handler, CsvHelper does not throw for columns
 						' absent from the file.
-						reader.Configuration.MissingFieldFound = Nothing
-						reader.Configuration.Delimiter = ","
 						' The first read positions on the header row, which ReadHeader then
 						' consumes; data rows follow.
 						Await reader.ReadAsync
@@ -326,7 +322,7 @@ Partial Public Class MyriadMedia
 										.ISRC = lm.ISRC
 										.PRS = lm.PRSTunecode
 									End With
-									readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromOriginalFile
+									readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.SimpleMetadata
 								End If
 							Catch ex As Exception
 							End Try
@@ -350,7 +346,7 @@ Partial Public Class MyriadMedia
 				' element is mediaItem. Any other root falls through to the TAKE/GENERIC layout.
 				Dim iXi As XElement = iXd.Elements(XName.Get("mediaItem")).FirstOrDefault
 				If (iXi IsNot Nothing) Then
-					If vmcItem.SetXml(iXi) Then readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromVmc
+					If vmcItem.SetXml(iXi) Then readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.AdvancedMetadata
 
 
 					' load advert lines if present
@@ -417,7 +413,7 @@ Partial Public Class MyriadMedia
 							.RecordingNumber = ReadSettingFromXml(ilTitle, "GENE_DISC_ID", .RecordingNumber)
 
 						End With
-						readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromOriginalFile
+						readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.SimpleMetadata
 					End If
 
 				End If
@@ -440,7 +436,7 @@ Partial Public Class MyriadMedia
 				vmcItem.Loops.Clear()
 
 				MyriadAudioWall4.FillMediaFromCart(legacyCartResponse, vmcItem, False)
-				readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.LoadedFromVmc
+				readFromFileReturnCode = MediaItem.ReadFromFileResultEnum.AdvancedMetadata
 			End If
 		End If
 
@@ -646,7 +642,7 @@ Partial Public Class MyriadMedia
 
 		' After everything is loaded, we may have the media category already and not need the filename
 		' After all information has been read from the sources, set various settings for this item
-		If (readFromFileReturnCode >= MediaItem.ReadFromFileResultEnum.NoInformationSourceDetected) Then
+		If (readFromFileReturnCode >= MediaItem.ReadFromFileResultEnum.BasicOnly) Then
 
 			If (vmcItem.IngestCategoryName > "") Then
 
@@ -792,7 +788,7 @@ Partial Public Class MyriadMedia
 		' station is removed.
 		For Each itemAttribute As ItemAttribute In vmcItem.ItemAttributes.ToList
 			' Is this stationattribute requested within the list of applicable attribute IDs?
-			If (Not (From s As StationInfo In applicableStations Where s.AttributeId = itemAttribute.AttributeId).Any) Then
+			If (Not (From s As StationInfo In applicableStations Where s.StationId = itemAttribute.StationId).Any) Then
 				' No - Remove it
 				vmcItem.ItemAttributes.Remove(itemAttribute)
 			End If
@@ -859,8 +855,8 @@ Partial Public Class MyriadMedia
 			If (CheckFileExists(libraryImagePath)) Then
 				Dim mItemImage As New MediaImage() With {
 					.Location = libraryImagePath,
-					.SmallThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.SmallImage),
-					.MediumThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.MediumImage)
+					.SmallThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.SmallThumbNail),
+					.MediumThumbnailLocation = Me.GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.ManageImageLocation, 0, MediaImage.ImageTypeEnum.MediumThumbnail)
 				}
 				Me.CreateItemImageThumbnails(mItemImage)
 				vmcItem.ImageLocations.Add(mItemImage)
@@ -895,7 +891,7 @@ Partial Public Class MyriadMedia
 							.ImageLocations.Add(newImageItem)
 						End If
 						Try
-							If UseDFSCompatibility Then
+							If DbCoreShared.UseDFSCompatibility Then
 								DFSDelete(tf)
 							Else
 								File.Delete(tf)
@@ -980,7 +976,7 @@ Partial Public Class MyriadMedia
 
 				If (File.Exists(importFilename)) Then
 					Try
-						If UseDFSCompatibility Then
+						If DbCoreShared.UseDFSCompatibility Then
 							DFSDelete(importFilename)
 						Else
 							File.Delete(importFilename)
@@ -994,7 +990,7 @@ Partial Public Class MyriadMedia
 				For Each imp As String In historyFiles
 					If File.Exists(imp) Then
 						Try
-							If UseDFSCompatibility Then
+							If DbCoreShared.UseDFSCompatibility Then
 								DFSDelete(imp)
 							Else
 								File.Delete(imp)
@@ -1007,7 +1003,7 @@ Partial Public Class MyriadMedia
 				Dim abcFilename As String = Path.ChangeExtension(importFilename, "cue")
 				If File.Exists(abcFilename) Then
 					Try
-						If UseDFSCompatibility Then
+						If DbCoreShared.UseDFSCompatibility Then
 							DFSDelete(abcFilename)
 						Else
 							File.Delete(abcFilename)
@@ -1045,7 +1041,7 @@ Partial Public Class MyriadMedia
 			Try
 				' Exceptions thrown by the validation delegate are swallowed, so it cannot stop
 				' the write.
-				If (.MediaWriteValidationDelegate IsNot Nothing) Then .MediaWriteValidationDelegate(vmcItem)
+				If (.MediaWriteValidationDelegate IsNot Nothing) Then .MediaWriteValidationDelegate.Invoke(vmcItem)
 			Catch ex As Exception
 
 			End Try
@@ -1070,7 +1066,7 @@ Partial Public Class MyriadMedia
 
 			' On a failed write the reservation is released and the import fails. Advert lines,
 			' the waveform and previews are then not created.
-			If (Not WriteItem(vmcItem, MediaItem.AdditionalInfoEnum.Everything, writeMediaFlags)) Then
+			If (Not WriteItem(vmcItem, MediaItem.AdditionalInfoEnum.Full, writeMediaFlags)) Then
 				If (reservedExisting) Then
 					Await ReleaseReservedItemAsync(mediaId, silentMode)
 					reservedExisting = False
@@ -1131,7 +1127,7 @@ Partial Public Class MyriadMedia
 			End If
 
 			If (.Settings.ForceGenerateRemotePreviews) Then
-				Dim previewCreator As Previews.BulkPreviewCreator = New Previews.BulkPreviewCreator With {.CurrentProgress = .GenerateRemotePreviewsProgress}
+				Dim previewCreator As Previews.BulkPreviewCreator = New Previews.BulkPreviewCreator With {.CurrentProgress = params.GenerateRemotePreviewsProgress}
 				previewCreator.CreatePreviewFiles(Me._MyriadDatabase, New Previews.BulkPreviewCreator.CreatePreviewFilesParams With {.StartId = mediaId, .EndId = mediaId, .SilentMode = True})
 			End If
 
