@@ -199,12 +199,12 @@ Public Class SmoothEditViewModel
 
     Public Property TimeStretchAllowed As Boolean
         Get
-            Return _MediaItem IsNot Nothing AndAlso _MediaItem.TimeStretchOption = MediaItem.TimeStretchOptionsEnum.OptionAllowed
+            Return _MediaItem IsNot Nothing AndAlso _MediaItem.TimeStretchOption = TimeStretchOptions.OptionAllowed
         End Get
         Set(value As Boolean)
             If _MediaItem IsNot Nothing Then
                 ' Clearing the flag sets OptionNotset, and only OptionAllowed reads back as True.
-                _MediaItem.TimeStretchOption = If(value, MediaItem.TimeStretchOptionsEnum.OptionAllowed, MediaItem.TimeStretchOptionsEnum.OptionNotset)
+                _MediaItem.TimeStretchOption = If(value, TimeStretchOptions.OptionAllowed, TimeStretchOptions.OptionNotset)
             End If
         End Set
     End Property
