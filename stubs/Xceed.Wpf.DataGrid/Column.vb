@@ -76,6 +76,16 @@ Namespace Xceed.Wpf.DataGrid
         ''' <summary>The main column leads the row: the grid puts it first.</summary>
         Public Property IsMainColumn As Boolean
 
+        ''' <summary>The column's place among the grid's columns as shown (-1 before it is in a grid).</summary>
+        Public Property VisiblePosition As Integer
+            Get
+                Return DisplayIndex
+            End Get
+            Set(value As Integer)
+                If DataGridOwner IsNot Nothing AndAlso value >= 0 AndAlso value < DataGridOwner.Columns.Count Then DisplayIndex = value
+            End Set
+        End Property
+
         Public Shadows Property Width As ColumnWidth
             Get
                 Return New ColumnWidth(MyBase.Width.Value, If(MyBase.Width.IsStar, ColumnWidthUnitType.Star, ColumnWidthUnitType.Pixel))

@@ -28,6 +28,11 @@ Namespace Xceed.Wpf.DataGrid
             Return New ColumnWidth(pixels)
         End Operator
 
+        ''' <summary>The width's value (pixels, or star shares), as layouts store it.</summary>
+        Public Shared Narrowing Operator CType(width As ColumnWidth) As Double
+            Return width.Value
+        End Operator
+
         Friend Function ToDataGridLength() As DataGridLength
             Return New DataGridLength(Value, If(UnitType = ColumnWidthUnitType.Star, DataGridLengthUnitType.Star, DataGridLengthUnitType.Pixel))
         End Function
