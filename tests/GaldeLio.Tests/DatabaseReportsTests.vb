@@ -3,6 +3,12 @@ Imports GaldeLio.MyriadDatabaseCore5.Adverts
 Imports GaldeLio.MyriadDatabaseCore5.Notifications
 Imports Newtonsoft.Json
 
+' Adverts, their lines and scheduling, and notifications. Checked by reading, as Mono cannot load
+' what they rest on: the multitrack exports (Reaper, Hindenburg, Pro Tools), whose tracks hold a
+' WPF colour; the copyright report formats, read through MyriadDatabase behind its licence check;
+' and an advert's rejection, recorded against its break's placeholder LogItem, which holds a
+' MediaItem with WPF colours.
+
 Namespace DatabaseReportsTests
 
     Public Class AdvertLineTests
@@ -53,10 +59,10 @@ Namespace DatabaseReportsTests
 
     Public Class AdvertSchedulingTests
 
-        Private Shared Function NewAdvert(mediaId As Integer, advertiserId As Integer, Optional allowContactCollisions As Boolean = False) As AdvertInfo
+        Private Shared Function NewAdvert(mediaId As Integer, advertiserId As Integer) As AdvertInfo
             Dim advert As New Advert With {.MediaId = mediaId, .Advertiser = New Advertiser}
             advert.Advertiser.AdvertiserInfo.ArtistId = advertiserId
-            Dim info As New AdvertInfo With {.Advert = advert, .AdvertLine = New AdvertLine With {.AllowContactCollisions = allowContactCollisions}}
+            Dim info As New AdvertInfo With {.Advert = advert, .AdvertLine = New AdvertLine}
             info.ClearPlayCounts()
             Return info
         End Function
@@ -88,61 +94,46 @@ Namespace DatabaseReportsTests
             Assert.Equal(RangeEnum.A, info.RequiredPlayCountInfo(8).Range)
         End Sub
 
+        Private Shared Function NewWanted(mediaId As Integer, plays As Integer) As AdvertInfo
+            Dim info = NewAdvert(mediaId, mediaId)
+            info.RequiredPlayCountInfo(9) = New PlayCountInfo With {.Count = plays}
+            Return info
+        End Function
+
         <Fact>
-        Public Sub AdvertsOfOneAdvertiserAreKeptApartUnlessBothLinesAllowIt()
-            Dim first = NewAdvert(10, 1)
-            Dim second = NewAdvert(11, 1, allowContactCollisions:=True)
-            Dim other = NewAdvert(12, 2)
-            Dim infos As New List(Of AdvertInfo) From {first, second, other}
-            For Each info In infos
-                info.RequiredPlayCountInfo(9) = New PlayCountInfo With {.Count = 1}
-            Next
+        Public Sub AClashingBreakPassesTheAdvertOnToTheNext()
+            ' The emptier break already holds advert 20, so its second play goes to the other.
+            Dim again = NewWanted(20, 2)
+            again.NumberPlaysScheduled(9) = 1
+            Dim breaks = NewBreaks(2)
+            breaks(0).Adverts.Add(again)
+            breaks(1).Adverts.AddRange({NewAdvert(30, 30), NewAdvert(31, 31)})
+            AdvertScheduler.PlaceAdverts(New List(Of AdvertInfo) From {again}, 9, breaks, Nothing, 5, 0, TimeSpan.Zero, False)
+            Assert.Contains(again, breaks(1).Adverts)
+
+            ' Two adverts of one advertiser collide hard: the second skips the earlier break the first took.
+            Dim first = NewWanted(10, 1)
+            Dim second = NewWanted(11, 1)
             first.Collisions(11) = CollisionTypeEnum.Hard
             second.Collisions(10) = CollisionTypeEnum.Hard
-            Dim breaks = NewBreaks(2)
-            Dim carriers As New Dictionary(Of Integer, AdvertSchedulerBreak)
-
-            AdvertScheduler.PlaceAdverts(infos, 9, breaks, carriers, 5, 0, TimeSpan.Zero, False)
-            Assert.DoesNotContain(breaks, Function(b) b.Adverts.Contains(first) AndAlso b.Adverts.Contains(second))
-            Assert.Equal(3, breaks.Sum(Function(b) b.Adverts.Count))
-
-            ' With a single break the second advert of the advertiser is turned away, and the
-            ' rejection names the advert it clashed with.
-            For Each info In infos
-                info.ClearPlayCounts()
-                info.RequiredPlayCountInfo(9) = New PlayCountInfo With {.Count = 1}
-            Next
-            Dim oneBreak = NewBreaks(1)
-            AdvertScheduler.PlaceAdverts(infos, 9, oneBreak, carriers, 5, 0, TimeSpan.Zero, False)
-            Assert.Equal(2, oneBreak(0).Adverts.Count)
-            Dim rejected = Assert.Single(oneBreak(0).RejectedItems)
-            Assert.Equal(AdvertRuleNumbers.AdvertContactCollision, rejected.RuleNumber)
-            Assert.Equal(5, rejected.StationId)
-            Assert.True(rejected.MediaId = 10 OrElse rejected.MediaId = 11)
-            Assert.Equal(21 - rejected.MediaId, rejected.RelatedItemId1.Value)
+            breaks = NewBreaks(2)
+            breaks(1).Adverts.Add(NewAdvert(32, 32))
+            AdvertScheduler.PlaceAdverts(New List(Of AdvertInfo) From {second, first}, 9, breaks, Nothing, 5, 0, TimeSpan.Zero, False)
+            Assert.Equal({first}, breaks(0).Adverts)
+            Assert.Contains(second, breaks(1).Adverts)
         End Sub
 
         <Fact>
-        Public Sub TheBreakLimitsAndAMissingBreakTurnAdvertsAway()
-            Dim infos = Enumerable.Range(20, 3).Select(Function(id) NewAdvert(id, id)).ToList
-            For Each info In infos
-                info.RequiredPlayCountInfo(9) = New PlayCountInfo With {.Count = 1}
+        Public Sub ABreakWithASoftCollisionComesLastUnlessTheOtherIsFull()
+            For Each limit In {0, 2}
+                Dim soft = NewWanted(21, 1)
+                soft.Collisions(30) = CollisionTypeEnum.Soft
+                Dim breaks = NewBreaks(2)
+                breaks(0).Adverts.AddRange({NewAdvert(32, 32), NewAdvert(33, 33)})
+                breaks(1).Adverts.Add(NewAdvert(30, 30))
+                AdvertScheduler.PlaceAdverts(New List(Of AdvertInfo) From {soft}, 9, breaks, Nothing, 5, limit, TimeSpan.Zero, False)
+                Assert.Contains(soft, breaks(If(limit = 0, 0, 1)).Adverts)
             Next
-            infos(0).RequiredPlayCountInfo(9) = New PlayCountInfo With {.Count = 2}
-            Dim breaks = NewBreaks(1)
-            Dim carriers As New Dictionary(Of Integer, AdvertSchedulerBreak)
-
-            AdvertScheduler.PlaceAdverts(infos, 9, breaks, carriers, 5, 2, TimeSpan.Zero, False)
-            Assert.Equal(2, breaks(0).Adverts.Count)
-            ' The same advert twice, and a third item, are both refused.
-            Assert.Contains(breaks(0).RejectedItems, Function(r) r.RuleNumber = AdvertRuleNumbers.AdvertCollision AndAlso r.MediaId = 20)
-            Assert.Contains(breaks(0).RejectedItems, Function(r) r.RuleNumber = AdvertRuleNumbers.AdvertMaxItemsInBreak AndAlso r.MediaId = 22)
-
-            carriers(10) = New AdvertSchedulerBreak(Nothing, New Date(2024, 3, 4, 10, 0, 0, DateTimeKind.Utc))
-            infos(1).RequiredPlayCountInfo(10) = New PlayCountInfo With {.Count = 1}
-            AdvertScheduler.PlaceAdverts(infos, 10, Nothing, carriers, 5, 2, TimeSpan.Zero, False)
-            Assert.Equal(AdvertRuleNumbers.AdvertNoBreakInHour, Assert.Single(carriers(10).RejectedItems).RuleNumber)
-            Assert.True(infos(1).RejectedForHour(10))
         End Sub
 
     End Class

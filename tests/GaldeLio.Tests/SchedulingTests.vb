@@ -5,48 +5,12 @@ Imports GaldeLio.MyriadDatabaseCore5.Scheduling
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports Newtonsoft.Json
 
-' The scheduling part of 005: log files read for import, the rules model and the settings kept as JSON.
+' The scheduling part of 005: traffic log lines read for import, the rules model and the settings
+' kept as JSON. A ScheduledLogFile object holds the MediaItems it read, and MediaItem (006) has WPF
+' colour fields that Mono cannot load, so the file loaders themselves (type detection, MML, music
+' log, DPL, CSV, plain ids, XML <log>, RCS and whole advert logs) are checked by reading.
 
 Public Class ScheduledLogFileTests
-    Implements IDisposable
-
-    Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "SchedulingTests" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_Folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(_Folder, True)
-    End Sub
-
-    Private Function WriteFile(name As String, ParamArray lines As String()) As String
-        Dim fileName = Path.Combine(_Folder, name)
-        File.WriteAllLines(fileName, lines)
-        Return fileName
-    End Function
-
-    <Fact>
-    Public Sub DetectsEachLogFileTypeFromItsNameAndContent()
-        Dim log As New ScheduledLogFile()
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.MyriadMainLog, log.GetLogFileType(WriteFile("day.mml", "+|14:00|A|DRV|Drive")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.PlayoutOneMusicLog, log.GetLogFileType(WriteFile("day.dpl", "#HOURSTART 14")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.CSVAudio, log.GetLogFileType(WriteFile("list.csv", "id,length", "12,30")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.MusicLog, log.GetLogFileType(WriteFile("music.log", "+14:00 Drive", "1234")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.AdvertLog, log.GetLogFileType(WriteFile("traffic.log", "|1|14:00:00|5001|00:30|x|Spot|")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.BasicAudio, log.GetLogFileType(WriteFile("ids.txt", "1001", "1002")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLMyriadLogHours, log.GetLogFileType(WriteFile("hours.xml", "<log><logHour time=""14:00""/></log>")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLMyriadLogSection, log.GetLogFileType(WriteFile("sections.xml", "<log><logSection start=""2024-01-15T14:00:00""/></log>")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLRCSLog, log.GetLogFileType(WriteFile("rcs.xml", "<Schedule xmlns=""urn:ScheduleSchema.xml""><Event/></Schedule>")))
-    End Sub
-
-    <Fact>
-    Public Sub RefusesEmptyFilesAndForeignXml()
-        Dim log As New ScheduledLogFile()
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.Unknown, log.GetLogFileType(WriteFile("empty.txt")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.Unknown, log.GetLogFileType(WriteFile("other.xml", "<Schedule xmlns=""urn:other""/>")))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.Unknown, log.GetLogFileType(WriteFile("broken.xml", "<log>")))
-    End Sub
 
     <Fact>
     Public Async Function ReadsEveryTrafficLineLayout() As Task
@@ -71,68 +35,6 @@ Public Class ScheduledLogFileTests
         Assert.Equal(New TimeSpan(14, 30, 0), advert.ReferenceTime)
         Assert.Equal(5004, advert.MediaId)
         Assert.Equal("Converted spot", advert.AdvertTitle)
-    End Function
-
-    <Fact>
-    Public Async Function LoadsAnAdvertLogIntoBreaksByTime() As Task
-        Dim fileName = WriteFile("traffic.tpl",
-                                 "|1|14:00:00|5001|00:30|x|First|",
-                                 "|2|14:00:30|5002|00:30|x|Second|",
-                                 "|1|15:00:00|5003|00:20|x|Next hour|")
-        Dim log As New ScheduledLogFile()
-        Assert.True(Await log.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.All))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.AdvertLog, log.LogFileType)
-        Assert.Equal(3, log.LogItems.Count)
-        ' The second spot runs on from the first, so it belongs to the 14:00 break.
-        Assert.Equal(New TimeSpan(14, 0, 0), log.LogItems(1).ReferenceDateTimeUtc.TimeOfDay)
-        Assert.Equal(Date.MinValue.Date, log.LogItems(1).ReferenceDateTimeUtc.Date)
-
-        Dim oneHour As New ScheduledLogFile()
-        Assert.True(Await oneHour.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.SpecificHour, CSng(TimeSpan.FromHours(15).TotalSeconds)))
-        Assert.Equal(5003, oneHour.LogItems.Single.MediaId)
-    End Function
-
-    <Fact>
-    Public Async Function LoadsAnXmlLogByHour() As Task
-        Dim fileName = WriteFile("hours.xml",
-                                 "<log date=""2024-01-15"">",
-                                 "  <logHour time=""14:00"" title=""Drive"" mode=""LiveAssist""><item mediaId=""1001"" title=""Song"" artist=""Band"" chain=""Stop""/></logHour>",
-                                 "  <logHour time=""15:00"" title=""Evening""><item mediaId=""1002""/><item mediaId=""1003""/></logHour>",
-                                 "</log>")
-        Dim log As New ScheduledLogFile()
-        Assert.True(Await log.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.All))
-        Assert.Equal(5, log.LogItems.Count)
-        Assert.Equal(LogItemChainTypeEnum.Stop, log.LogItems(1).ChainType)
-
-        Dim oneHour As New ScheduledLogFile()
-        Assert.True(Await oneHour.LoadFileAsync(fileName, Date.Today, True, ScheduledLogFile.LoadPeriodEnum.SpecificHour, CSng(TimeSpan.FromHours(15).TotalSeconds)))
-        Assert.Equal({1002, 1003}, oneHour.LogItems.Skip(1).Select(Function(i) i.MediaId).ToArray)
-    End Function
-
-    <Fact>
-    Public Async Function LoadsAnRcsSchedule() As Task
-        Dim fileName = WriteFile("rcs.xml",
-                                 "<Schedule xmlns=""urn:ScheduleSchema.xml"" Date=""2024-01-15"">",
-                                 "  <Event AirTime=""14:03:00""><CutId>2001</CutId><Title>First</Title><Length>00:03:10</Length></Event>",
-                                 "  <Event AirTime=""14:06:10""><CutId>2002</CutId><Title>Second</Title></Event>",
-                                 "  <Event AirTime=""14:09:00""><Title>No cut</Title></Event>",
-                                 "</Schedule>")
-        Dim log As New ScheduledLogFile()
-        Assert.True(Await log.LoadFileAsync(fileName, Date.Today, True))
-        Assert.Equal(ScheduledLogFile.LogFileTypeEnum.XMLRCSLog, log.LogFileType)
-        Assert.Equal({2001, 2002}, log.LogItems.Select(Function(i) i.MediaId).ToArray)
-        Assert.Equal(New TimeSpan(0, 3, 10), log.LogItems(0).ReferenceLength)
-    End Function
-
-    <Fact>
-    Public Async Function LoadsPlainIdsAndCsvIntoMediaItems() As Task
-        Dim ids As New ScheduledLogFile()
-        Assert.True(Await ids.LoadFileAsync(WriteFile("ids.txt", "1001", "<PAUSE>", """1002"",x"), Date.Today, True))
-        Assert.Equal({1001, -2, 1002}, ids.MediaItems.Select(Function(m) m.MediaId).ToArray)
-
-        Dim csv As New ScheduledLogFile()
-        Assert.True(Await csv.LoadFileAsync(WriteFile("list.csv", "Title,CartNo", "Song,1005", "# comment", "Other,1006"), Date.Today, True))
-        Assert.Equal({1005, 1006}, csv.MediaItems.Select(Function(m) m.MediaId).ToArray)
     End Function
 
 End Class
@@ -230,6 +132,7 @@ Public Class SchedulingRulesTests
 
 End Class
 
+' GroupSettings (the import groups' JSON) holds WPF colours, so its round trip is checked by reading.
 Public Class SchedulingSettingsTests
 
     <Fact>
