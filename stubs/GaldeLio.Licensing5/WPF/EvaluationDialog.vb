@@ -1,6 +1,6 @@
 ' Stand-in for the GaldeLio.Licensing5 licence system (not available): the design-time
-' evaluation dialog. It asks whether to go on evaluating the unlicensed product or stop; it
-' offers no licence install, since the stand-in has no licences.
+' evaluation dialog. The stand-in has no licences and no evaluation period, so it only says the
+' product is not licensed and always answers Exit: the licence check stays in force.
 Imports System.Windows
 
 Namespace GaldeLio.Licensing5.WPF
@@ -28,9 +28,9 @@ Namespace GaldeLio.Licensing5.WPF
         End Sub
 
         Public Function ShowDialog() As EvaluationDialogResult
-            Dim answer = MessageBox.Show($"{_ProductName} is not licensed on this machine ({_Monitor?.EvaluationKeyName})." & vbCrLf & vbCrLf &
-                                         "Continue evaluating it?", _ProductName, MessageBoxButton.YesNo, MessageBoxImage.Warning)
-            Return If(answer = MessageBoxResult.Yes, EvaluationDialogResult.ContinueEvaluation, EvaluationDialogResult.Exit)
+            MessageBox.Show($"{_ProductName} is not licensed on this machine ({_Monitor?.EvaluationKeyName}), and no evaluation is available.",
+                            _ProductName, MessageBoxButton.OK, MessageBoxImage.Warning)
+            Return EvaluationDialogResult.Exit
         End Function
 
     End Class
