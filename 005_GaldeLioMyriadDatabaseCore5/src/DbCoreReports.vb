@@ -21,6 +21,15 @@ Partial Public Class DbCoreShared
         Personal = 1
         [Shared] = 2
         Network = 4
+        ' The names the playout's favourites code also uses: an unset type, the user's own and
+        ' the shared sets, and the sets it builds itself (a system category, news, or a set that
+        ' plays straight from a button index).
+        Undefined = Unknown
+        UserFavourites = Personal
+        SharedFavourites = [Shared]
+        SystemCategorySet = 8
+        News = 16
+        DirectToIndex = 32
     End Enum
 
     Public Enum MediaItemJumpSetTypeEnum

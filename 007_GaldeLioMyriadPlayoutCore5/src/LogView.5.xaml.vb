@@ -15,7 +15,7 @@ Imports GaldeLio.MyriadMediaEngineCore5
 Imports DevComponents.Wpf
 Imports DevComponents.WpfRibbon
 Imports Prism.Commands
-Imports PlayoutCoreShared
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 Partial Public Class LogView
     Inherits UserControl

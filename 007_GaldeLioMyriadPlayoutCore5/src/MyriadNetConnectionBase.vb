@@ -165,13 +165,13 @@ Public MustInherit Class MyriadNetConnectionBase
 
     Public Property ToggleControlCommand As New DelegateCommand(Of MyriadNetConnectionBase)(AddressOf ToggleControl, AddressOf CanToggleControl)
 
-    Protected WithEvents _Settings As StationSettings.ConnectionSettingsBase
+    Protected WithEvents _Settings As Stations.Settings.Connections.SettingsBase
 
-    Public Property Settings As StationSettings.ConnectionSettingsBase
+    Public Property Settings As Stations.Settings.Connections.SettingsBase
         Get
             Return _Settings
         End Get
-        Set(value As StationSettings.ConnectionSettingsBase)
+        Set(value As Stations.Settings.Connections.SettingsBase)
             If (_Settings Is Nothing) OrElse Not _Settings.Equals(value) Then
                 _Settings = value
                 Me.NotifyPropertyChanged("Settings")
@@ -180,7 +180,7 @@ Public MustInherit Class MyriadNetConnectionBase
         End Set
     End Property
 
-    Private Sub _Settings_IsEnabledChanged(sender As StationSettings.ConnectionSettingsBase, newValue As Boolean) Handles _Settings.IsEnabledChanged
+    Private Sub _Settings_IsEnabledChanged(sender As Stations.Settings.Connections.SettingsBase, newValue As Boolean) Handles _Settings.IsEnabledChanged
         Me.NotifyPropertyChanged("IsEnabled")
     End Sub
 

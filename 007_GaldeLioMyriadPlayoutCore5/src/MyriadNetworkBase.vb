@@ -1,3 +1,4 @@
+Imports GaldeLio.MyriadCore5.Splits
 Imports GaldeLio.MyriadDatabaseCore5
 
 ''' <summary>Contains information, method definitions and events related to both type Playback and Punchout split groups and advert breaks. It also has some enumerations which are used by classes that inherit the MyriadNetworkBase.</summary>

@@ -4,6 +4,9 @@ Imports GaldeLio.Common5
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
 
+' Moved down from 007 so that 005's favourite set lists can hold it; its namespace stays the playout's.
+Namespace Global.GaldeLio.MyriadPlayoutCore5
+
 ''' <summary>
 ''' Only title, setType, isEditable, staticItems and itemReference are serialized. Filename is not a
 ''' data member, so a deserialized set has an empty Filename until one is assigned.
@@ -133,3 +136,5 @@ Public Class FavouritesSetListItem : Implements INotifyPropertyChanged
   End Sub
 
 End Class
+
+End Namespace
