@@ -131,6 +131,12 @@ Partial Public Class StationSettings
         Bauer2
         Smpp
         SmppDmd
+        ' The providers whose settings the traffic group also stores (InrixUkSettings …).
+        TrafficScotland
+        TrafficWales
+        Generic
+        Here
+        InrixUk
     End Enum
 
     ''' <summary>The Highways England region reported on.</summary>

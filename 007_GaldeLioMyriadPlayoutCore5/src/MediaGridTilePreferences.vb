@@ -11,7 +11,7 @@ Public Class MediaGridTilePreferences
     ''' </summary>
     Private _ViewStyle As ViewStyle
     Private _NumberVisibleJumpButtons As Integer = 10
-    Private _SelectedJumpSetType As MediaItemJumpSetTypeEnum = MediaItemJumpSetTypeEnum.Cart
+    Private _SelectedJumpSetType As MediaItemJumpSetTypeEnum = MediaItemJumpSetTypeEnum.Personal
     Private _ShowImages As Boolean = True
     Private _ShowItemTypeColors As Boolean = True
     Private _ShowCategoryColors As Boolean = True

@@ -37,7 +37,7 @@ Partial Public Class MediaGridView
             destMediaId = CurrentUser.Preferences.MediaItems.LastBrowsedMediaId
         End If
 
-        destMediaId = DbCoreShared.BrowseForMediaId(MyriadDatabase, StationId, CurrentUser, Me, destMediaId.Value, MediaItem.ContentTypesEnum.Audio)
+        destMediaId = DbCoreShared.BrowseForMediaId(MyriadDatabase, StationId, CurrentUser, Me, destMediaId.Value, MediaItem.ContentTypesEnum.AudioFile)
         ' A zero or negative ID from the browse dialog ends the copy without a message.
         If destMediaId <= 0 Then Return
 
@@ -70,7 +70,7 @@ Partial Public Class MediaGridView
             End If
         End If
 
-        Dim progress As ProgressClass = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.Standard)
+        Dim progress As ProgressClass = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
         ' Progress may be Nothing. The copy still runs, just without a visible bar.
         If progress IsNot Nothing Then
             progress.MultiLineCaption = String.Format("Copying Media Item {0} to {1}", sourceMediaId.Value.ToString(), destMediaId.ToString())
@@ -81,9 +81,9 @@ Partial Public Class MediaGridView
             ' IndexOfMediaId gives a negative index otherwise.
             Dim viewModelItemIndex As Integer = _AllViewModelItems.IndexOfMediaId(destMediaId.Value)
             If viewModelItemIndex >= 0 Then
-                Dim mediaFlags As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.Basic Or MediaItem.AdditionalInfoEnum.CategoriesNames Or MediaItem.AdditionalInfoEnum.ItemTags
+                Dim mediaFlags As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.None Or MediaItem.AdditionalInfoEnum.FirstCategory Or MediaItem.AdditionalInfoEnum.FullAttributes
                 ' Images are read only when tiles display them, to avoid the extra fetch.
-                If _TilePreferences IsNot Nothing AndAlso _TilePreferences.ShowImages Then mediaFlags = mediaFlags Or MediaItem.AdditionalInfoEnum.ImagesList
+                If _TilePreferences IsNot Nothing AndAlso _TilePreferences.ShowImages Then mediaFlags = mediaFlags Or MediaItem.AdditionalInfoEnum.AllImages
                 Dim newMediaItem As MediaItem = mdb.ReadItem(destMediaId.Value, _AttributesStationId, mediaFlags, True, False)
                 _AllViewModelItems(viewModelItemIndex).MediaItem = newMediaItem
                 ' The destination now holds the copied media, so it is no longer orphaned.
@@ -100,7 +100,7 @@ Partial Public Class MediaGridView
 
     ''' <summary>Cues whatever is selected in the media grid</summary>
     Private Async Sub CueMedia(playMode As QuickPlayMediaModeEnum?)
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.UseDefault
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
         ' The call stack is inspected so the metrics event records how the command was invoked.
         Dim callerType As DelegateCommandCallerTypeEnum = GetDelegateCommandCallerType(New StackTrace())
         Dim eventProps As New Dictionary(Of String, String) From {
@@ -108,14 +108,14 @@ Partial Public Class MediaGridView
             {"playMode", playMode.ToString()}
         }
         MetricsWatcher.TrackEvent("CueMedia", eventProps, Nothing)
-        Await PlayoutCoreShared.QuickCueMediaItemAsync(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaGrid, PlayerOrderSettings.ItemTypesEnum.Automatic, _MediaEngine, _MyriadDatabase, False)
+        Await PlayoutCoreShared.QuickCueMediaItemAsync(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaGrid, PlayerOrderSettings.ItemTypesEnum.Empty, _MediaEngine, _MyriadDatabase, False)
     End Sub
 
     ''' <summary>Cues whatever is selected in the media grid in preview</summary>
     Private Async Sub CueMediaPreview(playMode As QuickPlayMediaModeEnum?)
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.UseDefault
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
         ' Same as CueMedia, but uses the Preview player type and records no metrics event.
-        Await PlayoutCoreShared.QuickCueMediaItemAsync(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaGrid, PlayerOrderSettings.ItemTypesEnum.Preview, _MediaEngine, _MyriadDatabase, False)
+        Await PlayoutCoreShared.QuickCueMediaItemAsync(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaGrid, PlayerOrderSettings.ItemTypesEnum.PreviewItem, _MediaEngine, _MyriadDatabase, False)
     End Sub
 
     ''' <summary>Fixes an orphaned selected item</summary>
@@ -128,7 +128,7 @@ Partial Public Class MediaGridView
         End If
         Dim fileParams As New MyriadMedia.ImportMediaFileParams
         With fileParams
-            .Progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.Standard)
+            .Progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
             AppCallback.DisplayDockedProgressBar(Me, .Progress)
             .InhibitWriteToMediaFile = True
         End With
@@ -191,7 +191,7 @@ Partial Public Class MediaGridView
             Dim progress As ProgressClass = Nothing
             ' Without AppCallback the mixdown still runs, with no progress reporting.
             If AppCallback IsNot Nothing Then
-                progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.Standard)
+                progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
                 progress.MultiLineCaption = "Importing Pad MixDown..."
                 AppCallback.DisplayDockedProgressBar(Me, progress)
             End If

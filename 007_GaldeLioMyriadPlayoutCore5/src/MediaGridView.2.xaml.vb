@@ -55,7 +55,7 @@ Partial Public Class MediaGridView
         End If
 
         ' A command bound with no parameter opens the full editor.
-        If editType Is Nothing Then editType = EditMediaTypeEnum.FullEditor
+        If editType Is Nothing Then editType = EditMediaTypeEnum.FullEdit
 
         ' The stack trace is created inside the handler itself. Creating it in a shared helper
         ' would add a frame to what GetDelegateCommandCallerType inspects.
@@ -114,7 +114,7 @@ Partial Public Class MediaGridView
         ' Publishing is offered only for audio or video items that have playable content. All
         ' other content types are refused.
         Select Case selectedItem.MediaItem.ContentType
-            Case MediaItem.ContentTypesEnum.Audio, MediaItem.ContentTypesEnum.Video
+            Case MediaItem.ContentTypesEnum.AudioFile, MediaItem.ContentTypesEnum.Video
                 Return selectedItem.HasPlayableContent
             Case Else
                 Return False

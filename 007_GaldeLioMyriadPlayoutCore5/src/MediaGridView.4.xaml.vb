@@ -185,10 +185,10 @@ Partial Public Class MediaGridView
 
         ' read from database
 
-        Dim databaseAdditionalInfo As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.TitlesTagsMetadataFile
+        Dim databaseAdditionalInfo As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.FullAttributes
         If Not (_TilePreferences Is Nothing) AndAlso _TilePreferences.ShowImages Then
             ' Images are read only when tiles show them.
-            databaseAdditionalInfo = databaseAdditionalInfo Or MediaItem.AdditionalInfoEnum.ImagesList
+            databaseAdditionalInfo = databaseAdditionalInfo Or MediaItem.AdditionalInfoEnum.AllImages
         End If
 
         Dim newStartId As Long = _BaseMediaId
@@ -224,7 +224,7 @@ Partial Public Class MediaGridView
             With item
                 ' Orphaned media is a record that is not saved and has no content or length,
                 ' but whose file exists.
-                If (Not .SavedInDatabase) And (.ContentExists = ContentExistsEnum.None) And (Not .HasLength) Then
+                If (Not .SavedInDatabase) And (.ContentExists = ContentExistsEnum.Unknown) And (Not .HasLength) Then
                     ' SavedInDatabase = False => mediaLocation field is not populated
                     Dim mediaFilename = .MediaLocation
                     If String.IsNullOrEmpty(mediaFilename) Then

@@ -27,9 +27,6 @@ Partial Public Class MediaGridView
 			End If
 
 			Me._SearchMediaParams.AttributesStationId = Me._AttributesStationId
-			' The Or keeps any flags already set in the search parameters and adds
-			' IgnoreNextEvent.
-			Me._SearchMediaParams.AdditionalInfo = Me._SearchMediaParams.AdditionalInfo Or MediaItem.AdditionalInfoEnum.IgnoreNextEvent
 
 			Dim results = Await Me.MyriadDatabase.Media.SearchMediaAsync(Me._SearchMediaParams)
 
@@ -134,7 +131,7 @@ Partial Public Class MediaGridView
 		End If
 
 		Using New WaitCursor
-			Dim progress = Me.AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.NotCancellable)
+			Dim progress = Me.AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
 
 			If progress IsNot Nothing Then
 				progress.MultiLineCaption = $"Deleting Media Item {mivm.MediaId.ToString}"
@@ -181,7 +178,7 @@ Partial Public Class MediaGridView
 			End If
 
 			' Use a browse for media here 
-			destMediaId = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, Me.StationId, Me.CurrentUser, Me, destMediaId.Value, MediaItem.ContentTypesEnum.AudioOrVideo)
+			destMediaId = DbCoreShared.BrowseForMediaId(Me.MyriadDatabase, Me.StationId, Me.CurrentUser, Me, destMediaId.Value, MediaItem.ContentTypesEnum.AudioFile)
 
 			' A result of 0 or less ends the move without a message.
 			If destMediaId <= 0 Then
@@ -219,7 +216,7 @@ Partial Public Class MediaGridView
 
 			' The progress bar is requested only after all checks have passed, so early exits
 			' never hold one.
-			Dim progress = Me.AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.NotCancellable)
+			Dim progress = Me.AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
 
 			If progress IsNot Nothing Then
 				progress.MultiLineCaption = $"Moving Media Item {sourceMediaId.Value.ToString} to {destMediaId.ToString}"
@@ -252,9 +249,9 @@ Partial Public Class MediaGridView
 				Dim destItemIndex = Me._AllViewModelItems.IndexOfMediaId(destMediaId.Value)
 
 				If destItemIndex >= 0 Then
-					Dim infoGet As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.HasMedia Or MediaItem.AdditionalInfoEnum.IncludeMediaOverlapsAndEventIds
+					Dim infoGet As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.None
 					If Me._TilePreferences IsNot Nothing AndAlso Me._TilePreferences.ShowImages Then
-						infoGet = infoGet Or MediaItem.AdditionalInfoEnum.CoverArt
+						infoGet = infoGet Or MediaItem.AdditionalInfoEnum.FirstImage
 					End If
 
 					Me._AllViewModelItems(destItemIndex).MediaItem = myriadMedia.ReadItem(destMediaId.Value, Me._AttributesStationId, infoGet, True, False)

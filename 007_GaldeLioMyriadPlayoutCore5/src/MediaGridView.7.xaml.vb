@@ -64,7 +64,7 @@ Partial Public Class MediaGridView
         Dim dpb As ProgressClass = Nothing
         ' Without an AppCallback no progress bar is shown and the work runs unreported.
         If AppCallback IsNot Nothing Then
-            dpb = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.ProgressBarWithCancelButton)
+            dpb = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
             dpb.MultiLineCaption = "Replacing..."
             AppCallback.DisplayDockedProgressBar(Me, dpb)
         End If
@@ -78,16 +78,9 @@ Partial Public Class MediaGridView
             ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then Exit Sub
 
         'Create new import parameters to replace the audio
-        Dim paramsMain = New ImportMediaFileParams With {.Flags = ImportMediaFileParams.ImportFlags.Overwrite Or
-                                                           ImportMediaFileParams.ImportFlags.RemoveConvertFlags Or
-                                                           ImportMediaFileParams.ImportFlags.ItemCanPlay Or
-                                                           ImportMediaFileParams.ImportFlags.ItemCheckedOut}
+        Dim paramsMain = New ImportMediaFileParams With {.Flags = ImportMediaFileParams.ImportFlags.SimpleImport}
         If _MyriadDatabase.DatabaseSettings.Media.ImportAudioAutoTop Then
-            paramsMain.Flags = paramsMain.Flags Or ImportMediaFileParams.ImportFlags.ItemTop
-        End If
-        ' Applied only when an engine exists and its settings allow non-global formats.
-        If _MediaEngine IsNot Nothing AndAlso _MediaEngine.Settings.NewMedia.AllowNonGlobalFormat Then
-            paramsMain.Flags = paramsMain.Flags Or ImportMediaFileParams.ImportFlags.ForceMainFileFormat
+            paramsMain.Flags = paramsMain.Flags Or ImportMediaFileParams.ImportFlags.AutoTop
         End If
 
         paramsMain.Progress = dpb
@@ -161,7 +154,7 @@ Partial Public Class MediaGridView
 
         Dim dpb As ProgressClass = Nothing
         If AppCallback IsNot Nothing Then
-            dpb = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.ProgressBarWithCancelButton)
+            dpb = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
             dpb.MultiLineCaption = "Exporting..."
             AppCallback.DisplayDockedProgressBar(Me, dpb)
         End If

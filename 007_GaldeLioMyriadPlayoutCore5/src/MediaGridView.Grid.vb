@@ -297,7 +297,7 @@ Partial Public Class MediaGridView
     Private Async Sub ExportMediaFileAsync()
         Dim mediaItem = _AllViewModelItems.SelectedItem?.MediaItem
         If _MyriadDatabase Is Nothing OrElse mediaItem Is Nothing Then Return
-        If mediaItem.TotalLength <= TimeSpan.Zero OrElse mediaItem.ContentType <> MediaItem.ContentTypesEnum.Audio Then
+        If mediaItem.TotalLength <= TimeSpan.Zero OrElse mediaItem.ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
             MessageBox.Show("Only audio items with media can be exported.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
@@ -317,10 +317,10 @@ Partial Public Class MediaGridView
         If formatType = AudioFormat.FormatTypeEnum.Unknown Then Return
         Dim exportFormat = mediaItem.AudioFormat.GetCopy
         exportFormat.FormatType = formatType
-        If Not exportFormat.ShowFormatChooser(Window.GetWindow(Me), formatType, AudioFormat.FormatChooserSectionEnum.All) Then Return
+        If Not exportFormat.ShowFormatChooser(Window.GetWindow(Me), formatType, AudioFormat.FormatChooserSectionEnum.FF_ALL) Then Return
         If Not GeneralEx.DFSDelete(exportFilename) Then Return
 
-        Dim progress As ProgressClass = AppCallback?.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.TimeDefined)
+        Dim progress As ProgressClass = AppCallback?.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
         If progress IsNot Nothing Then AppCallback.DisplayDockedProgressBar(Me, progress)
         Dim exportParams As New MyriadMedia.ExportFileParams With {.AudioFormat = exportFormat, .Progress = progress}
         Dim success = Await Task.Run(Function() mediaItem.ExportFile(exportFilename, exportParams))

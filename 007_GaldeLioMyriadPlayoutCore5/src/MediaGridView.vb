@@ -46,7 +46,7 @@ Partial Public Class MediaGridView
     Private Sub _MyriadMedia_ActionEvent(sender As MyriadMedia, e As MyriadMedia.MyriadMediaActionEventArgs)
         If e IsNot Nothing Then
             Select Case e.Action
-                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.Delete
+                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.ItemDeleted
                     If TypeOf e.ParamObject Is MediaItem Then
                         If _AllViewModelItems IsNot Nothing Then
                             Dim records = (From m In _AllViewModelItems Where m.MediaId = DirectCast(e.ParamObject, MediaItem).MediaId Select m).ToList
@@ -55,13 +55,13 @@ Partial Public Class MediaGridView
                             If records.Count > 0 Then records.ForEach(Sub(m) _AllViewModelItems.Remove(m))
                         End If
                     End If
-                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.Insert
+                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.ItemCopied
                     If _AllViewModelItems IsNot Nothing AndAlso e.ParamValue = 0 Then
                         Dim records = (From m In _AllViewModelItems Where m.MediaId = e.ParamValue Select m).ToList
                         If records.Count > 0 Then records.ForEach(Sub(m)
                                                                   End Sub)
                     End If
-                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.UpdateAttributes
+                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.ItemMoved
                     If _AllViewModelItems IsNot Nothing Then
                         ' For attribute changes the media id comes from ParamValue, not e.MediaId.
                         ' Matching items are expired rather than replaced.
@@ -70,7 +70,7 @@ Partial Public Class MediaGridView
                             records.ForEach(Sub(m) m.ExpireItem)
                         End If
                     End If
-                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.Update
+                Case MyriadMedia.MyriadMediaEventArgsBase.ActionFlags.WriteMediaItem
                     ' An Update with MediaId 0 names no record and is ignored.
                     If e.MediaId <> 0 Then
                         If _AllViewModelItems IsNot Nothing Then
@@ -151,7 +151,7 @@ Partial Public Class MediaGridView
                 If _CurrentUser IsNot Nothing Then
                     ' This local deliberately shadows the property until it is fully loaded, and
                     ' is assigned to the property only at the end.
-                    Dim PersonalJumpSet As New Media.Jump.MediaItemJumpSet(MediaItemJumpSetTypeEnum.MediaWall)
+                    Dim PersonalJumpSet As New Media.Jump.MediaItemJumpSet(MediaItemJumpSetTypeEnum.Personal)
                     Dim sFile As String = _CurrentUser.Preferences.MediaItems.BaseDirectory & "\MediaWall\" & "JumpSets.xml"
                     ' The file is loaded only if its folder exists or can be created.
                     If SharedMethods.CreateDirectory(IO.Path.GetDirectoryName(sFile), False) Then

@@ -862,14 +862,14 @@ Partial Public Class MediaGridView
         If mediaVm?.MediaItem Is Nothing Then Return False
 
         ' Set the default play mode.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.Play
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
 
         ' Must have selected a playable media item
         Select Case playMode
 
             ' A Nothing mode is treated as Play. Any mode not listed falls back to the same
             ' HasPlayableContent test as Play.
-            Case QuickPlayMediaModeEnum.Play
+            Case QuickPlayMediaModeEnum.FullItem
                 Return mediaVm.MediaItem.HasPlayableContent
 
             Case QuickPlayMediaModeEnum.Hook
@@ -926,7 +926,7 @@ Partial Public Class MediaGridView
     Private Sub PlayMedia(playMode As QuickPlayMediaModeEnum?)
 
         ' Set the default play mode.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.Play
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
 
         ' Track
         Dim callerType As DelegateCommandCallerTypeEnum = GetDelegateCommandCallerType(New System.Diagnostics.StackTrace)
@@ -970,7 +970,7 @@ Partial Public Class MediaGridView
     Private Sub PreviewMedia(playMode As QuickPlayMediaModeEnum?)
 
         ' Set the default play mode.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.Play
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
 
         ' Track
         Dim callerType As DelegateCommandCallerTypeEnum = GetDelegateCommandCallerType(New System.Diagnostics.StackTrace)

@@ -281,7 +281,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                         ' converted first; the artist query reuses the same bounds.
                         cmd.Parameters.AddWithValue("@StartSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.StartDateTime.ToUniversalTime)) ' First millisecond
                         cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.ToUniversalTime)) ' Last millisecond
-                        cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.Played)
+                        cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.LogPlayed)
                         Try
                             Using rdr As SqlDataReader = Await cmd.ExecuteReaderAsync(ct)
                                 ' Rows come ordered by SequenceBase, so plays on the same day
@@ -359,7 +359,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                         cmd.Parameters.AddWithValue("@artistId", 0) ' dummy placeholder - set later in loop below
                         cmd.Parameters.AddWithValue("@StartSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.StartDateTime.ToUniversalTime)) ' First millisecond
                         cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.ToUniversalTime)) ' Last millisecond
-                        cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.Played)
+                        cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.LogPlayed)
                         ' The item's own plays are excluded, so ArtistPlayCount counts only
                         ' other items.
                         cmd.Parameters.AddWithValue("@ignoreMediaId", mediaId)
@@ -520,7 +520,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                     cmd.Parameters.AddWithValue("@Information", attributeNumber)
                     cmd.Parameters.AddWithValue("@StartSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.StartDateTime.ToUniversalTime)) ' First millisecond
                     cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.ToUniversalTime)) ' Last millisecond
-                    cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.Played)
+                    cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.LogPlayed)
                     Try
                         Using rdr As SqlDataReader = Await cmd.ExecuteReaderAsync(ct)
                             Dim dayHourCount As ItemDayHourCount = Nothing
@@ -607,7 +607,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
         Dim warningTasks As New List(Of Task)
         ' NEAREST PLAY of Item
         warningTasks.Add(Task.Run(Async Function()
-                                      Dim ReadNearestItemTask As Task(Of Scheduler.ReadNearestResults) = Scheduler.ReadNearestPlaysAsync(New Scheduler.ReadNearestPlaysParams(Scheduler.HistoryTypeEnum.Item, Nothing, database, stationId, testDateLocal.ToUniversalTime, 1) With {
+                                      Dim ReadNearestItemTask As Task(Of Scheduler.ReadNearestResults) = Scheduler.ReadNearestPlaysAsync(New Scheduler.ReadNearestPlaysParams(Scheduler.HistoryTypeEnum.MediaItemHistory, Nothing, database, stationId, testDateLocal.ToUniversalTime, 1) With {
                                                                                                               .MediaId = MediaItemViewModel.MediaId,
                                                                                                               .IgnoreLogReference = Me._IgnoreLogReference
                                                                                                               }, silentMode)
@@ -650,7 +650,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                                   End Function))
         ' nearest previous contains the plays of the Media Item 1 day prior and nearest next contains the plays 1 day after
         warningTasks.Add(Task.Run(Async Function()
-                                      Dim readNearestItem As Scheduler.ReadNearestResults = Await Scheduler.ReadNearestPlaysAsync(New Scheduler.ReadNearestPlaysParams(Scheduler.HistoryTypeEnum.CurrentWeek, Nothing, database, stationId, testDateLocal.ToUniversalTime, 1) With {
+                                      Dim readNearestItem As Scheduler.ReadNearestResults = Await Scheduler.ReadNearestPlaysAsync(New Scheduler.ReadNearestPlaysParams(Scheduler.HistoryTypeEnum.MediaItemAdjacentDay, Nothing, database, stationId, testDateLocal.ToUniversalTime, 1) With {
                                                                                                       .MediaId = MediaItemViewModel.MediaId,
                                                                                                       .IgnoreLogReference = Me._IgnoreLogReference
                                                                                                       }, silentMode)
@@ -706,7 +706,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                                           ' single task. Each query ignores this item's own
                                           ' MediaId, so only other items by the artist count.
                                           For Each artist As ArtistInfo In MediaItemViewModel.MediaItem.Artists
-                                              Dim ReadNearestArtistsTask As Task(Of Scheduler.ReadNearestResults) = Scheduler.ReadNearestPlaysAsync(New Scheduler.ReadNearestPlaysParams(Scheduler.HistoryTypeEnum.Artist, Nothing, database, stationId, testDateLocal.ToUniversalTime, 1) With {
+                                              Dim ReadNearestArtistsTask As Task(Of Scheduler.ReadNearestResults) = Scheduler.ReadNearestPlaysAsync(New Scheduler.ReadNearestPlaysParams(Scheduler.HistoryTypeEnum.ArtistHistory, Nothing, database, stationId, testDateLocal.ToUniversalTime, 1) With {
                                                                                                                         .IgnoreMediaId = MediaItemViewModel.MediaId,
                                                                                                                         .ArtistId = artist.ArtistId,
                                                                                                                         .IgnoreLogReference = Me._IgnoreLogReference

@@ -64,7 +64,7 @@ Partial Public Class MediaLibraryView
         ' can only return Yes or No.
         If System.Windows.MessageBox.Show($"Are you sure you want to delete the item {mediaItemViewModel.MediaId} ('{mediaItemViewModel.ItemTitle}')", GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then Return
 
-        Dim prog = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.ItemsProgress)
+        Dim prog = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
         If prog IsNot Nothing Then
             prog.MultiLineCaption = $"Deleting Media Item {mediaItemViewModel.MediaId.ToString()}"
             AppCallback.DisplayDockedProgressBar(Me, prog)
@@ -100,7 +100,7 @@ Partial Public Class MediaLibraryView
         Dim callerType = GetDelegateCommandCallerType(New StackTrace())
         ' A missing mode falls back to preview, which makes playMode.Value below always have a
         ' value.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.PreviewMedia
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
         Dim mediaItem = _ViewModel.FilteredDisplayItems?.SelectedItem?.MediaItem
         If mediaItem Is Nothing Then Return
         Dim props = New Dictionary(Of String, String) From {
@@ -110,7 +110,7 @@ Partial Public Class MediaLibraryView
         ' Unlike delete, this event is only recorded once there is an item to preview.
         MetricsWatcher.TrackEvent(NameOf(MediaLibraryView.CueMediaPreview), props, Nothing)
 
-        Await QuickCueMediaItemAsync(mediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaLibrary, PlayerOrderSettings.ItemTypesEnum.Unknown, _MediaEngine, _ViewModel.MyriadDatabaseBasic, False)
+        Await QuickCueMediaItemAsync(mediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaLibrary, PlayerOrderSettings.ItemTypesEnum.Empty, _MediaEngine, _ViewModel.MyriadDatabaseBasic, False)
     End Sub
 
 

@@ -80,7 +80,7 @@ Partial Public Class MediaLibraryView
         Dim myProgress As ProgressClass = Nothing
         ' Without AppCallback, myProgress stays Nothing and the export gets no progress object.
         If AppCallback IsNot Nothing Then
-            myProgress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.TimeDefined)
+            myProgress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
             myProgress.MultiLineCaption = "Exporting..."
             AppCallback.DisplayDockedProgressBar(Me, myProgress)
         End If
@@ -153,7 +153,7 @@ Partial Public Class MediaLibraryView
 
         ' we can only export audio files for now
         Select Case myMediaItem.ContentType
-            Case MediaItem.ContentTypesEnum.Audio
+            Case MediaItem.ContentTypesEnum.AudioFile
             Case Else
                 MessageBox.Show("You can currently only export Audio items", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 Return
@@ -228,13 +228,13 @@ Partial Public Class MediaLibraryView
                 ' Default bitrates for lossy formats. The chooser below can still change them.
                 myExportAudioFormat.BitRate = 320
 
-            Case AudioFormat.FormatTypeEnum.Aac
+            Case AudioFormat.FormatTypeEnum.MfCompatible
                 myExportAudioFormat.BitRate = 256
         End Select
 
         ' Cancelling the chooser exits before a progress bar is requested, so nothing needs
         ' releasing.
-        If Not myExportAudioFormat.ShowFormatChooser(Window.GetWindow(Me), myFormatType, AudioFormat.FormatChooserSectionEnum.All) Then Exit Sub
+        If Not myExportAudioFormat.ShowFormatChooser(Window.GetWindow(Me), myFormatType, AudioFormat.FormatChooserSectionEnum.FF_ALL) Then Exit Sub
         Dim myParams = New MyriadMedia.ExportFileParams With
             {
                 .AudioFormat = myExportAudioFormat
@@ -243,7 +243,7 @@ Partial Public Class MediaLibraryView
         Dim myProgress As ProgressClass = Nothing
 
         If AppCallback IsNot Nothing Then
-            myProgress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.TimeDefined)
+            myProgress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
             myProgress.MultiLineCaption = "Exporting..."
             AppCallback.DisplayDockedProgressBar(Me, myProgress)
         End If

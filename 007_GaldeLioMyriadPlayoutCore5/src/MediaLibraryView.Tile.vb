@@ -34,8 +34,8 @@ Partial Public Class MediaLibraryView
         AddToFavouritesCommand = New DelegateCommand(AddressOf ExecuteAddToFavourites, AddressOf CanExecuteAddToFavourites)
         DeleteMediaCommand = New DelegateCommand(AddressOf ExecuteDeleteMediaAsync, AddressOf CanEditSelectedMedia)
         EditMediaCommand = New DelegateCommand(Of EditMediaTypeEnum?)(AddressOf EditMedia, Function(editType) CanEditSelectedMedia())
-        PlayItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(QuickPlayMediaModeEnum.Play), AddressOf CanPlaySelectedMedia)
-        CueItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(If(mode, QuickPlayMediaModeEnum.UseDefault)), AddressOf CanPlaySelectedMedia)
+        PlayItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(QuickPlayMediaModeEnum.FullItem), AddressOf CanPlaySelectedMedia)
+        CueItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(If(mode, QuickPlayMediaModeEnum.FullItem)), AddressOf CanPlaySelectedMedia)
         PreviewItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(AddressOf CueMediaPreview, AddressOf CanPlaySelectedMedia)
     End Sub
 
@@ -69,18 +69,18 @@ Partial Public Class MediaLibraryView
         Dim selected = _ViewModel.FilteredDisplayItems?.SelectedItem
         If selected Is Nothing Then Return
         MetricsWatcher.TrackEvent("EditMedia", New Dictionary(Of String, String) From {
-            {"callerType", PlayoutCoreShared.GetDelegateCommandCallerType(New StackTrace).ToString}, {"editType", If(editType, EditMediaTypeEnum.FullEditor).ToString}})
+            {"callerType", PlayoutCoreShared.GetDelegateCommandCallerType(New StackTrace).ToString}, {"editType", If(editType, EditMediaTypeEnum.FullEdit).ToString}})
         RaiseEvent EditItem(Me, New IViewTileEditable.EditItemEventArgs(selected))
     End Sub
 
     ''' <summary>Plays the selected item on a free player.</summary>
     Private Sub PlayMedia()
-        PlayItemCommand.Execute(QuickPlayMediaModeEnum.Play)
+        PlayItemCommand.Execute(QuickPlayMediaModeEnum.FullItem)
     End Sub
 
     ''' <summary>Cues the selected item on a free player for previewing.</summary>
     Private Sub PreviewMedia()
-        PreviewItemCommand.Execute(QuickPlayMediaModeEnum.PreviewMedia)
+        PreviewItemCommand.Execute(QuickPlayMediaModeEnum.FullItem)
     End Sub
 
 #End Region

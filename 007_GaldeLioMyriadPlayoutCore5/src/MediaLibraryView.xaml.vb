@@ -349,7 +349,7 @@ Partial Public Class MediaLibraryView
             .Filter =
                 "All importable files|*.ogg;*.mp2;*.mp3;*.wav;*.wma;*.3g*;*.aac;*.adts;*.m4a;*.mp4;*.zip|" &
                 "All audio files|*.ogg;*.mp2;*.mp3;*.wav;*.wma;*.3g*;*.aac;*.adts;*.m4a;*.mp4|" &
-                MultimediaApi.GetFormatFilter(AudioFormat.FormatTypeEnum.Transport, "|") &
+                MultimediaApi.GetFormatFilter(AudioFormat.FormatTypeEnum.HiDefAF, "|") &
                 "Transport files|*.zip|" &
                 "All Files|*.*"
             .FilterIndex = 0
@@ -487,7 +487,7 @@ Partial Public Class MediaLibraryView
         If selectedMediaItemViewModel Is Nothing Then Return False
         If selectedMediaItemViewModel.HasPlayableContent = False Then Return False
         Select Case selectedMediaItemViewModel.MediaItem.ContentType
-            Case MediaItem.ContentTypesEnum.Audio, MediaItem.ContentTypesEnum.Video
+            Case MediaItem.ContentTypesEnum.AudioFile, MediaItem.ContentTypesEnum.Video
                 Return True
         End Select
         Return False

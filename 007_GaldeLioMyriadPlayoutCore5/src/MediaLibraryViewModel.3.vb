@@ -236,12 +236,12 @@ Partial Public Class MediaLibraryViewModel
                         Next
                     End If
 
-                    .AdditionalInfo = .AdditionalInfo Or MediaItem.AdditionalInfoEnum.ShowItemAttributes Or
-                          MediaItem.AdditionalInfoEnum.AllStationsScheduleInfo
+                    .AdditionalInfo = .AdditionalInfo Or MediaItem.AdditionalInfoEnum.FullAttributes Or
+                          MediaItem.AdditionalInfoEnum.ItemScheduling
                     ' Notes are requested only when extra fields are shown.
                     If ShowExtraFields Then
-                        .AdditionalInfo = .AdditionalInfo Or MediaItem.AdditionalInfoEnum.Notes Or
-                          MediaItem.AdditionalInfoEnum.AllStationsScheduleInfo
+                        .AdditionalInfo = .AdditionalInfo Or MediaItem.AdditionalInfoEnum.FullNotes Or
+                          MediaItem.AdditionalInfoEnum.ItemScheduling
                     End If
                     .BypassDateHourRestrictions = SearchMediaParams.BypassDateHourRestrictions
 
@@ -251,7 +251,6 @@ Partial Public Class MediaLibraryViewModel
                         .SearchDuration = TimeSpan.Zero
                         .SearchDurationRange = TimeSpan.Zero
                         .UseSearchDurationRange = True
-                        .AdditionalInfo = .AdditionalInfo Or MediaItem.AdditionalInfoEnum.RankDescription
                     End If
                 End With
 

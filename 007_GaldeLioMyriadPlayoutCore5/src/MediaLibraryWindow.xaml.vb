@@ -172,9 +172,6 @@ Public Class MediaLibraryWindow
                     If [params] IsNot Nothing Then
                         With .SearchMediaParams
                             .BasicSearchText = [params].SearchText
-                            ' Or adds the vocal offsets flag to whatever extra information is
-                            ' already requested.
-                            .AdditionalInfo = .AdditionalInfo Or MediaItem.AdditionalInfoEnum.TopVocalStartOffsets
                             ' ToUniversalTime treats an Unspecified Kind as local. For example,
                             ' 09:00 local at UTC+1 becomes 08:00 UTC.
                             .DateHourRestrictionsDateUtc = [params].LogItemDateTimeLocal.ToUniversalTime

@@ -72,10 +72,10 @@ Partial Public Class MediaProcessingWindow
                 pi.Action = MassMediaProcessingItem.ProcessActionEnum.Normalise
                 ' Non-audio and missing files are marked Skipped here; only Skipped items are left
                 ' out of a run.
-                If media.ContentType <> MediaItem.ContentTypesEnum.Audio Then
+                If media.ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Media will not normalise - not an audio file"
-                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Exists Then
+                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Yes Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Media will not normalise - media not found"
                 End If
@@ -86,10 +86,10 @@ Partial Public Class MediaProcessingWindow
                 Dim pi As New MassMediaProcessingItem
                 pi.MediaItem = media
                 pi.Action = MassMediaProcessingItem.ProcessActionEnum.GeneratePeakFile
-                If media.ContentType <> MediaItem.ContentTypesEnum.Audio Then
+                If media.ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Cannot generate peak file - not an audio file"
-                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Exists Then
+                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Yes Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Cannot generate peak file - media not found"
                 End If
@@ -100,10 +100,10 @@ Partial Public Class MediaProcessingWindow
                 Dim pi As New MassMediaProcessingItem
                 pi.MediaItem = media
                 pi.Action = MassMediaProcessingItem.ProcessActionEnum.AutoExtro
-                If media.ContentType <> MediaItem.ContentTypesEnum.Audio Then
+                If media.ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Cannot Auto-Extro - not an audio file"
-                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Exists Then
+                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Yes Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Cannot Auto-Extro - media not found"
                 End If
@@ -114,10 +114,10 @@ Partial Public Class MediaProcessingWindow
                 Dim pi As New MassMediaProcessingItem
                 pi.MediaItem = media
                 pi.Action = MassMediaProcessingItem.ProcessActionEnum.WriteFileMetadata
-                If media.ContentType <> MediaItem.ContentTypesEnum.Audio Then
+                If media.ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Cannot update file metadata - not an audio file"
-                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Exists Then
+                ElseIf media.ContentExists <> MediaItem.ContentExistsEnum.Yes Then
                     pi.Status = MassMediaProcessingItem.ProcessStatusEnum.Skipped
                     pi.ResultDescription = "Cannot update file metadata - media not found"
                 End If
@@ -453,7 +453,7 @@ Partial Public Class MediaProcessingWindow
 
             If cr = CopyAudioFile.CopyResultEnum.Success Then
                 item.ResultDescription = "Updating media item"
-                If _myriadDatabase.Media.WriteItem(item.MediaItem, MediaItem.AdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.RangeAndSettings) Then
+                If _myriadDatabase.Media.WriteItem(item.MediaItem, MediaItem.AdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None) Then
                     item.Status = MassMediaProcessingItem.ProcessStatusEnum.Succeeded
                     item.ResultDescription = ""
                 Else
@@ -497,7 +497,7 @@ Partial Public Class MediaProcessingWindow
                 media = item.MediaItem
                 ' Items not read at full information level are reloaded, so every field is present
                 ' before tags are written.
-                If item.MediaItem.InformationLevel <> MediaItem.AdditionalInfoEnum.All Then
+                If item.MediaItem.InformationLevel <> MediaItem.AdditionalInfoEnum.Full Then
                     item.ResultDescription = "Reading Metadata..."
                     media = _myriadDatabase.Media.ReadEntireItem(item.MediaItem.MediaId, False)
                 End If
@@ -507,7 +507,7 @@ Partial Public Class MediaProcessingWindow
                     Return
                 End If
                 With media
-                    If .ContentType <> MediaItem.ContentTypesEnum.Audio Then
+                    If .ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
                         item.Status = MassMediaProcessingItem.ProcessStatusEnum.Failed
                         item.ResultDescription = "Media item is not an audio file"
                         Return

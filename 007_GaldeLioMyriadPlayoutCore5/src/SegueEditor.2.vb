@@ -71,7 +71,7 @@ Partial Public Class SegueEditor
                 ' previous item's end is shaped in this same pass.
                 segueItem.ItemWillBeSwept = False
 
-                If segueItem.LogItem.ChainType = LogItemChainTypeEnum.SegueChained And segueItem.LogItem.StartOffset IsNot Nothing Then
+                If segueItem.LogItem.ChainType = LogItemChainTypeEnum.Sweep And segueItem.LogItem.StartOffset IsNot Nothing Then
                     'we're in a segue situation - see if we should apply oversweep:
 
                     sweeperPresent = True
@@ -113,7 +113,7 @@ Partial Public Class SegueEditor
 
                     segueItem.ItemWillBeSwept = True
 
-                ElseIf segueItem.LogItem.ChainType = LogItemChainTypeEnum.SegueChained And sweeperPosition <> SweeperPositionEnum.Bottom Then
+                ElseIf segueItem.LogItem.ChainType = LogItemChainTypeEnum.Sweep And sweeperPosition <> SweeperPositionEnum.Bottom Then
                     'check if there are any more items after this one which are sweepable and have length
                     Dim b As Boolean = False
                     Dim nextItemWhichWillBeSwept As SegueEditorItem = Nothing
@@ -123,13 +123,13 @@ Partial Public Class SegueEditor
                         nextItemWhichWillBeSwept = segItems(it)
                         If nextItemWhichWillBeSwept Is Nothing Then Exit For
                         Dim l As LogItem = nextItemWhichWillBeSwept.LogItem
-                        If l.ItemStatus = LogItemStatusEnum.Normal And l.ItemType <> MyriadItemTypes.Audioverlay And Not (l.ItemType = MyriadItemTypes.Advert And l.MediaItem Is Nothing) Then
+                        If l.ItemStatus = LogItemStatusEnum.Good And l.ItemType <> MyriadItemTypes.Audioverlay And Not (l.ItemType = MyriadItemTypes.Advert And l.MediaItem Is Nothing) Then
 
                             ' The OrElse only evaluates HasLength when the first part is false,
                             ' which requires MediaItem to be set. The first item that is not
                             ' skipped decides on its own: it must be a sweepable-over type with
                             ' media, not itself segue-chained, and have length.
-                            If Not (IsMyriadTypeSweepableOver(l.ItemType) And l.MediaItem IsNot Nothing And l.ChainType <> LogItemChainTypeEnum.SegueChained) OrElse l.MediaItem.HasLength = False Then Exit For
+                            If Not (IsMyriadTypeSweepableOver(l.ItemType) And l.MediaItem IsNot Nothing And l.ChainType <> LogItemChainTypeEnum.Sweep) OrElse l.MediaItem.HasLength = False Then Exit For
 
                             b = True
                             Exit For
@@ -149,12 +149,12 @@ Partial Public Class SegueEditor
                         If sweeperImpact IsNot Nothing Then
                             sweeperPresent = True
                             Select Case sweeperImpact.SweeperStyle
-                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.Undefined
+                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.WillSkip
 
-                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.Top
+                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.PlayDry
                                     segueItem.StartTimeInSegue = startTimeInSegue
 
-                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.Over
+                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.StartBeforeItem
                                     segueItem.StartTimeInSegue = startTimeInSegue
                                     ' Over: the sweeper counts only its impact toward the running
                                     ' total.
@@ -166,7 +166,7 @@ Partial Public Class SegueEditor
 
                                     segueItem.ItemWillBeSwept = True
 
-                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.Undered
+                                Case MyriadLog.GetSweeperImpactResult.SweeperStyleEnum.StartAfterItem
                                     sweeperPresent = True
 
                                     Select Case sweeperPosition
@@ -387,7 +387,7 @@ Partial Public Class SegueEditor
                                         itemHasStartOffset = False
 
                                     Case AutoTrimRulesEnum.Fast
-                                        If nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeFast Or nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeSlow Then
+                                        If nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fades Or nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.SlowFade Then
                                             doAutoTrim = True
                                             itemHasStartOffset = False
                                         End If
@@ -400,7 +400,7 @@ Partial Public Class SegueEditor
                                         End If
 
                                     Case AutoTrimRulesEnum.Smart
-                                        If nextSeg.LogItem.ParentSectionHourMode = QaeModeEnum.OpenSegment And (nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeFast Or nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeSlow) Then
+                                        If nextSeg.LogItem.ParentSectionHourMode = QaeModeEnum.OpenSegment And (nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fades Or nextSeg.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.SlowFade) Then
                                             doAutoTrim = True
                                             itemHasStartOffset = False
                                         End If
@@ -515,8 +515,8 @@ Partial Public Class SegueEditor
                                 itemUsePostVoiceLinks = True
 
                             Case AutoTrimRulesEnum.Fast
-                                If segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeFast Or
-                                    segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeSlow Then
+                                If segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fades Or
+                                    segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.SlowFade Then
                                     itemUsePostVoiceLinks = True
                                 End If
 
@@ -527,8 +527,8 @@ Partial Public Class SegueEditor
 
                             Case AutoTrimRulesEnum.Smart
                                 If segueItem.LogItem.ParentSectionHourMode = QaeModeEnum.OpenSegment And
-                                    (segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeFast Or
-                                     segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.FadeSlow) Then
+                                    (segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.Fades Or
+                                     segueItem.LogItem.MediaItem.Ending = MediaItem.MediaEndingEnum.SlowFade) Then
                                     itemUsePostVoiceLinks = True
                                 End If
 

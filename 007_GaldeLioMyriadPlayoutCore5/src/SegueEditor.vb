@@ -79,8 +79,8 @@ Partial Public Class SegueEditor
 					' Skip(startIndex).Take(1) is the selected item itself, not the one after it.
 					Dim hd1Item = .Skip(startIndex).Take(1).FirstOrDefault
 					If (hd1Item Is Nothing = False AndAlso
-				hd1Item.ItemStatus = LogItemStatusEnum.Playable AndAlso
-				((hd1Item.ChainType = LogItemChainTypeEnum.Music_Background_Weather_Under_Secondary_Intro) Or MediaEngCoreShared.IsMyriadTypePlayable(hd1Item.EffectiveItemType, True) And (hd1Item.EffectiveItemType <> MyriadItemTypes.Extended_Item_Advisory))) Then
+				hd1Item.ItemStatus = LogItemStatusEnum.Good AndAlso
+				((hd1Item.ChainType = LogItemChainTypeEnum.Sweep) Or MediaEngCoreShared.IsMyriadTypePlayable(hd1Item.EffectiveItemType, True) And (hd1Item.EffectiveItemType <> MyriadItemTypes.Extended_Item_Advisory))) Then
 						itemsAfterPreDurs = 3
 					End If
 
@@ -100,12 +100,12 @@ Partial Public Class SegueEditor
 								Case MyriadItemTypes.Linked_Item_Network_Story
 									' A network story with media that is not playable is left out;
 									' one with no media id is always added.
-									addItem = Not (.MediaId > 0 And Not .ItemStatus = LogItemStatusEnum.Playable)
+									addItem = Not (.MediaId > 0 And Not .ItemStatus = LogItemStatusEnum.Good)
 								Case MyriadItemTypes.Linked_Item_Live_Event,
 									MyriadItemTypes.Extended_Item_Live_Event
 									addItem = True
 								Case Else
-									addItem = (.ItemStatus = LogItemStatusEnum.Playable)
+									addItem = (.ItemStatus = LogItemStatusEnum.Good)
 							End Select
 						End With
 						If addItem Then
@@ -125,12 +125,12 @@ Partial Public Class SegueEditor
 									MyriadItemTypes.Extended_Item_Note
 									addItem = False
 								Case MyriadItemTypes.Linked_Item_Network_Story
-									addItem = Not (.MediaId > 0 And Not .ItemStatus = LogItemStatusEnum.Playable)
+									addItem = Not (.MediaId > 0 And Not .ItemStatus = LogItemStatusEnum.Good)
 								Case MyriadItemTypes.Linked_Item_Live_Event,
 									MyriadItemTypes.Extended_Item_Live_Event
 									addItem = True
 								Case Else
-									addItem = (.ItemStatus = LogItemStatusEnum.Playable)
+									addItem = (.ItemStatus = LogItemStatusEnum.Good)
 							End Select
 						End With
 						If addItem Then itemsBeforeList.Add(bItem)
@@ -240,8 +240,8 @@ Partial Public Class SegueEditor
 			If segueItem.LogItem.MediaItem Is Nothing = False Then
 				With segueItem.LogItem.MediaItem
 					Select Case .ContentType
-						Case MediaItem.ContentTypesEnum.AudioAudio_Live_,
-									 MediaItem.ContentTypesEnum.AudioAudio_Sweep_
+						Case MediaItem.ContentTypesEnum.MediaListRotate,
+									 MediaItem.ContentTypesEnum.MediaListRandom
 							Dim resolved = MediaEngCoreShared.ResolveActualMediaToPlay(segueItem.LogItem.MediaItem, segueItem.LogItem.EstimatedStartDateTimeUtc, segueItem.LogItem.SequenceIndex)
 							If resolved.ItemToPlay Is Nothing = False AndAlso resolved.ItemToPlay.HasLength Then
 								If MyriadLog.FillLogItemFromMediaItem(segueItem.LogItem, resolved.ItemToPlay, resolved.ItemToPlay.ItemType, MyriadLog.FillLogItemChainTypeEnum.UpdateWithIntroIfNotFoundOrObjectExisted, Nothing, StationId, StationId) Then
@@ -273,7 +273,7 @@ Partial Public Class SegueEditor
 
 				' 0013: get PeakFile for newItem
 				' file exists
-				If readPeakFiles And segueItem.LogItem.MediaItem.ContentExists = MediaItem.ContentExistsEnum.Exists Then
+				If readPeakFiles And segueItem.LogItem.MediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes Then
 
 					' Pair.Second holds the item's SequenceIndex, so a reused peak file is tied to
 					' the same log item.
@@ -291,7 +291,7 @@ Partial Public Class SegueEditor
 			' Only the second item of the segue can offer the chain type change.
 			If i = 1 And (MediaEngCoreShared.IsMyriadTypeSweepable(segueItem.QaeLogItemViewModel.ItemType) And
 				 segueItem.QaeLogItemViewModel.HasChainType And
-				segueItem.LogItem.ItemStatus = LogItemStatusEnum.Playable) Then
+				segueItem.LogItem.ItemStatus = LogItemStatusEnum.Good) Then
 				' 0009: looking at second item - if a sweep then check if can change chain type
 				segueItem.ShowCanChangeChainTypeButton = True
 			End If

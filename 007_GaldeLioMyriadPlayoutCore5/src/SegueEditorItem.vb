@@ -148,7 +148,7 @@ Public Class SegueEditorItem
     ''' <summary>The item is linked to the one before it and starts with it.</summary>
     Public ReadOnly Property IsStartPinnedToPrevious As Boolean
         Get
-            Return LogItem IsNot Nothing AndAlso LogItem.ChainType = LogItemChainTypeEnum.Plus100
+            Return LogItem IsNot Nothing AndAlso LogItem.ChainType = LogItemChainTypeEnum.Sweep
         End Get
     End Property
 

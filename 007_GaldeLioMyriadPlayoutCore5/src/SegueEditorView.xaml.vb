@@ -817,11 +817,11 @@ Public Class SegueEditorView
 			' VB's And binds tighter than Or, so this reads as (IndexInSegue = 1 And ChainType <>
 			' Plus100) Or ChainType = Plus100. Neither operator short-circuits, so every operand
 			' is evaluated.
-			If firstItem.IndexInSegue = 1 And firstItem.LogItem.ChainType <> LogItemChainTypeEnum.Plus100 Or
-			   firstItem.LogItem.ChainType = LogItemChainTypeEnum.Plus100 Then
+			If firstItem.IndexInSegue = 1 And firstItem.LogItem.ChainType <> LogItemChainTypeEnum.Sweep Or
+			   firstItem.LogItem.ChainType = LogItemChainTypeEnum.Sweep Then
 				' This tests the chain type of the item at index 1 in the snapshot. That is the
 				' moved item only when IndexInSegue is 1.
-				If segueItems.ElementAt(1).LogItem.ChainType <> LogItemChainTypeEnum.Plus100 Then
+				If segueItems.ElementAt(1).LogItem.ChainType <> LogItemChainTypeEnum.Sweep Then
 					If Not leftItem.LogItem.HasLength Then
 						'Clamp the move limits on the left to the end time of the left item
 						clamping.Add(New SegEditClamp(ClampTypeEnum.NoLeft, ClampEdgeEnum.LeftEdge, leftItem.EndTimeInSegue))
@@ -873,7 +873,7 @@ Public Class SegueEditorView
 						End If
 					End If
 				End If
-			ElseIf firstItem.IndexInSegue >= 2 And leftItem.LogItem.ChainType = LogItemChainTypeEnum.Plus100 Then
+			ElseIf firstItem.IndexInSegue >= 2 And leftItem.LogItem.ChainType = LogItemChainTypeEnum.Sweep Then
 				'Trimmables aren't applied if the left item is linked to the one that is being moved. This will break the link if triggered.
 				Dim leftLeftItem As SegueEditorItem = segueItems(firstItem.IndexInSegue - 2)
 				' Same end-side clamp as the right-item case, measured against the left item's
@@ -949,8 +949,8 @@ Public Class SegueEditorView
 				leftItem.LogItem.ExtroOffset = newStartOffsetPosition - (leftItem.StartTimeInSegue + leftItem.LogItem.OriginalRelativeExtro)
 				' Adjusting an extro also gives an unchained item the Plus50 chain type. An item
 				' already chained keeps its type.
-				If leftItem.LogItem.ChainType = LogItemChainTypeEnum.NoChain Then
-					leftItem.LogItem.ChainType = LogItemChainTypeEnum.Plus50
+				If leftItem.LogItem.ChainType = LogItemChainTypeEnum.None Then
+					leftItem.LogItem.ChainType = LogItemChainTypeEnum.Auto
 				End If
 				leftItem.LogItem.SaveNeeded = True
 				If rightItem IsNot Nothing AndAlso rightItem IsNot Nothing AndAlso Not rightItem.IsStartPinnedToPrevious Then
@@ -958,8 +958,8 @@ Public Class SegueEditorView
 					' right starts at 50 s, new start 27 s, relative extro 20 s, giving
 					' ExtroOffset = 3 s.
 					.LogItem.ExtroOffset = rightItem.StartTimeInSegue - (newStartOffsetPosition + .LogItem.OriginalRelativeExtro)
-					If .LogItem.ChainType = LogItemChainTypeEnum.NoChain Then
-						.LogItem.ChainType = LogItemChainTypeEnum.Plus50
+					If .LogItem.ChainType = LogItemChainTypeEnum.None Then
+						.LogItem.ChainType = LogItemChainTypeEnum.Auto
 					End If
 					.LogItem.IsDroppable = False
 					.LogItem.SaveNeeded = True
@@ -975,8 +975,8 @@ Public Class SegueEditorView
 					.LogItem.StartOffset = TimeSpan.FromSeconds(-1)
 					If leftItem.LogItem.MediaItem IsNot Nothing Then
 						leftItem.LogItem.ExtroOffset = newStartOffsetPosition - (leftItem.StartTimeInSegue + leftItem.LogItem.OriginalRelativeExtro)
-						If leftItem.LogItem.ChainType = LogItemChainTypeEnum.NoChain Then
-							leftItem.LogItem.ChainType = LogItemChainTypeEnum.Plus50
+						If leftItem.LogItem.ChainType = LogItemChainTypeEnum.None Then
+							leftItem.LogItem.ChainType = LogItemChainTypeEnum.Auto
 						End If
 						leftItem.LogItem.SaveNeeded = True
 					End If
@@ -987,8 +987,8 @@ Public Class SegueEditorView
 				Else
 					'Adjust the left item to be before the sweeper and have the sweeper adjusted to the vacated position of the left item
 					leftItem.LogItem.ExtroOffset = rightItem.StartTimeInSegue - (leftItem.StartTimeInSegue + leftItem.LogItem.OriginalRelativeExtro)
-					If leftItem.LogItem.ChainType = LogItemChainTypeEnum.NoChain Then
-						leftItem.LogItem.ChainType = LogItemChainTypeEnum.Plus50
+					If leftItem.LogItem.ChainType = LogItemChainTypeEnum.None Then
+						leftItem.LogItem.ChainType = LogItemChainTypeEnum.Auto
 					End If
 					leftItem.LogItem.SaveNeeded = True
 					.LogItem.ExtroOffset = TimeSpan.Zero
@@ -1014,8 +1014,8 @@ Public Class SegueEditorView
 					'Position the 'left item' with a start offset of -1 so it gets it's length and set it's extro to the new position 
 					leftItem.LogItem.StartOffset = TimeSpan.FromSeconds(-1)
 					leftLeftItem.LogItem.ExtroOffset = leftItem.StartTimeInSegue - (leftLeftItem.StartTimeInSegue + leftLeftItem.LogItem.OriginalRelativeExtro)
-					If leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.NoChain Then
-						leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.Plus50
+					If leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.None Then
+						leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.Auto
 					End If
 					leftLeftItem.LogItem.IsDroppable = False
 					leftLeftItem.LogItem.SaveNeeded = True
@@ -1027,8 +1027,8 @@ Public Class SegueEditorView
 					If leftLeftItem.LogItem.MediaItem IsNot Nothing Then
 						'Only adjust if the left-left item actually had a length
 						leftLeftItem.LogItem.ExtroOffset = newStartOffsetPosition - (leftLeftItem.StartTimeInSegue + leftLeftItem.LogItem.OriginalRelativeExtro)
-						If leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.NoChain Then
-							leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.Plus50
+						If leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.None Then
+							leftLeftItem.LogItem.ChainType = LogItemChainTypeEnum.Auto
 						End If
 						leftLeftItem.LogItem.IsDroppable = False
 						leftLeftItem.LogItem.SaveNeeded = True

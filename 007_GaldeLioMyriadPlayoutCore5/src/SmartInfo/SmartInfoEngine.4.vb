@@ -182,7 +182,7 @@ Partial Public Class SmartInfoEngine
                 With _SmartInfo
                     If .WikipediaPage = "" Then Exit Sub
 
-                    If Await _MyriadDatabaseFull.WriteExternalInfoForArtistAsync(.SelectedArtistId, MyriadDatabaseBase.ExternalInfoTypesEnum.WikipediaUrl, .WikipediaPage, False) Then
+                    If Await _MyriadDatabaseFull.WriteExternalInfoForArtistAsync(.SelectedArtistId, MyriadDatabaseBase.ExternalInfoTypesEnum.Wikipedia, .WikipediaPage, False) Then
                         ' The saved flag is set only when the database write reports success.
                         .WikipediaPageSavedInDatabase = True
                     End If
@@ -195,7 +195,7 @@ Partial Public Class SmartInfoEngine
         If _SmartInfo IsNot Nothing AndAlso CBool(_SmartInfo.SelectedArtistId) Then
             If _MyriadDatabaseFull IsNot Nothing Then
                 With _SmartInfo
-                    If Await _MyriadDatabaseFull.WriteExternalInfoForArtistAsync(.SelectedArtistId, MyriadDatabaseBase.ExternalInfoTypesEnum.TwitterScreenName, .TwitterScreenName, False) Then
+                    If Await _MyriadDatabaseFull.WriteExternalInfoForArtistAsync(.SelectedArtistId, MyriadDatabaseBase.ExternalInfoTypesEnum.Twitter, .TwitterScreenName, False) Then
                         .TwitterScreenNameSavedInDatabase = True
                     End If
                 End With

@@ -83,15 +83,15 @@ Namespace SmartInfo
 				ct.ThrowIfCancellationRequested()
 			End If
 
-			Dim iLevel As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.ITEM_NOTES
+			Dim iLevel As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.FullNotes
 
-			' ITEM_NOTES is always requested; TAXONOMY, ADVERTISING and HISTORY are added only
-			' when item.InformationLevel lacks them, so levels already loaded are not read again.
-			If ((item.InformationLevel And MediaItem.AdditionalInfoEnum.TAXONOMY) = MediaItem.AdditionalInfoEnum.NONE) Then iLevel = iLevel Or MediaItem.AdditionalInfoEnum.TAXONOMY
-			If ((item.InformationLevel And MediaItem.AdditionalInfoEnum.ADVERTISING) = MediaItem.AdditionalInfoEnum.NONE) Then iLevel = iLevel Or MediaItem.AdditionalInfoEnum.ADVERTISING
-			If ((item.InformationLevel And MediaItem.AdditionalInfoEnum.HISTORY) = MediaItem.AdditionalInfoEnum.NONE) Then iLevel = iLevel Or MediaItem.AdditionalInfoEnum.HISTORY
+			' FullNotes is always requested; FullAttributes, Copyright and FirstReleaseYear are added
+			' only when item.InformationLevel lacks them, so levels already loaded are not read again.
+			If ((item.InformationLevel And MediaItem.AdditionalInfoEnum.FullAttributes) = MediaItem.AdditionalInfoEnum.None) Then iLevel = iLevel Or MediaItem.AdditionalInfoEnum.FullAttributes
+			If ((item.InformationLevel And MediaItem.AdditionalInfoEnum.Copyright) = MediaItem.AdditionalInfoEnum.None) Then iLevel = iLevel Or MediaItem.AdditionalInfoEnum.Copyright
+			If ((item.InformationLevel And MediaItem.AdditionalInfoEnum.FirstReleaseYear) = MediaItem.AdditionalInfoEnum.None) Then iLevel = iLevel Or MediaItem.AdditionalInfoEnum.FirstReleaseYear
 
-			If (iLevel <> MediaItem.AdditionalInfoEnum.NONE) Then
+			If (iLevel <> MediaItem.AdditionalInfoEnum.None) Then
 				Dim moreItemInfo As MediaItem = _MyriadDatabaseBasic.MediaBasic.ReadItem(item.MediaId, _AttributesStationId, iLevel, True, silentMode)
 				' If the read returns Nothing, itemInfo keeps only what its constructor set.
 				If moreItemInfo IsNot Nothing Then itemInfo.FillFromMediaItem(moreItemInfo, True, _DownloadItemInformation)

@@ -630,9 +630,9 @@ Public Class SmartInfoItem
   End Sub
 
   Friend Sub FillFromLogItem(item As LogItem, fillImages As Boolean, onlineEnabled As Boolean)
-    ' Only log items with the Fixed status bit are read. For any other item, or Nothing, the
+    ' Only log items with the Good status bit are read. For any other item, or Nothing, the
     ' object is left unchanged.
-    If item IsNot Nothing AndAlso (item.ItemStatus And ItemStatusEnum.Fixed) <> 0 Then
+    If item IsNot Nothing AndAlso (item.ItemStatus And LogItemStatusEnum.Good) <> 0 Then
       'Primary Info
       Me.MediaId = item.MediaId
       Me.ItemType = item.ItemType

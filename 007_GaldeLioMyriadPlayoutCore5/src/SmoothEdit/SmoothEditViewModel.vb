@@ -262,19 +262,18 @@ Public Class SmoothEditViewModel
     Public Sub ReadAllStationsAttributes()
         ' Only Category attributes are read here. The async load below passes -1 as the attribute
         ' type as well.
-        _AllStationsAttributes = _MyriadDatabase.ReadStationAttributes(-1, CType(-1, MediaItemTypes), AttributesTypeEnum.Category, includeExtendedInfo:=False)
+        _AllStationsAttributes = _MyriadDatabase.ReadStationAttributes(-1, CType(-1, MediaItemTypes), AttributesTypeEnum.Category)
     End Sub
     ''' <summary>
     ''' Rebuilds the per-station details from the database. If ReadStationInfos returns Nothing, all
     ''' existing state apart from the attribute list is left as it was.
     ''' </summary>
     Public Async Function ReadAllStationsAndAttributesAsync(silentMode As Boolean) As Task
-        _AllStationsAttributes = _MyriadDatabase.ReadStationAttributes(-1, CType(-1, MediaItemTypes), CType(-1, AttributesTypeEnum), includeExtendedInfo:=False)
-        Dim stationInfos As List(Of StationInfo) = _MyriadDatabase.ReadStationInfos(includeExtendedInfo:=True, silentMode:=silentMode)
+        _AllStationsAttributes = _MyriadDatabase.ReadStationAttributes(-1, CType(-1, MediaItemTypes), CType(-1, AttributesTypeEnum))
+        Dim stationInfos As List(Of StationInfo) = _MyriadDatabase.ReadStationInfos(Nothing, Nothing, silentMode)
         If stationInfos IsNot Nothing Then
             ' Exclude group stations from the list - but group station attributes will be available to the sub stations.
-            stationInfos = stationInfos.Where(Function(s) s.StationType = StationInfo.StationTypeEnum.Station OrElse s.StationType = StationInfo.StationTypeEnum.AtlasDynamicPlaylistControlStation _
-            ).ToList()
+            stationInfos = stationInfos.Where(Function(s) s.StationType = StationInfo.StationTypeEnum.Playout).ToList()
             ' Exclude DEFAULTS
             stationInfos = stationInfos.Where(Function(s) s.StationId = 0 OrElse
                 Not s.ParentStationId.HasValue).ToList()
