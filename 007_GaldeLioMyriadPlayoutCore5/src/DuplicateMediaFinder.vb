@@ -103,7 +103,6 @@ Public Class DuplicateMediaFinder
 
             .SearchAlbumTitle = False
             .SearchContentType = False
-            .SearchCopyright = False
             .SearchEnding = False
             .SearchExternalReference = False
             .SearchIsSweeper = False
@@ -115,11 +114,10 @@ Public Class DuplicateMediaFinder
             .SearchItemTypeSongs = True
             .SearchMediaId = False
             .SearchMediaIdAdvanced = False
-            .SearchNotes = False
             .SearchNotesAdvanced = False
             .SearchOtherInfo = False
             .SearchTitles = False
-            .SearchYears = False
+            .UseSearchYearRange = False
         End With
 
 

@@ -138,7 +138,7 @@ Partial Public Class MediaGridView
 				Me.AppCallback.DisplayDockedProgressBar(Me, progress)
 			End If
 
-			Dim success = Await Task.Run(Function() Me.MyriadDatabase.Media.DeleteAsync(mivm.MediaId, False))
+			Dim success = Await Task.Run(Function() Me.MyriadDatabase.Media.DeleteItemAsync(mivm.MediaId, progress, MyriadMedia.WriteMediaItemFlags.None))
 
 			Me.AppCallback.ReleaseDockedProgressBar(Me, progress)
 		End Using

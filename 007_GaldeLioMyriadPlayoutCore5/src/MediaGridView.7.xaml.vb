@@ -165,9 +165,7 @@ Partial Public Class MediaGridView
                                     _MyriadDatabase.DatabaseSettings.Media.ExportTransportFileAudioFormat,
                                     Nothing)
         paramsMain.Progress = dpb
-        ' mic.Crossfade and mic.CueOut are read inside the lambda, so they are evaluated on the
-        ' worker thread when the task runs, not when it is queued.
-        Dim resultMainFile As Boolean = Await Task.Run(Of Boolean)(Function() mic.ExportMediaTransportFile(dlgSaveToFile.FileName, mic.Crossfade, mic.CueOut, paramsMain))
+        Dim resultMainFile As Boolean = Await Task.Run(Of Boolean)(Function() _MyriadDatabase.Media.ExportTransportFileAsync(mic.MediaId, dlgSaveToFile.FileName, paramsMain))
         Await Task.Delay(500)
 
         If AppCallback IsNot Nothing Then

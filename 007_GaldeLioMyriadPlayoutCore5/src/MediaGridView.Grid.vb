@@ -323,7 +323,7 @@ Partial Public Class MediaGridView
         Dim progress As ProgressClass = AppCallback?.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
         If progress IsNot Nothing Then AppCallback.DisplayDockedProgressBar(Me, progress)
         Dim exportParams As New MyriadMedia.ExportFileParams With {.AudioFormat = exportFormat, .Progress = progress}
-        Dim success = Await Task.Run(Function() mediaItem.ExportFile(exportFilename, exportParams))
+        Dim success = Await Task.Run(Function() _MyriadDatabase.Media.ExportMediaFile(mediaItem.MediaId, exportFilename, exportParams))
         MetricsWatcher.TrackEvent("ExportMediaFile", New Dictionary(Of String, String) From {{"exportFormat", exportFormat.ToString()}}, Nothing)
         If progress IsNot Nothing Then AppCallback.ReleaseDockedProgressBar(Me, progress)
 

@@ -98,7 +98,7 @@ Partial Public Class MediaLibraryView
         ' The export runs on a thread-pool thread. The Await resumes on the UI thread, so the
         ' progress bar release and the message box below run there.
         Dim success = Await Task.Run(Function() _
-                                         selectedItem.MediaItem.ExportTransportFile(oSaveFileDialog.FileName, myParams))
+                                         MyriadDatabase.Media.ExportTransportFileAsync(selectedItem.MediaId, oSaveFileDialog.FileName, myParams))
         ' Leaves the progress bar on screen for half a second after the export finishes, before it
         ' is released.
         Await Task.Delay(500)
@@ -252,7 +252,7 @@ Partial Public Class MediaLibraryView
         myParams.Progress = myProgress
 
         Dim success = Await Task.Run(Function() _
-                                         selectedItem.MediaItem.ExportFile(myExportFilename, myParams))
+                                         MyriadDatabase.Media.ExportMediaFile(selectedItem.MediaId, myExportFilename, myParams))
         Await Task.Delay(500)
 
         properties("exportFormat") = myExportAudioFormat.ToString()

@@ -227,7 +227,7 @@ Partial Public Class SegueEditor
 			If TypeOf _MyriadDatabaseBase Is MyriadDatabase AndAlso segueItem.LogItem.ItemType = MyriadItemTypes.Linked_Item_Split AndAlso segueItem.LogItem.MediaItem Is Nothing Then
 				' Split groups are read once per call and reused for every split item in the loop.
 				If splitsList Is Nothing Then splitsList = Await CType(_MyriadDatabaseBase, MyriadDatabase).ReadSplitGroupsAsync(_StationId, False)
-				Dim matchingSplitGroup = (From q In splitsList Where q.Reference.Equals(segueItem.LogItem.Reference)).FirstOrDefault
+				Dim matchingSplitGroup = (From q In splitsList Where q.GroupId = CInt(segueItem.LogItem.Information(1))).FirstOrDefault
 				If matchingSplitGroup Is Nothing = False AndAlso matchingSplitGroup.MediaId > 0 Then
 					Dim readMediaItem = _MyriadDatabaseBase.MediaBasic.ReadItem(matchingSplitGroup.MediaId, True)
 					If readMediaItem Is Nothing = False Then
