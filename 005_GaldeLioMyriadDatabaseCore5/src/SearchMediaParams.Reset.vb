@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports GaldeLio.MyriadMediaEngineCore5
 Imports Prism.Commands
 
 Partial Public Class SearchMediaParams
