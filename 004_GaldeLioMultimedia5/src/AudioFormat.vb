@@ -107,6 +107,10 @@ Public Class AudioFormat
 		MidiDigiTrax = 65536
 		' Every format the file dialogs know (see MultimediaApi.GetFormatFilter).
 		HiDefAF = 16384
+		' The names the playout's code (007) gives these values, and the values only it uses.
+		Aac = 256
+		Transport = 512
+		AudioVideo = 1024
 	End Enum
 	Public Enum ChannelsEnum
 		Unset = 0
@@ -167,6 +171,11 @@ Public Class AudioFormat
         ''' Sets all fifteen low bits, including bits no section uses.
         ''' </summary>
         FF_ALL = &H7FFF
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        CommonFormats = &H100
+        CustomFormats = &H200
+        Other = &H400
+        All = FF_ALL
     End Enum
 
 #End Region

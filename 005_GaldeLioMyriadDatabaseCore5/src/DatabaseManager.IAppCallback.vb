@@ -33,6 +33,14 @@ Public Interface IAppCallback
         ''' Numbering starts at 1, so the default value 0 of this enum names no style.
         ''' </summary>
         MultiLine = 1
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Standard = 0
+        Bar = 2
+        ItemsProgress = 4
+        TimeDefined = 8
+        NotCancellable = 16
+        ProgressBarWithCancelButton = 32
+        MainLogDisplay = 64
     End Enum
 
     Delegate Sub OpenReportItemMethod(sender As Object, e As OpenReportItemEventArgs)

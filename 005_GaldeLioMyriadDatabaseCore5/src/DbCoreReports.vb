@@ -37,11 +37,16 @@ Partial Public Class DbCoreShared
         Personal = 1
         [Shared] = 2
         Local = 8
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Cart = 16
+        MediaWall = 32
     End Enum
 
     Public Enum ProgressBarTypeEnum
         Circular
         Linear
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        None = 2
     End Enum
 
     <DataContract>
@@ -71,6 +76,21 @@ Partial Public Class DbCoreShared
         LifeSafety = 10
         <EnumMember>
         QueryLog = 255
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        [Off] = Standby
+        Stopped = Standby
+        Live = LiveAssist
+        Manual = LiveAssist
+        Automatic = Automation
+        Fades = AutoFade
+        AAuto = 11
+        Preview = 12
+        WithTrace = 13
+        TodAuto = 14
+        Neutral = 15
+        Disabled = 16
+        programming = 17
+        Unknown = 254
     End Enum
 
     ''' <summary>

@@ -392,6 +392,23 @@ Public Interface ILog
     MediaItemUpdated = 17
     UnSchedulingItem = 18
 
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    ItemAdded = WriteNew
+    ItemDeleted = Deleted
+    PlayingState = PlayingStateChanged
+    PlayedDetails = PlayedStateChanged
+    EstimatedStartDateTimeUtc = StartTimeUpdated
+    ActualLength = LengthUpdated
+    FailureCode = FailureCodeChanged
+    ItemContentChanged = MediaItemUpdated
+    ItemBreakEffectiveLength = SplitBreakLengthUpdated
+    ItemGroupEffectiveLength = SplitGroupLengthUpdated
+    ItemTxChanged = 19
+    QaeDetailsUpdated = 20
+    SequenceDeleted = 21
+    SequenceStateChanged = 22
+    ValidationErrorsCleared = 23
+    ValidationErrorsFound = 24
   End Enum
 
   Enum HoursChangeTypeEnum
@@ -402,6 +419,19 @@ Public Interface ILog
     AllChainType = 5
     PlayMarkers = 6
     HoursScheduled = 7
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    HoursAdded = HourAdded
+    Deleted = HourDeleted
+    HoursRemoved = HourDeleted
+    HoursEdited = 8
+    HoursMoved = 9
+    HoursReplaced = 10
+    Hidden = 11
+    Unhidden = 12
+    Inserted_Blank = 13
+    Inserted_Copied = 14
+    JoinHour = 15
+    Transferred = 16
   End Enum
 
   ''' <summary>

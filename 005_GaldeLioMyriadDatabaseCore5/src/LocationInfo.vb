@@ -31,6 +31,12 @@ Public Class LocationInfo
     <Description("Myriad Media AutoImporter")> AutoImporter = 121
     <Description("Myriad OCP")> Ocp = 131
     <Description("Myriad Playout LocalSync")> LocalSync = 201
+      ' The names the playout's code (007) gives these values, and the values only it uses.
+      RADPPLAYOUT5 = PlayoutEngine
+      NO_HARDWARE = 2
+      RADPSCHEDULER5 = Schedule
+      ASSETMANAGER = 22
+      RADPRECORDER5 = 60
   End Enum
 
   <Flags>

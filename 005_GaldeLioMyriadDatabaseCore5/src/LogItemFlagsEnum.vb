@@ -47,6 +47,10 @@ Public Enum LogItemFlagsEnum
 	''' </summary>
 	''' <remarks></remarks>
 	LegacyHourRunToTime = 1 << 15
+	' The names the playout's code (007) gives these values, and the values only it uses.
+	AutoAdded = AutoFilled
+	NeverAutoDrop = NotDroppable
+	NoAutoTrimFade = NotTrimmable
 End Enum
 
 ''' <summary>
@@ -108,4 +112,20 @@ Public Enum LogItemStatusEnum
 	''' Finished with: played and logged
 	''' </summary>
 	Complete = 1 << 9
+	' The names the playout's code (007) gives these values, and the values only it uses.
+	Normal = Good
+	Playable = Good
+	Failed = Bad
+	InProgress = Playing
+	Played = LogPlayed
+	Waiting = 1 << 10
+	Preview = 1 << 11
+	Queued = 1 << 12
+	BreakEmpty = 1 << 13
+	BreakNotEmpty = 1 << 14
+	MarkerRunning = 1 << 15
+	NewsEditing = 1 << 16
+	PlaybackViaDummy = 1 << 17
+	ValidationErrors = 1 << 18
+	NotPlayed = 1 << 19
 End Enum

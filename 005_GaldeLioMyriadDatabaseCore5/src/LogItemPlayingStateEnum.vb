@@ -5,4 +5,10 @@ Public Enum LogItemPlayingStateEnum
 	None = 0
 	Cued = 10
 	Playing = 20
+	' The names the playout's code (007) gives these values, and the values only it uses.
+	Normal = None
+	NotPlayed = None
+	Cueing = 5
+	PlayingAutomated = 25
+	Stopped = 30
 End Enum

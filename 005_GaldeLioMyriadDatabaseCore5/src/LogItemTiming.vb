@@ -113,6 +113,10 @@ Public Class LogItemTiming
     SaveNeeded
     SaveFailed
     SaveSuccess
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    NeedsUpdate = SaveNeeded
+    NotSaved = SaveFailed
+    Saved = SaveSuccess
   End Enum
 
 #Region "MediaItemTimingClass"

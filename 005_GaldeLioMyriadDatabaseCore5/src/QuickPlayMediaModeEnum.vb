@@ -8,4 +8,10 @@ Public Enum QuickPlayMediaModeEnum
 	Extro
 	Hook
 	'new script = hook, new Intro & Intro mix = new Hook, new script = [mix, script (B), ignore, new intro mix = extro]
+	' The names the playout's code (007) gives these values, and the values only it uses.
+	Normal = FullItem
+	Play = FullItem
+	Item = 3
+	PreviewMedia = 4
+	UseDefault = 5
 End Enum

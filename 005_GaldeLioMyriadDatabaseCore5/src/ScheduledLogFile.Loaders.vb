@@ -33,6 +33,13 @@ Partial Public Class ScheduledLogFile
         XMLMyriadLogHours
         ''' <summary>XML &lt;Schedule xmlns="urn:ScheduleSchema.xml"&gt; from an RCS scheduler.</summary>
         XMLRCSLog
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Advert = AdvertLog
+        Music = MusicLog
+        MusicripsRCSListing = XMLRCSLog
+        FutureLogEntries = 20
+        ScheduleList = 21
+        ScheduleLogLib = 22
     End Enum
 
     ''' <summary>Which part of a log file to load.</summary>

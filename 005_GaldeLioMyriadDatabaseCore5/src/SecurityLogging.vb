@@ -25,6 +25,8 @@ Public Class SecurityLogging
         <Description("Adverts removed from the log")> LogAdvertsRemoved = 34
         <Description("Hour mode changed")> ModeChanged = 35
         <Description("Break items removed from the log")> LogBreakItemsRemoved = 36
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        ChangedMode = ModeChanged
     End Enum
 
     Public Enum MediaWallEventIdsEnum

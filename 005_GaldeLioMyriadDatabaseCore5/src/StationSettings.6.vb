@@ -467,6 +467,8 @@ Partial Public Class StationSettings
                NetworkSE
                LocalSplits
                RemoteSplitMaster
+               ' The names the playout's code (007) gives these values, and the values only it uses.
+               VirtualSplit = 10
            End Enum
        End Class
 

@@ -131,6 +131,12 @@ Partial Public Class StationSettings
         Bauer2
         Smpp
         SmppDmd
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Generic = 20
+        TrafficScotland = 21
+        TrafficWales = 22
+        Here = 23
+        InrixUk = 24
     End Enum
 
     ''' <summary>The Highways England region reported on.</summary>

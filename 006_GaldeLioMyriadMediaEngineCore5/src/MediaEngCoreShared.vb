@@ -81,6 +81,8 @@ Public Class MediaEngCoreShared
     Public Enum LoggingLevelEnum
         Basic = 0
         Full = 10 ' Same as DebugMode.Full
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Off = -1
     End Enum
 
 #Region "Media Player"

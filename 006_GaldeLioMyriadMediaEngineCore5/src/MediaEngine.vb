@@ -211,6 +211,8 @@ Partial Public Class MediaEngine
         Local = 1
         <Description("Remote Engine")>
         RemoteEngine = 2
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        SoftwarePlayer = Local
     End Enum
 
     ''' <summary>

@@ -39,6 +39,9 @@ Partial Public Class MediaItem
         Before = -1
         None
         After
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        AtBeginning = Before
+        AtEnd = After
     End Enum
 
 
@@ -78,6 +81,31 @@ Partial Public Class MediaItem
         ''' the join repeats an item once per note.
         ''' </summary>
         LoadMNNotes = 1 << 16
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Basic = None
+        All = Full
+        Notes = HasNotes Or FullNotes
+        ITEM_NOTES = FullNotes
+        Attributes = FullAttributes
+        ShowItemAttributes = FullAttributes
+        CoverArt = FirstImage
+        ImagesList = AllImages
+        HISTORY = ItemScheduling
+        AllStationsScheduleInfo = PerStationAllAttributes
+        CategoriesNames = FirstCategory
+        ADVERTISING = 1 << 17
+        TAXONOMY = 1 << 18
+        BoundMediaId = 1 << 19
+        FileLocations = 1 << 20
+        HasMedia = 1 << 21
+        IgnoreNextEvent = 1 << 22
+        IncludeMediaOverlapsAndEventIds = 1 << 23
+        ItemTags = 1 << 24
+        Markers = 1 << 25
+        RankDescription = 1 << 26
+        RelatedFlattened = 1 << 27
+        TitlesTagsMetadataFile = 1 << 28
+        TopVocalStartOffsets = 1 << 29
     End Enum
 
     <Flags>
@@ -100,6 +128,15 @@ Partial Public Class MediaItem
         Sustain = &H4
         <Description("Slow fade")>
         SlowFade = &H8
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Fade = Fades
+        FadeSlow = SlowFade
+        FadeFast = &H10
+        SmxFade = &H20
+        SoftSegue = &H40
+        Segue = &H80
+        AtHour = &H100
+        AtMinute = &H200
     End Enum
 
 

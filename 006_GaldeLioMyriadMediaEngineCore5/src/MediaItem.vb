@@ -137,6 +137,14 @@ Partial Public Class MediaItem
         VideoStream = &H1002
         SplitGroup = &H2110
         Command = &H8000
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        Audio = AudioFile
+        Song = AudioFile
+        AudioAudio_Live_ = Live
+        AudioAudio_Sweep_ = 20
+        AudioOrVideo = &H4000
+        List = MediaListAll
+        Playlist = MediaListAll
     End Enum
 
     ''' <summary>
@@ -210,6 +218,13 @@ Partial Public Class MediaItem
         Unknown = 0
         Yes = 1
         No = 2
+        ' The names the playout's code (007) gives these values, and the values only it uses.
+        None = Unknown
+        Exists = Yes
+        DoesNotExist = No
+        DiskFile = &H10
+        AudioLength = &H20
+        NameHasCuts = &H40
     End Enum
 
     <DataMember(EmitDefaultValue:=False, Order:=1)>

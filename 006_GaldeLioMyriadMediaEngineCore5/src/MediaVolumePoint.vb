@@ -42,6 +42,8 @@ Public Class MediaVolumePoint
     ItemEnd = 99
     CustomReferenceBase = 1000
     
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    Start = ItemStart
   End Enum
   Public Enum PointTypeEnum
     

@@ -266,6 +266,13 @@ Public Class PlayerOrderSettings
     VoiceLink = 9
     AutoHook = 21
     NewsAudio = 42
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    Unknown = Empty
+    Undefined = Empty
+    Automatic = -50
+    [Default] = -25
+    Preview = PreviewItem
+    Jingle = 6
   End Enum
 
   <Runtime.Serialization.IgnoreDataMember()>

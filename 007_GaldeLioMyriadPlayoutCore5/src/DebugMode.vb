@@ -6,4 +6,7 @@ Public Enum DebugMode
     Normal = 5
     Maximum = 10
     AdHocDisable = 1000
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    [Error] = 2
+    Warning = 3
 End Enum

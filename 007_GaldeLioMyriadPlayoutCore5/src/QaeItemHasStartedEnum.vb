@@ -7,4 +7,6 @@ Public Enum QaeItemHasStartedEnum
     WaitingForSecondary
     FullyStarted
     Starting
+    ' The names the playout's code (007) gives these values, and the values only it uses.
+    NotStarted = Stopped
 End Enum

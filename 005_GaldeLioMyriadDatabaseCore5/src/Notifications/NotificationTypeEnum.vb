@@ -48,6 +48,8 @@ Namespace Notifications
 
 		<Description("Scheduling")>
 		SchedulingBase = NotificationClassEnum.Station + 9000
+		' The playout's (007) scheduler notices.
+		<Description("Myriad Schedule: scheduler")> SystemScheduler = SchedulingBase + 50
 		<Description("Myriad Schedule: User scheduled hours")> ScheduleUserScheduled = SchedulingBase + 101
 		<Description("Myriad Schedule: Myriad auto-scheduled hours")> ScheduleAutoScheduled = SchedulingBase + 111
 		<Description("Myriad Schedule: Myriad emergency scheduled hours")> ScheduleEmergencyScheduled = SchedulingBase + 121

@@ -128,6 +128,8 @@ Namespace Schedule
 			SimpleClock = 0
 			AdvancedClock = 1
 			LogImportClock = 2
+			' The names the playout's code (007) gives these values, and the values only it uses.
+			Log = LogImportClock
 		End Enum
 
 		Private _ClockType As ClockTypeEnum = ClockTypeEnum.SimpleClock

@@ -52,6 +52,8 @@ Namespace Connections.SignalR
             AnywhereViaRes = 302
             BroadcastDotRadio = 401
             SplitSlave = 501
+            ' The names the playout's code (007) gives these values, and the values only it uses.
+            Websocket = 100
         End Enum
 
         ''' <summary>
