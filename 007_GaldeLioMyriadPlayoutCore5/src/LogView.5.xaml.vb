@@ -15,7 +15,6 @@ Imports GaldeLio.MyriadMediaEngineCore5
 Imports DevComponents.Wpf
 Imports DevComponents.WpfRibbon
 Imports Prism.Commands
-Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 Partial Public Class LogView
     Inherits UserControl

@@ -5,55 +5,17 @@ Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayoutCore5.Hardware
 
 ''' <summary>
-''' Helpers the playout views share: how a command was invoked, whether a log hour or item may be
-''' edited, the log clipboard, view items for log items, browsing the library, quick cueing, media
-''' pack contents and picking a hardware line.
+''' Helpers the playout views share, on top of the database core's (DbCoreShared: how a command
+''' was invoked, among others): whether a log hour or item may be edited, the log clipboard, view
+''' items for log items, browsing the library, quick cueing, media pack contents and picking a
+''' hardware line.
 ''' </summary>
 Public NotInheritable Class PlayoutCoreShared
+    Inherits DbCoreShared
 
     Private Sub New()
     End Sub
 
-#Region "Command callers"
-
-    ''' <summary>
-    ''' What invoked a command or event handler
-    ''' </summary>
-    Public Enum DelegateCommandCallerTypeEnum
-        Code = 0
-        Button = 1
-        Keyboard = 2
-        Mouse = 3
-        Menu = 4
-        Touch = 5
-    End Enum
-
-    ''' <summary>
-    ''' Works out from the call stack (taken just after entering the handler) what invoked it: the
-    ''' first input or control frame found decides
-    ''' </summary>
-    Public Shared Function GetDelegateCommandCallerType(stackTrace As StackTrace) As DelegateCommandCallerTypeEnum
-        If stackTrace Is Nothing Then Return DelegateCommandCallerTypeEnum.Code
-        For Each frame As StackFrame In stackTrace.GetFrames()
-            Dim typeName As String = frame.GetMethod()?.DeclaringType?.FullName
-            If typeName Is Nothing Then Continue For
-            Select Case True
-                Case typeName.StartsWith("System.Windows.Input.Keyboard"), typeName.EndsWith("KeyBinding"), typeName.StartsWith("System.Windows.Input.KeyGesture")
-                    Return DelegateCommandCallerTypeEnum.Keyboard
-                Case typeName.StartsWith("System.Windows.Input.Stylus"), typeName.StartsWith("System.Windows.Input.Touch")
-                    Return DelegateCommandCallerTypeEnum.Touch
-                Case typeName.StartsWith("System.Windows.Controls.MenuItem"), typeName.StartsWith("System.Windows.Controls.ContextMenu")
-                    Return DelegateCommandCallerTypeEnum.Menu
-                Case typeName.StartsWith("System.Windows.Controls.Primitives.ButtonBase"), typeName.StartsWith("System.Windows.Controls.Button")
-                    Return DelegateCommandCallerTypeEnum.Button
-                Case typeName.StartsWith("System.Windows.Input.Mouse"), typeName.EndsWith("MouseBinding")
-                    Return DelegateCommandCallerTypeEnum.Mouse
-            End Select
-        Next
-        Return DelegateCommandCallerTypeEnum.Code
-    End Function
-
-#End Region
 
 #Region "Editing the log"
 

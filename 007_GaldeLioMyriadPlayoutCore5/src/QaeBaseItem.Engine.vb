@@ -15,6 +15,12 @@ Imports System.Threading.Tasks
 ''' </summary>
 Partial Public MustInherit Class QaeBaseItem
 
+    ''' <summary>
+    ''' True while the item's media is being cued; a cue asked for meanwhile (an urgent cue from the
+    ''' played positions, or the primary item's cue of its secondary) waits for it instead.
+    ''' </summary>
+    Friend Property CueInProgress As Boolean
+
 #Region "Enums"
 
     ''' <summary>

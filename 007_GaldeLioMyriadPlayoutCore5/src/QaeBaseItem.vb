@@ -3,6 +3,7 @@ Option Strict On
 Option Compare Binary
 
 Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.Common5
 Imports Prism.Commands
@@ -878,7 +879,12 @@ Partial Public MustInherit Class QaeBaseItem
     ''' <summary>
     ''' indicates whether the QAE item defines the player name 
     ''' </summary>
-    Public Overridable ReadOnly Property HasPlayerCaption As Boolean = False
+    Public Overridable ReadOnly Property HasPlayerCaption As Boolean
+        Get
+            Return _HasPlayerCaption
+        End Get
+    End Property
+    Protected _HasPlayerCaption As Boolean = False
 
     ''' <summary>
     ''' returns the player caption if defined 
@@ -889,7 +895,15 @@ Partial Public MustInherit Class QaeBaseItem
     ''' gets the player coloring based on player type
     ''' </summary>
     <DataMember(EmitDefaultValue:=False)>
-    Public Overridable Property HasChainType As Boolean = True
+    Public Overridable Property HasChainType As Boolean
+        Get
+            Return _HasChainType
+        End Get
+        Set(value As Boolean)
+            _HasChainType = value
+        End Set
+    End Property
+    Protected _HasChainType As Boolean = True
 
     ''' <summary>
     ''' gets the player coloring based on player type
@@ -1711,7 +1725,7 @@ Partial Public MustInherit Class QaeBaseItem
         'stub only
     End Sub
 
-    Private _IsDumpable As Boolean = True
+    Protected _IsDumpable As Boolean = True
 
     Public Overridable Property IsDumpable As Boolean
         Get

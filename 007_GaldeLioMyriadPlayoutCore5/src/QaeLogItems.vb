@@ -567,6 +567,9 @@ End Class
 <DataContractAttribute()> _
 Public Class QaeAbtimeItem : Inherits QaeBaseItem
 
+    ''' <summary>The 50 ms tick that reports the played and remaining time.</summary>
+    Private _Timer As Timers.Timer
+
 #Region "Constructors"
 
     Public Sub New(ByVal logItem As LogItem, ByVal qae As QnxtAudioEngine)

@@ -127,7 +127,7 @@ Partial Public Class QnxtAudioEngine
                     ' Population is tried only when the item has neither a MediaItem nor a
                     ' MediaList. If both are still missing afterwards, the item is dropped.
                     If completeNewQaeItemGeneric.MediaItem Is Nothing AndAlso completeNewQaeItemGeneric.MediaList Is Nothing Then
-                        _Log.PopulateAutoHookLogItem(logItemModel:=logItems(logItemsPtr), SilentModeOn:=SilentMode)
+                        _Log.PopulateAutoHookLogItem(logItems(logItemsPtr), SilentMode)
                     End If
                     If completeNewQaeItemGeneric.MediaItem Is Nothing And completeNewQaeItemGeneric.MediaList Is Nothing Then
                         validType = False
@@ -198,7 +198,7 @@ update:
 
                 ' This uses the entry at logItemsPtr, which after the timer skip is the last
                 ' graphic timer of the run.
-                Dim newQaeItemType As QaeBaseItem.QaeItemTypeEnum = QaeBaseItem.GetQaeItemType(logItem:=logItems(logItemsPtr))
+                Dim newQaeItemType As QaeBaseItem.QaeItemTypeEnum = QaeBaseItem.GetQaeItemType(logItems(logItemsPtr))
                 Dim replaceCurrentItem As Boolean = False
 
                 Dim isNewItem As Boolean = False
@@ -209,7 +209,7 @@ update:
                 ElseIf logItemsPtr = 0 Then
                     'We are items at the start of the logItems
 
-                    If currentItemIfAny.IsSameItem(logItem:=completeNewQaeItemGeneric, potentialSecondaryLogItem:=currentItemIfAny?.SecondaryQaeItem?.LogItem) Then
+                    If currentItemIfAny.IsSameItem(completeNewQaeItemGeneric, currentItemIfAny?.SecondaryQaeItem?.LogItem) Then
 
                         'We only need to update the ExtroOffset and other item properties.
                         Dim currentLogItem As LogItem = currentItemIfAny.LogItem
@@ -229,12 +229,12 @@ update:
                         Append(s, DebugMode.Maximum, DebugIndent.None)
                     End If
 
-                ElseIf currentItemIfAny.IsSameItem(logItem:=completeNewQaeItemGeneric, potentialSecondaryLogItem:=hookTimerItemMarker) = False Then
+                ElseIf currentItemIfAny.IsSameItem(completeNewQaeItemGeneric, hookTimerItemMarker) = False Then
                     replaceCurrentItem = True
                 Else
                     'Check for logItem changes
 
-                    Dim logItemChanged As Boolean = Await currentItemIfAny.UpdateItemAsync(logItem:=completeNewQaeItemGeneric, potentialSecondaryLogItem:=hookTimerItemMarker)
+                    Dim logItemChanged As Boolean = Await currentItemIfAny.UpdateItemAsync(completeNewQaeItemGeneric, hookTimerItemMarker)
 
                     If logItemChanged Then
 
@@ -242,7 +242,7 @@ update:
 
                         If hookTimerItemMarker IsNot Nothing Then
                             'IF we have changed the extro on a hook such that chain type is now different the the in progress playing item must get itemToitem etc.
-                            UpdateQaeItemAutomaticOffsets(currentItem:=currentItemIfAny, secondaryItem:=currentItemIfAny.SecondaryQaeItem)
+                            UpdateQaeItemAutomaticOffsets(currentItemIfAny, currentItemIfAny.SecondaryQaeItem)
 
                             currentItemIfAny.UpdateTimingOverrides()
                             Await currentItemIfAny.UpdateVolumeChangesAsync()
@@ -277,20 +277,20 @@ update:
 
                     Select Case completeNewQaeItemGeneric.ItemType
                         Case MyriadItemTypes.Silence
-                            newQaeItem = QaeBaseItem.GetNewQaeItem(logItem:=completeNewQaeItemGeneric, newQaeItemType:=QaeBaseItem.QaeItemTypeEnum.SplitItem, qae:=Me)
+                            newQaeItem = QaeBaseItem.GetNewQaeItem(completeNewQaeItemGeneric, QaeBaseItem.QaeItemTypeEnum.SplitItem, qae:=Me)
                         Case MyriadItemTypes.MediaSegment
                             ' A media segment becomes a MediaItem only in seg edit mode when it
                             ' has media. Otherwise it is treated as a split item.
                             If SegEditMode AndAlso completeNewQaeItemGeneric.MediaItem IsNot Nothing Then
-                                newQaeItem = QaeBaseItem.GetNewQaeItem(logItem:=completeNewQaeItemGeneric, newQaeItemType:=QaeBaseItem.QaeItemTypeEnum.MediaItem, qae:=Me)
+                                newQaeItem = QaeBaseItem.GetNewQaeItem(completeNewQaeItemGeneric, QaeBaseItem.QaeItemTypeEnum.MediaItem, qae:=Me)
                             Else
-                                newQaeItem = QaeBaseItem.GetNewQaeItem(logItem:=completeNewQaeItemGeneric, newQaeItemType:=QaeBaseItem.QaeItemTypeEnum.SplitItem, qae:=Me)
+                                newQaeItem = QaeBaseItem.GetNewQaeItem(completeNewQaeItemGeneric, QaeBaseItem.QaeItemTypeEnum.SplitItem, qae:=Me)
                             End If
                         Case MyriadItemTypes.ImportedLogItem
-                            newQaeItem = QaeBaseItem.GetNewQaeItem(logItem:=completeNewQaeItemGeneric, newQaeItemType:=QaeBaseItem.QaeItemTypeEnum.MediaItem, qae:=Me)
+                            newQaeItem = QaeBaseItem.GetNewQaeItem(completeNewQaeItemGeneric, QaeBaseItem.QaeItemTypeEnum.MediaItem, qae:=Me)
 
                         Case Else
-                            newQaeItem = QaeBaseItem.GetNewQaeItem(logItem:=completeNewQaeItemGeneric, newQaeItemType:=newQaeItemType, qae:=Me)
+                            newQaeItem = QaeBaseItem.GetNewQaeItem(completeNewQaeItemGeneric, newQaeItemType, qae:=Me)
 
                     End Select
 
@@ -303,23 +303,23 @@ update:
                             Dim myriadDatabase As MyriadDatabaseCore5.MyriadDatabase = TryCast(_MyriadDatabase, MyriadDatabaseCore5.MyriadDatabase)
                             If myriadDatabase IsNot Nothing Then
 
-                                completeNewQaeItemGeneric.MediaItem.SetImageLocations(myriadDatabase.Media.ReadItemImages(mediaId:=completeNewQaeItemGeneric.MediaItem.MediaId, needSingleItem:=True))
+                                completeNewQaeItemGeneric.MediaItem.SetImageLocations(myriadDatabase.Media.ReadItemImages(completeNewQaeItemGeneric.MediaItem.MediaId, True))
                             End If
                         End If
 
                         If hookTimerItemMarker IsNot Nothing Then
 
-                            Dim newQaeItemTypeHookGraphicTimer As QaeBaseItem.QaeItemTypeEnum = QaeBaseItem.GetQaeItemType(logItem:=hookTimerItemMarker)
+                            Dim newQaeItemTypeHookGraphicTimer As QaeBaseItem.QaeItemTypeEnum = QaeBaseItem.GetQaeItemType(hookTimerItemMarker)
                             If SegEditMode AndAlso hookTimerItemMarker.ItemType = MyriadItemTypes.MediaSegment Then
                                 'UI only
                                 newQaeItemTypeHookGraphicTimer = QaeBaseItem.QaeItemTypeEnum.MediaItem
                             End If
-                            Dim hookTimerQaeItemGeneric As QaeBaseItem = QaeBaseItem.GetNewQaeItem(logItem:=hookTimerItemMarker, newQaeItemType:=newQaeItemTypeHookGraphicTimer, qae:=Me)
+                            Dim hookTimerQaeItemGeneric As QaeBaseItem = QaeBaseItem.GetNewQaeItem(hookTimerItemMarker, newQaeItemTypeHookGraphicTimer, qae:=Me)
                             If hookTimerQaeItemGeneric IsNot Nothing Then
 
                                 ' Offsets are worked out for the new pair before the secondary
                                 ' item is attached.
-                                UpdateQaeItemAutomaticOffsets(currentItem:=newQaeItem, secondaryItem:=hookTimerQaeItemGeneric)
+                                UpdateQaeItemAutomaticOffsets(newQaeItem, hookTimerQaeItemGeneric)
 
                                 newQaeItem.SecondaryQaeItem = hookTimerQaeItemGeneric
                             End If
@@ -333,7 +333,7 @@ update:
                             ' An item is added only if its cue result is at least
                             ' CuedSuccessfully. A failed cue leaves the slot unused.
                             If cueResult >= QaeBaseItem.CueResultEnum.CuedSuccessfully Then
-                                AddItemToActiveItems(activeItems:=newQaeItem)
+                                AddItemToActiveItems(newQaeItem)
                                 _cuedOrChangedSomething = True
 
                                 ' A fully cued new item is marked Playing. The local state changes
@@ -356,7 +356,7 @@ update:
 
                             ' The old item is closed and marked NotCued before the new one is
                             ' cued.
-                            oldActiveItem.Close(closeItemLevel:=MediaListPlayer.CloseItemLevelEnum.CueLevel)
+                            oldActiveItem.Close(MediaListPlayer.CloseItemLevelEnum.CueLevel)
                             oldActiveItem.CueLevel = QaeBaseItem.CueLevelEnum.NotCued
 
                             Dim tasks As New List(Of Task(Of Boolean))
@@ -380,7 +380,7 @@ update:
                             Await Task.WhenAll(tasks).ConfigureAwait(False)
                             Dim cueResult As QaeBaseItem.CueResultEnum = Await newQaeItem.CueAsync(cueLevel:=completeNewQaeItemCueLevelRequired)
                             If cueResult >= QaeBaseItem.CueResultEnum.CuedSuccessfully Then
-                                ReplaceActiveItem(itemIndex:=activeItemsUsed, newItem:=newQaeItem)
+                                ReplaceActiveItem(activeItemsUsed, newQaeItem)
                                 _cuedOrChangedSomething = True
 
                                 ' After a replace, only the on-air controller marks the new item
@@ -455,9 +455,9 @@ update:
 
                 ' Each leftover item is closed and removed from the list before its state is set
                 ' back to Normal in the database.
-                itemAtIndex.Close(closeItemLevel:=MediaListPlayer.CloseItemLevelEnum.CueLevel)
+                itemAtIndex.Close(MediaListPlayer.CloseItemLevelEnum.CueLevel)
 
-                RemoveItemFromActiveItems(removeItem:=itemAtIndex)
+                RemoveItemFromActiveItems(itemAtIndex)
 
                 Await UpdateQaeItemPlayingStateAsync(qaeItem:=itemAtIndex, playingState:=LogItemPlayingStateEnum.Normal, updateDatabase:=True).ConfigureAwait(False)
 
@@ -484,23 +484,23 @@ update:
                 Dim lastActiveItem As QaeBaseItem = _ActiveItems.List.LastOrDefault(Function(l) l.LogItem IsNot Nothing)
                 If firstActiveItem IsNot Nothing Then
                     Dim notificationFromSequence As LogItemSequence = firstActiveItem.LogItem.ItemSequence
-                    Dim notificationToSequence As LogItemSequence = MyriadLog.GetSequencesLastIndex(logItemSequence:=notificationFromSequence)
+                    Dim notificationToSequence As LogItemSequence = MyriadLog.GetSequencesLastIndex(notificationFromSequence)
                     If lastActiveItem IsNot Nothing Then
                         Dim sq As LogItemSequence = lastActiveItem.LogItem.ItemSequence
-                        If sq.IsAfter(earlierItemIndex:=notificationToSequence) Then
+                        If sq.IsAfter(notificationToSequence) Then
                             notificationToSequence = lastActiveItem.LogItem.ItemSequence
                         End If
                     End If
                     With _DatabaseNotification
-                        Dim npArgs As SqlNotification.NotificationParams = MyriadLog.GetSqlNotificationParams(fromSequence:=notificationFromSequence, toSequence:=notificationToSequence, locationId:=SharedSettings.LocationId)
+                        Dim npArgs As SqlNotification.NotificationParams = MyriadLog.GetSqlNotificationParams(notificationFromSequence, notificationToSequence, SharedSettings.LocationId)
 
                         With npArgs
                             ' The command string is passed through FullLog.ProcessSqlString before
                             ' the notification is set up.
-                            .CommandString = FullLog.ProcessSqlString(commandString:=.CommandString)
+                            .CommandString = FullLog.ProcessSqlString(.CommandString)
                         End With
 
-                        Await .SetupNotificationAsync(args:=npArgs).ConfigureAwait(False)
+                        Await .SetupNotificationAsync(npArgs).ConfigureAwait(False)
                     End With
                 End If
             End If

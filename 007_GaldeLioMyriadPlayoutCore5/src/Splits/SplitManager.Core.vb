@@ -163,5 +163,11 @@ Partial Public Class SplitManager
 
 #End Region
 
+    Private ReadOnly Property ISplitManager_IsConnected As Boolean Implements ISplitManager.IsConnected
+        Get
+            Return IsConnected
+        End Get
+    End Property
+
 End Class
 End Namespace

@@ -13,6 +13,9 @@ Namespace Connections.MyriadNetwork
 
         ReadOnly Property SplitManagerStatus As SplitStatus
 
+        ''' <summary>True while the split manager is connected to its split players.</summary>
+        ReadOnly Property IsConnected As Boolean
+
         Class SplitsRegisterInformation
             Public Property StationId As Integer
             Public Property ServerInformation As String
