@@ -56,6 +56,7 @@ Public Class EditSplitGroupsWindow : Implements INotifyPropertyChanged
       Set(value As EditSplitGroupsViewModel)
          If _ViewModel Is Nothing OrElse Not _ViewModel.Equals(value) Then
             _ViewModel = value
+            DataContext = value
             Me.NotifyPropertyChanged("ViewModel")
          End If
       End Set
@@ -75,11 +76,12 @@ Public Class EditSplitGroupsWindow : Implements INotifyPropertyChanged
       Me.MyriadDatabase = myriadDatabase
    End Sub
 
-   Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+   Private Async Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
       ' Without this, WPF formats bound numbers and times with its default en-US language, not the
       ' user's culture.
       Me.Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
       HelperWpf.RemoveWindowControlBoxes(Me)
+      Await LoadDetailsAsync()
    End Sub
 
 #End Region
