@@ -385,46 +385,7 @@ Public Class ReportWindow
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Reference is a field, not a property. WPF bindings and the CSV writer's property mapping
-    ''' therefore ignore it, but it stays available to the OpenReportItemDelegate handler.
-    ''' </summary>
-    Public Class ReportItem
-        Public Reference As Object
-        Public Property FirstColumn As String
-        Public Property SecondColumn As String
-        Public Property ThirdColumn As String
-        Public Property FourthColumn As String
-        Public Property FifthColumn As String
-        Public Property SixthColumn As String
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal newFirstColumn As String, _
-                       ByVal newSecondColumn As String)
-            Me.FirstColumn = newFirstColumn
-            Me.SecondColumn = newSecondColumn
-        End Sub
-
-        Public Sub New(ByVal newReference As Object, _
-                       ByVal newFirstColumn As String, _
-                       ByVal newSecondColumn As String)
-            Me.Reference = newReference
-            Me.FirstColumn = newFirstColumn
-            Me.SecondColumn = newSecondColumn
-        End Sub
-
-        ''' <summary>
-        ''' Null columns become empty strings, and Trim removes the separator when one side is
-        ''' empty. For example, ("Song", Nothing) gives "Song". This text identifies items in export
-        ''' error messages.
-        ''' </summary>
-        Public Overrides Function ToString() As String
-            Return $"{If(Me.FirstColumn, "")} {If(Me.SecondColumn, "")}".Trim
-        End Function
-
-    End Class
+    ' The rows are Reports.ReportItem (ReportItem.vb, which reports fill); this window's own copy of that class is gone.
 
     Public Class OpenResultItemEventArgs
         Inherits EventArgs

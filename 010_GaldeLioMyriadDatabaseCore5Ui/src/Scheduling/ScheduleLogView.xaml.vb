@@ -936,7 +936,7 @@ Public Class ScheduleLogView
                                             ' the run, not from the selected dates.
                                             Dim ssl As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, schParams.FirstHourUtc, schParams.LastHourUtc, False)
                                             If ssl IsNot Nothing Then
-                                                ssl.OpenReportItemDelegate = AppCallback?.OpenReportItemDelegate
+                                                ssl.OpenReportItemDelegate = Sub(sender, e) AppCallback?.OpenReportItemDelegate?.Invoke(sender, New IAppCallback.OpenReportItemEventArgs With {.Item = e.Item})
                                             End If
                                         End If
                                         If .ShowScheduledLogTask.IsVisible AndAlso .ShowScheduledLogTask.IsActive Then
@@ -1172,7 +1172,7 @@ Public Class ScheduleLogView
                                             ' Params was rewritten above.
                                             Dim ssl As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, .StartDateTimeUtc, .EndDateTimeUtc, False)
                                             If ssl IsNot Nothing Then
-                                                ssl.OpenReportItemDelegate = AppCallback?.OpenReportItemDelegate
+                                                ssl.OpenReportItemDelegate = Sub(sender, e) AppCallback?.OpenReportItemDelegate?.Invoke(sender, New IAppCallback.OpenReportItemEventArgs With {.Item = e.Item})
                                             End If
                                         End If
                                         If .ShowScheduledLogTask.IsVisible AndAlso .ShowScheduledLogTask.IsActive Then
