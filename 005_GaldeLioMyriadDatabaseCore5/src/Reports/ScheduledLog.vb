@@ -34,22 +34,33 @@ Namespace Reports
             Loop
         End Function
 
-        Public Class ScheduleWarningsReport
+        ''' <summary>A report built from the log's hours and items over the range.</summary>
+        Public MustInherit Class LogHoursReportBase
             Inherits ReportBase
 
             Public Property Log As ILog
 
             Public Overrides ReadOnly Property UsesRunDates As Boolean = True
 
+            Protected MustOverride Function BuildReportRows(hours As List(Of ILog.HourStartItem), items As List(Of LogItem)) As List(Of ReportItem)
+
             Protected Overrides Async Function DoCreateReportWorkAsync(results As IList(Of ReportItem), progress As ProgressClass, props As Dictionary(Of String, String), metrics As Dictionary(Of String, Double), ct As CancellationToken) As Task(Of Boolean)
                 If Log Is Nothing Then Return False
                 Dim hours = Await Log.ReadHourStartItemsAsync(StartDateUtc, EndDateUtc, ct, SilentMode)
                 If ct.IsCancellationRequested Then Return False
                 Dim items = Await ReadLogItemsAsync(Log, StartDateUtc, EndDateUtc)
-                For Each row In BuildRows(StartDateUtc, EndDateUtc, hours, items)
+                For Each row In BuildReportRows(hours, items)
                     results.Add(row)
                 Next
                 Return True
+            End Function
+        End Class
+
+        Public Class ScheduleWarningsReport
+            Inherits LogHoursReportBase
+
+            Protected Overrides Function BuildReportRows(hours As List(Of ILog.HourStartItem), items As List(Of LogItem)) As List(Of ReportItem)
+                Return BuildRows(StartDateUtc, EndDateUtc, hours, items)
             End Function
 
             ''' <summary>
@@ -261,22 +272,12 @@ WHERE p.StationID = @stationId AND p.LogReference IS NOT NULL AND p.StartDateTim
         End Class
 
         Public Class ScheduledHourSummaryReport
-            Inherits ReportBase
+            Inherits LogHoursReportBase
 
-            Public Property Log As ILog
             Public Property MyriadDatabase As MyriadDatabaseBase
 
-            Public Overrides ReadOnly Property UsesRunDates As Boolean = True
-
-            Protected Overrides Async Function DoCreateReportWorkAsync(results As IList(Of ReportItem), progress As ProgressClass, props As Dictionary(Of String, String), metrics As Dictionary(Of String, Double), ct As CancellationToken) As Task(Of Boolean)
-                If Log Is Nothing Then Return False
-                Dim hours = Await Log.ReadHourStartItemsAsync(StartDateUtc, EndDateUtc, ct, SilentMode)
-                If ct.IsCancellationRequested Then Return False
-                Dim items = Await ReadLogItemsAsync(Log, StartDateUtc, EndDateUtc)
-                For Each row In BuildRows(StartDateUtc, EndDateUtc, hours, items)
-                    results.Add(row)
-                Next
-                Return True
+            Protected Overrides Function BuildReportRows(hours As List(Of ILog.HourStartItem), items As List(Of LogItem)) As List(Of ReportItem)
+                Return BuildRows(StartDateUtc, EndDateUtc, hours, items)
             End Function
 
             ''' <summary>
