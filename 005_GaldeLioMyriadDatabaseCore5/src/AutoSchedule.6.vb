@@ -456,7 +456,7 @@ Partial Public Class AutoSchedule
 
 									Dim ruleSets = If(itemType = MyriadItemTypes.Audio, activeRules.SongCategoriesRuleSet, activeRules.LinkCategoriesRuleSet)
 
-									If ruleSets IsNot Nothing Then doubX2traceData($"{itemType.ToString}CategoriesWithRuleOverridePercent") = Math.Round(If(ruleSets.Values.Count = 0, 0, 100 * ruleSets.Values.Count(Function(c) c.OverrideDefaultRules) / ruleSets.Values.Count), 0)
+									If ruleSets IsNot Nothing Then doubX2traceData($"{itemType.ToString}CategoriesWithRuleOverridePercent") = Math.Round(If(ruleSets.Values.Count = 0, 0, 100 * ruleSets.Values.Where(Function(c) c.OverrideDefaultRules).Count / ruleSets.Values.Count), 0)
 
 								Next
 
@@ -573,10 +573,10 @@ itemTypesLoop:
 
 				' A deck shift for this specific category wins. The one marked for all categories
 				' is used only when no specific one exists.
-				Dim categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.DecksShift AndAlso Not s.AllCategories AndAlso s.StationCategoryAttribute.AttributeNumber = categoryNumber))
+				Dim categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Shuffle AndAlso s.CategoryNumber = categoryNumber))
 				'if there are no specific DeckShifts for this attribute then use those with "all" set
 				If categoryDeckShifts Is Nothing Then
-					categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.DecksShift AndAlso s.AllCategories))
+					categoryDeckShifts = If(deckShiftsList Is Nothing, Nothing, deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Shuffle AndAlso s.CategoryNumber = 0))
 				End If
 
 				Dim categoryDeckShiftsKicks As CategoryDeckShifts = Nothing
@@ -584,10 +584,10 @@ itemTypesLoop:
 				If deckShiftsList IsNot Nothing Then
 					' Kicks are looked up the same way, specific category first and then all
 					' categories. With no shift list there are no kicks.
-					categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.KicksShift AndAlso Not s.AllCategories AndAlso s.StationCategoryAttribute.AttributeNumber = categoryNumber)
+					categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Kick AndAlso s.CategoryNumber = categoryNumber)
 					'if there are no specific DeckShifts for this attribute then use those with "all" set
 					If categoryDeckShiftsKicks Is Nothing Then
-						categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.KicksShift AndAlso s.AllCategories)
+						categoryDeckShiftsKicks = deckShiftsList.FirstOrDefault(Function(s) s.ShiftType = Media.ShiftTypeEnum.Kick AndAlso s.CategoryNumber = 0)
 					End If
 				End If
 
@@ -615,7 +615,7 @@ itemTypesLoop:
 					If chooseItemsProgressItem IsNot Nothing Then chooseItemsProgressItem.Progress = 0
 
 					If readItemsProgressItem IsNot Nothing Then
-						readItemsProgressItem.Caption = $"'{scheduleCategory.StationAttribute.Description}' ({hourDateUtc.ToLocalTime.ToShortDateTimeString})"
+						readItemsProgressItem.Caption = $"'{scheduleCategory.StationAttribute.Description}' ({ToShortDateTimeString(hourDateUtc.ToLocalTime)})"
 						readItemsProgressItem.Progress = startPercentComplete + percentCompleteInOneHour * ((((itemTypesToSchedule.IndexOf(itemType)) / itemTypesToSchedule.Count) + 1) * (options.IndexOf(scheduleCategory) / options.Count))
 					End If
 
@@ -798,7 +798,7 @@ itemTypesLoop:
 													' A bound item with NoPosition goes in before the
 													' scheduled item, at the same list index. Any other
 													' bound position goes straight after it.
-													If thisLogItem.MediaItem.BoundItemPosition = MediaItem.BoundPositionEnum.NoPosition Then
+													If thisLogItem.MediaItem.BoundItemPosition = MediaItem.BoundItemPositionEnum.None Then
 														boundLogItem.ItemSequence = playoutLog.GetInsertSequenceBefore(thisLogItem.ItemSequence, False, True)
 														foundHourItem.LogItems.Insert(index, boundLogItem)
 													Else

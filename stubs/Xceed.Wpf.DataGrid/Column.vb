@@ -1,6 +1,7 @@
 ' Stand-in for Xceed.Wpf.DataGrid.ColumnBase and Column (Xceed DataGrid for WPF): a grid column
 ' that shows the value at FieldName (a property path of the row) under Title, through
-' CellContentTemplate when one is given.
+' CellContentTemplate when one is given, hidden while Visible is False; changes are reported
+' through PropertyChanged.
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
@@ -59,6 +60,7 @@ Namespace Xceed.Wpf.DataGrid
                 _FieldName = value
                 Binding = New Binding(value) With {.Mode = If(IsReadOnly, BindingMode.OneWay, BindingMode.TwoWay)}
                 SortMemberPath = value
+                NotifyPropertyChanged(NameOf(FieldName))
             End Set
         End Property
 

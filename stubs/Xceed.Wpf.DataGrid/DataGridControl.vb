@@ -1,10 +1,13 @@
 ' Stand-in for Xceed.Wpf.DataGrid.DataGridControl (Xceed DataGrid for WPF): the WPF DataGrid, read
-' only, with Xceed's columns (Columns), its own DataRow rows, a View that sets how rows are drawn,
-' and Xceed's names for column generation, selection and keyboard navigation.
+' only, with a column for each property of the items it shows unless AutoCreateColumns is False or
+' Xceed's columns (Columns) are given, its own DataRow rows, column bindings that take the grid's
+' DataContext, a View that sets how rows are drawn, and Xceed's names for selection and keyboard
+' navigation.
 Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Data
 Imports System.Windows.Input
 Imports System.Windows.Media
 
@@ -82,6 +85,22 @@ Namespace Xceed.Wpf.DataGrid
         Protected Overrides Function IsItemItsOwnContainerOverride(item As Object) As Boolean
             Return TypeOf item Is DataRow
         End Function
+
+        ' Columns stand outside the element tree, so their bindings are pointed at the grid's
+        ' DataContext whenever it changes.
+        Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+            MyBase.OnPropertyChanged(e)
+            If e.Property IsNot DataContextProperty Then Return
+            For Each boundColumn In Columns
+                For Each columnProperty In {ColumnBase.TitleProperty, ColumnBase.VisibleProperty}
+                    Dim binding = BindingOperations.GetBinding(boundColumn, columnProperty)
+                    If binding IsNot Nothing AndAlso binding.ElementName Is Nothing AndAlso binding.RelativeSource Is Nothing Then
+                        BindingOperations.SetBinding(boundColumn, columnProperty, New Binding(binding.Path.Path) With {
+                            .Source = e.NewValue, .Mode = binding.Mode, .FallbackValue = binding.FallbackValue})
+                    End If
+                Next
+            Next
+        End Sub
 
     End Class
 

@@ -1,17 +1,14 @@
 ' Stand-in for Xceed.Wpf.Toolkit.IntegerUpDown (Xceed Extended WPF Toolkit): a text box holding a
 ' whole number, or nothing, between Minimum and Maximum, set by typing or with the Up and Down keys.
+' Its Value is UpDownBase(Of Integer?)'s, as in the toolkit.
 Imports System.Windows
-Imports System.Windows.Controls
 Imports System.Windows.Input
+Imports Xceed.Wpf.Toolkit.Primitives
 
 Namespace Xceed.Wpf.Toolkit
 
     Public Class IntegerUpDown
-        Inherits TextBox
-
-        Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register(
-            "Value", GetType(Integer?), GetType(IntegerUpDown),
-            New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnValuePropertyChanged, AddressOf CoerceValueProperty))
+        Inherits UpDownBase(Of Integer?)
 
         Public Shared ReadOnly MinimumProperty As DependencyProperty = DependencyProperty.Register(
             "Minimum", GetType(Integer), GetType(IntegerUpDown), New PropertyMetadata(Integer.MinValue))
@@ -34,15 +31,6 @@ Namespace Xceed.Wpf.Toolkit
             End RaiseEvent
         End Event
 
-        Public Property Value As Integer?
-            Get
-                Return CType(GetValue(ValueProperty), Integer?)
-            End Get
-            Set(value As Integer?)
-                SetValue(ValueProperty, value)
-            End Set
-        End Property
-
         Public Property Minimum As Integer
             Get
                 Return CInt(GetValue(MinimumProperty))
@@ -61,27 +49,13 @@ Namespace Xceed.Wpf.Toolkit
             End Set
         End Property
 
-        Private Shared Function CoerceValueProperty(d As DependencyObject, baseValue As Object) As Object
-            If baseValue Is Nothing Then Return Nothing
-            Dim box = DirectCast(d, IntegerUpDown)
-            Return Math.Max(box.Minimum, Math.Min(box.Maximum, CInt(baseValue)))
+        Protected Overrides Function CoerceValue(value As Integer?) As Integer?
+            If Not value.HasValue Then Return value
+            Return Math.Max(Minimum, Math.Min(Maximum, value.Value))
         End Function
 
-        Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-            Dim box = DirectCast(d, IntegerUpDown)
-            Dim text As String = If(e.NewValue Is Nothing, "", e.NewValue.ToString())
-            If box.Text <> text Then box.Text = text
-            box.RaiseEvent(New RoutedPropertyChangedEventArgs(Of Object)(e.OldValue, e.NewValue, ValueChangedEvent))
-        End Sub
-
-        Protected Overrides Sub OnTextChanged(e As TextChangedEventArgs)
-            MyBase.OnTextChanged(e)
-            Dim number As Integer
-            If String.IsNullOrWhiteSpace(Text) Then
-                Value = Nothing
-            ElseIf Integer.TryParse(Text, number) Then
-                Value = number
-            End If
+        Protected Overrides Sub OnValueChanged(oldValue As Integer?, newValue As Integer?)
+            [RaiseEvent](New RoutedPropertyChangedEventArgs(Of Object)(oldValue, newValue, ValueChangedEvent))
         End Sub
 
         Protected Overrides Sub OnPreviewKeyDown(e As KeyEventArgs)

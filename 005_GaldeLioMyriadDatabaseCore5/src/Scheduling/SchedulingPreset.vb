@@ -1,14 +1,13 @@
 Namespace Scheduling
-    ''' <summary>
-    ''' Named ScheduleLogView settings for a station, kept as the station setting
-    ''' "SchedulingPreset.{Name}" (JSON); "(Default)" is loaded when the view starts.
-    ''' </summary>
+
+    ''' <summary>A named set of schedule log settings, kept as the station setting "SchedulingPreset.[name]".</summary>
     Public Class SchedulingPreset
-        Public Property Name As String
+        Public Property PresetName As String
         Public Property Settings As ScheduleLogSettings
 
         Public Overrides Function ToString() As String
-            Return Name
+            Return PresetName
         End Function
     End Class
+
 End Namespace

@@ -1,6 +1,6 @@
-' Stand-in for Xceed.Wpf.DataGrid.Views.ViewBase, TableView and ColumnManagerRow (Xceed DataGrid
-' for WPF): how the grid is drawn. The WPF grid underneath has no grouping and no frozen-column
-' splitter, so the settings for those are kept but draw nothing.
+' Stand-in for Xceed.Wpf.DataGrid.Views.TableView (Xceed DataGrid for WPF): rows as a table, with or
+' without the row selector pane (the row headers) and the column headers. The WPF grid underneath
+' has no frozen-column splitter, so that setting is kept but draws nothing.
 Imports System.Collections.ObjectModel
 Imports System.Windows
 Imports System.Windows.Controls
@@ -8,20 +8,8 @@ Imports System.Windows.Media
 
 Namespace Xceed.Wpf.DataGrid.Views
 
-    Public MustInherit Class ViewBase
-        Inherits FrameworkContentElement
-
-        ''' <summary>Sets the grid up to draw rows the way this view says.</summary>
-        Friend MustOverride Sub Apply(grid As DataGridControl)
-
-    End Class
-
-End Namespace
-
-Namespace Xceed.Wpf.DataGrid
-
     Public Class TableView
-        Inherits Views.ViewBase
+        Inherits ViewBase
 
         Public Property ShowRowSelectorPane As Boolean = True
         Public Property ItemAlternationBackground As Brush
@@ -42,16 +30,6 @@ Namespace Xceed.Wpf.DataGrid
             End If
         End Sub
 
-    End Class
-
-    ''' <summary>The row of column headers.</summary>
-    Public Class ColumnManagerRow
-        Inherits Control
-
-        Public Property AllowColumnReorder As Boolean = True
-        Public Property ShowColumnWhenGrouped As Boolean
-        Public Property UnfrozenSplitterVisibility As Visibility
-        Public Property CellContentTemplate As DataTemplate
     End Class
 
 End Namespace
