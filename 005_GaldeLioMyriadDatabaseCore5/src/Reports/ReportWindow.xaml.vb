@@ -19,7 +19,7 @@ Public Class ReportWindow
     ''' The caller's report fills results, reports through progress, and should observe ct. The
     ''' Boolean result is not read by this window.
     ''' </summary>
-    Delegate Function CreateReportFunctionAsync(ByVal results As ObservableCollection(Of ReportWindow.ReportItem), _
+    Delegate Function CreateReportFunctionAsync(ByVal results As ObservableCollection(Of ReportItem), _
                                                 ByVal progress As ProgressClass, ByVal ct As System.Threading.CancellationToken) As Task(Of Boolean)
     ''' <summary>
     ''' This is called when a row is double-clicked, with the clicked ReportItem in e.Item.
