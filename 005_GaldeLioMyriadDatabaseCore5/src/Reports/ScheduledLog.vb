@@ -118,6 +118,7 @@ Namespace Reports
                 Public Property Title As String
                 Public Property Artist As String
                 Public Property ItemType As String
+                Public Property Category As String
                 Public Property Status As String
                 Public Property LocationName As String
             End Class
@@ -146,17 +147,31 @@ WHERE p.StationID = @stationId AND p.LogReference IS NOT NULL AND p.StartDateTim
                     ReportError("reading the play history for the scheduled log discrepancy report", ex, SilentMode)
                     Return False
                 End Try
-                For Each row In BuildRows(items, plays, Date.UtcNow)
+                For Each row In BuildRows(items, plays, Date.UtcNow, Function(i) CategoryCaption(i, db))
                     results.Add(row)
                 Next
                 Return True
             End Function
 
             ''' <summary>
+            ''' The category the log shows for a music, spot, weather or live item: the description
+            ''' the scheduler wrote into it, else the station's category attribute of its number.
+            ''' </summary>
+            Private Function CategoryCaption(item As LogItem, db As MyriadDatabase) As String
+                Select Case item.ItemType
+                    Case MyriadItemTypes.Music, MyriadItemTypes.MusicSlot, MyriadItemTypes.Spot, MyriadItemTypes.Weather, MyriadItemTypes.LiveEvent
+                        If item.InformationString(2) > "" Then Return item.InformationString(2)
+                        Return db.GetStationAttribute(Math.Max(Log.AttributesStationId, 0), item.ItemType, AttributeTypeInfo.AttributesTypeEnum.Category, item.Information(2))?.Description
+                    Case Else
+                        Return ""
+                End Select
+            End Function
+
+            ''' <summary>
             ''' One row for each log item with media, due before nowUtc, that was not played as
             ''' scheduled: dropped, not played, or played with other media.
             ''' </summary>
-            Public Shared Function BuildRows(items As IEnumerable(Of LogItem), plays As IEnumerable(Of PlayRecord), nowUtc As Date) As List(Of ReportItem)
+            Public Shared Function BuildRows(items As IEnumerable(Of LogItem), plays As IEnumerable(Of PlayRecord), nowUtc As Date, categoryOf As Func(Of LogItem, String)) As List(Of ReportItem)
                 Dim playsByItem = plays.ToLookup(Function(p) p.LogReference)
                 Dim rows As New List(Of ReportItem)
                 For Each item In items.Where(Function(i) i.MediaId > 0 AndAlso i.EstimatedStartDateTimeUtc < nowUtc)
@@ -175,7 +190,7 @@ WHERE p.StationID = @stationId AND p.LogReference IS NOT NULL AND p.StartDateTim
                         .Reference = item,
                         .ScheduledHour = HourCaption(item.SequenceBaseDateTimeUtc),
                         .MediaId = item.MediaId, .Title = item.ItemTitle, .Artist = item.ItemSubTitle,
-                        .ItemType = item.ItemTypeDescriptionMedium, .Status = status, .LocationName = location,
+                        .ItemType = item.ItemTypeDescriptionMedium, .Category = categoryOf(item), .Status = status, .LocationName = location,
                         .FirstColumn = HourCaption(item.SequenceBaseDateTimeUtc), .SecondColumn = $"{item.MediaId} {item.ItemTitle}: {status}"})
                 Next
                 Return rows

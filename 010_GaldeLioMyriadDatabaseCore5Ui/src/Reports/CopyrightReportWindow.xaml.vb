@@ -94,27 +94,25 @@ Public Class CopyrightReportWindow
       Try
         Using New WaitCursor
           Using writer As TextWriter = File.CreateText(strFileName)
-            Using csv As New CsvWriter(writer, CultureInfo.InvariantCulture)
-              ' The header row is written by hand from the column titles below, so CsvHelper's own
-              ' header must stay off or a second header would appear.
-              csv.Configuration.HasHeaderRecord = False
-              csv.Configuration.Delimiter = ModGeneral.RestoreTypographics2(CopyrightReport.CsvExportSeparator)
-              If csv.Configuration.Delimiter = "," Then
-                ' With a comma separator a field is quoted only when it contains a comma, and
-                ' blank fields are never quoted. Other separators keep CsvHelper's default
-                ' quoting.
-                csv.Configuration.ShouldQuote = Function(str As String, context As WritingContext)
-                                                  If String.IsNullOrWhiteSpace(str) Then
-                                                    Return False
-                                                  Else
-                                                    Return str.Contains(",")
-                                                  End If
-                                                End Function
-              End If
-              ' The writer is built with the invariant culture, but this switches field formatting
-              ' to the user's current culture, so dates and numbers match what the grid shows.
-              csv.Configuration.CultureInfo = CultureInfo.CurrentCulture
-
+            ' The header row is written by hand from the column titles below, so CsvHelper's own
+            ' header must stay off or a second header would appear.
+            Dim config As New CsvConfiguration(CultureInfo.CurrentCulture) With {.HasHeaderRecord = False}
+            config.Delimiter = ModGeneral.RestoreTypographics2(CopyrightReport.CsvExportSeparator)
+            If config.Delimiter = "," Then
+              ' With a comma separator a field is quoted only when it contains a comma, and
+              ' blank fields are never quoted. Other separators keep CsvHelper's default
+              ' quoting.
+              config.ShouldQuote = Function(args As ShouldQuoteArgs)
+                                     If String.IsNullOrWhiteSpace(args.Field) Then
+                                       Return False
+                                     Else
+                                       Return args.Field.Contains(",")
+                                     End If
+                                   End Function
+            End If
+            ' Fields are formatted in the user's current culture, so dates and numbers match what
+            ' the grid shows.
+            Using csv As New CsvWriter(writer, config)
               For intColumn As Integer = 0 To CopyrightReport.Columns.Count - 1
                 csv.WriteField(CopyrightReport.Columns(intColumn).Title)
               Next

@@ -16,7 +16,7 @@ Namespace Reports
         ''' The warnings grid keeps the window's default columns, with only the first caption
         ''' changed.
         ''' </summary>
-        Public Shared Function RunScheduleWarningsReport(parentElement As FrameworkElement, scheduledLog As Core5.ILog, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunScheduleWarningsReport(parentElement As FrameworkElement, scheduledLog As ILog, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
 
             ' A missing log opens no window, and the method returns Nothing, so callers must check
             ' the result before using it.
@@ -74,7 +74,7 @@ Namespace Reports
         ''' The database comes from the caller here. The hour information report uses the log's own
         ''' database instead.
         ''' </summary>
-        Public Shared Function RunScheduledLogDiscrepancyReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As Core5.ILog, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunScheduledLogDiscrepancyReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As ILog, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
             If scheduledLog Is Nothing Then
                 Return Nothing
             End If
@@ -171,7 +171,7 @@ Namespace Reports
             Return reportWindow
         End Function
 
-        Public Shared Function RunScheduledHourInformationReport(parentElement As FrameworkElement, scheduledLog As Core5.ILog, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunScheduledHourInformationReport(parentElement As FrameworkElement, scheduledLog As ILog, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
 
             If scheduledLog Is Nothing Then
                 Return Nothing
@@ -179,7 +179,7 @@ Namespace Reports
 
             Dim report As New MyriadDatabaseCore5.Reports.ScheduledLog.ScheduledHourInformationReport
             ' This report takes its database from the log, not from a parameter.
-            report.MyriadDatabase = scheduledLog.MyriadDatabase
+            report.MyriadDatabase = CType(scheduledLog, MyriadLog).MyriadDatabase
             report.Log = scheduledLog
             report.StartDateUtc = startDateTimeUtc
             report.EndDateUtc = endDateTimeUtc
@@ -257,7 +257,7 @@ Namespace Reports
 
         End Function
 
-        Public Shared Function RunScheduleLogHourSummaryReport(parentElement As FrameworkElement, scheduledLog As Core5.ILog, myriadDatabase As MyriadDatabase, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunScheduleLogHourSummaryReport(parentElement As FrameworkElement, scheduledLog As ILog, myriadDatabase As MyriadDatabase, startDateTimeUtc As DateTime, endDateTimeUtc As DateTime, showAsDialog As Boolean) As ReportWindow
 
             If scheduledLog Is Nothing Then
                 Return Nothing

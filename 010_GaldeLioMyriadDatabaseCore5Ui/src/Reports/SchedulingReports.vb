@@ -18,7 +18,7 @@ Namespace Reports
         ''' Lists what the scheduler considered and tested for one log item. Returns Nothing when
         ''' there is no log, so callers must allow for no window.
         ''' </summary>
-        Public Shared Function RunTestedLogItemsReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As Logging.ILog, item As LogItem, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunTestedLogItemsReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As ILog, item As LogItem, showAsDialog As Boolean) As ReportWindow
             If scheduledLog Is Nothing Then Return Nothing
             ' LogItem mode; the media item mode below uses the same report class with a date range
             ' instead.
@@ -101,7 +101,7 @@ Namespace Reports
         ''' <summary>
         ''' Tested items for one media item across a local date range.
         ''' </summary>
-        Public Shared Function RunMediaItemTestedReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As Logging.ILog, item As MyriadMediaEngineCore5.MediaItem, startDateLocal As Date, endDateLocal As Date, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunMediaItemTestedReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As ILog, item As MyriadMediaEngineCore5.MediaItem, startDateLocal As Date, endDateLocal As Date, showAsDialog As Boolean) As ReportWindow
             If scheduledLog Is Nothing Then Return Nothing
             Dim itemsTestedResult As New ItemTestedItemsReport(ItemTestedItemsReport.ReportTypeEnum.MediaItem) With {
                 .MyriadDatabase = database,
@@ -176,7 +176,7 @@ Namespace Reports
         ''' <summary>
         ''' Rule failure counts per hour for one item type across a local date range.
         ''' </summary>
-        Public Shared Function RunTopRuleFailsPerHourReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As Logging.ILog, itemType As MyriadMediaEngineCore5.MyriadItemTypes, startDateLocal As Date, endDateLocal As Date, showAsDialog As Boolean) As ReportWindow
+        Public Shared Function RunTopRuleFailsPerHourReport(parentElement As FrameworkElement, database As MyriadDatabaseBase, scheduledLog As ILog, itemType As MyriadMediaEngineCore5.MyriadItemTypes, startDateLocal As Date, endDateLocal As Date, showAsDialog As Boolean) As ReportWindow
             If scheduledLog Is Nothing Then Return Nothing
             Dim topItemsTestedResult As New TopItemTestedItemsReport() With {
                 .MyriadDatabase = database,
