@@ -132,6 +132,8 @@ Namespace Scheduling
             CommandLineUtility
             Command
             ScheduleAhead
+            ''' <summary>The user removed the hours from the schedule log window.</summary>
+            UnSchedule
         End Enum
 
     End Class

@@ -373,7 +373,7 @@ Public Class CopyrightReportWindow
   Private Sub CopyrightReportWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     ' WPF formats bound values as en-US unless Language is set, so this applies the thread's
     ' culture.
-    Me.Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+    Me.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
     HelperWpf.RemoveWindowControlBoxes(Me)
 
     AvailableCopyrightReports = ReadReports()

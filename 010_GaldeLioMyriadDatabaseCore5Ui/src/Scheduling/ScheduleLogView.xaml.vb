@@ -194,9 +194,9 @@ Public Class ScheduleLogView
         Private Sub _Log_HoursChangedEvent(sender As ILog, startHourUtc As Date, endHourUtc As Date, changeType As ILog.HoursChangeTypeEnum) Handles _Log.HoursChangedEvent
             Select Case changeType
                 Case _
-                    ILog.HoursChangeTypeEnum.AddItems,
-                    ILog.HoursChangeTypeEnum.RemoveItems,
-                    ILog.HoursChangeTypeEnum.ReplaceHourItems
+                    ILog.HoursChangeTypeEnum.HourAdded,
+                    ILog.HoursChangeTypeEnum.HourDeleted,
+                    ILog.HoursChangeTypeEnum.HoursScheduled
                     UpdateDateDisplay(False)
             End Select
         End Sub
@@ -224,7 +224,7 @@ Public Class ScheduleLogView
 
 #Region "Current User"
 
-        <NotifyParentProperty(True)> Public Property CurrentUser As MyriadUser
+        <NotifyParentProperty(True)> Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
             Get
                 Return _CurrentUser
             End Get
@@ -242,7 +242,7 @@ Public Class ScheduleLogView
 
 #Region "App Callback"
 
-        Public Property AppCallback As IAppCallback
+        Public Property AppCallback As IAppCallback Implements IViewTileDatabase.AppCallback
             Get
                 Return _AppCallback
             End Get
@@ -934,7 +934,7 @@ Public Class ScheduleLogView
                                         If .ShowWarningsTask.IsVisible AndAlso .ShowWarningsTask.IsActive Then
                                             ' The report range is read back from schParams after
                                             ' the run, not from the selected dates.
-                                            Dim ssl As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, schParams.FirstHourUtc, schParams.LastHourUtc, False)
+                                            Dim ssl As MyriadDatabaseCore5.Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, schParams.FirstHourUtc, schParams.LastHourUtc, False)
                                             If ssl IsNot Nothing Then
                                                 ssl.OpenReportItemDelegate = Sub(sender, e) AppCallback?.OpenReportItemDelegate?.Invoke(sender, New IAppCallback.OpenReportItemEventArgs With {.Item = e.Item})
                                             End If
@@ -1105,7 +1105,7 @@ Public Class ScheduleLogView
                                     NotifyPropertyChanged("IsBusy")
 
                                     'Use timed steps with progress for this process
-                                    Dim dockedProgress As ProgressClass = AppCallback?.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.Timed)
+                                    Dim dockedProgress As ProgressClass = AppCallback?.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
                                     If dockedProgress IsNot Nothing Then
                                         dockedProgress.MultiLineCaption = If(_Log.StationSettings.Scheduling.ScheduleAdverts, "Scheduling Adverts", "Importing Advert logs")
                                         dockedProgress.ShowSuccess = True
@@ -1170,7 +1170,7 @@ Public Class ScheduleLogView
                                         If .ShowWarningsTask.IsVisible AndAlso .ShowWarningsTask.IsActive Then
                                             ' This uses the widened whole-day range, because
                                             ' Params was rewritten above.
-                                            Dim ssl As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, .StartDateTimeUtc, .EndDateTimeUtc, False)
+                                            Dim ssl As MyriadDatabaseCore5.Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, .StartDateTimeUtc, .EndDateTimeUtc, False)
                                             If ssl IsNot Nothing Then
                                                 ssl.OpenReportItemDelegate = Sub(sender, e) AppCallback?.OpenReportItemDelegate?.Invoke(sender, New IAppCallback.OpenReportItemEventArgs With {.Item = e.Item})
                                             End If

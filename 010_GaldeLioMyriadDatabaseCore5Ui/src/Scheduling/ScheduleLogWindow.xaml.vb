@@ -43,7 +43,7 @@ Public Class ScheduleLogWindow
     Private Sub ScheduleLogWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' WPF elements default to en-US, so this makes bound dates and numbers follow the current
         ' thread culture.
-        Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         DisableMaximizeButton(Me)
     End Sub
 

@@ -208,7 +208,7 @@ Public Class EditSplitGroupsWindow : Implements INotifyPropertyChanged
       With newViewModel
 
          'Load all stations
-         Dim readStationsAsync = _MyriadDatabase.ReadStationInfosAsync(StationInfo.StationTypeEnum.Audio, True, False)
+         Dim readStationsAsync = _MyriadDatabase.ReadStationInfosAsync(StationInfo.StationTypeEnum.Playout, True, False)
          Try
             ' Awaiting through WhenAll means the Result read below doesn't block.
             Await Task.WhenAll(readStationsAsync)
