@@ -3,6 +3,7 @@ Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.Reports
 Imports GaldeLio.MyriadDatabaseCore5.Schedule
 Imports GaldeLio.MyriadDatabaseCore5.Ui.Splits
+Imports GaldeLio.MyriadMediaEngineCore5
 
 Namespace DatabaseUiTests
 
