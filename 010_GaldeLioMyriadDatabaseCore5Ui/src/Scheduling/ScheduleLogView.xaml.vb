@@ -934,7 +934,7 @@ Public Class ScheduleLogView
                                         If .ShowWarningsTask.IsVisible AndAlso .ShowWarningsTask.IsActive Then
                                             ' The report range is read back from schParams after
                                             ' the run, not from the selected dates.
-                                            Dim ssl As MyriadDatabaseCore5.Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, schParams.FirstHourUtc, schParams.LastHourUtc, False)
+                                            Dim ssl As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, schParams.FirstHourUtc, schParams.LastHourUtc, False)
                                             If ssl IsNot Nothing Then
                                                 ssl.OpenReportItemDelegate = Sub(sender, e) AppCallback?.OpenReportItemDelegate?.Invoke(sender, New IAppCallback.OpenReportItemEventArgs With {.Item = e.Item})
                                             End If
@@ -1170,7 +1170,7 @@ Public Class ScheduleLogView
                                         If .ShowWarningsTask.IsVisible AndAlso .ShowWarningsTask.IsActive Then
                                             ' This uses the widened whole-day range, because
                                             ' Params was rewritten above.
-                                            Dim ssl As MyriadDatabaseCore5.Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, .StartDateTimeUtc, .EndDateTimeUtc, False)
+                                            Dim ssl As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Application.Current.MainWindow, Log, .StartDateTimeUtc, .EndDateTimeUtc, False)
                                             If ssl IsNot Nothing Then
                                                 ssl.OpenReportItemDelegate = Sub(sender, e) AppCallback?.OpenReportItemDelegate?.Invoke(sender, New IAppCallback.OpenReportItemEventArgs With {.Item = e.Item})
                                             End If

@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Windows
 Imports System.Windows.Markup
 Imports GaldeLio.Common5
+Imports GaldeLio.MyriadDatabaseCore5.Reports
 Imports Prism.Commands
 
 Namespace Reports

@@ -3,6 +3,7 @@ Imports System.Windows
 Imports System.Windows.Input
 Imports System.Windows.Threading
 Imports GaldeLio.Common5
+Imports GaldeLio.MyriadDatabaseCore5.Reports
 
 Namespace Reports
 
