@@ -108,8 +108,6 @@ Public Class AudioFormat
 		' Every format the file dialogs know (see MultimediaApi.GetFormatFilter).
 		HiDefAF = 16384
 		' The names the playout's code (007) gives these values, and the values only it uses.
-		Aac = 256
-		Transport = 512
 		AudioVideo = 1024
 	End Enum
 	Public Enum ChannelsEnum

@@ -34,12 +34,7 @@ Public Interface IAppCallback
         ''' </summary>
         MultiLine = 1
         ' The names the playout's code (007) gives these values, and the values only it uses.
-        Standard = 0
         Bar = 2
-        ItemsProgress = 4
-        TimeDefined = 8
-        NotCancellable = 16
-        ProgressBarWithCancelButton = 32
         MainLogDisplay = 64
     End Enum
 

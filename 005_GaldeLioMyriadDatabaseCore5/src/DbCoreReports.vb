@@ -37,9 +37,6 @@ Partial Public Class DbCoreShared
         Personal = 1
         [Shared] = 2
         Local = 8
-        ' The names the playout's code (007) gives these values, and the values only it uses.
-        Cart = 16
-        MediaWall = 32
     End Enum
 
     Public Enum ProgressBarTypeEnum

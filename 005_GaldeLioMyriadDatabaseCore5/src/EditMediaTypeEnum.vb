@@ -14,6 +14,4 @@ Public Enum EditMediaTypeEnum
     ''' Do the edit in full
     ''' </summary>
     FullEdit
-    ' The names the playout's code (007) gives these values, and the values only it uses.
-    FullEditor = FullEdit
 End Enum

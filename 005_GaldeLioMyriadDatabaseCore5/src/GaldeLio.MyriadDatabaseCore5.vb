@@ -228,13 +228,6 @@ Partial Public Class MyriadMedia
             SetFileAttrTemporary = 1 << 6
             ForceAutoExtro = 1 << 7
             AutoTop = 1 << 8
-            ' The names the playout's code (007) gives these values, and the values only it uses.
-            ItemTop = AutoTop
-            ForceMainFileFormat = 1 << 9
-            ItemCanPlay = 1 << 10
-            ItemCheckedOut = 1 << 11
-            Overwrite = 1 << 12
-            RemoveConvertFlags = 1 << 13
         End Enum 'ImportFlags
 
         ''' <summary>
@@ -477,12 +470,8 @@ Partial Public Class MyriadMedia
             ItemCopied
             ItemMoved
             ' The names the playout's code (007) gives these values, and the values only it uses.
-            Update = WriteMediaItem
             ItemEdited = WriteMediaItem
-            Delete = ItemDeleted
-            Insert = 11
             RelatedItemSelected = 12
-            UpdateAttributes = 13
         End Enum
         ''' <summary>
         ''' Allows the subscribing method to specify the MediaId to be written.

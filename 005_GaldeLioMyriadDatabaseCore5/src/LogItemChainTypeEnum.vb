@@ -14,21 +14,16 @@ Public Enum LogItemChainTypeEnum
 	StopAtEndAllowAutoStop = [Stop]
 	StayAtBeginningAutoStop = Auto
 	' The names the playout's code (007) gives these values, and the values only it uses.
-	NoChain = [Stop]
 	Start = 10
 	[Continue] = 20
-	Plus50 = Auto
 	Chain = Auto
 	WeakChain = 55
 	CanSeparate = 60
-	SegueChained = 70
 	EndToEnd = 75
 	ItemToItemKeepCurve = 80
-	Plus100 = Sweep
 	Sweeper = Sweep
 	CaptionSweep = 110
 	SweeperSplit = 120
-	Music_Background_Weather_Under_Secondary_Intro = 150
 	Story = 200
 	EndOfStory = 201
 End Enum

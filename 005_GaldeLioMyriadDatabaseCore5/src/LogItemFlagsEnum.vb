@@ -113,8 +113,6 @@ Public Enum LogItemStatusEnum
 	''' </summary>
 	Complete = 1 << 9
 	' The names the playout's code (007) gives these values, and the values only it uses.
-	Normal = Good
-	Playable = Good
 	Failed = Bad
 	InProgress = Playing
 	Played = LogPlayed

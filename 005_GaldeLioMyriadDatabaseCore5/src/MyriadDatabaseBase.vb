@@ -29,9 +29,6 @@ Public MustInherit Class MyriadDatabaseBase
         Wikipedia = 1
         <Description("Twitter")>
         Twitter = 2
-        ' The names the playout's code (007) gives these values, and the values only it uses.
-        WikipediaUrl = Wikipedia
-        TwitterScreenName = Twitter
     End Enum
 
     ''' <summary>

@@ -73,12 +73,8 @@ Partial Public Class MyriadLog
             StartBeforeItem
             StartAfterItem
             ' The names the playout's code (007) gives these values, and the values only it uses.
-            Undefined = 10
             NoImpact = 11
-            Top = 12
-            Over = 13
             Overswept = 14
-            Undered = 15
         End Enum  'SweeperStyleEnum 
 
         Public Sub New(style As SweeperStyleEnum, impact As TimeSpan, oversweepDuration As TimeSpan)

@@ -18,8 +18,6 @@ Partial Public Class MyriadMedia
     InhibitAutoUpdateLastModified = &H8
     WriteMetadataToFile = &H2000
     SilentMode = &H8000
-    ' The names the playout's code (007) gives these values, and the values only it uses.
-    RangeAndSettings = &H10
   End Enum
 
   Enum AddItemToDeckActionEnum

@@ -13,5 +13,4 @@ Public Enum QuickPlayMediaModeEnum
 	Play = FullItem
 	Item = 3
 	PreviewMedia = 4
-	UseDefault = 5
 End Enum

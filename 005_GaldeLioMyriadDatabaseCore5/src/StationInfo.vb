@@ -16,9 +16,6 @@ Public Class StationInfo
         ''' ToString shows the member name "SplitPlayer", not this description.
         ''' </summary>
         <Description("Split Player")> SplitPlayer = 501
-        ' The names the playout's code (007) gives these values, and the values only it uses.
-        Station = Playout
-        AtlasDynamicPlaylistControlStation = 601
     End Enum
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

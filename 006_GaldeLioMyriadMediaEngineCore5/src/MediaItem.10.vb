@@ -82,30 +82,13 @@ Partial Public Class MediaItem
         ''' </summary>
         LoadMNNotes = 1 << 16
         ' The names the playout's code (007) gives these values, and the values only it uses.
-        Basic = None
         All = Full
         Notes = HasNotes Or FullNotes
-        ITEM_NOTES = FullNotes
         Attributes = FullAttributes
-        ShowItemAttributes = FullAttributes
-        CoverArt = FirstImage
-        ImagesList = AllImages
-        HISTORY = ItemScheduling
-        AllStationsScheduleInfo = PerStationAllAttributes
-        CategoriesNames = FirstCategory
-        ADVERTISING = 1 << 17
-        TAXONOMY = 1 << 18
         BoundMediaId = 1 << 19
         FileLocations = 1 << 20
-        HasMedia = 1 << 21
-        IgnoreNextEvent = 1 << 22
-        IncludeMediaOverlapsAndEventIds = 1 << 23
-        ItemTags = 1 << 24
         Markers = 1 << 25
-        RankDescription = 1 << 26
         RelatedFlattened = 1 << 27
-        TitlesTagsMetadataFile = 1 << 28
-        TopVocalStartOffsets = 1 << 29
     End Enum
 
     <Flags>
@@ -130,8 +113,6 @@ Partial Public Class MediaItem
         SlowFade = &H8
         ' The names the playout's code (007) gives these values, and the values only it uses.
         Fade = Fades
-        FadeSlow = SlowFade
-        FadeFast = &H10
         SmxFade = &H20
         SoftSegue = &H40
         Segue = &H80

@@ -140,9 +140,6 @@ Partial Public Class MediaItem
         ' The names the playout's code (007) gives these values, and the values only it uses.
         Audio = AudioFile
         Song = AudioFile
-        AudioAudio_Live_ = Live
-        AudioAudio_Sweep_ = 20
-        AudioOrVideo = &H4000
         List = MediaListAll
         Playlist = MediaListAll
     End Enum
@@ -220,7 +217,6 @@ Partial Public Class MediaItem
         No = 2
         ' The names the playout's code (007) gives these values, and the values only it uses.
         None = Unknown
-        Exists = Yes
         DoesNotExist = No
         DiskFile = &H10
         AudioLength = &H20

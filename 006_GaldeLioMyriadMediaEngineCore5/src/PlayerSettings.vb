@@ -271,7 +271,6 @@ Public Class PlayerOrderSettings
     Undefined = Empty
     Automatic = -50
     [Default] = -25
-    Preview = PreviewItem
     Jingle = 6
   End Enum
 

@@ -27,10 +27,6 @@ Partial Public Class Scheduler
 		MediaItemAdjacentDay = 101
 		ItemTitleAdjacentDayHistory = 102
 		ArtistAdjacentDay = 103
-		' The names the playout's code (007) gives these values, and the values only it uses.
-		Item = MediaItemHistory
-		Artist = ArtistHistory
-		CurrentWeek = 200
 	End Enum
 
 
