@@ -600,7 +600,7 @@ Public MustInherit Class MyriadNetConnectionBase
                 currInfo.CurrentOcpLogItems.AddItems(log)
             End SyncLock
             If dbLog.StationSettings.NowPlaying.WriteBillboardFile Then
-                dbLog.WriteBillboardFileAsync(log)
+                dbLog.WriteBillboardFileAsync(log.ToList)
             End If
         End With
 

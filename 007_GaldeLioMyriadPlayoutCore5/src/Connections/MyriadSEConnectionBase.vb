@@ -401,7 +401,7 @@ Namespace Connections
 
 
             ' Serialised before taking the semaphore so the lock is held only for the send itself.
-            Dim message As String = DbCoreShared.GetLogItemsLegacySerialisation(stationInfo.GetCurrentOcpLogItems(True))
+            Dim message As String = DbCoreShared.GetLogItemsLegacySerialisation(stationInfo.GetCurrentOcpLogItems(True).ToList)
             Dim sendResult As Boolean = False
 
             Try

@@ -6,15 +6,18 @@ Imports System.Windows
 Namespace GaldeLio.Licensing5.WPF
 
     ''' <summary>
-    ''' abort, cont and licensekey are other names for Exit, ContinueEvaluation and Install.
+    ''' abort, cont/Continue and licensekey/Load are other names for Exit, ContinueEvaluation and
+    ''' Install.
     ''' </summary>
     Public Enum EvaluationDialogResult
         [Exit] = 0
         abort = [Exit]
         ContinueEvaluation = 1
         cont = ContinueEvaluation
+        [Continue] = ContinueEvaluation
         Install = 2
         licensekey = Install
+        Load = Install
     End Enum
 
     Public Class EvaluationDialog
