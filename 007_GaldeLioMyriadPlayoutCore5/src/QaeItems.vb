@@ -36,6 +36,15 @@ Public Class QaeItems
         End Get
     End Property
 
+    ''' <summary>
+    ''' The items as a remote client holds them (the same list)
+    ''' </summary>
+    Public ReadOnly Property Cart As List(Of QaeBaseItem)
+        Get
+            Return _Items
+        End Get
+    End Property
+
     Public ReadOnly Property Values As List(Of QaeBaseItem)
         Get
             Return _Items

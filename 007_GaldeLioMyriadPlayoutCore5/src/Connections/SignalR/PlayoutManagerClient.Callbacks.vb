@@ -9,7 +9,8 @@ Namespace Connections.SignalR
 
     ''' <summary>
     ''' The Playout Server's calls back to this client: each is passed on as an event for the
-    ''' remote views (the server side is the playout host, not part of this library)
+    ''' remote views (the server side is the playout host, not part of this library), and what
+    ''' the client keeps (user, on-air status, QAE items and state, smart info) is updated first
     ''' </summary>
     Partial Public Class PlayoutManagerClient
 
@@ -21,6 +22,7 @@ Namespace Connections.SignalR
 
         Public Event CurrentUserChangedReceived As Action(Of PlayoutManagerClient, MyriadUser)
         Public Sub CurrentUserChanged(user As MyriadUser) Implements IPlayoutManagerCallback.CurrentUserChanged
+            CurrentUser = user
             RaiseEvent CurrentUserChangedReceived(Me, user)
         End Sub
 
@@ -31,6 +33,7 @@ Namespace Connections.SignalR
 
         Public Event OnAirStatusChangedReceived As Action(Of PlayoutManagerClient, OnAirControl.StatusEnum?)
         Public Sub OnAirStatusChanged(state As OnAirControl.StatusEnum?) Implements IPlayoutManagerCallback.OnAirStatusChanged
+            OnAirControlStatus = state
             RaiseEvent OnAirStatusChangedReceived(Me, state)
         End Sub
 
@@ -51,30 +54,36 @@ Namespace Connections.SignalR
             RaiseEvent QaeItemPositionUpdateReceived(Me, itemReference, newPosition)
         End Sub
 
-        Public Event QaeItemsUpdateReceived As Action(Of PlayoutManagerClient, QaeItems)
+        ''' <summary>
+        ''' The new items replace QaeCurrentItems, and QaeItemsUpdated is raised
+        ''' </summary>
         Public Sub QaeItemsUpdate(items As QaeItems) Implements IPlayoutManagerCallback.QaeItemsUpdate
             If items Is Nothing Then Return
-            RaiseEvent QaeItemsUpdateReceived(Me, items)
+            SetQaeCurrentItems(items)
         End Sub
 
         Public Event QaeStateUpdateReceived As Action(Of PlayoutManagerClient, QaeState)
         Public Sub QaeStateUpdate(state As QaeState) Implements IPlayoutManagerCallback.QaeStateUpdate
             If state Is Nothing Then Return
+            QaeState = state
             RaiseEvent QaeStateUpdateReceived(Me, state)
         End Sub
 
         Public Event SmartInfoCurrentItemReceived As Action(Of PlayoutManagerClient, SmartInfoItem)
         Public Sub SmartInfoCurrentItemUpdate(info As SmartInfoItem) Implements IPlayoutManagerCallback.SmartInfoCurrentItemUpdate
+            SmartInfo = info
             RaiseEvent SmartInfoCurrentItemReceived(Me, info)
         End Sub
 
         Public Event SmartInfoWeatherReceived As Action(Of PlayoutManagerClient, WeatherReport)
         Public Sub SmartInfoWeatherUpdate(info As WeatherReport) Implements IPlayoutManagerCallback.SmartInfoWeatherUpdate
+            SmartInfoWeatherReport = info
             RaiseEvent SmartInfoWeatherReceived(Me, info)
         End Sub
 
         Public Event SmartInfoTrafficReceived As Action(Of PlayoutManagerClient, TrafficReport)
         Public Sub SmartInfoTrafficUpdate(info As TrafficReport) Implements IPlayoutManagerCallback.SmartInfoTrafficUpdate
+            SmartInfoTrafficReport = info
             RaiseEvent SmartInfoTrafficReceived(Me, info)
         End Sub
 
