@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.Runtime.CompilerServices
+Imports System.Threading
 Imports GaldeLio.Common5
 Imports GaldeLio.MyriadCore5.Connections.Responses
 Imports GaldeLio.MyriadDatabaseCore5
@@ -81,6 +82,7 @@ Namespace Connections.SignalR
 
         Private WithEvents _Connection As HubConnection
         Private _ShouldBeConnected As Boolean
+        Private _ReconnectPending As Integer
         Private WithEvents _KeepAliveTimer As New Timers.Timer(KEEP_ALIVE_INTERVAL_MS)
 
         ' Kept so that a reconnect registers again as the split controller or slave
@@ -297,12 +299,14 @@ Namespace Connections.SignalR
 #Region "Connect, disconnect, reconnect"
 
         ''' <summary>
-        ''' Connects and reads the server's settings, user, station and state. While the server
-        ''' can't be reached, connecting is retried in the background.
+        ''' Connects (closing any earlier connection) and reads the server's settings, user,
+        ''' station and state. While the server can't be reached, connecting is retried in the
+        ''' background.
         ''' </summary>
         ''' <param name="silentMode">report failures without showing them</param>
-        Public Function ConnectAsync(silentMode As Boolean) As Task(Of ConnectResultEnum)
-            Return StartConnectionAsync(silentMode)
+        Public Async Function ConnectAsync(silentMode As Boolean) As Task(Of ConnectResultEnum)
+            Await CloseConnectionAsync()
+            Return Await StartConnectionAsync(silentMode)
         End Function
 
         ''' <summary>
@@ -333,10 +337,12 @@ Namespace Connections.SignalR
 
         ''' <summary>
         ''' After delay, connects again (silently) if the connection is still wanted, and registers
-        ''' again as split controller or slave
+        ''' again as split controller or slave. Requests made while one waits are the same request.
         ''' </summary>
         Private Async Function ReconnectAsync(delay As TimeSpan) As Task
+            If Interlocked.Exchange(_ReconnectPending, 1) = 1 Then Return
             Await Task.Delay(delay)
+            Interlocked.Exchange(_ReconnectPending, 0)
             If Not _ShouldBeConnected OrElse ConnectionState = ConnectionStateEnum.Connected Then Return
 
             Append("Reconnecting to Myriad Playout", DebugMode.Normal, DebugIndent.None)
@@ -347,19 +353,15 @@ Namespace Connections.SignalR
             If _IsSplitSlave Then Await RegisterAsSplitSlaveAsync(_SplitSlaveRegisterInformation)
         End Function
 
+        ''' <summary>
+        ''' A connection that was up and has closed (SignalR's own reconnecting gave up) is made
+        ''' again; failures while connecting are handled where the connection is started
+        ''' </summary>
         Private Sub _Connection_Closed() Handles _Connection.Closed
-            If Not _ShouldBeConnected Then Return
+            If Not _ShouldBeConnected OrElse ConnectionState <> ConnectionStateEnum.Connected Then Return
             ConnectionState = ConnectionStateEnum.NotConnected
             RaiseEvent ConnectionStateException(Me, New ConnectionStateExceptionEventArgs(ConnectionStateExceptionStateEnum.Retryable, _Connection?.LastError))
             Call ReconnectAsync(RECONNECT_DELAY)
-        End Sub
-
-        Private Sub _Connection_Reconnecting() Handles _Connection.Reconnecting
-            ConnectionState = ConnectionStateEnum.Connecting
-        End Sub
-
-        Private Sub _Connection_Reconnected() Handles _Connection.Reconnected
-            ConnectionState = ConnectionStateEnum.Connected
         End Sub
 
         ''' <summary>
