@@ -51,6 +51,11 @@ Public Enum LogItemFlagsEnum
 	AutoAdded = AutoFilled
 	NeverAutoDrop = NotDroppable
 	NoAutoTrimFade = NotTrimmable
+	''' <summary>
+	''' On a Myriad (log hand-over) item: an operator has put the missing adverts right, so the
+	''' playout schedules no advert log for it
+	''' </summary>
+	_NoAdFixFixedByOperator = 1 << 8
 End Enum
 
 ''' <summary>

@@ -60,7 +60,7 @@ Public Class QaeHourStartItem
         With _ParentQae
             If .MyriadNetworkConnection IsNot Nothing Then
                 ___BRDebug.Append("Marking SplitLengthsNeeded", DebugMode.Normal, DebugIndent.None)
-                .SplitLengthsRequest.LengthsNeeded = QnxtAudioEngine.SplitLengthsRequestStructure.LengthsNeededEnum.Needed
+                .SplitLengthsRequest.LengthsNeeded = SplitLengthsRequestStructure.LengthsNeededEnum.Needed
             End If
 
             ' Information(1) must hold the integer value of a QaeModeEnum member, since CInt is
@@ -88,7 +88,7 @@ Public Class QaeHourStartItem
             params.PromptStartAfterCurrent = False
             params.SilentMode = _ParentQae.SilentMode
             params.ActualHourStartItem = New ILog.HourStartItem(_LogItem)
-            .ChangeMode(params)
+            .ChangeModeAsync(params)
 
             ' Hour info is refreshed once if either link is enabled. It is then sent on every
             ' connection that exists.

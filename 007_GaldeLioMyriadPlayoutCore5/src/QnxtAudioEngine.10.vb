@@ -287,7 +287,7 @@ Partial Public Class QnxtAudioEngine
             Dim timingOffsetRegKey As String = PlayoutSettingsCore.SharedHkcuRegistryKey & "\QAE"
 
             Dim timingOffsetValueName As String = "HourStartTimingPreOffsetMsec"
-            Dim timingOffset As Integer = BRRegistry.ReadDWord(BRRegistry.HiveConstants.System, timingOffsetRegKey, timingOffsetValueName, 200)
+            Dim timingOffset As Integer = BRRegistry.ReadDWord(BRRegistry.HiveConstants.HKEY_CURRENT_USER, timingOffsetRegKey, timingOffsetValueName, 200)
             If timingOffset <> 0 Then nextTimeDateTimeUtc = nextTimeDateTimeUtc.AddMilliseconds(-1 * timingOffset)
         End If
 
@@ -322,14 +322,14 @@ Partial Public Class QnxtAudioEngine
         '* If something isn't an item with length, then we need to ignore it.
         Dim itemsStillInLog As List(Of LogItemTiming)
         If baseStartTiming.RetNextTimeEventSequence.Reference > 0 Then
-            itemsStillInLog = baseStartTiming.LogItemTimings.Where(Function(i) i.ItemSequence.IsBeforeOrSameAs(baseStartTiming.RetNextTimeEventSequence)).ToList
+            itemsStillInLog = baseStartTiming.LogItemTimings.Where(Function(i) Not i.ItemSequence.IsAfter(baseStartTiming.RetNextTimeEventSequence)).ToList
         Else
             itemsStillInLog = baseStartTiming.LogItemTimings
         End If
 
         ' This keeps the items from the base item up to and including the next time event. The
         ' base item itself stays in the list.
-        itemsStillInLog = itemsStillInLog.Where(Function(li) li.ItemSequence.IsAfterOrSameAs(baseItemSequence)).ToList
+        itemsStillInLog = itemsStillInLog.Where(Function(li) li.ItemSequence.IsAtLeast(baseItemSequence)).ToList
 
 
         ' An empty item list is a failure and returns False.

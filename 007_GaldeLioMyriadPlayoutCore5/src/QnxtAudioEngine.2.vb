@@ -139,8 +139,8 @@ Partial Public Class QnxtAudioEngine
         RaiseEvent ModeChangedEvent(Me, New ModeChangedEventArgs(QaeModeEnum.off, reason))
 
         If Not SegEditMode Then
-            _Log.LogActionToHistory(ScheduledLogEventIdsEnum.ChangedMode,
-                                    $"Standby (reason:{reason.ToString})")
+            _Log.LogActionToHistory(ScheduledLogEventIdsEnum.ChangedMode, "", "",
+                                    $"Standby (reason:{reason.ToString})", Directory5.EventItem.DirectoryEventStatusEnum.Success)
 
             ' ** Update NowPlaying stuff
             UpdateNowPlayingInformationAsync(True, True)

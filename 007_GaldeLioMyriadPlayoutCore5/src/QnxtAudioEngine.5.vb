@@ -195,7 +195,7 @@ Partial Public Class QnxtAudioEngine
 
             'Do we want to Import Advert logs on Turning on
             If FullLog.StationSettings.AdvertLogs.IsImportEnabled = True AndAlso
-                (workingParams.ActualHourStartItem.HourFlags And MyriadLog.HourFlagsEnum.AdvertImportCompleted) = 0 Then
+                (workingParams.ActualHourStartItem.HourFlags And LogItemFlagsEnum.HourAdvertsMerged) = 0 Then
                 ' The from and to times are both the hour start. The import is skipped once the
                 ' hour is flagged AdvertImportCompleted.
                 Dim mergeAdvertLogsParams As New MyriadLog.MergeAdvertLogsParams(

@@ -189,7 +189,7 @@ Partial Public Class QnxtAudioEngine
                             ' This is true whenever the operator flag is absent and advert
                             ' scheduling or import is enabled, independent of the time check
                             ' above.
-                            Dim needsAdLog As Boolean = (Not (myriadItem.ItemFlags And LogItemFlags._NoAdFixFixedByOperator) = LogItemFlags._NoAdFixFixedByOperator) AndAlso Me._Log.StationSettings.IsAdvertScheduleOrImportEnabled
+                            Dim needsAdLog As Boolean = (Not (myriadItem.ItemFlags And LogItemFlagsEnum._NoAdFixFixedByOperator) = LogItemFlagsEnum._NoAdFixFixedByOperator) AndAlso Me._Log.StationSettings.IsAdvertScheduleOrImportEnabled
 
                             ' An AutoScheduleHoursAhead of -1 turns off automatic scheduling from
                             ' this method, both here and in the end-of-log check further down.

@@ -150,14 +150,14 @@ Partial Public Class QnxtAudioEngine
 
         If breakList.Count > 0 Then
             ' The count is stored atomically because other threads read it.
-            Interlocked.Exchange(Of Integer)(SplitLengthsRequest.NumberBreaksRequested, breakList.Count)
+            Interlocked.Exchange(SplitLengthsRequest.NumberBreaksRequested, breakList.Count)
             If Await _SplitManagerConnection.RequestSplitBreakLengthsAsync(breakList) = True Then
                 sendmsg = True
             End If
         End If
 
         If splitGroupList.Count > 0 Then
-            Interlocked.Exchange(Of Integer)(SplitLengthsRequest.NumberGroupsRequested, splitGroupList.Count)
+            Interlocked.Exchange(SplitLengthsRequest.NumberGroupsRequested, splitGroupList.Count)
             If Await _SplitManagerConnection.RequestSplitGroupLengthsAsync(splitGroupList) Then
                 sendmsg = True
             End If
