@@ -159,6 +159,18 @@ Partial Public MustInherit Class QaeBaseItem
 
 #End Region
 
+#Region "State change"
+
+    Partial Public Class StateChangeEventArgs
+        ''' <summary>
+        ''' The item cues the next one as it starts (it has little or no length of its own), so the
+        ''' engine need hold only one item ahead of it
+        ''' </summary>
+        Public Property CurrentItemMayBeShort As Boolean
+    End Class
+
+#End Region
+
 #Region "Asynchronous calls used by the engine"
 
     Public Function CueAsync(cueLevel As CueLevelEnum) As Task(Of CueResultEnum)

@@ -319,7 +319,7 @@ Partial Public MustInherit Class QaeBaseItem
         Using DebugScope()
             DebugWrite("reason: {0} ('{1}')", reason.ToString, ToString)
             DebugWrite("Raising StateChangeEvent(CueNext)")
-            RaiseEvent StateChangeEvent(Me, New StateChangeEventArgs(StateChangeEventArgs.ChangeTypeEnum.PreCueNext))
+            RaiseEvent StateChangeEvent(Me, New StateChangeEventArgs(StateChangeEventArgs.ChangeTypeEnum.PreCueNext) With {.CurrentItemMayBeShort = (reason = CueNextItemNeededReasonEnum.ImmediateCueOnItemPlay)})
         End Using
         _PreCueNextInProgress = False
     End Sub
@@ -340,7 +340,7 @@ Partial Public MustInherit Class QaeBaseItem
         Using DebugScope()
             DebugWrite("reason: {0} ('{1}')", reason.ToString, ToString)
             DebugWrite("Raising StateChangeEvent(CueNext)")
-            RaiseEvent StateChangeEvent(Me, New StateChangeEventArgs(StateChangeEventArgs.ChangeTypeEnum.CueNext))
+            RaiseEvent StateChangeEvent(Me, New StateChangeEventArgs(StateChangeEventArgs.ChangeTypeEnum.CueNext) With {.CurrentItemMayBeShort = (reason = CueNextItemNeededReasonEnum.ImmediateCueOnItemPlay)})
         End Using
         _CueNextInProgress = False
     End Sub

@@ -6,6 +6,7 @@ Imports GaldeLio.SmoothStream5
 Imports GaldeLio.Common5.General
 Imports GaldeLio.Common5.GeneralWpf.PropertySupport
 Imports GaldeLio.MyriadEngineShared
+Imports GaldeLio.MyriadMediaEngineCore5.MediaEngCoreShared
 Imports System.ServiceModel
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadDatabaseCore5
@@ -344,6 +345,13 @@ Public Class QaeMediaItem
         ExitMethod("Completed.")
 
     End Sub
+
+    ''' <summary>
+    ''' AdoptPlayer on the thread pool, for the engine's asynchronous start
+    ''' </summary>
+    Public Function AdoptPlayerAsync(ByVal adoptMediaPlayer As MediaPlayerBase) As Task
+        Return Task.Run(Sub() AdoptPlayer(adoptMediaPlayer))
+    End Function
 
     Public Overrides Sub UpdateVolumeChanges()
 
@@ -796,7 +804,7 @@ Public Class QaeMediaItem
                                 End With
 
                             Else
-                                Dim resolveResults As ResolveActualMediaToPlayResults = ResolveActualMediaToPlay(LogItem.MediaItem)
+                                Dim resolveResults As ResolveActualMediaToPlayResults = ResolveActualMediaToPlay(LogItem.MediaItem, LogItem.EstimatedStartDateTimeUtc, LogItem.SequenceIndex)
                                 If resolveResults.ItemToPlay Is Nothing Then
                                     ExitMethod(DebugMode.Error, "couldn't resolve item to play - probably fatal")
                                     Return CueResultEnum.FatallyFailed
@@ -823,7 +831,7 @@ Public Class QaeMediaItem
                                                                              If newSelectedRelatedMediaItemIndex >= LogItem.MediaItem.RelatedMediaItems.Count Then newSelectedRelatedMediaItemIndex = 0
                                                                              Dim myriadDb As MyriadDatabase = TryCast(_ParentQae.MyriadDatabase, MyriadDatabase)
                                                                              If myriadDb IsNot Nothing Then
-                                                                                 myriadDb.Media.WriteMediaListItemNextToPlay(LogItem.MediaItem.MediaId,
+                                                                                 myriadDb.Media.WriteMediaListItemNextToPlayAsync(LogItem.MediaItem.MediaId,
                                                                                                                              newSelectedRelatedMediaItemIndex, True)
                                                                              End If
                                                                          End If

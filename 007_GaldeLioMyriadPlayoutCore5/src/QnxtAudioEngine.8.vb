@@ -4,6 +4,7 @@ Option Infer Off
 
 Imports GaldeLio.MyriadCore5
 Imports GaldeLio.MyriadMediaEngineCore5
+Imports GaldeLio.MyriadMediaEngineCore5.MediaEngCoreShared
 Imports GaldeLio.MyriadDatabaseCore5
 
 Partial Public Class QnxtAudioEngine
@@ -146,7 +147,7 @@ Partial Public Class QnxtAudioEngine
                                 validType = False
 
                             Else
-                                If completeNewQaeItemGeneric.MediaItem.HasLength = False Or completeNewQaeItemGeneric.MediaItem.ContentExists = ContentFileExistsStateEnum.FileIsMissing Then
+                                If completeNewQaeItemGeneric.MediaItem.HasLength = False Or completeNewQaeItemGeneric.MediaItem.ContentExists = MediaItem.ContentExistsEnum.No Then
                                     validType = False
                                 End If
                             End If
