@@ -594,7 +594,7 @@ Partial Public Class QnxtAudioEngine
     ''' </summary>
     Private Sub _HardwareManager_LineEvent(sender As HardwareManagerBase, assignment As HardwareManagerBase.LineAssignment, e As GaldeLio.HardwareServiceCore5.HardwareEvent) Handles _HardwareManager.LineEvent
         If assignment?.Assignment Is Nothing OrElse e Is Nothing Then Return
-        Dim isOn As Boolean = (e.State = GaldeLio.HardwareServiceCore5.HardwareLineStateEnum.On)
+        Dim isOn As Boolean = (e.State = HardwareLineStateEnum.On)
         Select Case True
             Case TypeOf assignment.Assignment Is MyriadNetworkControl
                 If Not isOn OrElse _SplitManagerConnection Is Nothing Then Return

@@ -65,11 +65,11 @@ Partial Public Class SplitManager
                             ' never reach the caller.
                             Task.Run(Async Function()
                                          Try
-                                             ___BRDebug.DebugLine(, "Requesting...", , , , , requestDebugMode)
+                                             ___BRDebug.Append("Requesting...", requestDebugMode)
                                              Dim resp = Await .RemoteSplitMasterConnection.Proxy.ReadSplitBreakLengths(breakDates)
-                                             ___BRDebug.DebugLine(, "Response:" & resp.Count, , , , , requestDebugMode)
+                                             ___BRDebug.Append("Response:" & resp.Count, requestDebugMode)
                                          Catch ex As Exception
-                                             ___BRDebug.Log(ErrorLevel.Exception, , , ex, , requestDebugMode)
+                                             ___BRDebug.AppendException(requestDebugMode, ex)
                                          End Try
                                      End Function
                                      )

@@ -59,11 +59,24 @@ Partial Public Class SplitManager
     Public Sub AddSplitPlayer(player As SplitPlayerBase)
         If player Is Nothing OrElse _SplitPlayers.Contains(player) Then Return
         _SplitPlayers.Add(player)
+        Dim splitLog As ILog = TryCast(player, LocalSplitPlayer)?.Qae?.Log
+        If splitLog IsNot Nothing Then AddHandler splitLog.HoursChangedEvent, AddressOf SplitLog_HoursChangedEvent
         UpdateSplitStatus()
     End Sub
 
     Public Sub RemoveSplitPlayer(player As SplitPlayerBase)
-        If _SplitPlayers.Remove(player) Then UpdateSplitStatus()
+        If Not _SplitPlayers.Remove(player) Then Return
+        Dim splitLog As ILog = TryCast(player, LocalSplitPlayer)?.Qae?.Log
+        If splitLog IsNot Nothing Then RemoveHandler splitLog.HoursChangedEvent, AddressOf SplitLog_HoursChangedEvent
+        UpdateSplitStatus()
+    End Sub
+
+    ''' <summary>
+    ''' A local split station's log holds the split breaks: an edit of its hours (other than its play
+    ''' markers) may change their lengths
+    ''' </summary>
+    Private Sub SplitLog_HoursChangedEvent(sender As ILog, startHourUtc As Date, endHourUtc As Date, changeType As ILog.HoursChangeTypeEnum)
+        If changeType <> ILog.HoursChangeTypeEnum.PlayMarkers Then TriggerSplitBreakLogEdited()
     End Sub
 
     ''' <summary>
@@ -146,7 +159,7 @@ Partial Public Class SplitManager
             Dim groupItem As QaeBaseItem = _SplitPlayers.OfType(Of LocalSplitPlayer).
                 SelectMany(Function(p) If(p.Qae?.ActiveItems?.GetAllItems(), New List(Of QaeBaseItem))).
                 FirstOrDefault(Function(i) i.LogItem?.ItemType = MyriadMediaEngineCore5.MyriadItemTypes.Group AndAlso CInt(i.LogItem.Information(1)) = groupId)
-            If groupItem IsNot Nothing Then infos.Add(New SplitGroup(groupId) With {.Length = groupItem.LogItem.ActualLength})
+            If groupItem IsNot Nothing Then infos.Add(New SplitGroup(groupId) With {.ShortestLength = groupItem.LogItem.ActualLength, .LongestLength = groupItem.LogItem.ActualLength})
         Next
         RaiseEvent SplitGroupsInformation(Me, New SplitGroupInfoEventArgs With {.GroupInfos = infos})
         Return Task.FromResult(True)
