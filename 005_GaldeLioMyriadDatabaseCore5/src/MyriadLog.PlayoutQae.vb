@@ -11,34 +11,39 @@ Partial Public Class MyriadLog
 #Region "Play markers"
 
     ''' <summary>
-    ''' Clears the play markers (PlayingLocation, PlayingState) of every item before the hour's item
-    ''' at sequenceIndex.
+    ''' RemoveItemsPlayMarkers before the hour's item at sequenceIndex.
     ''' </summary>
     Public Function RemoveItemsPlayMarkers(sequenceBase As Integer, sequenceIndex As Integer, silentMode As Boolean) As Boolean
         Return RemoveItemsPlayMarkers(New LogItemSequence(sequenceBase, sequenceIndex), silentMode)
     End Function
 
     ''' <summary>
-    ''' Clears the play markers (PlayingLocation, PlayingState) of every item before startSequence,
-    ''' left by an engine that is no longer playing them. The hours that had markers are announced as
-    ''' changed. False when the database could not be updated.
+    ''' Clears the play markers (PlayingLocation, PlayingState) that other locations left on the items
+    ''' before startSequence: the on-air controller calls it, and only it plays the log, so those
+    ''' engines are not playing them. This location's own markers stay (its active items hold them).
+    ''' The hours that had markers are announced as changed. False when the database could not be
+    ''' updated.
     ''' </summary>
     Public Function RemoveItemsPlayMarkers(startSequence As LogItemSequence, silentMode As Boolean) As Boolean
         If _MyriadDatabase Is Nothing OrElse startSequence.SequenceBase <= 0 Then Return False
-        Dim changedBases As New List(Of Integer)
+        Dim firstBase As Object = Nothing
+        Dim lastBase As Object = Nothing
         Try
             Using connection As SqlConnection = _MyriadDatabase.GetNewDbConnection()
-                Using command As New SqlCommand(ProcessSqlString("UPDATE [Log] SET PlayingLocation=0,PlayingState=0,LastEditLocationId=@LastEditLocationId,LastModifiedDateUtc=GETUTCDATE() " &
-                                                                 "OUTPUT INSERTED.SequenceBase " &
-                                                                 "WHERE (PlayingLocation<>0 OR PlayingState<>0) AND " &
-                                                                 "((SequenceBase=@SequenceBase AND SequenceIndex<@SequenceIndex) OR SequenceBase<@SequenceBase)"), connection)
+                Using command As New SqlCommand(ProcessSqlString("DECLARE @Changed TABLE (SequenceBase int); " &
+                                                                 "UPDATE [Log] SET PlayingLocation=0,PlayingState=0,LastEditLocationId=@LocationId,LastModifiedDateUtc=GETUTCDATE() " &
+                                                                 "OUTPUT INSERTED.SequenceBase INTO @Changed " &
+                                                                 "WHERE (PlayingLocation<>0 OR PlayingState<>0) AND PlayingLocation<>@LocationId AND " &
+                                                                 "((SequenceBase=@SequenceBase AND SequenceIndex<@SequenceIndex) OR SequenceBase<@SequenceBase); " &
+                                                                 "SELECT MIN(SequenceBase), MAX(SequenceBase) FROM @Changed"), connection)
                     command.Parameters.Add("@SequenceBase", SqlDbType.Int).Value = startSequence.SequenceBase
                     command.Parameters.Add("@SequenceIndex", SqlDbType.Int).Value = startSequence.SequenceIndex
-                    command.Parameters.Add("@LastEditLocationId", SqlDbType.Int).Value = _MyriadDatabase.LocationId
+                    command.Parameters.Add("@LocationId", SqlDbType.Int).Value = _MyriadDatabase.LocationId
                     Using reader As SqlDataReader = command.ExecuteReader()
-                        While reader.Read()
-                            changedBases.Add(reader.GetInt32(0))
-                        End While
+                        If reader.Read() Then
+                            firstBase = reader(0)
+                            lastBase = reader(1)
+                        End If
                     End Using
                 End Using
             End Using
@@ -46,9 +51,9 @@ Partial Public Class MyriadLog
             ReportError("removing the play markers from the log", ex, silentMode)
             Return False
         End Try
-        If changedBases.Count > 0 Then
-            TriggerHoursChangedEvent(LogItemSequence.GetUtcDateTimeFromSequenceBase(changedBases.Min()),
-                                     LogItemSequence.GetUtcDateTimeFromSequenceBase(changedBases.Max()), ILog.HoursChangeTypeEnum.PlayMarkers)
+        If firstBase IsNot Nothing AndAlso Not IsDBNull(firstBase) Then
+            TriggerHoursChangedEvent(LogItemSequence.GetUtcDateTimeFromSequenceBase(CInt(firstBase)),
+                                     LogItemSequence.GetUtcDateTimeFromSequenceBase(CInt(lastBase)), ILog.HoursChangeTypeEnum.PlayMarkers)
         End If
         Return True
     End Function
