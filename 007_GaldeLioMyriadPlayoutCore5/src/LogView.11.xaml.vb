@@ -112,7 +112,7 @@ Partial Public Class LogView
                             '::::: Making a forced default (first,last) base sequence
                             '      then locate a discrete 'item' to display
                             If _CurrentSequenceLogDisplayItems.Where(Function(l) l.SequenceBaseDateTimeUtc < BaseNow.SequenceBaseDateTimeUtc AndAlso
-                                                                l.EstimatedEndDateTimeUtc > BaseNow.SequenceBaseDateTimeUtc). _
+                                                                l.EstimatedEndUtc > BaseNow.SequenceBaseDateTimeUtc). _
                                                                                 Select(Function(l) l).Any Then
 
                                 ' Reached only when some item from an earlier sequence base is
@@ -122,7 +122,7 @@ Partial Public Class LogView
                                 '::::: First look for the last item to display in the current hour based
                                 '      on it's sequence start
                                 Prev = _CurrentSequenceLogDisplayItems.Where(Function(l) l.SequenceBaseDateTimeUtc = BaseNow.SequenceBaseDateTimeUtc AndAlso
-                                                           l.EstimatedEndDateTimeUtc < Date.UtcNow). _
+                                                           l.EstimatedEndUtc < Date.UtcNow). _
                                                            Select(Function(l) l).FirstOrDefault
                                 ' Next fallback is the news-as-text hour-start item of the current
                                 ' UTC hour with Reference 0.

@@ -101,19 +101,19 @@ Partial Public Class LogView
 
             Dim player As MediaPlayerBase = engine.MediaPlayers.Players(playerIndex)
 
-            If player.State.Status = MediaPlayerStateEnum.isDisposed Then
+            If player Is Nothing Then
                 Exit Sub
             End If
 
             ' A player already holding a preview is closed first, so the new hook replaces the
             ' earlier preview.
-            If player.State.Status > MediaPlayerStateEnum.isClosed And player.PreviewMode Then
+            If player.State.Status > StatusEnum.Closed And player.PreviewMode Then
                 Await player.CloseAsync(PlayerEventArgs.ActionSourceEnum.Unknown)
             End If
 
             ' Only a player below open is cued. A player still open with another item is left as
             ' it is.
-            If player.State.Status < MediaPlayerStateEnum.isOpen Then
+            If player.State.Status < StatusEnum.Open Then
                 ' PreviewMode is set before cueing and cleared if the cue fails, so a failed cue
                 ' never leaves the player marked as previewing.
                 player.PreviewMode = True

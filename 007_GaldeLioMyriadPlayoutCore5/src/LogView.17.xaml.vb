@@ -7,6 +7,7 @@ Imports System.Windows.Controls
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.Ui
 Imports GaldeLio.MyriadDatabaseCore5.Ui.Scheduling
+Imports EnumDirectoryValidity = GaldeLio.Common5.___BRGeneral.CheckDirectoryResultsEnum
 
 Partial Public Class LogView
     Inherits UserControl
@@ -256,7 +257,7 @@ Partial Public Class LogView
             If _Log.StationSettings.Scheduling.AutoWarningsReportAfterMainLogImport = True Then
                 ' The report starts and ends at the same imported hour, so it covers just that
                 ' hour.
-                Dim reportWindow As Reports.ReportWindow = Reports.ScheduledLog.RunScheduleWarningsReport(Me, _Log, importParams.ImportDateUtc, importParams.ImportDateUtc,
+                Dim reportWindow As Reports.ReportWindow = Ui.Reports.ScheduledLog.RunScheduleWarningsReport(Me, _Log, importParams.ImportDateUtc, importParams.ImportDateUtc,
                                                                                                           False)
                 If reportWindow IsNot Nothing Then
                     reportWindow.OpenReportItemDelegate = AddressOf OpenReportItemHandlerAsync

@@ -13,6 +13,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
+Imports LogViewItem = GaldeLio.MyriadPlayoutCore5.QaeLogItemViewModel
 
 Partial Public Class LogView
     Inherits UserControl

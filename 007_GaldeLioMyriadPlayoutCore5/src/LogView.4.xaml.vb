@@ -27,6 +27,7 @@ Imports GaldeLio.MyriadDatabaseCore5.Ui.FindReplaceMediaItem
 Imports GaldeLio.MyriadDatabaseCore5.Ui.Reports
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.Multimedia5
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 #End Region
 

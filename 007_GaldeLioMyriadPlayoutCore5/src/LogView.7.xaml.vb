@@ -15,6 +15,7 @@ Imports GongSolutions.Wpf.DragDrop
 Imports Newtonsoft.Json
 Imports Prism.Commands
 Imports Prism.Events
+Imports AutoTrimModes = GaldeLio.MyriadDatabaseCore5.LogItem.AutoTrimModeEnum
 
 Partial Public Class LogView
     Inherits UserControl

@@ -114,7 +114,7 @@ Partial Public Class LogView
 
         ' Wait for the update to finish.
 
-        If Me._Qae IsNot Nothing AndAlso Me._Qae.GetUpdatingLogItemTimingStatus <> QueueManagerAudioElement.UpdatingLogTimingStatusEnum.None Then
+        If Me._Qae IsNot Nothing AndAlso Me._Qae.GetUpdatingLogItemTimingStatus <> UpdatingLogItemTimingStatusEnum.Inactive Then
 
             ___BRDebug.Append("Waiting for QAETiming Update to complete")
 

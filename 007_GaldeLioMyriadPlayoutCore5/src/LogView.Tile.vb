@@ -120,7 +120,7 @@ Partial Public Class LogView
         ScrollPageDownCommand = New DelegateCommand(AddressOf ScrollPageDown, AddressOf CanScrollPageDown)
 
         ToggleQaeModeCommand = New DelegateCommand(AddressOf ToggleQaeModeAsync, AddressOf CanToggleQaeMode)
-        ChangeQaeModeCommand = New DelegateCommand(Of QaeModeEnum?)(AddressOf ChangeQaeModeAsync, AddressOf CanChangeQaeMode)
+        ChangeQaeModeCommand = New DelegateCommand(Of DbCoreShared.QaeModeEnum?)(AddressOf ChangeQaeModeAsync, AddressOf CanChangeQaeMode)
         _RequestJumpToMediaItemCommand = New DelegateCommand(AddressOf ExecuteRequestJumpToMediaItem, AddressOf CanExecuteRequestJumpToMediaItem)
         _MixdownSelectionCommand = New DelegateCommand(AddressOf ExecuteMixdownSelection, AddressOf CanMixdownSelection)
         _MixdownSelectionToMediaItemCommand = New DelegateCommand(AddressOf ExecuteMixdownSelectionToMediaItem, AddressOf CanMixdownSelection)
@@ -142,6 +142,8 @@ Partial Public Class LogView
         _FillHourRangeInLogCommand = New DelegateCommand(AddressOf FillHourRangeInLogAsync)
         _ImportHourIntoLogCommand = New DelegateCommand(AddressOf ImportHourIntoLogAsync)
         _SegEditCommand = New DelegateCommand(Of QaeLogItemViewModel)(AddressOf SegEditItem)
+        InitialiseCutAndSwapCommands()
+        InitialiseChainTypeCommands()
     End Sub
 
     ''' <summary>
@@ -166,7 +168,7 @@ Partial Public Class LogView
     End Function
 
     ''' <summary>
-    ''' Inserts the copied items after the given (or highlit) item, in their order
+    ''' Inserts the copied items after the given (or highlit) item, in their order; cut items are moved there
     ''' </summary>
     Private Async Sub PasteItemsAsync(item As QaeLogItemViewModel)
         UpdateUserLastActive()
@@ -175,6 +177,10 @@ Partial Public Class LogView
         If items Is Nothing OrElse target Is Nothing OrElse _Log Is Nothing Then Return
         If PlayoutCoreShared.CanEditHourResult(_Log, target.SequenceBaseDateTimeUtc, True) <> PlayoutCoreShared.CanEditHourResultEnum.Yes Then Return
         Dim canMassEdit As Boolean = CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog = True
+        If SelectionMode = LogItemSelectedEnum.Cut Then
+            If MoveCutItemsAfter(target, canMassEdit) Then Await ReadAndUpdateLogDisplayAsync(PreserveLogViewSelection.PreserveSequence, True, RestartNotificationEnum.Instant, False)
+            Return
+        End If
         Dim afterSequence As LogItemSequence = target.ItemSequence
         Using New WaitCursor
             For Each copied As LogItem In items

@@ -17,6 +17,8 @@ Imports DevComponents.Wpf
 Imports DevComponents.WPF.Controls
 Imports GongSolutions.Wpf.DragDrop
 Imports Newtonsoft.Json
+Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
+Imports GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared
 
 Partial Public Class LogView
 	Inherits System.Windows.Controls.UserControl
@@ -60,7 +62,7 @@ Partial Public Class LogView
 						' The path is quoted so that names with spaces still select the right
 						' file; a failure to launch Explorer is ignored because the export itself
 						' has already succeeded.
-						Diagnostics.Process.Start("explorer.exe", "/select,""" + savedToFileName + """")
+						Process.Start("explorer.exe", "/select,""" + savedToFileName + """")
 					Catch ex As Exception
 					End Try
 				End If

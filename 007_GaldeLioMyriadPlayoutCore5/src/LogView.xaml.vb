@@ -38,7 +38,7 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
     ''' Call this method once a property value has changed.
     ''' </summary>
     ''' <param name="propName">Name of the property whose value was changed.</param>
-    Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
+    Protected Friend Sub NotifyPropertyChanged(<System.Runtime.CompilerServices.CallerMemberName> Optional ByVal propName As String = "")
         ' Raised synchronously on the calling thread, with no dispatcher marshalling.
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub

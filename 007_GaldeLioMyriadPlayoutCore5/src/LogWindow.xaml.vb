@@ -23,7 +23,7 @@ Public Class LogWindow :  Implements INotifyPropertyChanged
 
         ' Ties binding formats for dates and numbers to the thread's culture, because WPF
         ' otherwise formats with en-US regardless of system settings.
-        Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         Dim windowTitle = "Log Display Window"
 
