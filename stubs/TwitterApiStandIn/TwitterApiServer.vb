@@ -1,10 +1,13 @@
 ' Stand-in for the Twitter API (api.twitter.com): a small HTTP server on 127.0.0.1 that answers
 ' the calls of the LinqToTwitter stand-in, with its state in memory. It hands out OAuth request
 ' tokens, a PIN per token (printed, and shown on the oauth/authorize page) and access tokens for
-' one account; it answers user timelines, direct messages to that account and status updates,
-' and serves the photos of tweets. Tweets and direct messages from anyone are added through
-' standin/tweet and standin/direct_message. It checks tokens but not OAuth signatures, and keeps
-' no retweets, so include_rts changes nothing.
+' one account, and application-only bearer tokens (oauth2/token). It answers user, home (a
+' screen name's own tweets) and mentions timelines, tweet and user searches, user lookups,
+' direct messages to the account, direct messages from it (kept and printed) and status
+' updates, and serves the photos of tweets. The users are the account and everyone who has
+' posted. Tweets and direct messages from anyone are added through standin/tweet and
+' standin/direct_message. It checks tokens but not OAuth signatures, and keeps no retweets, so
+' include_rts changes nothing.
 Imports System.Globalization
 Imports System.IO
 Imports System.Net
@@ -32,9 +35,12 @@ Public Class TwitterApiServer
     Private ReadOnly _Messages As New List(Of Post)
     Private ReadOnly _Pins As New Dictionary(Of String, String)          ' request token -> PIN
     Private ReadOnly _AccessTokens As New Dictionary(Of String, String)  ' access token -> account
+    Private ReadOnly _BearerTokens As New HashSet(Of String)
+    Private ReadOnly _UserIDs As New Dictionary(Of String, ULong)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly _SentMessages As New List(Of Post)                 ' from the account; ScreenName is the recipient
     Private ReadOnly _Media As New Dictionary(Of String, Byte())         ' file name -> bytes
     Private ReadOnly _Random As New Random
-    Private _LastID As ULong
+    Private _LastID As ULong = 1000000UL    ' IDs are large, as Twitter's are (since_id 1 asks for all)
 
     Public ReadOnly Property BaseAddress As String
     ''' <summary>The screen name every PIN authorises.</summary>
@@ -49,6 +55,7 @@ Public Class TwitterApiServer
             Probe.Stop()
         End If
         Me.Account = Account
+        UserID(Account)
         BaseAddress = "http://127.0.0.1:" & Port & "/"
         _Listener.Prefixes.Add(BaseAddress)
         _Listener.Start()
@@ -80,7 +87,18 @@ Public Class TwitterApiServer
 
     Private Function NewPost(ScreenName As String, Text As String) As Post
         _LastID += 1UL
+        UserID(ScreenName.TrimStart("@"c))
         Return New Post With {.ID = _LastID, .ScreenName = ScreenName.TrimStart("@"c), .Text = Text, .CreatedAt = DateTime.UtcNow}
+    End Function
+
+    ''' <summary>The ID of a user, given when the stand-in first meets the screen name.</summary>
+    Private Function UserID(ScreenName As String) As ULong
+        If Not _UserIDs.ContainsKey(ScreenName) Then _UserIDs(ScreenName) = 1000UL + CULng(_UserIDs.Count)
+        Return _UserIDs(ScreenName)
+    End Function
+
+    Private Function UserJson(ScreenName As String) As JObject
+        Return New JObject From {{"id", UserID(ScreenName)}, {"id_str", UserID(ScreenName).ToString}, {"screen_name", ScreenName}, {"name", ScreenName}}
     End Function
 
     Private Sub Serve()
@@ -104,10 +122,12 @@ Public Class TwitterApiServer
     Private Sub Answer(Context As HttpListenerContext)
         Dim Request = Context.Request
         Dim Values = HttpUtility.ParseQueryString(Request.Url.Query)
+        Dim Body As String = ""
         If Request.HasEntityBody Then
             Using Reader As New StreamReader(Request.InputStream, Encoding.UTF8)
-                Values.Add(HttpUtility.ParseQueryString(Reader.ReadToEnd))
+                Body = Reader.ReadToEnd
             End Using
+            If Not If(Request.ContentType, "").StartsWith("application/json") Then Values.Add(HttpUtility.ParseQueryString(Body))
         End If
         Dim OAuth As New Dictionary(Of String, String)
         For Each Item As Match In Regex.Matches(If(Request.Headers("Authorization"), ""), "(\w+)=""([^""]*)""")
@@ -117,8 +137,16 @@ Public Class TwitterApiServer
 
         Dim Path As String = Request.Url.AbsolutePath
         Dim UserAccount As String = Nothing
-        If Path.StartsWith("/1.1/") AndAlso Not _AccessTokens.TryGetValue(If(OAuth.ContainsKey("oauth_token"), OAuth("oauth_token"), ""), UserAccount) Then
+        Dim Bearer As String = If(Request.Headers("Authorization"), "")
+        Dim AppOnly As Boolean = Bearer.StartsWith("Bearer ") AndAlso _BearerTokens.Contains(Bearer.Substring(7))
+        If Path.StartsWith("/1.1/") AndAlso Not AppOnly AndAlso Not _AccessTokens.TryGetValue(If(OAuth.ContainsKey("oauth_token"), OAuth("oauth_token"), ""), UserAccount) Then
             Reply(Context, 401, "application/json", "{""errors"":[{""code"":89,""message"":""Invalid or expired token.""}]}")
+            Return
+        End If
+        ' Calls that act for a user are refused to an application-only token, as Twitter does.
+        If AppOnly AndAlso {"/1.1/statuses/mentions_timeline.json", "/1.1/statuses/update.json",
+                            "/1.1/direct_messages.json", "/1.1/direct_messages/events/new.json"}.Contains(Path) Then
+            Reply(Context, 403, "application/json", "{""errors"":[{""code"":220,""message"":""Your credentials do not allow access to this resource.""}]}")
             Return
         End If
         Dim IncludeEntities As Boolean = Values("include_entities") <> "false"
@@ -154,9 +182,63 @@ Public Class TwitterApiServer
                 _AccessTokens(AccessToken) = Account
                 Reply(Context, 200, "text/plain", "oauth_token=" & AccessToken & "&oauth_token_secret=" & NewToken() & "&screen_name=" & Uri.EscapeDataString(Account))
 
+            Case "/oauth2/token"
+                If Not If(Request.Headers("Authorization"), "").StartsWith("Basic ") OrElse Values("grant_type") <> "client_credentials" Then
+                    Reply(Context, 403, "application/json", "{""errors"":[{""code"":99,""message"":""Unable to verify your credentials.""}]}")
+                    Return
+                End If
+                Dim Token As String = NewToken()
+                _BearerTokens.Add(Token)
+                Reply(Context, 200, "application/json", New JObject From {{"token_type", "bearer"}, {"access_token", Token}}.ToString)
+
             Case "/1.1/statuses/user_timeline.json"
                 Dim Found = _Tweets.Where(Function(t) String.Equals(t.ScreenName, Values("screen_name"), StringComparison.OrdinalIgnoreCase))
                 ReplyList(Context, Newest(Found, Values), Function(t) StatusJson(t, IncludeEntities))
+
+            Case "/1.1/statuses/home_timeline.json"
+                ' The stand-in keeps no follows: a screen_name gives that user's own tweets, none
+                ' gives everyone's.
+                Dim Found = _Tweets.Where(Function(t) Values("screen_name") Is Nothing OrElse String.Equals(t.ScreenName, Values("screen_name"), StringComparison.OrdinalIgnoreCase))
+                ReplyList(Context, Newest(Found, Values), Function(t) StatusJson(t, IncludeEntities))
+
+            Case "/1.1/statuses/mentions_timeline.json"
+                Dim Found = _Tweets.Where(Function(t) t.Text.IndexOf("@" & UserAccount, StringComparison.OrdinalIgnoreCase) >= 0)
+                ReplyList(Context, Newest(Found, Values), Function(t) StatusJson(t, IncludeEntities))
+
+            Case "/1.1/search/tweets.json"
+                Dim Found = _Tweets.Where(Function(t) t.Text.IndexOf(If(Values("q"), ""), StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                                                      String.Equals("@" & t.ScreenName, Values("q"), StringComparison.OrdinalIgnoreCase))
+                Reply(Context, 200, "application/json", New JObject From {{"statuses", New JArray(Newest(Found, Values).Select(Function(t) StatusJson(t, IncludeEntities)))}}.ToString)
+
+            Case "/1.1/users/search.json"
+                Dim Count As Integer = If(Values("count") Is Nothing, 20, Integer.Parse(Values("count"), CultureInfo.InvariantCulture))
+                Dim Found = _UserIDs.Keys.Where(Function(u) u.IndexOf(If(Values("q"), "").Trim("@"c), StringComparison.OrdinalIgnoreCase) >= 0).Take(Count)
+                Reply(Context, 200, "application/json", New JArray(Found.Select(AddressOf UserJson)).ToString)
+
+            Case "/1.1/users/lookup.json"
+                Dim Found = If(Values("screen_name"), "").Split(","c).Select(Function(u) u.Trim.TrimStart("@"c)).Where(Function(u) _UserIDs.ContainsKey(u))
+                If Not Found.Any Then
+                    Reply(Context, 404, "application/json", "{""errors"":[{""code"":17,""message"":""No user matches for specified terms.""}]}")
+                Else
+                    Reply(Context, 200, "application/json", New JArray(Found.Select(AddressOf UserJson)).ToString)
+                End If
+
+            Case "/1.1/direct_messages/events/new.json"
+                Dim Create = JObject.Parse(Body)("event")?("message_create")
+                Dim RecipientID As String = CStr(Create?("target")?("recipient_id"))
+                Dim Recipient = _UserIDs.FirstOrDefault(Function(u) u.Value.ToString = RecipientID).Key
+                If Recipient Is Nothing Then
+                    Reply(Context, 404, "application/json", "{""errors"":[{""code"":108,""message"":""Cannot find specified user.""}]}")
+                    Return
+                End If
+                Dim Message = NewPost(Recipient, CStr(Create("message_data")?("text")))
+                _SentMessages.Add(Message)
+                Console.WriteLine("  Direct message to @" & Recipient & ": " & Message.Text)
+                Reply(Context, 200, "application/json", New JObject From {{"event", New JObject From {
+                      {"type", "message_create"}, {"id", Message.ID.ToString}, {"created_timestamp", CStr(New DateTimeOffset(Message.CreatedAt).ToUnixTimeMilliseconds)},
+                      {"message_create", New JObject From {{"target", New JObject From {{"recipient_id", RecipientID}}},
+                                                           {"sender_id", UserID(UserAccount).ToString},
+                                                           {"message_data", New JObject From {{"text", Message.Text}}}}}}}}.ToString)
 
             Case "/1.1/statuses/update.json"
                 AddTweet(UserAccount, Values("status"))

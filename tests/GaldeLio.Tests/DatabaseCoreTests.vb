@@ -69,3 +69,37 @@ Public Class MediaPermissionsTests
     End Sub
 
 End Class
+
+''' <summary>The playout's Twitter link (TwitterHandler) against the Twitter API stand-in.</summary>
+<Collection("TwitterCapture")>
+Public Class TwitterHandlerTests
+    Implements IDisposable
+
+    Private ReadOnly _Server As New TwitterApiStandIn.TwitterApiServer(0)
+
+    Public Sub New()
+        LinqToTwitter.TwitterApiSettings.BaseAddress = _Server.BaseAddress
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub LatestTweetsOfAnArtistComeWithAnApplicationSignIn()
+        _Server.AddTweet("sbtrkt", "New single out today")
+        _Server.AddTweet("someoneelse", "Not this one")
+        Dim Handler As New GaldeLio.MyriadPlayoutCore5.TwitterHandler
+        Dim Tweets = Handler.GetLatestTweetsAsync("sbtrkt", True).Result
+        Assert.True(Handler.IsAppAuthenticated)
+        Assert.Equal({"New single out today"}, Tweets.Select(Function(t) t.Text))
+    End Sub
+
+    <Fact>
+    Public Sub UserSearchWithoutStoredTokensGivesNothingSilently()
+        _Server.AddTweet("sbtrkt", "New single out today")
+        Dim Handler As New GaldeLio.MyriadPlayoutCore5.TwitterHandler
+        Assert.Null(Handler.GetUserSearchResultsAsync("sbt", 10, True).Result)
+        Assert.False(Handler.IsUserAuthenticated)
+    End Sub
+End Class
