@@ -24,6 +24,7 @@ Public Enum LogItemChainTypeEnum
 	Sweeper = Sweep
 	CaptionSweep = 110
 	SweeperSplit = 120
+	Music_Background_Weather_Under_Secondary_Intro = 150
 	Story = 200
 	EndOfStory = 201
 End Enum
