@@ -1,21 +1,15 @@
-Imports System.ComponentModel
 Imports GaldeLio.MyriadMediaEngineCore5
 
 ''' <summary>
-''' One favourite button: its place (FavouriteIndex, from 1) in a set of a given type, the media
-''' item assigned to it and the player it last played on. With AttachToMediaItemEvents, a change
-''' to the media item refreshes the button.
+''' One favourite button, a media item view coloured from the database like the others: its place
+''' (FavouriteIndex, from 1) in a set of a given type, the media item assigned to it and the player
+''' it last played on. With AttachToMediaItemEvents, a change to the media item refreshes the button.
 ''' </summary>
 Public Class FavouriteItemViewModel
-    Implements INotifyPropertyChanged
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-
-    Protected Friend Sub NotifyPropertyChanged(propName As String)
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
-    End Sub
+    Inherits MediaItemViewModel
 
     Public Sub New(favouriteIndex As Integer, setType As DbCoreShared.FavouritesTypeEnum)
+        _ObserveChanges = True
         Me.FavouriteIndex = favouriteIndex
         Me.SetType = setType
     End Sub
@@ -24,24 +18,14 @@ Public Class FavouriteItemViewModel
     Public ReadOnly Property SetType As DbCoreShared.FavouritesTypeEnum
 
     ''' <summary>True to refresh the button whenever the assigned media item changes.</summary>
-    Public Property AttachToMediaItemEvents As Boolean = True
-
-    Private _MediaItem As MediaItem
-    Public Property MediaItem As MediaItem
+    Public Property AttachToMediaItemEvents As Boolean
         Get
-            Return _MediaItem
+            Return _ObserveChanges
         End Get
-        Set(value As MediaItem)
-            If _MediaItem IsNot Nothing Then RemoveHandler _MediaItem.PropertyChanged, AddressOf MediaItemPropertyChanged
-            _MediaItem = value
-            If _MediaItem IsNot Nothing AndAlso AttachToMediaItemEvents Then AddHandler _MediaItem.PropertyChanged, AddressOf MediaItemPropertyChanged
-            NotifyPropertyChanged(Nothing)
+        Set(value As Boolean)
+            _ObserveChanges = value
         End Set
     End Property
-
-    Private Sub MediaItemPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        NotifyPropertyChanged(Nothing)
-    End Sub
 
     Private _MediaPlayer As MediaPlayerBase
     ''' <summary>The player the item was last played on.</summary>
@@ -55,33 +39,15 @@ Public Class FavouriteItemViewModel
         End Set
     End Property
 
-    Public ReadOnly Property MediaId As Integer
-        Get
-            Return If(_MediaItem?.MediaId, 0)
-        End Get
-    End Property
-
-    Public ReadOnly Property ItemTitle As String
-        Get
-            Return If(_MediaItem?.ItemTitle, "")
-        End Get
-    End Property
-
     Public ReadOnly Property ItemReference As String
         Get
-            Return If(_MediaItem?.ExternalReference, "")
+            Return If(MediaItem?.ExternalReference, "")
         End Get
     End Property
 
     Public ReadOnly Property IsSweeper As Boolean
         Get
-            Return _MediaItem IsNot Nothing AndAlso _MediaItem.IsSweeper
-        End Get
-    End Property
-
-    Public ReadOnly Property ContentType As MediaItem.ContentTypesEnum
-        Get
-            Return If(_MediaItem?.ContentType, MediaItem.ContentTypesEnum.AudioFile)
+            Return MediaItem IsNot Nothing AndAlso MediaItem.IsSweeper
         End Get
     End Property
 

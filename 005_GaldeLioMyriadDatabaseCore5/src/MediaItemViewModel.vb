@@ -17,7 +17,8 @@ Public Class MediaItemViewModel
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 
-    Private ReadOnly _ObserveChanges As Boolean
+    ''' <summary>True to refresh the view whenever the media item changes (set before the item is assigned).</summary>
+    Protected _ObserveChanges As Boolean
     Private _MediaItem As MediaItem
 
     Public Sub New()

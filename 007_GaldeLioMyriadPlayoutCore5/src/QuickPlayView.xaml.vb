@@ -544,7 +544,7 @@ Public Class QuickPlayView
                     item.MediaItem,
                     QuickPlayMediaModeEnum.Play,
                     MediaEngCoreShared.PlayMediaSourceEnum.OnScreen,
-                    MediaList.TypesFilter),
+                    PlayerOrderSettings.ItemTypesEnum.FavouriteItem),
                 silentMode)
             player = Nothing
         Else
@@ -574,7 +574,7 @@ Public Class QuickPlayView
         Dim result = Await PlayoutCoreShared.QuickCueMediaItemAsync(
             item.MediaItem, QuickPlayMediaModeEnum.Play,
             MediaEngCoreShared.PlayMediaSourceEnum.OnScreen,
-            MediaList.TypesFilter,
+            PlayerOrderSettings.ItemTypesEnum.FavouriteItem,
             _MediaEngine,
             _MyriadDatabase,
             silentMode)
