@@ -99,6 +99,9 @@ Partial Public Class DbCoreShared
     Public Enum ViewStyle
         <Description("Standard")>
         Standard = 0
+        ' The pad's tiles (the playout, 007).
+        <Description("Tile")>
+        Tile = 1
         <Description("Simple (Single Row)")>
         SimpleSingleRow = 2
         <Description("Enhanced (Single Row)")>

@@ -18,10 +18,10 @@ Partial Public Module ModGeneral
 
     Private ReadOnly _ListRandom As New Random
 
-    ''' <summary>The items in a random order; the list itself is left as it was.</summary>
+    ''' <summary>Puts the items of the list in a random order in place, and returns the list.</summary>
     Public Function RandomizeList(Of T)(items As List(Of T)) As List(Of T)
         If items Is Nothing Then Return Nothing
-        Dim shuffled = items.ToList
+        Dim shuffled = items
         SyncLock _ListRandom
             For index = shuffled.Count - 1 To 1 Step -1
                 Dim other = _ListRandom.Next(index + 1)
