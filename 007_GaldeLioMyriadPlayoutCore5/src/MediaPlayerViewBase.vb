@@ -87,6 +87,43 @@ Public Class MediaPlayerViewBase
         End Get
     End Property
 
+    ''' <summary>The view's player (Nothing without one)</summary>
+    Public ReadOnly Property MediaPlayer As MediaPlayerBase
+        Get
+            Return MediaPlayerViewModel?.MediaPlayer
+        End Get
+    End Property
+
+    Private _Scrubbing As Boolean
+
+    ''' <summary>
+    ''' A press on the current-section progress (or one the view hands on) starts moving the
+    ''' player's position: while the button is held, the position follows the pointer across the
+    ''' view, whose width stands for the item's play range.
+    ''' </summary>
+    Protected Sub CurrentSectionControl_MouseDown(sender As Object, e As MouseButtonEventArgs)
+        If MediaPlayer?.State Is Nothing OrElse Not MediaPlayer.State.HasContent Then Return
+        _Scrubbing = CaptureMouse()
+        SeekToPointer(e)
+    End Sub
+
+    Protected Sub CurrentSectionControl_MouseMove(sender As Object, e As MouseEventArgs)
+        If _Scrubbing Then SeekToPointer(e)
+    End Sub
+
+    Protected Sub CurrentSectionControl_MouseUp(sender As Object, e As MouseButtonEventArgs)
+        If Not _Scrubbing Then Return
+        _Scrubbing = False
+        ReleaseMouseCapture()
+    End Sub
+
+    Private Async Sub SeekToPointer(e As MouseEventArgs)
+        Dim player As MediaPlayerBase = MediaPlayer
+        If player Is Nothing OrElse ActualWidth <= 0 Then Return
+        Dim percent As Double = Math.Max(0, Math.Min(100, 100 * e.GetPosition(Me).X / ActualWidth))
+        Await player.SeekPercentAsync(percent, MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
+    End Sub
+
     Private ReadOnly _PositionTimer As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(250)}
 
     Public Sub New()

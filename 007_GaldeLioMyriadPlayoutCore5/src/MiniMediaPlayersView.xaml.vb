@@ -285,8 +285,7 @@ Public Class MiniMediaPlayersView
         ' Index elements that are zero or below become Nothing, which XElement ignores. They
         ' are then left out of the XML and read back as -1 by SetXml, which CreateViewModels
         ' treats the same as zero. Orientation is written as the enum name.
-        Dim x As New XElement(XName.Get("miniMediaPlayersViewSettings", "")) _
-            From { _
+        Dim x As New XElement(XName.Get("miniMediaPlayersViewSettings", ""), _
                 XmlFn.ToXElement(LockToStationId, "lockToStationId"), _
                 XmlFn.ToXElement(_ShowPlayers, "showPlayers"), _
                 If(_FirstPlayerIndex <= 0, Nothing, XmlFn.ToXElement(_FirstPlayerIndex, "firstPlayerIndex")), _
@@ -296,8 +295,7 @@ Public Class MiniMediaPlayersView
                 If(_LastRecorderIndex <= 0, Nothing, XmlFn.ToXElement(_LastRecorderIndex, "lastRecorderIndex")), _
                 XmlFn.ToXElement(KnobSize, "knobSize"), _
                 XmlFn.ToXElement(RidgeThickness, "ridgeThickness"), _
-                New XElement("orientation", _Orientation.ToString) _
-            }
+                New XElement("orientation", _Orientation.ToString))
         Return x
     End Function
 

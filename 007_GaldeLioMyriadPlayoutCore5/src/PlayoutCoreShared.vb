@@ -61,7 +61,7 @@ Public NotInheritable Class PlayoutCoreShared
     ''' </summary>
     Public Shared Function IsLogItemEditable(logItem As LogItem, log As ILog, Optional checkHour As Boolean = False, Optional silentMode As Boolean = False) As Boolean
         If logItem Is Nothing OrElse log Is Nothing Then Return False
-        If MyriadLog.IsItemLocked(logItem.ItemFlags, logItem.PlayingLocation, logItem.PlayingState, False) Then Return False
+        If MyriadLog.IsItemLocked(logItem, False, silentMode) Then Return False
         If (logItem.ItemStatus And LogItemStatusEnum.Played) <> 0 Then Return False
         If checkHour Then
             Return CanEditHourResult(log, logItem.SequenceBaseDateTimeUtc, Not silentMode) = CanEditHourResultEnum.Yes
@@ -148,7 +148,7 @@ Public NotInheritable Class PlayoutCoreShared
         ''' <summary>The log item being replaced (its warnings are not counted against itself)</summary>
         Public Property IgnoreLogReference As Integer
         ''' <summary>When the item will play, for the scheduling warnings</summary>
-        Public Property LogItemDateTimeLocal As Date?
+        Public Property LogItemDateTimeLocal As Date
         Public Property MyriadItemType As MyriadItemTypes?
         Public Property RequiredContentType As MediaItem.ContentTypesEnum?
         Public Property RequiredAttributes As New List(Of StationAttribute)
