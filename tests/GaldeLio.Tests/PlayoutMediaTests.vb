@@ -1,6 +1,3 @@
-' Pending: becomes PlayoutMediaTests.vb once 007 (GaldeLio.MyriadPlayoutCore5) builds, with the test
-' project referencing 007_GaldeLioMyriadPlayoutCore5/src/GaldeLioMyriadPlayoutCore5.vbproj and
-' stubs/OneMusicApiStandIn/OneMusicApiStandIn.vbproj.
 Imports System.Threading
 Imports GaldeLio.MyriadPlayoutCore5.OneMusicApi
 Imports Newtonsoft.Json.Linq
