@@ -284,7 +284,7 @@ Public Class FavouritesModel
     Public Async Function FireFavouriteAsync(item As FavouriteItemViewModel, play As Boolean) As Task(Of MediaPlayerBase)
         If item IsNot Nothing AndAlso item.MediaItem IsNot Nothing Then
             Return Await Task.Run(Function()
-                                      Return PlayOutController.Global.FireMediaAsync(item.MediaItem, False, True, FireExistingPolicy.AlwaysSnapshot, IsSampling:=False, play)
+                                      Return PlayOutController.Global.FireMediaAsync(item.MediaItem, item.MediaItem.SelectAtStartup, True, FireExistingPolicy.AlwaysSnapshot, IsSampling:=False, play)
                                   End Function)
         End If
         Return Nothing
