@@ -5,8 +5,11 @@ Imports GaldeLio.MyriadPlayoutCore5.Hardware.HardwareManagerBase
 
 ' 007 (GaldeLio.MyriadPlayoutCore5): the hardware line assignments and their settings XML, the
 ' hardware manager driving the hardware server stand-in's GPIO device, and the command text
-' structures. (The players, the split output emulator among them, and the settings profile need
-' WPF from their base classes and licence check, so they are checked by reading.)
+' structures. Checked by reading, as Mono cannot run them:
+' - SplitMediaPlayerEmulator and MediaItemJumpSet: each makes a Metrics.ObjectWatcher (MediaDeviceBase's field, the jump set's own), and Metrics holds a WithEvents WPF Application; the emulator's items are MediaItems, whose DefaultBackColor is a WPF Color.
+' - Favourites set files (FavouritesSetList.ReloadSets, 005's FavouritesSet): a FavouritesSetListItem and a FavouritesSet each make FavouriteItemViewModels, which hold a MediaItem; once anything in the process has failed to load MediaItem (its WPF Color), they fail too, so they pass alone but not in the suite.
+' - PlayoutSettingsCore profiles: its constructor runs the PlayoutCoreLicenseChecker (an unlicensed MessageBox), and its AudioEditor MediaEditorSettings holds a DelegateCommand(Of Window).
+' - DuplicateMediaFinder: it needs a MyriadDatabase, whose constructor is a licence check naming MessageBox, and its matching runs on SearchMediaAsync's SQL Server results.
 Public Class PlayoutTests
 
     Private Shared Function NewManager(port As Integer) As HardwareManager
