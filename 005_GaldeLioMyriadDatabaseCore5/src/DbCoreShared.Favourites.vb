@@ -6,9 +6,9 @@ Imports GaldeLio.MyriadCore5.Connections.Responses
 Partial Public Class DbCoreShared
 
     ''' <summary>
-    ''' The shared data folder's favourites folder (SharedSettings.FileLocations.Favourites); the
-    ''' host sets it when it loads its settings profile. Shared sets are kept below it per station,
-    ''' network sets in its Network folder.
+    ''' The shared data folder's favourites folder (SharedSettings.FileLocations.Favourites), set
+    ''' with the database's file locations. Shared sets are kept below it per station, network
+    ''' sets in its Network folder.
     ''' </summary>
     Public Shared Property SharedFavouritesDirectory As String = ""
 

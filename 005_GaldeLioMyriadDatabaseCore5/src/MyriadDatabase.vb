@@ -120,6 +120,7 @@ Partial Public Class MyriadDatabase
         Set(value As SharedSettings.FileLocationsClass)
             If _FileLocations Is Nothing OrElse Not _FileLocations.Equals(value) Then
                 _FileLocations = value
+                DbCoreShared.SharedFavouritesDirectory = If(value?.Favourites, "")
                 NotifyPropertyChanged("FileLocations")
             End If
         End Set
