@@ -149,12 +149,6 @@ Public Class FavouritesSet
         Return True
     End Function
 
-    ''' <summary>The media item on a button, or Nothing.</summary>
-    Public Function GetFavourite(favouriteIndex As Integer) As MediaItem
-        If favouriteIndex < 1 OrElse favouriteIndex > _FavouritesList.Count Then Return Nothing
-        Return _FavouritesList(favouriteIndex - 1).MediaItem
-    End Function
-
 #End Region
 
 #Region "Files"
