@@ -4,7 +4,7 @@ Namespace Stations
 
     ''' <summary>
     ''' What a station's views did last, for the other tiles to start from: the log item last
-    ''' selected in its log view, and when.
+    ''' selected in its log view.
     ''' </summary>
     Public Class StationRecentInformation
         Implements INotifyPropertyChanged
@@ -20,13 +20,9 @@ Namespace Stations
         ''' <summary>The log item last selected in the station's log view, or Nothing.</summary>
         Public ReadOnly Property LastLogViewSelectedItem As LogItem
 
-        ''' <summary>When (UTC) that item was selected.</summary>
-        Public ReadOnly Property LastLogViewSelectedUtc As Date
-
         ''' <summary>Notes the log view's selection (Nothing when it has none).</summary>
         Public Sub SetLastLogViewSelectedItem(item As LogItem)
             _LastLogViewSelectedItem = item
-            _LastLogViewSelectedUtc = Date.UtcNow
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(LastLogViewSelectedItem)))
         End Sub
 
