@@ -11,8 +11,7 @@ Namespace Global.GaldeLio.MyriadDatabaseCore5.Converters
 
         Public Shared Function FormatLength(length As TimeSpan) As String
             If length <= TimeSpan.Zero Then Return ""
-            If length.TotalHours >= 1 Then Return $"{CInt(Math.Floor(length.TotalHours))}:{length.Minutes:00}:{length.Seconds:00}"
-            Return $"{length.Minutes}:{length.Seconds:00}"
+            Return TrimmedTime(length, If(length.TotalHours >= 1, TrimTimeParts.HoursMinsSecs, TrimTimeParts.MinsSecs))
         End Function
 
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
