@@ -6,6 +6,5 @@ Namespace GaldeLio.HardwareServiceCore5
         Public Property DeviceReference As Integer
         Public Property LineIndex As Short
         Public Property State As HardwareLineStateEnum
-        Public Property TimeStampUtc As Date = Date.UtcNow
     End Class
 End Namespace

@@ -16,11 +16,6 @@ Namespace LinqToTwitter
             Return Task.Run(Function() query.SingleOrDefault)
         End Function
 
-        <Extension>
-        Public Function FirstOrDefaultAsync(Of T)(query As IQueryable(Of T)) As Task(Of T)
-            Return Task.Run(Function() query.FirstOrDefault)
-        End Function
-
     End Module
 
 End Namespace
