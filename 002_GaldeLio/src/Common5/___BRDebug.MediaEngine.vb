@@ -37,8 +37,7 @@ End Module
 ''' </summary>
 Public Module brLog
     Public Function Report(message As String, detail As Object, Optional silentMode As Boolean = False) As String
-        Dim detailText As String = If(detail?.ToString(), "")
-        Return ReportError(Nothing, message & If(detailText = "", "", ": " & detailText), Nothing, silentMode)
+        Return ___BRDebug.ReportError(message, detail, silentMode)
     End Function
 End Module
 End Namespace

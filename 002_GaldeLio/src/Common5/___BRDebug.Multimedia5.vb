@@ -6,8 +6,7 @@ Partial Public Module ___BRDebug
     ''' exception overload, being more specific than Object.
     ''' </summary>
     Public Function ReportError(message As String, detail As Object, Optional silentMode As Boolean = False) As String
-        Dim detailText As String = If(detail?.ToString(), "")
-        Return ReportError(Nothing, message & If(detailText = "", "", ": " & detailText), Nothing, silentMode)
+        Return ReportError(Nothing, message, detail, silentMode)
     End Function
 End Module
 End Namespace
