@@ -5,7 +5,7 @@ Namespace Common5
 Partial Public Module ModGeneral
     ''' <summary>True when the number is set and lies within min..max, both ends included.</summary>
     Public Function IsInRange(value As Integer?, min As Integer, max As Integer) As Boolean
-        Return value.HasValue AndAlso value.Value >= min AndAlso value.Value <= max
+        Return value.HasValue AndAlso value.Value.IsInRange(min, max)
     End Function
 
     ''' <summary>The date cut down to a whole multiple of precision, e.g. to the second.</summary>

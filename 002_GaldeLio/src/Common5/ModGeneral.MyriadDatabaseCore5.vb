@@ -11,8 +11,7 @@ Partial Public Module ModGeneral
 
     ''' <summary>True when value lies in the range (first, last), both ends included.</summary>
     Public Function IsInRange(value As Integer, range As Tuple(Of Integer, Integer)) As Boolean
-        If range Is Nothing Then Return False
-        Return value >= range.Item1 AndAlso value <= range.Item2
+        Return range IsNot Nothing AndAlso value.IsInRange(range.Item1, range.Item2)
     End Function
 
 End Module
