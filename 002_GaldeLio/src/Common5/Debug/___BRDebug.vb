@@ -25,15 +25,6 @@ Public Module ___BRDebug
         End Get
     End Property
 
-    ''' <summary>The log file being written, or "" while debugging is off.</summary>
-    Public ReadOnly Property DebugFilename As String
-        Get
-            SyncLock _Lock
-                Return If(TryCast(_Writer?.BaseStream, FileStream)?.Name, "")
-            End SyncLock
-        End Get
-    End Property
-
     ''' <summary>
     ''' Starts debugging. A "/debug" argument turns on Normal output and "/debugmax" Maximum.
     ''' While debugging is on, the log file for customFilePart is created afresh (an earlier file
