@@ -1,4 +1,3 @@
-Imports System.Collections.ObjectModel
 Imports System.Runtime.CompilerServices
 
 Namespace Common5
@@ -15,9 +14,12 @@ Partial Public Module ModGeneral
         Return value.AddTicks(-(value.Ticks Mod precision.Ticks))
     End Function
 
-    ''' <summary>Adds the items in order (each raises its own change notification).</summary>
+    ''' <summary>
+    ''' Adds the items in order (in an observable collection each raises its own change
+    ''' notification); Nothing adds none.
+    ''' </summary>
     <Extension>
-    Public Sub AddRange(Of T)(collection As Collection(Of T), items As IEnumerable(Of T))
+    Public Sub AddRange(Of T)(collection As ICollection(Of T), items As IEnumerable(Of T))
         If items Is Nothing Then Return
         For Each item In items.ToList
             collection.Add(item)
