@@ -9,13 +9,7 @@ Partial Public Module DatabaseFn
     ''' </summary>
     <Runtime.CompilerServices.Extension>
     Public Function SafeItem(record As IDataRecord, name As String, defaultValue As Object) As Object
-        Try
-            Dim ordinal = record.GetOrdinal(name)
-            If record.IsDBNull(ordinal) Then Return defaultValue
-            Return record.GetValue(ordinal)
-        Catch ex As IndexOutOfRangeException
-            Return defaultValue
-        End Try
+        Return SafeItem(Of Object)(record, name, defaultValue)
     End Function
 
     ''' <summary>The text of the column at an ordinal of the current row, or defaultValue when it is NULL or missing.</summary>
