@@ -101,11 +101,16 @@ Public Module HelperWpf
 
     ''' <summary>Removes the system menu with its minimise, maximise and close boxes from a window's title bar.</summary>
     Public Sub RemoveWindowControlBoxes(window As Window)
-        Const GWL_STYLE As Integer = -16
         Const WS_SYSMENU As Integer = &H80000
+        ClearWindowStyle(window, WS_SYSMENU)
+    End Sub
+
+    ''' <summary>Clears style bits of a window, now when it has a handle, else once it gets one.</summary>
+    Private Sub ClearWindowStyle(window As Window, styleBits As Integer)
+        Const GWL_STYLE As Integer = -16
         Dim apply = Sub()
                         Dim handle = New WindowInteropHelper(window).Handle
-                        SetWindowLong(handle, GWL_STYLE, GetWindowLong(handle, GWL_STYLE) And Not WS_SYSMENU)
+                        SetWindowLong(handle, GWL_STYLE, GetWindowLong(handle, GWL_STYLE) And Not styleBits)
                     End Sub
         If New WindowInteropHelper(window).Handle <> IntPtr.Zero Then apply() Else AddHandler window.SourceInitialized, Sub() apply()
     End Sub
