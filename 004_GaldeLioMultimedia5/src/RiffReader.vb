@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Reads the chunk list of a RIFF WAVE file and keeps the Scott Studios "scot" chunk when there is
@@ -25,14 +24,7 @@ Public Class RiffReader
                     Dim chunkSize As Long = reader.ReadUInt32()
                     Dim dataStart As Long = reader.BaseStream.Position
                     If chunkId = "scot" Then
-                        Dim content(Marshal.SizeOf(GetType(ScotRIFFChunk)) - 1) As Byte
-                        reader.Read(content, 0, CInt(Math.Min(chunkSize, content.Length)))
-                        Dim pinned As GCHandle = GCHandle.Alloc(content, GCHandleType.Pinned)
-                        Try
-                            _ScotChunk = Marshal.PtrToStructure(Of ScotRIFFChunk)(pinned.AddrOfPinnedObject())
-                        Finally
-                            pinned.Free()
-                        End Try
+                        _ScotChunk = ReadChunkStructure(Of ScotRIFFChunk)(reader, chunkSize, Nothing)
                         _HasScotChunk = True
                     End If
                     ReadBroadcastChunk(chunkId, reader, chunkSize)
