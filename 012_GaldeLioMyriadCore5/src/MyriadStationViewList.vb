@@ -25,32 +25,6 @@ Public Class MyriadStationViewList
         End Set
     End Property
 
-    ''' <summary>The view of the station, or Nothing when the program does not show it.</summary>
-    Public Function FindStation(stationId As Integer) As MyriadStationView
-        Return Me.FirstOrDefault(Function(v) v.StationId = stationId)
-    End Function
-
-    ''' <summary>
-    ''' Puts the station on screen: its view (added when the program did not show it yet) becomes
-    ''' the current one, holding the given station details.
-    ''' </summary>
-    Public Function ShowStation(stationId As Integer, stationInfo As Object) As MyriadStationView
-        Dim view As MyriadStationView = FindStation(stationId)
-        If view Is Nothing Then
-            view = New MyriadStationView(stationId)
-            Add(view)
-        End If
-        If stationInfo IsNot Nothing Then view.StationInfo = stationInfo
-        CurrentMyriadStationView = view
-        Return view
-    End Function
-
-    Protected Overrides Sub RemoveItem(index As Integer)
-        Dim removed As MyriadStationView = Me(index)
-        MyBase.RemoveItem(index)
-        If removed Is _CurrentMyriadStationView Then CurrentMyriadStationView = Me.FirstOrDefault()
-    End Sub
-
 End Class
 
 ''' <summary>
