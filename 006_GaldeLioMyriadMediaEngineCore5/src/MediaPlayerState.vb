@@ -267,12 +267,6 @@ Partial Public Class MediaPlayerState
         End Get
     End Property
 
-    Public ReadOnly Property RemainingTimeReported As TimeSpan
-        Get
-            Return If(RemainingTimeActual < TimeSpan.Zero, TimeSpan.Zero, RemainingTimeActual)
-        End Get
-    End Property
-
     Public ReadOnly Property OverallPercentPlayedReported As Double
         Get
             Return Math.Max(0, Math.Min(100, OverallPercentPlayedActual))
