@@ -269,7 +269,7 @@ Partial Public Class MediaPlayerState
 
     Public ReadOnly Property OverallPercentPlayedReported As Double
         Get
-            Return Math.Max(0, Math.Min(100, OverallPercentPlayedActual))
+            Return ModGeneral.ToRange(OverallPercentPlayedActual, 0, 100)
         End Get
     End Property
 
@@ -338,7 +338,7 @@ Partial Public Class MediaPlayerState
                 End If
             End With
         End If
-        SectionPercentPlayed = If(sectionEnd > sectionStart, Math.Max(0, Math.Min(100, 100 * (playedTime - sectionStart).TotalSeconds / (sectionEnd - sectionStart).TotalSeconds)), 0)
+        SectionPercentPlayed = If(sectionEnd > sectionStart, ModGeneral.ToRange(100 * (playedTime - sectionStart).TotalSeconds / (sectionEnd - sectionStart).TotalSeconds, 0, 100), 0)
 
         If _Status = StatusEnum.Playing AndAlso _CurrentSection = CurrentSectionEnum.InsideExtro Then Status = StatusEnum.OutroStarted
 

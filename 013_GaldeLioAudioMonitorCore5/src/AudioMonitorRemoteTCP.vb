@@ -86,7 +86,7 @@ Public Class AudioMonitorRemoteTCP
         ElseIf Not Single.TryParse(parts(1), NumberStyles.Float, CultureInfo.InvariantCulture, right) Then
             Return False
         End If
-        levels = New LevelsStructure With {.LeftLevel = Math.Max(0, Math.Min(100, left)), .RightLevel = Math.Max(0, Math.Min(100, right))}
+        levels = New LevelsStructure With {.LeftLevel = ModGeneral.ToRange(left, 0, 100), .RightLevel = ModGeneral.ToRange(right, 0, 100)}
         Return True
     End Function
 
