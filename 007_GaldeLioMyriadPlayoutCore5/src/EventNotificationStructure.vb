@@ -20,7 +20,6 @@ Public Class EventNotificationStructure
     ''' One of the *NotificationMessage classes
     ''' </summary>
     Public ReadOnly Property Message As Object
-    Public ReadOnly Property CreatedUtc As Date = Date.UtcNow
 
     Public Sub New(source As SourceEnum, message As Object)
         Me.Source = source

@@ -12,7 +12,6 @@ Public Class SmartTransfer
 
     Public ReadOnly Property StationId As Integer
     Public ReadOnly Property DestinationLocationId As Integer
-    Public ReadOnly Property RequestedDateTimeUtc As Date = Date.UtcNow
 
     Private ReadOnly _Cts As New CancellationTokenSource
     ''' <summary>Cancelled when the transfer is</summary>
