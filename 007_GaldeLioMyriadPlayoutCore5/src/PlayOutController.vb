@@ -14,8 +14,8 @@ Public Class PlayOutController
 
     ''' <summary>
     ''' Cues a media item on a free player (the preview player's kind when sampling, otherwise a
-    ''' favourite's) and, when play is True, plays it. An item already on a player is handled as the
-    ''' policy says. Returns the player used, or Nothing when none could take the item.
+    ''' favourite's) and, when play is True, plays it. Returns the player used, or Nothing when none
+    ''' could take the item.
     ''' </summary>
     ''' <param name="selectAtStartup">Cue the item at its start (True) or leave the player's position where the cue puts it.</param>
     ''' <param name="userAction">The user fired it (True) or the program did.</param>
@@ -27,19 +27,6 @@ Public Class PlayOutController
         Dim actionSource = If(userAction, MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User, MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Automation)
         Dim playSource = If(isSampling, MediaEngCoreShared.PlayMediaSourceEnum.Preview, MediaEngCoreShared.PlayMediaSourceEnum.Favourites)
 
-        If existingPolicy <> FireExistingPolicy.AlwaysSnapshot Then
-            Dim existing As MediaPlayerBase = FindPlayerHolding(engine, mediaItem.MediaId)
-            If existing IsNot Nothing Then
-                If existingPolicy = FireExistingPolicy.StopExisting Then
-                    Await existing.CloseAsync(actionSource)
-                    Return existing
-                End If
-                Await existing.SeekActualPositionAsync(TimeSpan.Zero, actionSource)
-                If play Then Await existing.PlayAsync(actionSource)
-                Return existing
-            End If
-        End If
-
         Dim itemType = If(isSampling, PlayerOrderSettings.ItemTypesEnum.PreviewItem, PlayerOrderSettings.ItemTypesEnum.FavouriteItem)
         Dim player As MediaPlayerBase = engine.GetAvailablePlayerByItemType(mediaItem.EffectiveContentType, itemType)
         If player Is Nothing Then Return Nothing
@@ -48,15 +35,6 @@ Public Class PlayOutController
         If selectAtStartup Then Await player.SeekActualPositionAsync(TimeSpan.Zero, actionSource)
         If play Then Await player.PlayAsync(actionSource)
         Return player
-    End Function
-
-    ''' <summary>The engine's player that holds the given media item, or Nothing.</summary>
-    Private Shared Function FindPlayerHolding(engine As MediaEngine, mediaId As Integer) As MediaPlayerBase
-        Dim players = engine.MediaPlayers?.Players
-        If players Is Nothing OrElse mediaId <= 0 Then Return Nothing
-        Return players.Values.FirstOrDefault(Function(p) p?.State?.MediaItem IsNot Nothing AndAlso
-                                                 p.State.MediaItem.MediaId = mediaId AndAlso
-                                                 p.State.Status <> MediaPlayerState.StatusEnum.Closed)
     End Function
 
 End Class
