@@ -228,29 +228,29 @@ Public NotInheritable Class PlayoutCoreShared
 
     ''' <summary>
     ''' Writes the contents file of an exported media pack: a CSV header, then one line an item
-    ''' (file, item type, sweeper), quoting where needed
+    ''' (file, item type, sweeper)
     ''' </summary>
     Public Shared Async Function WriteMediaPackContentsAsync(filename As String, contents As List(Of MediaPackContentsItem), silentMode As Boolean) As Task(Of Boolean)
         Try
-            Dim csv As New StringBuilder
-            csv.AppendLine("File,ItemType,IsSweeper")
-            For Each item In contents
-                csv.AppendLine($"{CsvField(item.FileTitle)},{item.ItemType},{item.IsSweeper}")
-            Next
             Using writer As New StreamWriter(filename, False, Encoding.UTF8)
-                Await writer.WriteAsync(csv.ToString())
+                Using csv As New CsvHelper.CsvWriter(writer, New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.InvariantCulture))
+                    For Each field In {"File", "ItemType", "IsSweeper"}
+                        csv.WriteField(field)
+                    Next
+                    Await csv.NextRecordAsync()
+                    For Each item In contents
+                        csv.WriteField(item.FileTitle)
+                        csv.WriteField(item.ItemType.ToString())
+                        csv.WriteField(item.IsSweeper.ToString())
+                        Await csv.NextRecordAsync()
+                    Next
+                End Using
             End Using
             Return True
         Catch ex As Exception
             ReportError($"writing the media pack contents file '{filename}'", ex, silentMode)
             Return False
         End Try
-    End Function
-
-    Private Shared Function CsvField(text As String) As String
-        If text Is Nothing Then Return ""
-        If text.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return text
-        Return """" & text.Replace("""", """""") & """"
     End Function
 
 #End Region
