@@ -44,23 +44,6 @@ Namespace Splits
             Me.IsSplitBreaksEnabled = isSplitBreaksEnabled
         End Sub
 
-        ''' <summary>
-        ''' Loads the station's advert breaks between the dates, so their lengths can be answered
-        ''' </summary>
-        Public Async Function LoadAdvertBreaksAsync(startDateUtc As Date, endDateUtc As Date) As Task(Of Boolean)
-            If MyriadDatabase Is Nothing OrElse Not IsSplitBreaksEnabled Then Return False
-            Dim result = Await MyriadDatabase.AdvertBreaksStorage.ReadBreaksAsync(StationId, startDateUtc, endDateUtc, True)
-            If result?.Result Is Nothing Then Return False
-            Dim breaks As New Dictionary(Of Date, AdvertBreak)
-            For Each advertBreak In result.Result
-                breaks(advertBreak.ReferenceDateTimeUtc) = advertBreak
-            Next
-            AdvertBreaks = breaks
-            LoadedAdvertBreaksStartDateUtc = startDateUtc
-            LoadedAdvertBreaksEndDateUtc = endDateUtc
-            Return True
-        End Function
-
         Public MustOverride Function CueSplitGroupAsync(groupId As Integer, reference As Integer) As Task(Of Boolean)
         Public MustOverride Function PlaySplitGroupAsync(groupId As Integer, reference As Integer) As Task(Of Boolean)
         Public MustOverride Function DumpSplitGroupAsync(groupId As Integer, reference As Integer) As Task(Of Boolean)
