@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports GaldeLio.MyriadDatabaseCore5
-Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 Namespace SmartInfo.Traffic
@@ -24,7 +23,7 @@ Public Class HereTrafficProvider
         Dim json = Await ReadFeedAsync(address, silentMode)
         If json Is Nothing Then Return Nothing
 
-        Dim root = JsonConvert.DeserializeObject(Of JObject)(json, New JsonSerializerSettings With {.DateParseHandling = DateParseHandling.None})
+        Dim root = ParseJson(json)
         Dim incidents As New List(Of TrafficIncident)
         For Each result In root("results")
             Dim details = result("incidentDetails")

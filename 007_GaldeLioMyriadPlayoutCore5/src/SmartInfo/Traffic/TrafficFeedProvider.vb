@@ -1,12 +1,11 @@
-Imports System.Configuration
 Imports System.Globalization
 Imports System.Threading
 Imports GaldeLio.MyriadDatabaseCore5
 
 Namespace SmartInfo.Traffic
 ''' <summary>
-''' What the traffic providers share: the station's settings and location, the feed addresses
-''' (appSettings keys, else the public address), the download and the distance test.
+''' What the traffic providers share: the station's settings and location, the download and the
+''' distance test (the feed addresses and numbers are SmartInfoFeed's).
 ''' </summary>
 Public MustInherit Class TrafficFeedProvider
     Implements ISmartInfoTrafficProvider
@@ -24,11 +23,6 @@ Public MustInherit Class TrafficFeedProvider
     Public ReadOnly Property ProviderLongCaption As String Implements ISmartInfoTrafficProvider.ProviderLongCaption
     Public ReadOnly Property ProviderShortCaption As String Implements ISmartInfoTrafficProvider.ProviderShortCaption
     Public MustOverride Function ReadFromSourceAsync(silentMode As Boolean) As Task(Of TrafficReport) Implements ISmartInfoTrafficProvider.ReadFromSourceAsync
-
-    ''' <summary>The appSettings value of key, else defaultAddress.</summary>
-    Protected Shared Function FeedAddress(key As String, defaultAddress As String) As String
-        Return If(ConfigurationManager.AppSettings(key), defaultAddress)
-    End Function
 
     ''' <summary>Downloads a feed; a failure is reported unless silentMode, and Nothing returned.</summary>
     Protected Async Function ReadFeedAsync(address As String, silentMode As Boolean) As Task(Of String)
@@ -58,12 +52,6 @@ Public MustInherit Class TrafficFeedProvider
         Dim value As DateTimeOffset
         If DateTimeOffset.TryParse(If(text, "").Replace(" GMT", " +0000").Replace(" UT", " +0000"), CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal, value) Then Return value.UtcDateTime
         Return Date.MinValue
-    End Function
-
-    Protected Shared Function ToNumber(text As String) As Double?
-        Dim value As Double
-        If Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, value) Then Return value
-        Return Nothing
     End Function
 
 End Class

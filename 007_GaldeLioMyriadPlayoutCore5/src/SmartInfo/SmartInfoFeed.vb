@@ -2,12 +2,13 @@ Imports System.Configuration
 Imports System.Globalization
 Imports System.Threading
 
-Namespace SmartInfo.Weather
+Namespace SmartInfo
 ''' <summary>
-''' What the weather providers share: the feed addresses, read from the host's appSettings (each
-''' provider names its key and the public address it uses without one), and the download.
+''' What the weather and traffic providers share: the feed addresses, read from the host's
+''' appSettings (each provider names its key and the public address it uses without one), the
+''' weather download, and reading JSON, numbers and RSS forecasts.
 ''' </summary>
-Friend Module WeatherFeed
+Friend Module SmartInfoFeed
 
     ''' <summary>The appSettings value of key, else defaultAddress.</summary>
     Friend Function FeedAddress(key As String, defaultAddress As String) As String
@@ -40,9 +41,9 @@ Friend Module WeatherFeed
     End Function
 
     ''' <summary>The items of an RSS 2.0 feed as forecasts (title, and the description as summary).</summary>
-    Friend Function ReadRssForecasts(rss As String) As List(Of WeatherReport.WeatherForecast)
+    Friend Function ReadRssForecasts(rss As String) As List(Of Weather.WeatherReport.WeatherForecast)
         Return (From item In XDocument.Parse(rss).Descendants("item")
-                Select New WeatherReport.WeatherForecast With {
+                Select New Weather.WeatherReport.WeatherForecast With {
                     .Title = CStr(item.Element("title")),
                     .Summary = CStr(item.Element("description"))}).ToList
     End Function
