@@ -37,10 +37,6 @@ Partial Public Class LogView
         ___BRDebug.ExitMethod2(Common5.DebugMode.Normal, info, method, file, line)
     End Sub
 
-    Private Sub EnterMethod(mode As Integer, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
-        ___BRDebug.EnterMethod2(mode, info, method, file, line)
-    End Sub
-
 #End Region
 
 #Region "Editing rules"

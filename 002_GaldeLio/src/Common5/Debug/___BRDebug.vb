@@ -105,7 +105,7 @@ Public Module ___BRDebug
         EnterMethod2(Common5.DebugMode.Normal, info, method, file, line)
     End Sub
 
-    Public Sub EnterMethod(mode As Integer, info As String, <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
+    Public Sub EnterMethod(mode As Integer, Optional info As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)
         EnterMethod2(mode, info, method, file, line)
     End Sub
 
