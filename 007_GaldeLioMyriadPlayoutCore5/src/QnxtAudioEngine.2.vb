@@ -307,7 +307,7 @@ Partial Public Class QnxtAudioEngine
 
 #Region "CompletedItems Property"
 
-    Private WithEvents _CompletingItems As CompletingQaeItems
+    Private WithEvents _CompletingItems As New CompletingQaeItems
 
     Public Property CompletingItems As CompletingQaeItems
         Get
