@@ -95,6 +95,9 @@ Imports GaldeLio.MyriadMediaEngineCore5
                 If _ParentQae.CommandProcessor IsNot Nothing AndAlso currentItem.MediaItem?.CommandText IsNot Nothing Then
                     Dim ce As Commands.ExecutionerBase =
                         _ParentQae.CommandProcessor.PerformMediaItemCommand(currentItem.MediaItem, Commands.ProcessorBase.CommandSourceEnum.QAE, currentItem.Reference)
+                    ' Hooked (WithEvents) before Status is read, so a command that finishes in
+                    ' between still completes the item from its StatusChanged handler.
+                    _CommandExecutioner = ce
                     If ce Is Nothing Then
                         ' Failed, and logged already
                     ElseIf ce.Status = Commands.ExecutionerBase.StatusEnum.Completed Then
@@ -105,9 +108,7 @@ Imports GaldeLio.MyriadMediaEngineCore5
                         SetItemCompletedDelay()
                     Else
                         rv = True
-                        ' Assigning the WithEvents field hooks StatusChanged, so a command still
-                        ' running completes the item later from its handler instead of here.
-                        _CommandExecutioner = ce
+                        ' A command still running completes the item later from its handler.
                         CueNextItemNeeded(CueNextItemNeededReasonEnum.ImmediateCueOnItemPlay)
                     End If
                 Else
