@@ -286,9 +286,9 @@ Partial Public Class LogView
     ''' </summary>
     Private Async Sub _Qae_ActiveItemPromotedEvent(sender As QnxtAudioEngine, e As QaeBase.QaeItemEventArgs) Handles _Qae.ActiveItemPromotedEvent
         If Not _IsTileStarted OrElse e?.Item?.LogItem Is Nothing Then Return
-        If _TilePreferences IsNot Nothing AndAlso Not _TilePreferences.AutoFollowPlayback Then Return
+        If Not IsFollowingPlayback Then Return
         Await Application.Current.Dispatcher.InvokeAsync(Async Function()
-                                                              Await JumpToAsync(e.Item.LogItem.ItemSequence, 0)
+                                                              Await JumpToNowAsync()
                                                           End Function)
     End Sub
 
