@@ -159,6 +159,7 @@ Partial Public Class DirectoryDatabase
                                 .DateTime2Utc = If(IsDBNull(myReader("DateTime2Utc")), Nothing, myReader("DateTime2Utc"))
                                 .Notes = myReader("Notes") & ""
                                 .Status = myReader("Status")
+                                .ContactReference = myReader("ContactReference")
                             End With
 
                         End If
