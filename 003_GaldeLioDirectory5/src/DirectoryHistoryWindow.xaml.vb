@@ -77,10 +77,19 @@ Public Class DirectoryHistoryWindow
     End Property
 #End Region
 
-    Private Sub DirectoryHistoryWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Async Sub DirectoryHistoryWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' WPF formats bound dates and numbers as en-US unless Language is set, so this applies the
         ' thread's culture to the grid.
         Me.Language = Windows.Markup.XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
+
+        ' The lists of choices are read as the window opens, before any search.
+        If Me.ViewModel IsNot Nothing Then
+            Try
+                Await Me.ViewModel.InitialiseAsync(False)
+            Catch ex As Exception
+                ReportError("reading the Directory history choices", ex, False)
+            End Try
+        End If
     End Sub
 
     Private Sub DirectoryHistoryWindow_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
