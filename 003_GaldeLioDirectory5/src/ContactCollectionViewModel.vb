@@ -123,6 +123,11 @@ Public Class ContactCollectionViewModel
 
     Public Async Function RenameCategoryAsync(theCategory As Category) As Task
         Try
+            ' The root, reference 0, stands for all contacts and is no stored category: it keeps its text.
+            If theCategory.Reference = 0 Then
+                theCategory.Description = ALL_CONTACTS_TEXT
+                Throw New DirectoryException("You cannot rename the root Category.")
+            End If
             Await DirectoryDatabase.WriteContactCategoryAsync(theCategory, False)
         Catch ex As Exception
             ReportError($"renaming the Category '{theCategory.Description}'", ex, False)

@@ -69,19 +69,6 @@ Partial Public Class DirectoryDatabase
 
       Else
 
-        '--- delete all fields first
-        Const DEL_SQL = "DELETE FROM [ContactCategories] WHERE [ParentReference] = @Ref"
-
-        ' This removes the rows whose parent is this category before the category's own row is
-        ' updated.
-        writeCmd = New SqlCommand(DEL_SQL, conn)
-
-        Try
-          writeCmd.Parameters.AddWithValue("@Ref", theCategory.Reference)
-          Await DatabaseFn.ExecuteNonQueryRetryAsync(writeCmd, 5, 250)
-        Finally
-          If writeCmd IsNot Nothing Then writeCmd.Dispose()
-        End Try
         '--- set each category to its parent
         '********************************************************************************
         Const UPDATE_SQL = "UPDATE [ContactCategories] SET Description = @Description, ParentReference = @ParentReference, SortKey = @SortKey WHERE Reference = @Reference"
