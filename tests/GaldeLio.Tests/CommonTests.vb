@@ -121,6 +121,22 @@ Namespace Common5Tests
                 Assert.Equal(status, client.Status)
             End Using
         End Function
+
+        <Fact>
+        Public Async Function ServerClosingWhileClientHasControlEndsControlByTheServer() As Task
+            Dim client As New ControlClient4
+            Dim granted As New TaskCompletionSource(Of Boolean)
+            Dim ended As New TaskCompletionSource(Of ControlClientBase.NetworkControlEndedEventArgs)
+            AddHandler client.ControlGranted, Sub() granted.TrySetResult(True)
+            AddHandler client.ControlEnded, Sub(sender, e) ended.TrySetResult(e)
+            Using peer = Await ConnectAndLogOn(client, ControlClientBase.NetworkRequestEnum.Polite)
+                Send(peer.GetStream(), "NET_CONTROL_START")
+                Await WithinSeconds(granted.Task)
+                peer.Close()
+                Assert.False((Await WithinSeconds(ended.Task)).EndedByClient)
+                Assert.Equal(ControlClientBase.StatusEnum.NotConnected, client.Status)
+            End Using
+        End Function
     End Class
 
     Public Class EmailTests

@@ -173,7 +173,8 @@ Public MustInherit Class ControlClientBase
         SyncLock _Lock
             If _Client IsNot client AndAlso _Client IsNot Nothing Then client.Close() : Return
         End SyncLock
-        CloseSocket()
+        ' The read ended because the server closed the connection or it failed: not the client's doing.
+        CloseSocket(False)
     End Function
 
     ''' <summary>Gives up control (logging off when connected) and closes the connection.</summary>
@@ -184,7 +185,7 @@ Public MustInherit Class ControlClientBase
                         End Sub)
     End Function
 
-    Private Sub CloseSocket()
+    Private Sub CloseSocket(Optional endedByClient As Boolean = True)
         Dim wasConnected As Boolean
         SyncLock _Lock
             wasConnected = _Client IsNot Nothing
@@ -194,7 +195,7 @@ Public MustInherit Class ControlClientBase
         End SyncLock
         Dim hadControl = Status = StatusEnum.HasControl
         Status = StatusEnum.NotConnected
-        If hadControl Then RaiseControlEnded(Me, New NetworkControlEndedEventArgs(True))
+        If hadControl Then RaiseControlEnded(Me, New NetworkControlEndedEventArgs(endedByClient))
         If wasConnected Then RaiseEvent Disconnected(Me, EventArgs.Empty)
     End Sub
 
