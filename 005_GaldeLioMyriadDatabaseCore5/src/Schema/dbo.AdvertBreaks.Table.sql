@@ -1,5 +1,5 @@
 -- Advert breaks per station and break time, cleared by date range when log hours are removed.
--- The code names StationId and ReferenceDateUtc only (AdvertBreaks.Storage is not in the code yet): Reference is the
+-- AdvertBreaks.Storage reads and writes every column (MyriadLog deletes by StationId and ReferenceDateUtc): Reference is the
 -- identity key, and Settings nvarchar(max) holds the rest of a break (its adverts, from which its duration comes) as JSON.
 IF OBJECT_ID(N'[dbo].[AdvertBreaks]', N'U') IS NULL
 CREATE TABLE [dbo].[AdvertBreaks] (
