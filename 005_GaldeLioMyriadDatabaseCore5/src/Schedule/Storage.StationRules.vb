@@ -224,10 +224,9 @@ ELSE
             If _MyriadDatabase Is Nothing Then Return -1
             Try
                 Using connection As SqlConnection = _MyriadDatabase.GetNewDbConnection(False),
-                      command As New SqlCommand("SELECT TOP 1 Position FROM MediaDeck WHERE StationId=@StationId AND ItemType=@ItemType AND AttributeType=@AttributeType AND AttributeNumber=@CategoryNumber ORDER BY Position DESC", connection)
+                      command As New SqlCommand("SELECT TOP 1 Position FROM MediaDeck WHERE StationId=@StationId AND ItemType=@ItemType AND CategoryNumber=@CategoryNumber ORDER BY Position DESC", connection)
                     command.Parameters.AddWithValue("@StationId", stationId)
                     command.Parameters.AddWithValue("@ItemType", CInt(itemType))
-                    command.Parameters.AddWithValue("@AttributeType", CInt(AttributeTypeInfo.AttributesTypeEnum.Category))
                     command.Parameters.AddWithValue("@CategoryNumber", categoryNumber)
                     Return CInt(Val(If(DatabaseFn.ExecuteScalarRetry(command, 5, 250), 0)))
                 End Using
