@@ -81,7 +81,8 @@ Namespace DatabaseReportsTests
                 info.RequiredPlayCountInfo(hour) = monday(hour).GetPlayCountInfo
             Next
             ' One play is already in the log at 6; of the four left, hour 6 (one free break) takes
-            ' one and hour 7 (two) two, while hour 8 has none, so one play cannot be had.
+            ' one and hour 7 (two) two, while hour 8 has none, so it keeps the play no break can
+            ' take, for PlaceAdverts to turn away there.
             info.AlreadyScheduledInfo(6) = 1
             Dim breaks As New Dictionary(Of Integer, List(Of AdvertSchedulerBreak)) From {{6, NewBreaks(1)}, {7, NewBreaks(2)}}
 
@@ -90,7 +91,7 @@ Namespace DatabaseReportsTests
             Assert.Equal(1, AdvertScheduler.Wanted(info, 6))
             Assert.Equal(2, info.RequiredPlayCountInfo(6).Count)
             Assert.Equal(2, AdvertScheduler.Wanted(info, 7))
-            Assert.Equal(0, AdvertScheduler.Wanted(info, 8))
+            Assert.Equal(1, AdvertScheduler.Wanted(info, 8))
             Assert.Equal(RangeEnum.A, info.RequiredPlayCountInfo(8).Range)
         End Sub
 

@@ -193,8 +193,9 @@ Public Class AdvertScheduler
     ''' <summary>
     ''' Turns each range's daily total into plays for the hours marked with it: what is already in
     ''' the log is taken off, and the rest is dealt out one play at a time to those hours in order,
-    ''' each taking no more plays than it has free breaks. RequiredPlayCountInfo(hour).Count then
-    ''' holds every hour's plays, those already in the log included.
+    ''' each taking no more plays than it has free breaks; what no break can take is left on the
+    ''' range's last hour, where PlaceAdverts places it or turns it away. RequiredPlayCountInfo(hour).Count
+    ''' then holds every hour's plays, those already in the log included.
     ''' </summary>
     Friend Shared Sub SetRequiredPlays(infos As List(Of AdvertInfo), dayLocal As Date, breaksByHour As Dictionary(Of Integer, List(Of AdvertSchedulerBreak)))
         For Each info In infos
@@ -215,6 +216,7 @@ Public Class AdvertScheduler
                         dealt = True
                     Next
                 Loop
+                shares(hours.Last) += Math.Max(remaining, 0)
                 For Each hour As Integer In hours
                     info.RequiredPlayCountInfo(hour) = New PlayCountInfo With {.Range = range, .Count = shares(hour) + info.AlreadyScheduledInfo(hour)}
                 Next
