@@ -31,6 +31,9 @@ Namespace DatabaseUiTests
             Dim day = DirectCast(rows.Single, ScheduledLog.ScheduledHourInformationReport.DayReportItem)
             Dim firstHour = HourUtc.ToLocalTime.Hour
             Assert.Equal({"", "S", "E", "A", "I", "-", ""}, Enumerable.Range(firstHour - 1, 7).Select(Function(h) day.HourStatus(h).Caption))
+            ' A present and a missing hour both open at their start.
+            Assert.Equal(Of Object)(HourUtc, day.HourStatus(firstHour).Reference)
+            Assert.Equal(Of Object)(HourUtc.AddHours(4), day.HourStatus(firstHour + 4).Reference)
         End Sub
 
     End Class

@@ -276,7 +276,7 @@ WHERE p.StationID = @stationId AND p.LogReference IS NOT NULL AND p.StartDateTim
                         Else
                             state = HourStateEnum.Imported
                         End If
-                        row.HourStatus(hour) = New HourStatusItem With {.State = state, .Reference = hourStart,
+                        row.HourStatus(hour) = New HourStatusItem With {.State = state, .Reference = If(state = HourStateEnum.OutsideRange, Nothing, CObj(hourUtc)),
                             .FirstColumn = HourCaption(hourUtc), .SecondColumn = EnumFunctions.GetEnumDescription(state)}
                     Next
                     rows.Add(row)
