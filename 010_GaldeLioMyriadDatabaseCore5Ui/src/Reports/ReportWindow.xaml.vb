@@ -476,17 +476,21 @@ Public Class ReportWindow
             ' succeeded, so no partial file is ever left behind.
             Using str = New StringWriter()
                 Using Csv As New CsvHelper.CsvWriter(str, New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.CurrentCulture) With {.HasHeaderRecord = True})
-                    ' The header comes from the grid's six column titles, including hidden
-                    ' columns. It lines up with the data only while the XAML column order matches
-                    ' the declaration order of ReportItem's six properties.
-                    For Each column In ResultsGrid.Columns
+                    ' The header comes from the titles of the grid's shown columns, and each row
+                    ' from what those columns show: the value at each column's FieldName.
+                    Dim columns = ResultsGrid.Columns.Where(Function(c) c.Visible).ToList
+                    For Each column In columns
                         Csv.WriteField(column.Title)
                     Next
 
                     Await Csv.NextRecordAsync()
                     For Each reportItem In ReportResults
                         Try
-                            Csv.WriteRecord(reportItem)
+                            For Each column In columns
+                                Dim cell As New ContentControl
+                                cell.SetBinding(ContentControl.ContentProperty, New Binding(column.FieldName) With {.Source = reportItem, .Mode = BindingMode.OneTime})
+                                Csv.WriteField(cell.Content)
+                            Next
                             Await Csv.NextRecordAsync()
                         Catch ex As Exception
                             ' A failing row is recorded and skipped, so one pass collects every
