@@ -99,7 +99,8 @@ Public Class EditSplitGroupsWindow : Implements INotifyPropertyChanged
          If TypeOf TryCast(sender, IntegerUpDown)?.DataContext() Is SplitGroupSetMediaAssignment Then
             With DirectCast(sender.DataContext(), SplitGroupSetMediaAssignment)
                ' Reloads the item for the new ID so the caption and the rest of the cell follow
-               ' the typed number.
+               ' the typed number, which the binding passes on only after this event.
+               .MediaId = If(DirectCast(sender, IntegerUpDown).Value, 0)
                .SetFromMediaItem(_MyriadDatabase.Media.ReadItem(.MediaId, True))
             End With
          End If
