@@ -166,8 +166,16 @@ Partial Public Class AudioMonitorView
         ' The element is looked up only in this namespace, so an unqualified audioMonitorSettings
         ' element is not found.
         If Not audioMonitorSettings.SetXml(x.Elements(XName.Get("audioMonitorSettings", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault) Then Return False
-        ' For a source type not listed here, AudioMonitor keeps its current value and the method
-        ' still returns True.
+        SetAudioMonitorFromSettings(audioMonitorSettings)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Makes the monitor the settings' source names, with the external mixer's level source.
+    ''' </summary>
+    Private Sub SetAudioMonitorFromSettings(audioMonitorSettings As AudioMonitorSettings)
+        ' For a source type not listed here, AudioMonitor keeps its current value (and SetXml
+        ' still returns True).
         Select Case audioMonitorSettings.Source.SourceType
             Case AudioMonitorSource.SourceTypeEnum.LineIn : AudioMonitor = New AudioMonitorLineIn(audioMonitorSettings)
             Case AudioMonitorSource.SourceTypeEnum.RemoteTCP : AudioMonitor = New AudioMonitorRemoteTCP(audioMonitorSettings)
@@ -181,9 +189,7 @@ Partial Public Class AudioMonitorView
                     _MixerLevelSource = MixerLevelSourceEnum.ControlRoom
                 End If
         End Select
-
-        Return True
-    End Function
+    End Sub
 
     Public Function GetXml() As XElement Implements IViewTile.GetXml
         ' When there is no monitor, the embedded Nothing adds no content, so the saved XML has no
@@ -288,12 +294,7 @@ Partial Public Class AudioMonitorView
             ' monitor is assigned. Otherwise the old monitor would be replaced without being shut
             ' down.
             StopTile(False)
-            Select Case newSettings.Source.SourceType
-                Case AudioMonitorSource.SourceTypeEnum.LineIn
-                    Me.AudioMonitor = New AudioMonitorLineIn(newSettings)
-                Case AudioMonitorSource.SourceTypeEnum.RemoteTCP
-                    Me.AudioMonitor = New AudioMonitorRemoteTCP(newSettings)
-            End Select
+            SetAudioMonitorFromSettings(newSettings)
             StartTile()
         End If
 
