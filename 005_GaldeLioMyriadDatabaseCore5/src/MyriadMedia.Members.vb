@@ -181,7 +181,6 @@ Partial Public Class MyriadMedia
                    $" AND MediaAttributes.StationId = @StationId AND MediaAttributes.AttributeType = {CInt(AttributeTypeInfo.AttributesTypeEnum.Categories)} FOR XML PATH('a'), ROOT('categories')) AS PerStationCategories")
         sql.Append(", Albums.AlbumTitle")
         Dim withNotes As Boolean = (additionalInfo And MediaItem.AdditionalInfoEnum.LoadMNNotes) <> 0
-        If withNotes Then sql.Append(", MN.Notes")
         If additionalFields IsNot Nothing Then
             For Each field In additionalFields
                 sql.Append(", ").Append(field)
