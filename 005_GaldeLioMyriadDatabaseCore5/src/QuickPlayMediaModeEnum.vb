@@ -10,7 +10,7 @@ Public Enum QuickPlayMediaModeEnum
 	'new script = hook, new Intro & Intro mix = new Hook, new script = [mix, script (B), ignore, new intro mix = extro]
 	' The names the playout's code (007) gives these values, and the values only it uses.
 	Normal = FullItem
-	Play = FullItem
+	Play = 5
 	Item = 3
 	PreviewMedia = 4
 End Enum

@@ -34,7 +34,7 @@ Partial Public Class MediaLibraryView
         AddToFavouritesCommand = New DelegateCommand(AddressOf ExecuteAddToFavourites, AddressOf CanExecuteAddToFavourites)
         DeleteMediaCommand = New DelegateCommand(AddressOf ExecuteDeleteMediaAsync, AddressOf CanEditSelectedMedia)
         EditMediaCommand = New DelegateCommand(Of EditMediaTypeEnum?)(AddressOf EditMedia, Function(editType) CanEditSelectedMedia())
-        PlayItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(QuickPlayMediaModeEnum.FullItem), AddressOf CanPlaySelectedMedia)
+        PlayItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(QuickPlayMediaModeEnum.Play), AddressOf CanPlaySelectedMedia)
         CueItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(Sub(mode) CueMediaPreview(If(mode, QuickPlayMediaModeEnum.FullItem)), AddressOf CanPlaySelectedMedia)
         PreviewItemCommand = New DelegateCommand(Of QuickPlayMediaModeEnum?)(AddressOf CueMediaPreview, AddressOf CanPlaySelectedMedia)
     End Sub
