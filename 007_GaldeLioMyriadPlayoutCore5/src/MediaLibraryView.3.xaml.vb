@@ -100,7 +100,7 @@ Partial Public Class MediaLibraryView
         Dim callerType = GetDelegateCommandCallerType(New StackTrace())
         ' A missing mode falls back to preview, which makes playMode.Value below always have a
         ' value.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.PreviewMedia
         Dim mediaItem = _ViewModel.FilteredDisplayItems?.SelectedItem?.MediaItem
         If mediaItem Is Nothing Then Return
         Dim props = New Dictionary(Of String, String) From {
@@ -110,7 +110,7 @@ Partial Public Class MediaLibraryView
         ' Unlike delete, this event is only recorded once there is an item to preview.
         MetricsWatcher.TrackEvent(NameOf(MediaLibraryView.CueMediaPreview), props, Nothing)
 
-        Await QuickCueMediaItemAsync(mediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaLibrary, PlayerOrderSettings.ItemTypesEnum.Empty, _MediaEngine, _ViewModel.MyriadDatabaseBasic, False)
+        Await QuickCueMediaItemAsync(mediaItem.DeepCopy(), playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.MediaLibrary, PlayerOrderSettings.ItemTypesEnum.PreviewItem, _MediaEngine, _ViewModel.MyriadDatabaseBasic, False)
     End Sub
 
 
