@@ -862,14 +862,14 @@ Partial Public Class MediaGridView
         If mediaVm?.MediaItem Is Nothing Then Return False
 
         ' Set the default play mode.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.Play
 
         ' Must have selected a playable media item
         Select Case playMode
 
             ' A Nothing mode is treated as Play. Any mode not listed falls back to the same
             ' HasPlayableContent test as Play.
-            Case QuickPlayMediaModeEnum.FullItem
+            Case QuickPlayMediaModeEnum.Play
                 Return mediaVm.MediaItem.HasPlayableContent
 
             Case QuickPlayMediaModeEnum.Hook
@@ -926,7 +926,7 @@ Partial Public Class MediaGridView
     Private Sub PlayMedia(playMode As QuickPlayMediaModeEnum?)
 
         ' Set the default play mode.
-        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.FullItem
+        If playMode Is Nothing Then playMode = QuickPlayMediaModeEnum.Play
 
         ' Track
         Dim callerType As DelegateCommandCallerTypeEnum = GetDelegateCommandCallerType(New System.Diagnostics.StackTrace)
