@@ -57,10 +57,12 @@ Partial Public Class MediaGridView
         column.SetBinding(WrapPanel.ItemHeightProperty, New Binding(NameOf(MediaItemHeight)) With {.Source = Me})
         MediaGridItemsControl.ItemsPanel = New ItemsPanelTemplate(column)
         MediaGridItemsControl.ItemsSource = _AllViewModelItems
-        SearchResultsGrid.ItemsSource = SearchResultsMediaItemsViewModel
+        SearchResultsGrid.SetBinding(ItemsControl.ItemsSourceProperty, New Binding(NameOf(SearchResultsMediaItemsViewModel)) With {.Source = Me})
+        RibbonControl.DataContext = Me
 
         _SearchMediaCommand = New DelegateCommand(AddressOf SearchMediaAsync, AddressOf CanSearchMedia)
         _SearchSimilarCommand = New DelegateCommand(Of MediaGridViewSearchTypeEnum?)(AddressOf SearchSimilarMedia, AddressOf CanSearchSimilarMedia)
+        SearchMediaParams = New GaldeLio.MyriadDatabaseCore5.SearchMediaParams
         _JumpHomeCommand = New DelegateCommand(AddressOf JumpHome)
         _SetHomeIdCommand = New DelegateCommand(Of Integer?)(AddressOf SetHomeId)
         _ShowJumpToIdCommand = New DelegateCommand(AddressOf ShowJumpToIdAsync)
@@ -212,6 +214,28 @@ Partial Public Class MediaGridView
         SearchResultsGrid.Visibility = Visibility.Visible
     End Sub
 
+    ''' <summary>Enter in the quick search box searches for its text and shows what it finds.</summary>
+    Private Sub SearchTextCombo_KeyDown(sender As Object, e As KeyEventArgs) Handles SearchTextCombo.KeyDown
+        If e.Key <> Key.Enter OrElse Not SearchMediaCommand.CanExecute() Then Return
+        e.Handled = True
+        ShowSearchMedia()
+        SearchMediaCommand.Execute()
+    End Sub
+
+    ''' <summary>The ribbon's play group works while there is an engine to play on.</summary>
+    Public ReadOnly Property PlaybackControlsEnabled As Boolean
+        Get
+            Return _MediaEngine IsNot Nothing
+        End Get
+    End Property
+
+    ''' <summary>The ribbon's search tab and edit group work while there is a database to search.</summary>
+    Public ReadOnly Property SearchControlsEnabled As Boolean
+        Get
+            Return _MyriadDatabase IsNot Nothing
+        End Get
+    End Property
+
     ''' <summary>The search results cover the page only while the search tab is open.</summary>
     Private Sub RibbonControl_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles RibbonControl.SelectionChanged
         If e.OriginalSource Is RibbonControl Then SearchResultsGrid.Visibility = If(SearchMediaTab.IsSelected, Visibility.Visible, Visibility.Collapsed)
@@ -243,6 +267,7 @@ Partial Public Class MediaGridView
             If _MyriadMedia IsNot Nothing Then AddHandler _MyriadMedia.ActionEvent, AddressOf _MyriadMedia_ActionEvent
             StationSettings = value?.GetStationSettings(StationId, True)
             NotifyPropertyChanged("MyriadDatabase")
+            NotifyPropertyChanged(NameOf(SearchControlsEnabled))
             If value IsNot Nothing Then
                 If IsLoaded Then StartDatabaseNotification()
                 ' The preferences are applied again now that there is a database to read the

@@ -107,6 +107,7 @@ Partial Public Class MediaGridView
             If _MediaEngine Is Nothing OrElse Not _MediaEngine.Equals(value) Then
                 _MediaEngine = value
                 NotifyPropertyChanged("MediaEngine")
+                NotifyPropertyChanged(NameOf(PlaybackControlsEnabled))
             End If
         End Set
     End Property
