@@ -602,6 +602,15 @@ Partial Public Class MediaLibraryView
     End Sub
 
 
+    ''' <summary>Enter in the quick search box searches the library for its text, as the window does when it opens.</summary>
+    Private Async Sub SearchTextCombo_KeyDown(sender As Object, e As KeyEventArgs) Handles SearchTextCombo.KeyDown
+        If e.Key <> Key.Enter Then Return
+        e.Handled = True
+        _ViewModel.SearchMediaParams.AdvancedMode = False
+        Await _ViewModel.SearchMediaAsync()
+    End Sub
+
+
     Private Sub Ribbon_Loaded(sender As Object, e As RoutedEventArgs)
         ' Ensure that the entire ribbon is set up correctly based on the WpfThemeOptions
 

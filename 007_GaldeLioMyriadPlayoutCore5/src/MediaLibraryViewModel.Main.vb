@@ -228,8 +228,37 @@ Partial Public Class MediaLibraryViewModel
     ''' <summary>The results of the last search, as a tree of item types and their attributes and years.</summary>
     Public ReadOnly Property SearchResultsTree As FilterItemBase = New FilterItemCaption("Search Results") With {.IsSearchResults = True}
 
+    ''' <summary>
+    ''' Searches with the fields the tile shows: each takes part when it is filled in (the item
+    ''' type and the ending when one other than Any or NonSpecific is chosen).
+    ''' </summary>
     Private Sub AdvancedSearch()
-        SearchMediaParams.AdvancedMode = True
+        With SearchMediaParams
+            .AdvancedMode = True
+            .SearchItemTitle = .ItemTitle > ""
+            .SearchArtistName = .ArtistName > ""
+            .SearchItemDescriptionAdvanced = .ItemDescription > ""
+            .SearchAlbumTitle = .AlbumTitle > ""
+            .SearchNotesAdvanced = .Notes > ""
+            .UseItemType = .ItemType <> Nothing AndAlso .ItemType <> MediaItemTypes.Any
+            .SearchEnding = .Ending <> MediaItem.MediaEndingEnum.NonSpecific
+            .UseCRTitle = .Copyright.CopyrightTitle > ""
+            .UseCRPerformer = .Copyright.Performer > ""
+            .UseCRComposer = .Copyright.Composer > ""
+            .UseCRLyricist = .Copyright.Lyricist > ""
+            .UseCRPublisher = .Copyright.Publisher > ""
+            .UseCRLabel = .Copyright.RecordLabel > ""
+            .UseCRRecordingNo = .Copyright.RecordingNumber > ""
+            .UseCRISRC = .Copyright.ISRC > ""
+            .UseCRPRS = .Copyright.PRS > ""
+            .UseCRLicense = .Copyright.License > ""
+            .UseCRPromoter = .Copyright.Promoter > ""
+            .UseCRAddress = .Copyright.Address > ""
+            .UseCRCustom1 = .Copyright.Custom1 > ""
+            .UseCRCustom2 = .Copyright.Custom2 > ""
+            .UseCRCustom3 = .Copyright.Custom3 > ""
+            .UseCRCustom4 = .Copyright.Custom4 > ""
+        End With
         SearchMediaAsync()
     End Sub
 
