@@ -1,12 +1,12 @@
 Partial Public Class ItemAttribute
 
     ''' <summary>
-    ''' The attribute set the attribute belongs to: its station's attribute id, as stations list
-    ''' them (StationInfo.AttributeId).
+    ''' The attribute's slot within its item: station, type and index, as MediaAttributes rows are
+    ''' keyed. Number and level are what the slot holds.
     ''' </summary>
-    Public ReadOnly Property AttributeId As Integer
+    Public ReadOnly Property AttributeId As (StationId As Integer, AttributeType As AttributeTypeInfo.AttributesTypeEnum, AttributeIndex As Integer)
         Get
-            Return StationId
+            Return (StationId, AttributeType, AttributeIndex)
         End Get
     End Property
 

@@ -14,7 +14,7 @@ Partial Public Class MediaItem
     If attr Is Nothing Then Return
     ' Matched by AttributeId alone. The existing object is updated in place, so references held to
     ' it stay valid and attr itself is not stored.
-    Dim existingItem = ItemAttributes.Where(Function(a) a.AttributeId = attr.AttributeId).FirstOrDefault
+    Dim existingItem = ItemAttributes.Where(Function(a) a.AttributeId.Equals(attr.AttributeId)).FirstOrDefault
 
     If existingItem Is Nothing Then
       ItemAttributes.Add(attr)

@@ -105,3 +105,18 @@ Public Class AppLogTests
     End Sub
 
 End Class
+
+Public Class ItemAttributeTests
+
+    <Fact>
+    Public Sub AttributeIdTellsEachSlotOfAnItemApart()
+        Dim category As AttributeTypeInfo.AttributesTypeEnum = AttributeTypeInfo.AttributesTypeEnum.Category
+        Dim slots = {New ItemAttribute(3, category, 1, 12), New ItemAttribute(3, category, 2, 14),
+                     New ItemAttribute(3, AttributeTypeInfo.AttributesTypeEnum.Type, 1, 12), New ItemAttribute(4, category, 1, 12)}
+        Assert.Equal(4, slots.Select(Function(a) a.AttributeId).Distinct.Count)
+        Dim read As New ItemAttribute
+        Assert.True(read.SetXml(New ItemAttribute(3, category, 1, 20, 2).GetXml))
+        Assert.Equal(slots(0).AttributeId, read.AttributeId)
+    End Sub
+
+End Class
