@@ -213,8 +213,8 @@ Partial Public Class MediaItem
 
     Public Enum ContentExistsEnum
         Unknown = 0
-        Yes = 1
-        No = 2
+        Yes = 10
+        No = -1
         ' The names the playout's code (007) gives these values, and the values only it uses.
         None = Unknown
         DoesNotExist = No

@@ -119,4 +119,10 @@ Public Class ItemAttributeTests
         Assert.Equal(slots(0).AttributeId, read.AttributeId)
     End Sub
 
+    <Fact>
+    Public Sub ContentExistsHasTheValuesItsCallersTest()
+        Assert.Equal(-1, CInt(MediaItem.ContentExistsEnum.No))
+        Assert.Equal("Yes", CType(10, MediaItem.ContentExistsEnum).ToString)
+    End Sub
+
 End Class
