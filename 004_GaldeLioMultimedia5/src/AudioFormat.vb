@@ -95,14 +95,6 @@ Public Class AudioFormat
 		Wma = 16
 		<Description("Ogg FLAC")>
 		OggFlac = 128
-		' The caller names of the types above.
-		Unknown = None
-		Wave = Wav
-		PCM = Wav
-		Mpeg2 = Mp2
-		Vorbis = Ogg
-		OggVorbis = Ogg
-		BroadcastWaveFormat = Wav
 		' MIDI (DigiTrax) files, which have no audio format to read.
 		MidiDigiTrax = 65536
 		' Every format the file dialogs know (see MultimediaApi.GetFormatFilter).
@@ -123,13 +115,6 @@ Public Class AudioFormat
 		<Description("48,000Hz")> FQ_48_KHZ = 48000
 		<Description("96,000Hz")> Hz_96000 = 96000
 		Unset = 0
-		' The caller names of the rates above.
-		Hz_11025 = FQ_11_KHZ
-		Hz_22050 = FQ_22_KHZ
-		Hz_44100 = FQ_44_KHZ
-		Samplerate_44100Hz = FQ_44_KHZ
-		SampleRate44100 = FQ_44_KHZ
-		Hz_48000 = FQ_48_KHZ
 	End Enum
 	Public Enum WavFormatTagsEnum As Integer
 		<Description("Linear WAV (PCM)")> PCM = 1

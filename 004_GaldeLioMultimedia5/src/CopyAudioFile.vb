@@ -243,7 +243,7 @@ Public Class CopyAudioFile
             End If
             With params.DestinationFormat
                 ' This rejects Unknown and any format type ordered below it.
-                If .FormatType <= AudioFormat.FormatTypeEnum.Unknown Then
+                If .FormatType <= AudioFormat.FormatTypeEnum.None Then
                     Me._LastErrorCode = CopyResultEnum.InvalidDestinationFormat
                     sMsg = "Finish CreateDstFile:" & Me._LastErrorCode.ToString
                     ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Outdent)

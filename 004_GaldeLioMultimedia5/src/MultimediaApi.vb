@@ -126,13 +126,13 @@ Public Module MultimediaApi
         Select Case minimumSampleRate
             Case AudioFormat.SamplerateEnum.Hz_96000
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_96M16
-            Case AudioFormat.SamplerateEnum.Hz_48000
+            Case AudioFormat.SamplerateEnum.FQ_48_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_48M16
-            Case AudioFormat.SamplerateEnum.Hz_44100
+            Case AudioFormat.SamplerateEnum.FQ_44_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_4M16
-            Case AudioFormat.SamplerateEnum.Hz_22050
+            Case AudioFormat.SamplerateEnum.FQ_22_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_2M16
-            Case AudioFormat.SamplerateEnum.Hz_11025
+            Case AudioFormat.SamplerateEnum.FQ_11_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_1M16
             Case Else
                 ' An unlisted rate returns -1 and leaves returnLastDeviceIndex unchanged.
@@ -180,13 +180,13 @@ Public Module MultimediaApi
         Select Case Val(minimumSampleRate)
             Case AudioFormat.SamplerateEnum.Hz_96000
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_96M16
-            Case AudioFormat.SamplerateEnum.Hz_48000
+            Case AudioFormat.SamplerateEnum.FQ_48_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_48M16
-            Case AudioFormat.SamplerateEnum.Hz_44100
+            Case AudioFormat.SamplerateEnum.FQ_44_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_4M16
-            Case AudioFormat.SamplerateEnum.Hz_22050
+            Case AudioFormat.SamplerateEnum.FQ_22_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_2M16
-            Case AudioFormat.SamplerateEnum.Hz_11025
+            Case AudioFormat.SamplerateEnum.FQ_11_KHZ
                 CheckFormat = WaveFormatsEnum.WAVE_FORMAT_1M16
             Case Else
                 Return -1
@@ -295,7 +295,7 @@ Public Module MultimediaApi
                 Try
                     Dim fileFormat As AudioFormat = AudioFormat.ReadFromAudioFile(filename)
                     If fileFormat Is Nothing Then Return True
-                    If fileFormat.FormatType = AudioFormat.FormatTypeEnum.Mp3 AndAlso fileFormat.SampleRate < AudioFormat.SamplerateEnum.Hz_44100 Then
+                    If fileFormat.FormatType = AudioFormat.FormatTypeEnum.Mp3 AndAlso fileFormat.SampleRate < AudioFormat.SamplerateEnum.FQ_44_KHZ Then
                         Return True
                     End If
                 Catch ex As Exception
@@ -314,13 +314,13 @@ Public Module MultimediaApi
         Select Case formatType
             Case AudioFormat.FormatTypeEnum.Wav
                 Return "Windows WAV" & If(includeExtension, " (WAV)", "")
-            Case AudioFormat.FormatTypeEnum.Mpeg2
+            Case AudioFormat.FormatTypeEnum.Mp2
                 Return "MPEG Layer 2" & If(includeExtension, " (mp2)", "")
             Case AudioFormat.FormatTypeEnum.Mp3
                 Return "MPEG Layer 3" & If(includeExtension, " (mp3)", "")
             Case AudioFormat.FormatTypeEnum.Opus
                 Return "Opus Audio" & If(includeExtension, " (opus)", "")
-            Case AudioFormat.FormatTypeEnum.Vorbis
+            Case AudioFormat.FormatTypeEnum.Ogg
                 Return "Ogg Vorbis" & If(includeExtension, " (Ogg)", "")
         End Select
         Return ""
@@ -328,11 +328,11 @@ Public Module MultimediaApi
 
     Function GetFormatFilter(formatType As AudioFormat.FormatTypeEnum, Optional sepChar As String = "|") As String
         Select Case formatType
-            Case AudioFormat.FormatTypeEnum.Unknown
+            Case AudioFormat.FormatTypeEnum.None
                 Return ""
             Case AudioFormat.FormatTypeEnum.HiDefAF
                 Dim Ret = ""
-                ' HiDefAF is skipped to stop endless recursion, and Unknown and unnamed formats
+                ' HiDefAF is skipped to stop endless recursion, and None and unnamed formats
                 ' add nothing. Every entry is followed by sepChar, so the result ends with one.
                 For Each fmt As AudioFormat.FormatTypeEnum In [Enum].GetValues(GetType(AudioFormat.FormatTypeEnum))
                     If fmt = AudioFormat.FormatTypeEnum.HiDefAF Then Continue For

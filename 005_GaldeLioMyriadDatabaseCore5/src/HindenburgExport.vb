@@ -72,7 +72,6 @@ Public Class HindenburgExport
     Else
       Select Case track.AudioFormat.FormatType
         Case AudioFormat.FormatTypeEnum.WAV,
-             AudioFormat.FormatTypeEnum.PCM,
              AudioFormat.FormatTypeEnum.WMA
           ' All Good.
         Case Else

@@ -34,7 +34,7 @@ Public Class LogMixdown
 
     Public Sub New()
         ' 2^31 - 1025 = 2,147,482,623 bytes, which stays below Int32.MaxValue.
-        MaxLengthBytes(GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.PCM) = 2 ^ 31 - 1025 '2 gb minus 1kb
+        MaxLengthBytes(GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.Wav) = 2 ^ 31 - 1025 '2 gb minus 1kb
         MaxLengthBytes(GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.MP3) = 2 ^ 31 - 1
 
     End Sub
@@ -50,7 +50,7 @@ Public Class LogMixdown
             If value Is Nothing Then Throw New ArgumentNullException("value")
 
             Select Case (value.FormatType)
-                Case GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.PCM, GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.MP3
+                Case GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.Wav, GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.MP3
                     _audioFormat = value
                 Case Else
                     Throw New NotSupportedException(String.Format("The requested format ({0}) is not supported.", value.FormatType))
@@ -87,7 +87,7 @@ Public Class LogMixdown
         End If
 
         Select Case (track.AudioFormat.FormatType)
-            Case GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.PCM, GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.MP3
+            Case GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.Wav, GaldeLio.Multimedia5.AudioFormat.FormatTypeEnum.MP3
                 Return
             Case Else
                 Throw New ArgumentException(String.Format("The audio for Media Item {0} is in a format that is not supported by this Multitrack Session ({1}).", track.MediaItem.MediaId, track.AudioFormat.FormatType))
@@ -124,7 +124,7 @@ Public Class LogMixdown
 
         Dim tempFilename As String
         ' The temporary file's extension follows the output format.
-        If AudioFormat.FormatType = Multimedia5.AudioFormat.FormatTypeEnum.PCM Then
+        If AudioFormat.FormatType = Multimedia5.AudioFormat.FormatTypeEnum.Wav Then
             tempFilename = ___BRGeneral.GetTempFilename(".wav")
         Else
             tempFilename = ___BRGeneral.GetTempFilename(".mp3")
@@ -132,7 +132,7 @@ Public Class LogMixdown
         Dim disposableList As New List(Of Object)
         disposableList.Add(provider)
         Select Case AudioFormat.FormatType
-            Case Multimedia5.AudioFormat.FormatTypeEnum.PCM
+            Case Multimedia5.AudioFormat.FormatTypeEnum.Wav
                 ' The mix goes to the temporary file first. A failure while mixing therefore
                 ' leaves any existing destination untouched.
                 WaveFileWriter.CreateWaveFile16(tempFilename, provider)

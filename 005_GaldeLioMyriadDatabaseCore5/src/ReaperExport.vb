@@ -172,7 +172,7 @@ String.Format("      PT {0} {1} 0", (_Logger.SessionOffset + _VolumeInstruction.
                     ' upper-cased.
                     Dim _AudioFormat = "WAVE"
                     Select Case _Logger.AudioFormat.FormatType
-                        Case AudioFormat.FormatTypeEnum.Wave
+                        Case AudioFormat.FormatTypeEnum.Wav
                             _AudioFormat = "WAVE"
                         Case AudioFormat.FormatTypeEnum.Mp3
                             _AudioFormat = "MP3"

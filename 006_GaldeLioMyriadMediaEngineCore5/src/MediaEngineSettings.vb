@@ -373,7 +373,7 @@ Partial Public Class MediaEngineSettings
                 ElseIf WasDeviceName.IndexOf("Edirol", StringComparison.CurrentCultureIgnoreCase) >= 0 Or WasDeviceName.IndexOf("UA-101", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
                     Dim HasSeparatedPorts As Integer = 0
                     'Check if the Edirol is configured correctly
-                    If WasDeviceName.IndexOf("UA-101", StringComparison.CurrentCultureIgnoreCase) >= 0 And MultimediaApi.GetNumberSuitableWaveOutDevices(AudioFormat.SamplerateEnum.SampleRate44100, AudioFormat.ChannelsEnum.Stereo, HasSeparatedPorts) < 4 Then
+                    If WasDeviceName.IndexOf("UA-101", StringComparison.CurrentCultureIgnoreCase) >= 0 And MultimediaApi.GetNumberSuitableWaveOutDevices(AudioFormat.SamplerateEnum.FQ_44_KHZ, AudioFormat.ChannelsEnum.Stereo, HasSeparatedPorts) < 4 Then
                         MessageBox.Show("An Edirol UA-101 has been detected, but it is not set to use 'Separated Ports'" & vbLf & vbLf & "Please open the Edirol Control Panel and click 'Driver Menu'>Driver Settings'>'Use Separated Ports' and then restart this application", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                         Exit For
                     End If
@@ -488,7 +488,7 @@ Partial Public Class MediaEngineSettings
                 If SoundDevice = KnownSoundDevicesEnum.Unknown Then
                     ' With no known card, both recording inputs go back to 0 whenever the suitable
                     ' mono 44.1 kHz wave-in count is non-zero.
-                    If MultimediaApi.GetNumberSuitableWaveInDevices(AudioFormat.SamplerateEnum.SampleRate44100, AudioFormat.ChannelsEnum.Mono, .RecordAudio) <> 0 Then
+                    If MultimediaApi.GetNumberSuitableWaveInDevices(AudioFormat.SamplerateEnum.FQ_44_KHZ, AudioFormat.ChannelsEnum.Mono, .RecordAudio) <> 0 Then
                         .RecordAudio = 0
                         .SegEditRecordAudio = 0
                     End If

@@ -61,7 +61,7 @@ Partial Public Class MediaItem
             Dim readAudioScotChunk As RiffReader = Nothing ' assumes is not a SCOT file
             Dim ss32Rotator As Boolean = False
 
-            If readAudioFormatType = AudioFormat.FormatTypeEnum.Wave Then
+            If readAudioFormatType = AudioFormat.FormatTypeEnum.Wav Then
                readAudioScotChunk = New RiffReader
                With readAudioScotChunk
                   If Not .LoadFromFile(filename) Then
@@ -368,7 +368,7 @@ Partial Public Class MediaItem
 #Region "Read proprietary audio metadata"
 
                ' read Myriad and Pyramyd data if it exists - trust media files
-               If readAudioFormatType = AudioFormat.FormatTypeEnum.Wave OrElse readAudioFormatType = AudioFormat.FormatTypeEnum.MPEG2 Then
+               If readAudioFormatType = AudioFormat.FormatTypeEnum.Wav OrElse readAudioFormatType = AudioFormat.FormatTypeEnum.Mp2 Then
                   Dim getMediaFileData As New RadioHostFileReader
                   Try
                      If getMediaFileData.ReadFromFile(filename) Then
@@ -478,7 +478,7 @@ Partial Public Class MediaItem
 #End Region
 
                Select Case readAudioFormatType
-                  Case AudioFormat.FormatTypeEnum.Wave
+                  Case AudioFormat.FormatTypeEnum.Wav
 #Region "Wave file fields"
 
                      If Not readAudioScotChunk Is Nothing Then

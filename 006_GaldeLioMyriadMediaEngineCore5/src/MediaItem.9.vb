@@ -69,7 +69,7 @@ Partial Public Class MediaItem
 
 		' Formats other than BWF and MP3 leave success False.
 		Select Case AudioFormat.GetAudioFormatTypeFromFileExtension(filename)
-			Case AudioFormat.FormatTypeEnum.BroadcastWaveFormat
+			Case AudioFormat.FormatTypeEnum.Wav
 				success = WriteToWAVFile(filename, silentMode)
 			Case AudioFormat.FormatTypeEnum.Mp3
 				Try

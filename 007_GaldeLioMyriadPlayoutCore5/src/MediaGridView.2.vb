@@ -163,7 +163,7 @@ Partial Public Class MediaGridView
 
             Dim newAudioFormat As AudioFormat = _MyriadDatabase.DatabaseSettings.Media.NewAudioFormat
             ' Only PCM output gets this length limit. Other formats go straight to the mixdown.
-            If newAudioFormat.FormatType = AudioFormat.FormatTypeEnum.PCM Then
+            If newAudioFormat.FormatType = AudioFormat.FormatTypeEnum.Wav Then
                 ' Threshold is the seconds of audio that fit in Integer.MaxValue bytes. For
                 ' 48,000Hz 16-bit stereo (192,000 bytes per second) that is 2,147,483,647 /
                 ' 192,000, about 11,185 seconds or 3h06m. VB's "/" divides in floating point, so

@@ -314,7 +314,7 @@ Partial Public Class MediaGridView
         If saveDialog.ShowDialog(Window.GetWindow(Me)) <> True Then Return
         Dim exportFilename = saveDialog.FileName
         Dim formatType = AudioFormat.GetAudioFormatTypeFromFileExtension(exportFilename)
-        If formatType = AudioFormat.FormatTypeEnum.Unknown Then Return
+        If formatType = AudioFormat.FormatTypeEnum.None Then Return
         Dim exportFormat = mediaItem.AudioFormat.GetCopy
         exportFormat.FormatType = formatType
         If Not exportFormat.ShowFormatChooser(Window.GetWindow(Me), formatType, AudioFormat.FormatChooserSectionEnum.FF_ALL) Then Return

@@ -216,7 +216,7 @@ Partial Public Class MediaLibraryView
 
         Dim myFormatType = AudioFormat.GetAudioFormatTypeFromFileExtension(myExportFilename)
         ' Extensions that map to no audio format end the export without a message.
-        If myFormatType = AudioFormat.FormatTypeEnum.Unknown Then Exit Sub
+        If myFormatType = AudioFormat.FormatTypeEnum.None Then Exit Sub
 
         ' create a copy of the original format the file last had but with a new export file format
         Dim myExportAudioFormat As AudioFormat

@@ -227,6 +227,13 @@ Public Class AudioFormatTests
         Assert.Equal(AudioFormat.FormatTypeEnum.Mp3, AudioFormat.GetAudioFormatTypeFromFileExtension("C:\audio\Song.MP3"))
         Assert.Equal(AudioFormat.FormatTypeEnum.None, AudioFormat.GetAudioFormatTypeFromFileExtension("readme.txt"))
     End Sub
+
+    <Fact>
+    Public Sub FormatFilterNamesEachFormatOnce()
+        Assert.Equal("Windows WAV (*.wav)|*.wav|MPEG Layer 3 (*.mp3)|*.mp3|Ogg Vorbis (*.ogg)|*.ogg|" &
+                     "MPEG Layer 2 (*.mp2)|*.mp2|Opus Audio (*.opus)|*.opus|",
+                     MultimediaApi.GetFormatFilter(AudioFormat.FormatTypeEnum.HiDefAF))
+    End Sub
 End Class
 
 Public Class AudioFileLengthTests

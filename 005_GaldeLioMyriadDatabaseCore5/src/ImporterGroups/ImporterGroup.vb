@@ -1877,7 +1877,7 @@ Namespace ImporterGroups
                     ' files over 4096 bytes whose name passes StringWillConvertToASCII. A format
                     ' that can't be read is not rejected.
                     Dim formatType = AudioFormat.GetAudioFormatTypeFromFileExtension(filename)
-                    If formatType = AudioFormat.FormatTypeEnum.Unknown Then
+                    If formatType = AudioFormat.FormatTypeEnum.None Then
                         canImport = False
                         failReason = "Media file extension is not recognised"
                     ElseIf Multimedia5Shared.ReadAudioFileLength(filename) < TimeSpan.Zero Then

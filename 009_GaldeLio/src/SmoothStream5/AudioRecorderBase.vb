@@ -98,7 +98,7 @@ Public MustInherit Class AudioRecorderBase
 
                 With .DestinationFormat
                     ' Rejects Unknown and any value ordered below it.
-                    If .FormatType <= AudioFormat.FormatTypeEnum.Unknown Then
+                    If .FormatType <= AudioFormat.FormatTypeEnum.None Then
                         _DebugWriter.ExitMethod2(DebugMode.Normal, $"invalid FormatType {.FormatType.ToString}")
                         Return RecordFileReturnEnum.InvalidDestinationFormat
                     End If

@@ -99,7 +99,7 @@ Partial Public Class PsqAudioRecorder
           mp3Ex.Frequency = params.DestinationFormat.SampleRate
           .SetFormatMP3Ex(mp3Ex)
 
-        Case Multimedia5.AudioFormat.FormatTypeEnum.OggVorbis
+        Case Multimedia5.AudioFormat.FormatTypeEnum.Ogg
           wavFormatType = PSqAUDIOFILE2Lib.FormatTypeConstants.OGG
           .SetFormatOggVorbis(params.DestinationFormat.SampleRate, params.DestinationFormat.Channels, params.DestinationFormat.BitRate, PSqAUDIOFILE2Lib.BitrateConstants.BR_NONE, PSqAUDIOFILE2Lib.BitrateConstants.BR_NONE, -1)
         Case Else

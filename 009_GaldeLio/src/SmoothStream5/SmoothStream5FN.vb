@@ -22,7 +22,7 @@ Namespace SmoothStream5
     Friend Const MAX_NO_WAVEBUFFERS As Short = 250
 
     Friend Const DEFAULT_NUM_CHANNELS As AudioFormat.ChannelsEnum = AudioFormat.ChannelsEnum.Stereo
-    Friend Const DEFAULT_SAMPLERATE As AudioFormat.SamplerateEnum = AudioFormat.SamplerateEnum.Samplerate_44100Hz
+    Friend Const DEFAULT_SAMPLERATE As AudioFormat.SamplerateEnum = AudioFormat.SamplerateEnum.FQ_44_KHZ
 
     Friend Const DEF_PLAY_BUFFER_LENGTH_MS As Integer = 250
     Friend Const DEF_PLAY_TOTALBUFFER_LENGTH_MS As Integer = 8000

@@ -45,7 +45,7 @@ Public Class SmoothStreamSettings
       _SampleRate = value
     End Set
   End Property
-  Private _SampleRate As AudioFormat.SamplerateEnum = AudioFormat.SamplerateEnum.Samplerate_44100Hz
+  Private _SampleRate As AudioFormat.SamplerateEnum = AudioFormat.SamplerateEnum.FQ_44_KHZ
 
   Public Property Channels As AudioFormat.ChannelsEnum
     Get
@@ -201,7 +201,7 @@ Public Class SmoothStreamSettings
           End If
         End If
 
-        _SampleRate = ReadSettingFromXml(doc, "./format/sampleRate", AudioFormat.SamplerateEnum.Samplerate_44100Hz)
+        _SampleRate = ReadSettingFromXml(doc, "./format/sampleRate", AudioFormat.SamplerateEnum.FQ_44_KHZ)
         _Channels = ReadSettingFromXml(doc, "./format/channels", AudioFormat.ChannelsEnum.Stereo)
         _PlayBufferLengthMS = Math.Max(10, ReadSettingFromXml(doc, "./playBuffers/individualLengthMs", DEF_PLAY_BUFFER_LENGTH_MS))
         _TotalPlayBufferLengthMS = Math.Max(20, ReadSettingFromXml(doc, "./playBuffers/totalLengthMs", DEF_PLAY_TOTALBUFFER_LENGTH_MS))
