@@ -206,7 +206,7 @@ Public Class MultiTrackExport
                             For Each mItem In item.MediaList.Items
                                 ' Only plain Item entries carry an ExtroOffset. Others keep
                                 ' zero, so they advance the layout by their full extro.
-                                If mItem.ListItemType = MediaListItem.ListItemTypeEnum.Item Then
+                                If mItem.ListItemType = MediaListItem.ListItemTypeEnum.Full Then
                                     session.Items.Add(New MultitrackItem With {.MediaItem = mItem.MediaItem, .ExtroOffset = mItem.MediaItem.Extro.Length})
                                 Else
                                     session.Items.Add(New MultitrackItem With {.MediaItem = mItem.MediaItem})

@@ -137,11 +137,6 @@ Partial Public Class MediaItem
         VideoStream = &H1002
         SplitGroup = &H2110
         Command = &H8000
-        ' The names the playout's code (007) gives these values, and the values only it uses.
-        Audio = AudioFile
-        Song = AudioFile
-        List = MediaListAll
-        Playlist = MediaListAll
     End Enum
 
     ''' <summary>

@@ -17,14 +17,11 @@ Public Class MediaListItem
 
     ''' <summary>
     ''' Full and Hook say which part plays; Separator, LiveBroadcast, EngineGenerated and Imported
-    ''' are added to them. Item, Media and MediaItem are other names for Full.
+    ''' are added to them.
     ''' </summary>
     <Flags>
     Public Enum ListItemTypeEnum
         Full = 1
-        Item = Full
-        Media = Full
-        MediaItem = Full
         Hook = 2
         Separator = 4
         Pause = 8

@@ -19,13 +19,10 @@ Partial Public Class MediaPlayerState
 #Region "Enums"
     ''' <summary>
     ''' Lookups filter players with "&lt;=", so a lower number means more available: a player at or
-    ''' below SafeToAssignItem (Closed) can take a new item, Any takes every player. None and
-    ''' SafeToAssignItem are other names for Closed.
+    ''' below Closed can take a new item, Any takes every player.
     ''' </summary>
     Public Enum StatusEnum
         Closed = 0
-        None = Closed
-        SafeToAssignItem = Closed
         Closing = 1
         Open = 16
         Cued = 32

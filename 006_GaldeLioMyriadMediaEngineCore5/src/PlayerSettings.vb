@@ -266,9 +266,7 @@ Public Class PlayerOrderSettings
     VoiceLink = 9
     AutoHook = 21
     NewsAudio = 42
-    ' The names the playout's code (007) gives these values, and the values only it uses.
-    Unknown = Empty
-    Undefined = Empty
+    ' The values only the playout's code (007) uses.
     Automatic = -50
     [Default] = -25
     Jingle = 6

@@ -439,7 +439,7 @@ Public Class ClockView
             'cue the item ten seconds before it is due to start
             If _AutoPlayItemStatus = AutoPlayItemStatusEnum.None AndAlso Date.UtcNow > startTimeUtc.AddSeconds(-10) AndAlso _MediaEngine IsNot Nothing AndAlso _MediaEngine.MediaPlayers.GetPlayerIndexByMediaId(item.MediaId, 0, MediaPlayerState.StatusEnum.Any) = 0 Then
                 _AutoPlayItemStatus = AutoPlayItemStatusEnum.Cueing
-                Dim cueResult As Integer = Await AppCallback.QuickCueMediaItemAsync(Me, New QuickPlayParams(item, QuickPlayMediaModeEnum.Normal, MediaEngCoreShared.PlayMediaSourceEnum.ClockAutoPlay, PlayerOrderSettings.ItemTypesEnum.Unknown), False)
+                Dim cueResult As Integer = Await AppCallback.QuickCueMediaItemAsync(Me, New QuickPlayParams(item, QuickPlayMediaModeEnum.Normal, MediaEngCoreShared.PlayMediaSourceEnum.ClockAutoPlay, PlayerOrderSettings.ItemTypesEnum.Empty), False)
                 ' A zero result puts the status back to None, so the next tick tries the cue
                 ' again. Any other result marks it Cued and stops further attempts.
                 _AutoPlayItemStatus = If(cueResult <> 0, AutoPlayItemStatusEnum.Cued, AutoPlayItemStatusEnum.None)
@@ -481,7 +481,7 @@ Public Class ClockView
                         Next
                     End If
 
-                    AppCallback.QuickPlayMediaItemAsync(Me, New QuickPlayParams(item, QuickPlayMediaModeEnum.Normal, MediaEngCoreShared.PlayMediaSourceEnum.ClockAutoPlay, PlayerOrderSettings.ItemTypesEnum.Unknown), False)
+                    AppCallback.QuickPlayMediaItemAsync(Me, New QuickPlayParams(item, QuickPlayMediaModeEnum.Normal, MediaEngCoreShared.PlayMediaSourceEnum.ClockAutoPlay, PlayerOrderSettings.ItemTypesEnum.Empty), False)
                 End If
             End If
         Else

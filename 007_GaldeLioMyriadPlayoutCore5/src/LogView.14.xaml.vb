@@ -90,7 +90,7 @@ Partial Public Class LogView
             End If
 
             Dim engine As MediaEngine = MediaEngine
-            Dim playerIndex As Integer = engine.Settings.PlayerOrders.GetByItemType(PlayerOrderSettings.ItemTypesEnum.Undefined).FirstPlayer
+            Dim playerIndex As Integer = engine.Settings.PlayerOrders.GetByItemType(PlayerOrderSettings.ItemTypesEnum.Empty).FirstPlayer
             ' The first player is taken from the Undefined item type order and clamped to
             ' 0..Players.Count. Zero or below means there is no player to use.
             playerIndex = ToRange(playerIndex, 0, engine.Settings.Players.Count)
@@ -150,7 +150,7 @@ Partial Public Class LogView
 
         ' The media item is copied. The seed comes from the entry's sequence index, so repeated
         ' previews of one entry use the same seed.
-        Dim quickPlayParams = New QuickPlayParams(itemToPreview.MediaItem.DeepCopy, playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.Preview, PlayerOrderSettings.ItemTypesEnum.Undefined) With {.ValidForDateTimeUtc = itemToPreview.EstimatedStartDateTimeUtc, .RandomGeneratorSeed = itemToPreview.SequenceIndex}
+        Dim quickPlayParams = New QuickPlayParams(itemToPreview.MediaItem.DeepCopy, playMode.Value, MediaEngCoreShared.PlayMediaSourceEnum.Preview, PlayerOrderSettings.ItemTypesEnum.Empty) With {.ValidForDateTimeUtc = itemToPreview.EstimatedStartDateTimeUtc, .RandomGeneratorSeed = itemToPreview.SequenceIndex}
 
         If CurrentUser?.Preferences?.Players?.AutoStartPreviewedItems Then
             Await AppCallback.QuickPlayMediaItemAsync(Me, quickPlayParams, False)

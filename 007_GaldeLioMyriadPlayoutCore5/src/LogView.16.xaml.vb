@@ -172,7 +172,7 @@ Partial Public Class LogView
 
                         Case MyriadItemTypes.Media
                             'get the new media item, which will be shown and played
-                            Dim newMedia = DbCoreShared.BrowseForMediaItem(_MyriadDatabaseBasic, StationId, CurrentUser, Me, _CurrentUser.Preferences.MediaItems.LastBrowsedMediaId, MediaItem.ContentTypesEnum.Song)
+                            Dim newMedia = DbCoreShared.BrowseForMediaItem(_MyriadDatabaseBasic, StationId, CurrentUser, Me, _CurrentUser.Preferences.MediaItems.LastBrowsedMediaId, MediaItem.ContentTypesEnum.AudioFile)
                             ' Returning Nothing means the browse was cancelled. LastBrowsedMediaId
                             ' is updated only for a real selection.
                             If newMedia Is Nothing Then Exit Sub
@@ -328,7 +328,7 @@ Partial Public Class LogView
                                                                                              Me.StationRecentInfo,
                                                                                              New PlayoutCoreShared.BrowseForLibraryItemParams() With {
                                                                                                  .MyriadItemType = MyriadItemTypes.JingleBoth, 'the item type of the parameter must be present
-                                                                                                 .RequiredContentType = MediaItem.ContentTypesEnum.Audio,
+                                                                                                 .RequiredContentType = MediaItem.ContentTypesEnum.AudioFile,
                                                                                                  .LogItemDateTimeLocal = logItem.EstimatedStartDateTimeUtc.ToLocalTime(),
                                                                                                  .LibraryTilePreferences = Me.LogTilePreferences?.LibraryViewPreferences,
                                                                                                  .StationId = Me.StationId

@@ -106,7 +106,7 @@ Public Class MediaListPlayer
         CurrentIndex = nextIndex
         IsListRunning = True
         Dim item As MediaItem = CurrentListItem?.MediaItem
-        Dim player As MediaPlayerBase = MediaPlayers.Players.Values.FirstOrDefault(Function(p) p.State.Status <= MediaPlayerState.StatusEnum.SafeToAssignItem)
+        Dim player As MediaPlayerBase = MediaPlayers.Players.Values.FirstOrDefault(Function(p) p.State.Status <= MediaPlayerState.StatusEnum.Closed)
         If item Is Nothing OrElse player Is Nothing Then Return False
         If Not Await player.CueItemAsync(item, New MediaPlayerBase.ItemParams(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User, MediaEngCoreShared.PlayMediaSourceEnum.OnScreen)) Then Return False
         Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)

@@ -81,7 +81,7 @@ Public Class MediaListViewModel
                         ' A deep copy keeps the duplicate from sharing its MediaItem with the
                         ' original entry.
                         Dim newItem = DirectCast(.Data, MediaItemViewModel).MediaItem.DeepCopy()
-                        Dim listItemType As MediaListItem.ListItemTypeEnum = MediaListItem.ListItemTypeEnum.Media
+                        Dim listItemType As MediaListItem.ListItemTypeEnum = MediaListItem.ListItemTypeEnum.Full
                         If newItem.Hook.HasLength And _MediaList.HookMode Then listItemType = MediaListItem.ListItemTypeEnum.Hook
                         _MediaList.Items.Insert(.InsertIndex, New MediaListItem(listItemType, newItem))
                     Else
@@ -109,7 +109,7 @@ Public Class MediaListViewModel
                             ' Entries that do not resolve to a media item are skipped.
                             If newMediaItem IsNot Nothing Then
                                 newMediaItem = newMediaItem.DeepCopy()
-                                Dim listItemType As MediaListItem.ListItemTypeEnum = MediaListItem.ListItemTypeEnum.Media
+                                Dim listItemType As MediaListItem.ListItemTypeEnum = MediaListItem.ListItemTypeEnum.Full
                                 If newMediaItem.Hook.HasLength And _MediaList.HookMode Then listItemType = MediaListItem.ListItemTypeEnum.Hook
                                 _MediaList.Items.Insert(.InsertIndex, New MediaListItem(listItemType, newMediaItem))
                             End If
@@ -122,7 +122,7 @@ Public Class MediaListViewModel
                         'NOTE: in this scenario.Data may come from another library and we need to do a copy here. So long as _every_ time we drop an item, the INSERT source is a ViewModel this is preferable,
                         '      otherwise we could drop a ClipItem's MediaItem> in which case we would mot want a copy.
                         newItem = newItem.DeepCopy()
-                        Dim listItemType As MediaListItem.ListItemTypeEnum = MediaListItem.ListItemTypeEnum.Media
+                        Dim listItemType As MediaListItem.ListItemTypeEnum = MediaListItem.ListItemTypeEnum.Full
                         If newItem.Hook.HasLength And _MediaList.HookMode Then listItemType = MediaListItem.ListItemTypeEnum.Hook
                         _MediaList.Items.Insert(.InsertIndex, New MediaListItem(listItemType, newItem))
                     End If

@@ -881,7 +881,7 @@ Partial Public Class QnxtAudioEngine
                                     Dim litItemType As MediaItem.ContentTypesEnum = lit.MediaItemTiming.ContentType
                                     ' List content is never faded, even when the fade mode allows
                                     ' it.
-                                    If litItemType = MediaItem.ContentTypesEnum.List Then
+                                    If litItemType = MediaItem.ContentTypesEnum.MediaListAll Then
                                         'If this cannot be faded we won't take anything else it's place in the list of items which can be faded
                                         moveToFadeList = False
                                         Append($"Rejecting Fade {lit.ToString()}, due to being a List", DebugMode.Maximum, DebugIndent.None)

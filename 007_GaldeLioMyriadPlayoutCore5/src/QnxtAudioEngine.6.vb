@@ -38,7 +38,7 @@ Partial Public Class QnxtAudioEngine
 
         'Make a list of loaded players which are performing an action 
         Dim loadedPlayers = (From p In Me._MediaEngine.MediaPlayers.Players.Values
-                             Where p.State.Status <> MediaPlayerState.StatusEnum.None AndAlso p.MediaId <> -99 'ignore the Mic
+                             Where p.State.Status <> MediaPlayerState.StatusEnum.Closed AndAlso p.MediaId <> -99 'ignore the Mic
                              Select p).ToList
 
 
@@ -215,7 +215,7 @@ Partial Public Class QnxtAudioEngine
             Await Me.UpdateActiveItemsListFromDatabaseAsync(True)
         Else
             ' A free player is needed only here, where nothing already playing was adopted.
-            If Me._MediaEngine.MediaPlayers.GetAvailablePlayerCount(MediaPlayerState.StatusEnum.SafeToAssignItem) < 1 Then
+            If Me._MediaEngine.MediaPlayers.GetAvailablePlayerCount(MediaPlayerState.StatusEnum.Closed) < 1 Then
                 MessageBox.Show("There are no empty Players available to use", "Start Log Playback", MessageBoxButton.OK, MessageBoxImage.Warning)
 #If DebugVersion Then
                 ExitMethod("No available players")

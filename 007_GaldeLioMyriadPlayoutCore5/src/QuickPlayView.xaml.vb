@@ -536,7 +536,7 @@ Public Class QuickPlayView
         DbCoreShared.SetMediaItemViewModelFromDatabase(item, _MyriadDatabase, StationId)
 
         ' Playlists go through the app callback, so no player is returned even when this succeeds.
-        If item.ContentType = MediaItem.ContentTypesEnum.Playlist Then
+        If item.ContentType = MediaItem.ContentTypesEnum.MediaListAll Then
             Dim dataObject As Object = Nothing
             Await AppCallback.QuickPlayMediaItemAsync(
                 dataObject,
