@@ -137,11 +137,6 @@ Partial Public Class MediaItem
         VideoStream = &H1002
         SplitGroup = &H2110
         Command = &H8000
-        ' The names the playout's code (007) gives these values, and the values only it uses.
-        Audio = AudioFile
-        Song = AudioFile
-        List = MediaListAll
-        Playlist = MediaListAll
     End Enum
 
     ''' <summary>
@@ -213,8 +208,8 @@ Partial Public Class MediaItem
 
     Public Enum ContentExistsEnum
         Unknown = 0
-        Yes = 1
-        No = 2
+        Yes = 10
+        No = -1
         ' The names the playout's code (007) gives these values, and the values only it uses.
         None = Unknown
         DoesNotExist = No
