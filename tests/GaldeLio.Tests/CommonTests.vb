@@ -105,9 +105,11 @@ Namespace Common5Tests
             End Using
         End Function
 
+        ' The values go as numbers: under Mono, xunit finds no case whose data are enums of Common5
+        ' (its WPF assembly attributes do not load), and the theory never ran.
         <Theory>
-        <InlineData(ControlClientBase.NetworkReleaseEnum.NeverRelease, False, ControlClientBase.StatusEnum.NotConnected)>
-        <InlineData(ControlClientBase.NetworkReleaseEnum.WaitRelease, True, ControlClientBase.StatusEnum.Connected)>
+        <InlineData(CInt(ControlClientBase.NetworkReleaseEnum.NeverRelease), False, CInt(ControlClientBase.StatusEnum.NotConnected))>
+        <InlineData(CInt(ControlClientBase.NetworkReleaseEnum.WaitRelease), True, CInt(ControlClientBase.StatusEnum.Connected))>
         Public Async Function PoliteRequestIsRefusedAsTheControllerReleases(controllerRelease As ControlClientBase.NetworkReleaseEnum, grantedLater As Boolean, status As ControlClientBase.StatusEnum) As Task
             Dim client As New ControlClient4
             Dim refused As New TaskCompletionSource(Of ControlClientBase.NetworkControlFailEventArgs)
