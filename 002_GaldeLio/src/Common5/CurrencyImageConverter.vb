@@ -19,7 +19,9 @@ Namespace Common5
                     Dim ImageZoom As Integer = 32
                     ' A numeric parameter other than 16, 32 or 64 falls back to 32, so "48" gives
                     ' 32.
-                    If Not (parameter Is Nothing) AndAlso Int32.TryParse(parameter.ToString(), ImageZoom) Then
+                    Dim ParsedZoom As Integer
+                    If Not (parameter Is Nothing) AndAlso Int32.TryParse(parameter.ToString(), ParsedZoom) Then
+                        ImageZoom = ParsedZoom
                         'Zoom is restricted to a set of values
                         Select Case ImageZoom
                             Case 16, 32, 64
