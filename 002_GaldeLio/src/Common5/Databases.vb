@@ -1,6 +1,7 @@
 Imports System.Collections.Concurrent
 Imports System.Data.Common
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports System.Threading
 Imports System.Xml
 Imports GaldeLio.Common5.DatabaseDescription
@@ -121,10 +122,10 @@ Public Class Databases
             .DatabaseType = CInt(Val(GetStringSection2(value, "PSQDBType", "=", True, " ", True)))
             .DatabaseSubType = CInt(Val(GetStringSection2(value, "PSQDBSubType", "=", True, " ", True)))
             Dim v = GetStringSection2(value, "PSQVersion", "=", True, " ", True)
-            ' Zero, negative or non-numeric versions become 0, and CSng runs only on text Val saw
-            ' as positive.
+            ' Zero, negative or non-numeric versions become 0, and the invariant parse runs only on
+            ' text Val saw as positive.
             If Val(v) > 0 Then
-                .Version = CSng(v)
+                .Version = Single.Parse(v, CultureInfo.InvariantCulture)
             Else
                 .Version = 0
             End If
@@ -213,13 +214,12 @@ Public Class Databases
 
             ' Each database is probed on its own connection in parallel. A failure in one is
             ' swallowed, and the ConcurrentBag takes adds from many threads.
-            Parallel.ForEach(_DBNames, Sub(dbname)
+            Parallel.ForEach(_DBNames, Sub(dbname, state)
                                                 Try
-                                                    ' The connection string already ends with ";", so
-                                                    ' Initial Catalog is appended as a new pair. The
-                                                    ' last occurrence of a key wins, so this overrides
-                                                    ' any catalog the caller set.
-                                                    Using SQLCN As New SqlConnection(connectionString & "Initial Catalog=" & dbname & ";")
+                                                    ' The builder sets Initial Catalog, quoting a name
+                                                    ' that holds ";" or "=", and overrides any catalog
+                                                    ' the caller set.
+                                                    Using SQLCN As New SqlConnection(New SqlConnectionStringBuilder(connectionString) With {.InitialCatalog = dbname}.ConnectionString)
                                                         SQLCN.Open()
                                                         Dim descriptions = ReadDatabaseDescriptions(SQLCN, Nothing, silentMode)
                                                         If descriptions IsNot Nothing AndAlso descriptions.Count > 0 Then
@@ -230,12 +230,13 @@ Public Class Databases
                                                             If targetDB IsNot Nothing Then
                                                                 If databaseType = DatabaseTypeEnum.Any Or targetDB.DatabaseType = databaseType Then
                                                                     foundDbs.Add(targetDB)
-                                                                    ' A maximum of -1 means no limit. Return ends only
-                                                                    ' this database's iteration (the Using still
-                                                                    ' disposes the connection); other iterations keep
-                                                                    ' running and may add more, so the result can hold
-                                                                    ' more than maximumNumberToFind.
+                                                                    ' A maximum of -1 means no limit. Stop prevents
+                                                                    ' further databases from being started and Return
+                                                                    ' ends this iteration (the Using still disposes the
+                                                                    ' connection); iterations already running may still
+                                                                    ' add, so the result is trimmed at the end.
                                                                     If maximumNumberToFind >= 0 And foundDbs.Count >= maximumNumberToFind Then
+                                                                        state.Stop()
                                                                         Return
                                                                     End If
                                                                 End If
@@ -252,7 +253,7 @@ Public Class Databases
 
         ExitMethod("Success - found " & foundDbs.Count.ToString)
         ' The result is sorted by DBName. An empty result gives Nothing rather than an empty list.
-        If foundDbs.Count > 0 Then Return foundDbs.ToList.OrderBy(Function(o) If(o Is Nothing, "", o.DBName)).ToList
+        If foundDbs.Count > 0 Then Return foundDbs.ToList.OrderBy(Function(o) If(o Is Nothing, "", o.DBName)).Take(If(maximumNumberToFind > 0, maximumNumberToFind, Integer.MaxValue)).ToList
         Return Nothing
 
     End Function
@@ -364,7 +365,7 @@ Public Class Databases
 
         Try
 
-            Using sqlCN As New SqlConnection(connectionString & ";Initial Catalog=" & databaseName & ";")
+            Using sqlCN As New SqlConnection(New SqlConnectionStringBuilder(connectionString) With {.InitialCatalog = databaseName}.ConnectionString)
                 sqlCN.Open()
 
 
@@ -499,7 +500,7 @@ Public Class Databases
                 databaseTasks.Add(Task.Run(
                     Async Function()
                         Try
-                            Using SQLCN As New SqlConnection(connectionString & "Initial Catalog=" & dbName & ";")
+                            Using SQLCN As New SqlConnection(New SqlConnectionStringBuilder(connectionString) With {.InitialCatalog = dbName}.ConnectionString)
                                 Await SQLCN.OpenAsync(ct)
                                 Dim descriptions = Await ReadDatabaseDescriptionsAsync(SQLCN, Nothing, silentMode)
                                 If descriptions IsNot Nothing AndAlso descriptions.Count > 0 Then
@@ -509,7 +510,8 @@ Public Class Databases
                                             foundDbs.Add(targetDB)
                                             If maximumNumberToFind >= 0 And foundDbs.Count >= maximumNumberToFind Then
                                                 ' Exit Function ends only this task; the other tasks
-                                                ' keep running and may add more.
+                                                ' keep running and may add more, so the result is
+                                                ' trimmed at the end.
                                                 Exit Function
                                             End If
                                         End If
@@ -536,7 +538,7 @@ Public Class Databases
             End Try
         End If
         ExitMethod("Success - found " & foundDbs.Count.ToString)
-        If foundDbs.Count > 0 Then Return foundDbs.ToList.OrderBy(Function(o) If(o Is Nothing, "", o.DBName)).ToList
+        If foundDbs.Count > 0 Then Return foundDbs.ToList.OrderBy(Function(o) If(o Is Nothing, "", o.DBName)).Take(If(maximumNumberToFind > 0, maximumNumberToFind, Integer.MaxValue)).ToList
         Return Nothing
     End Function
 
