@@ -28,7 +28,7 @@ Public Class EmailAddresses
     End Function
 
     Public Function GetMailAddressCollection() As Net.Mail.MailAddressCollection
-        Dim addresses As List(Of Net.Mail.MailAddress) = (From ea In Items Select ea.GetMailAddress).ToList
+        Dim addresses As List(Of Net.Mail.MailAddress) = (From ea In Items Let ma = ea.GetMailAddress Where ma IsNot Nothing Select ma).ToList
 
         Dim mailAddressCollection As New Net.Mail.MailAddressCollection
 
