@@ -129,9 +129,9 @@ Namespace Common5.Help
             _SharedMetrics.TrackEvent("ShowHelpTopic", Metrics.GetPropertiesFromPairsArray(New String() {"helpTopic", helpTopic}), Nothing)
 
             ' remove any trailing "."
-            If (helpTopic.IndexOf(".") = helpTopic.Length - 1) Then
-                ' IndexOf finds the first dot, so only a topic whose one dot is last loses it:
-                ' "Intro." becomes "Intro" but "v5.Intro." is kept. An empty topic would also
+            If (helpTopic.LastIndexOf(".") = helpTopic.Length - 1) Then
+                ' LastIndexOf finds the last dot, so any topic ending in a dot loses it:
+                ' "Intro." becomes "Intro" and "v5.Intro." becomes "v5.Intro". An empty topic would also
                 ' match (-1 = 0 - 1), which the check above rules out.
                 helpTopic = helpTopic.Substring(0, helpTopic.Length - 1)
             End If
