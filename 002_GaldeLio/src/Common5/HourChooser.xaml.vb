@@ -54,7 +54,7 @@ Namespace Common5
                     ' The large-arc flag is set only when the slice spans more than 180 degrees,
                     ' so the 30-degree slice draws a small arc.
                     sgc.ArcTo(New Point(Me.RenderSize.Width / 2 + endPt.X, Me.RenderSize.Height / 2 - endPt.Y),
-                              New System.Windows.Size(width / 2.0, height / 2.0),
+                              New System.Windows.Size(Radius, Radius),
                               0,
                               (_EndAngle - _StartAngle) > 180, ' islargearc
                               SweepDirection.Counterclockwise,
@@ -145,7 +145,7 @@ Namespace Common5
         '**************** IMPLEMENTATION **********************
         Private Sub HandleLeftMouseEvent(ByVal pt As Point)
             Dim newHour As Integer = HourFromPoint(pt, New Point(ClockGrid.RenderSize.Width, ClockGrid.RenderSize.Height))
-            ' -1 means the point lies beyond the outer ring, and the hour stays as it was.
+            ' -1 means the point lies beyond the outer ring or on the centre, and the hour stays as it was.
             If newHour > -1 Then
                 Me.Hour = newHour
             End If
@@ -247,13 +247,16 @@ Namespace Common5
                 ' Out side of circle's radius so not site
                 Return -1
             End If
+            If hyp = 0 Then
+                Return -1
+            End If
             ' Gives the angle from the horizontal, 0 to 90. For a point 20 right of and 20 above
             ' the centre, hyp is about 28.3 and the angle is 45.
             Dim angle As Double = RadiansToDegrees(Math.Asin(y / hyp))
 
             ' The quadrant tests turn this into an angle clockwise from east in screen
             ' coordinates, from -90 up to 270. The north-east example becomes -45.
-            If pt.X > ClockGrid.RenderSize.Width / 2 Then
+            If pt.X >= ClockGrid.RenderSize.Width / 2 Then
                 ' East
                 If pt.Y <= ClockGrid.RenderSize.Height / 2 Then
                     ' NorthEast
