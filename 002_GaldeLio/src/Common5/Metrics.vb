@@ -1437,6 +1437,7 @@ Public Class Metrics
             ' Clearing the WithEvents field detaches the Loaded and Closed handlers from the
             ' window.
             _WatchedWindow = Nothing
+            Me.TimerEnabled = False
 
         End Sub
 
@@ -1503,6 +1504,7 @@ Public Class Metrics
             ' Closed is tracked before this line, then clearing the WithEvents field detaches the
             ' form handlers.
             _WatchedForm = Nothing
+            Me.TimerEnabled = False
 
         End Sub
 
