@@ -77,6 +77,17 @@ Namespace Common5
 
 #Region "Private Methods"
 
+        Protected Overrides Sub ClearItems()
+            ' The Reset notification carries no old items, so unhook them here.
+            CheckReentrancy()
+            For Each item As Object In Me.Items
+                If item IsNot Nothing Then
+                    RemoveHandler DirectCast(item, INotifyPropertyChanged).PropertyChanged, AddressOf ItemPropertyChanged
+                End If
+            Next
+            MyBase.ClearItems()
+        End Sub
+
         Private Sub FullObservableCollectionCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
 
             If e.NewItems IsNot Nothing Then
