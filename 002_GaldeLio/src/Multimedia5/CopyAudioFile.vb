@@ -346,7 +346,7 @@ Public Class CopyAudioFile
             tyFile.AudioFormat = .DestinationFormat
             Select Case OpenDstAudioFile(fileName, tyFile, .DestFileAttributes, silentMode)
                 Case CopyResultEnum.OK
-                Case CopyResultEnum.InvalidSourceFile
+                Case CopyResultEnum.DelExistingDestFileFail
                     _LastErrorCode = CopyResultEnum.DelExistingDestFileFail
                     Return _LastErrorCode
                 Case Else
@@ -513,6 +513,7 @@ Public Class CopyAudioFile
                 Dim hWave As IntPtr = Marshal.AllocHGlobal(Math.Max(CInt(tySource.AudioFormat.SampleRate) * 4 * SECS_TO_READ, CInt(tyDestination.AudioFormat.SampleRate) * 4 * SECS_TO_READ) * 2)
                 RaiseEvent ScanAudioStartEvent(cancelled)
                 If cancelled Then
+                    Marshal.FreeHGlobal(hWave)
                     Return CopyResultEnum.Cancelled
                 End If
                 ' The scan must start at the same frame the copy pass will use, so its level
@@ -869,7 +870,7 @@ Public Class CopyAudioFile
         ' it. An exception here is swallowed and leaves the earlier retained state in place.
         If Not cancelled Then 'copy any queued audio to the retained audio counter (if we are to retain audio)
             Try
-                If Not iArrRetaining Is Nothing AndAlso UBound(iArrRetaining) >= 0 Then
+                If cnt > 0 AndAlso Not iArrRetaining Is Nothing AndAlso UBound(iArrRetaining) >= 0 Then
                     If lRetainedSamples > 0 Then
                         Dim A As Integer = iArrRetaining.GetUpperBound(0) + 1
                         Dim B As Integer = iArrRetained.GetUpperBound(0) + 1
@@ -1017,6 +1018,8 @@ Public Class CopyAudioFile
         If lRetainedSamples > 0 Then 'Write any retained audio
             ' Retained audio is written at the end unmixed, since no following item exists.
             If tyDestination.NCTFile IsNot Nothing Then tyDestination.NCTFile.WriteFile(iArrRetained)
+            iArrRetained = Nothing
+            lRetainedSamples = 0
         End If
 
         'close the destination file
@@ -1225,6 +1228,7 @@ Public Class CopyAudioFile
             Dim copy_r = OpenAudioFileRead(fNameForOpening, tySource)
             If copy_r <> CopyResultEnum.OK Then
                 _LastErrorCode = CopyResultEnum.OpenSourceFileFail
+                DeleteTempFile(newSourceFilePath)
                 sMethod = "Finish CopyAudioFile:" & _LastErrorCode.ToString
                 ___BRDebug.Append(sMethod, DebugMode.Normal, DebugIndent.Outdent)
                 Return _LastErrorCode
@@ -1275,6 +1279,7 @@ Public Class CopyAudioFile
                 CloseAudioFile(tySource)
                 _CurrentSourceFilename = ""
                 _LastErrorCode = ret
+                DeleteTempFile(newSourceFilePath)
                 sMethod = "Finish CopyAudioFile : Error creating dest file"
                 ___BRDebug.Append(sMethod, DebugMode.Normal, DebugIndent.Outdent)
                 Return _LastErrorCode
@@ -1291,6 +1296,7 @@ Public Class CopyAudioFile
                 CurrentDestinationFilename = ""
                 _LastErrorCode = ret
 
+                DeleteTempFile(newSourceFilePath)
                 sMethod = "Finish CopyAudioFile:AddFromFile failed:" & _LastErrorCode.ToString
                 ___BRDebug.Append(sMethod, DebugMode.Normal, DebugIndent.Outdent)
                 Return _LastErrorCode
@@ -1332,6 +1338,14 @@ Public Class CopyAudioFile
         Return _LastErrorCode
 
     End Function
+    Private Sub DeleteTempFile(ByVal path As String)
+        If path > "" Then
+            Try
+                GeneralEx.DFSDelete(path)
+            Catch ex As Exception
+            End Try
+        End If
+    End Sub
     ''' <summary>
     ''' Returns 0 when opened. Otherwise it returns a CopyResultEnum value or Err.Number.
     ''' </summary>
@@ -1423,6 +1437,7 @@ Public Class CopyAudioFile
                 If destinationFile.AudioFormat.WavFormatTag = AudioFormat.WavFormatTagsEnum.IMA_ADPCM Then
                     Dim adpcmSampleFileName As String = ___BRGeneral.GetTempFilename("WAV") 'There is a glitch in the NCT library when working with ADPCM audio files, so to overcome this problem we create an actual wav file from the audio file properties
                     If Not Multimedia5Shared.CreateAudioFile(adpcmSampleFileName, destinationFile.AudioFormat, SilentMode) Then
+                        destinationFile.NCTFile = Nothing
                         Return CopyResultEnum.OpenDestFileFail
                     End If
                     destinationFile.NCTFile.SetFormatLikeSample(adpcmSampleFileName)
