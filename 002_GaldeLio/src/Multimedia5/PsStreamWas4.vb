@@ -490,16 +490,16 @@ Public Module PsStreamWas4
         ' Any non-zero status means the lookup failed. A placeholder built from the device number
         ' and channel index is returned instead of failing the call.
         If iRet Then
-            Dim devName As String = "<Unknown (" & deviceNumber.ToString() & ":" & channelsIndex.ToString()
+            Dim devName As String = "<Unknown (" & deviceNumber.ToString() & ":" & channelsIndex.ToString() & ")>"
 
             strMsg = "Exit " & ROUTINE_NAME & " - Couldn't get Device Name " & devName
             ___BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
             Return devName
         End If
 
-        ' The name is cut at the first null character only when that null is not at position 0.
-        If bufName.IndexOf(Chr(0)) > 0 Then
-            bufName = bufName.Substring(0, bufName.IndexOf(Chr(0)) - 1)
+        ' The name is cut at the first null character, wherever it is found.
+        If bufName.IndexOf(Chr(0)) >= 0 Then
+            bufName = bufName.Substring(0, bufName.IndexOf(Chr(0)))
         End If
 
         If bufName = "" Then
@@ -637,7 +637,9 @@ Public Module PsStreamWas4
 
         End If
 
-        If wasDeviceNumber > SS4WAS_GetPlaybackDeviceCount() Then
+        If wasDeviceNumber >= SS4WAS_GetPlaybackDeviceCount() Then
+            strMsg = "Exit " & ROUTINE_NAME & " - Device number out of range"
+            ___BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
             Return -1
         End If
 
