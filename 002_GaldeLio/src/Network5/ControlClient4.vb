@@ -51,7 +51,7 @@ Namespace Network5
 						'====================
 						' SUCCESSFUL CONNECTION
 						Case "+CONNECTED"
-							ServerInformation = strRcvBuffer.Substring(bytChr32 + 1)
+							ServerInformation = If(bytChr32 < strRcvBuffer.Length, strRcvBuffer.Substring(bytChr32 + 1), "")
 							LogonToController()
 
 						Case "NET_CONTROLLER"
