@@ -119,18 +119,37 @@ Public Class Category
         End Set
     End Property
 
+    Private _IsSorting As Boolean
+
     Private Sub SortCategories()
         If Categories IsNot Nothing Then
 
             Dim sortedCategories = Me.Categories.ToList
             sortedCategories.Sort(Function(a, b) String.Compare(a.Description, b.Description))
-            _Categories = New ObjectModel.ObservableCollection(Of Category)(sortedCategories)
+            _IsSorting = True
+            Try
+                For i = 0 To sortedCategories.Count - 1
+                    Dim j = i
+                    While Not ReferenceEquals(_Categories(j), sortedCategories(i))
+                        j += 1
+                    End While
+                    If j <> i Then _Categories.Move(j, i)
+                Next
+            Finally
+                _IsSorting = False
+            End Try
 
         End If
     End Sub
 
     Private Sub _Categories_CollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs) Handles _Categories.CollectionChanged
-        SortCategories()
+        If _IsSorting Then Return
+        Dim context = Threading.SynchronizationContext.Current
+        If context IsNot Nothing Then
+            context.Post(Sub(state) SortCategories(), Nothing)
+        Else
+            SortCategories()
+        End If
         NotifyPropertyChanged("Categories")
     End Sub
 End Class
