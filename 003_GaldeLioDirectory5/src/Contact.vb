@@ -879,7 +879,10 @@ Public Class Contact
             .LoginMustChangePassword = Me.LoginMustChangePassword
             .LoginAllowAutoLogin = Me.LoginAllowAutoLogin
             .LoginDisableMFA = Me.LoginDisableMFA
-            .IsEdited = False
+            .Website1 = Me.Website1
+            .Website2 = Me.Website2
+            .UseLDAPAuth = Me.UseLDAPAuth
+            .LDAPUsername = Me.LDAPUsername
 
             'Sync
             If Me.PermissionsCollection IsNot Nothing Then
@@ -894,6 +897,8 @@ Public Class Contact
 
                 destinationContact.PermissionsCollection = clonedPermissions
             End If
+
+            .IsEdited = False
 
         End With
     End Sub
