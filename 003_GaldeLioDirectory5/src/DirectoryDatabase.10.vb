@@ -30,9 +30,9 @@ Partial Public Class DirectoryDatabase
                         While Await sqlReader.ReadAsync()
 
                             ' A contact has no software account when SoftwareAccount is NULL or
-                            ' evaluates to zero, and it counts as enabled only while its Disabled
-                            ' login flag is clear.
-                            If (IsDBNull(sqlReader("SoftwareAccount")) OrElse Val(sqlReader("SoftwareAccount")) = 0) AndAlso (sqlReader("LoginFlags") And Contact.LoginFlagsEnum.Disabled) = 0 Then
+                            ' evaluates to zero, and it counts as enabled while LoginFlags is NULL
+                            ' or its Disabled login flag is clear.
+                            If (IsDBNull(sqlReader("SoftwareAccount")) OrElse Val(sqlReader("SoftwareAccount")) = 0) AndAlso (IsDBNull(sqlReader("LoginFlags")) OrElse (sqlReader("LoginFlags") And Contact.LoginFlagsEnum.Disabled) = 0) Then
                                 ' Each matching row costs a further read, and a contact that comes
                                 ' back as Nothing is left out of the list rather than failing the
                                 ' call.
@@ -77,7 +77,7 @@ Partial Public Class DirectoryDatabase
 
             Using sqlConnection = Await SqlConnectionSettings.GetDatabaseConnectionAsync(DatabaseName, silentMode)
 
-                ' Unlike the list query, a NULL LoginFlags counts as enabled here, and so does any
+                ' As in the list query, a NULL LoginFlags counts as enabled here, and so does any
                 ' value with bit 1 clear.
                 Dim sCmd = $"SELECT count([Reference]) FROM [Contacts] WHERE LEN([LoginName]) > 0 AND ((LoginFlags is NULL) or (LoginFlags & 1 = 0) ) "
                 If ignoreGuestAccount Then
