@@ -83,14 +83,15 @@ Partial Public Class DirectoryDatabase
                 Else
                     contact = Nothing
                 End If
+            Else
+                contact = Nothing
             End If
         Catch ex As Exception
             Throw
         Finally
             ___BRDebug.ExitMethod2()
         End Try
-        ' If the prompt is cancelled, this is a new Contact that was never written. If the write
-        ' fails, it is Nothing.
+        ' If the prompt is cancelled or the write fails, it is Nothing.
         Return contact
     End Function
 
@@ -116,7 +117,7 @@ Partial Public Class DirectoryDatabase
             End If
             If _CurrentUser.GUID.Equals(Guid.Parse(GALDELIO_DIRECTORY_CONTACT_GUID)) Then
                 ' can never logout the Application User
-                GoTo EndOfSub
+                Return rv
             End If
             Dim args As New DirectoryOperationEventArgs(_CurrentUser)
             RaiseEvent ContactRequestLogout(Me, args)
@@ -132,11 +133,12 @@ Partial Public Class DirectoryDatabase
             ei.IsSystemEvent = False
             ' Written before CurrentUser is cleared; if this throws, the user stays logged in.
             Await AddEventAsync(ei)
-' Both early exits jump here, so CurrentUser is cleared and ContactLogout raised without the
+' The no-user exit jumps here, so CurrentUser is cleared and ContactLogout raised without the
 ' cancel check or the audit event.
 EndOfSub:
             CurrentUser = Nothing
             RaiseEvent ContactLogout(Me, EventArgs.Empty)
+            rv = True
         Catch ex As Exception
             ___BRDebug.Append($"Failed to logout : {ex.Message}")
         Finally
