@@ -18,17 +18,17 @@ Partial Public Class DirectoryDatabase
                     Using r As SqlDataReader = Await Command.ExecuteReaderAsync
                         Do While Await r.ReadAsync
                             ' The "& """ turns a NULL Name into an empty string. A NULL Reference
-                            ' fails the Integer conversion, which ends the loop and leaves only
-                            ' the rows read so far.
+                            ' fails the Integer conversion, which ends the loop and passes the
+                            ' error to the caller.
                             Result.Add(New KeyValuePair(Of Integer, String)(r("Reference"), r("Name") & ""))
                         Loop
                     End Using
                 End Using
             End Using
         Catch ex As Exception
-            ' A failure is only logged, so callers get a partial or empty list and cannot tell it
-            ' from a short result.
+            ' A failure is logged and then passed on to the caller.
             ___BRDebug.Append($"Failed to read contact's Login names : {ex.Message}")
+            Throw
         Finally
             ___BRDebug.ExitMethod2(debugLevel)
         End Try
@@ -53,6 +53,7 @@ Partial Public Class DirectoryDatabase
             End Using
         Catch ex As Exception
             ___BRDebug.Append($"Failed to read Location names : {ex.Message}")
+            Throw
         Finally
             ___BRDebug.ExitMethod2(debugLevel)
         End Try
@@ -78,13 +79,14 @@ Partial Public Class DirectoryDatabase
                     End Using
                     For Each Row In ContactReferences.Rows
                         ' This makes one more read per contact. If one fails, the loop stops and
-                        ' only the contacts read before it are returned.
+                        ' the error is passed to the caller.
                         Result.Add(Await ReadContactAsync(Row("Reference"), silentMode))
                     Next
                 End Using
             End Using
         Catch ex As Exception
             ___BRDebug.Append($"Failed to read contacts : {ex.Message}")
+            Throw
         Finally
             ___BRDebug.ExitMethod2(debugLevel)
         End Try
