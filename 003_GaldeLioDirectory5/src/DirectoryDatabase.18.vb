@@ -116,7 +116,7 @@ Partial Public Class DirectoryDatabase
 
                     ' delete the User from the database
                     command.CommandText = "DELETE FROM [Contacts] WHERE [Reference] = @Reference"
-                    Await command.ExecuteNonQueryAsync
+                    wasDeleted = (Await command.ExecuteNonQueryAsync > 0)
 
                     command.CommandText = "DELETE FROM [ContactPermissions] WHERE [ContactReference] = @Reference"
                     Await command.ExecuteNonQueryAsync
