@@ -268,7 +268,7 @@ Partial Public Class DirectoryDatabase
 
             'Set the next level of sub category objects
             For Each tCategory In theCategory.Categories
-                ReadCategoryFromDatabase(tCategory, tCategory.IndentLevel + 1, silentMode)
+                ReadCategoryFromDatabase(tCategory, tCategory.IndentLevel, silentMode)
             Next
 
         Catch ex As Exception
