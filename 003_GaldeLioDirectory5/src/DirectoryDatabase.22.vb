@@ -24,7 +24,7 @@ Partial Public Class DirectoryDatabase
       ElseIf theCategory.Reference = 0 Then
 
         '--- we need to get the next reference
-        Dim refCmd = New SqlCommand("SELECT MAX([Reference]) + 1 FROM [ContactCategories]", conn)
+        Dim refCmd = New SqlCommand("SELECT ISNULL(MAX([Reference]), 0) + 1 FROM [ContactCategories]", conn)
         Dim nextRef As Integer
 
         Try
