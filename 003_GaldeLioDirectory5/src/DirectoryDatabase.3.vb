@@ -49,7 +49,11 @@ Partial Public Class DirectoryDatabase
         Catch ex As Exception
             ' A failed check does not end the open yet; connectionFailed lets the user choose
             ' another server below.
-            MessageBox.Show(ex.Message, GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
+            If Not silentMode Then
+                MessageBox.Show(ex.Message, GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
+            Else
+                Debug.Append(ex.Message)
+            End If
             connectionFailed = True
         End Try
 
