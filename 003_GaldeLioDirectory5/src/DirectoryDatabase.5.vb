@@ -116,7 +116,7 @@ Partial Public Class DirectoryDatabase
                             Throw New OTPCodeNeededException("A One-Time PIN is needed for this account to Login")
                         Else
                             Dim userForm As New OTPCodeWindow(key)
-                            If (parentElement IsNot Nothing) Then userForm.Owner = CType(parentElement, Window)
+                            If (parentElement IsNot Nothing) Then userForm.Owner = Window.GetWindow(parentElement)
                             If (Not userForm.ShowDialog()) Then Throw New System.Security.SecurityException("User cancelled the Login process")
                             Dim acceptedCode = userForm.Result
                             If Not MFAHandler.VerifyOTPCode(key, acceptedCode) Then
