@@ -47,17 +47,17 @@ Partial Public Class DirectoryDatabase
             If String.IsNullOrWhiteSpace(defaultLoginNamePrefix) Then
                 _Success = False
 
-                Throw New DirectoryException(String.Format("{0} has not supplied a valid Username to the {1}.", ProductInfo.ProductName, "GaldeLio Contacts and Users Directory"))
+                Throw New DirectoryException(String.Format("{0} has not supplied a valid Username to the {1}.", ProductInfo?.ProductName, "GaldeLio Contacts and Users Directory"))
             End If
             If String.IsNullOrWhiteSpace(regKey) Then
                 _Success = False
 
-                Throw New DirectoryException(String.Format("{0} has not supplied valid registration information to the {1}.", ProductInfo.ProductName, "GaldeLio Contacts and Users Directory"))
+                Throw New DirectoryException(String.Format("{0} has not supplied valid registration information to the {1}.", ProductInfo?.ProductName, "GaldeLio Contacts and Users Directory"))
             End If
             If ProductInfo?.ProductName Is Nothing Then
                 _Success = False
 
-                Throw New DirectoryException(String.Format("{0} has not supplied valid information about itself to the {1}.", ProductInfo.ProductName, "GaldeLio Contacts and Users Directory"))
+                Throw New DirectoryException(String.Format("{0} has not supplied valid information about itself to the {1}.", ProductInfo?.ProductName, "GaldeLio Contacts and Users Directory"))
             End If
 
             Dim _DefaultLoginName As String = String.Format("{0}.{1}", defaultLoginNamePrefix, Me.ComputerName)
@@ -119,7 +119,9 @@ Partial Public Class DirectoryDatabase
                 Throw New DirectoryException(String.Format("The Username that {0} tried to use to login to the GaldeLio Directory is not configured as a Software Account.", ProductInfo.ProductName))
             End If
 
+            _Success = False
             Me.CheckContactCanLogin(_ContactToLogin, True)
+            _Success = True
 
             If Not _ContactToLogin.ValidatePassword(_Password) Then
                 If String.IsNullOrWhiteSpace(_ContactToLogin.PasswordMd5) Then
@@ -143,6 +145,10 @@ Partial Public Class DirectoryDatabase
                 Throw
             Else
                 MessageBox.Show(ex.Message, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                If Not _Success OrElse _ContactToLogin Is Nothing Then
+                    ___BRDebug.ExitMethod2()
+                    Return
+                End If
             End If
         End Try
 
