@@ -74,6 +74,7 @@ Partial Public Class DirectoryDatabase
                                 End If
                             End Using
                         Catch ex As Exception
+                            Append($"Automatic creation of the Windows user contact failed: {ex.Message}", DebugMode.Normal, DebugIndent.None)
                         End Try
                     End If
                 End If
@@ -233,10 +234,10 @@ Partial Public Class DirectoryDatabase
             RaiseEvent ContactLogin(Me, EventArgs.Empty)
 
         Else
-            If _CurrentUser IsNot Nothing Then
-                If _CurrentUser.GUID.Equals(Guid.Parse(GALDELIO_DIRECTORY_CONTACT_GUID)) = False Then
+            If contact IsNot Nothing Then
+                If contact.GUID.Equals(Guid.Parse(GALDELIO_DIRECTORY_CONTACT_GUID)) = False Then
                     Dim SecEvent As New EventItem(201, 9) With {
-                    .ContactReference = _CurrentUser.Reference,
+                    .ContactReference = contact.Reference,
                     .Notes = $"Login - {_ProductInfo.ProductName}",
                     .Status = EventItem.DirectoryEventStatusEnum.Failed,
                     .IsSystemEvent = False
