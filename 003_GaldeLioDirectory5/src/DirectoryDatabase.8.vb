@@ -97,6 +97,7 @@ Partial Public Class DirectoryDatabase
 
 							Try
 								Using transaction As TransactionScope = DatabaseFn.CreateTransactionScope(System.Transactions.IsolationLevel.ReadCommitted)
+									connection.EnlistTransaction(System.Transactions.Transaction.Current)
 
 									' Write deleted Security Groups
 									For Each securityGroup As SecurityGroupViewModel In viewModel.DeletedSecurityGroups
@@ -129,6 +130,7 @@ Partial Public Class DirectoryDatabase
 
 											debugMessage = String.Format("Failed to delete Security Group : {0}", ex.Message)
 											Debug.Append(debugMessage)
+											Throw
 										End Try
 
 									Next
@@ -198,7 +200,7 @@ Partial Public Class DirectoryDatabase
 
 									Try
 
-										' The loops above log and swallow per-group failures, so
+										' The write loop above logs and swallows per-group failures, so
 										' the scope still completes and keeps whatever statements
 										' did succeed.
 										transaction.Complete()
