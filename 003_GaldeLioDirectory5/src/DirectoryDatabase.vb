@@ -239,6 +239,7 @@ Partial Public Class DirectoryDatabase
 		___BRDebug.EnterMethod2(DebugMode.Normal)
 		Dim theFolder As String = DirectoryShared.GetProfileFolder(Me.ProfileName)
 		If Not SharedMethods.CreateDirectory(theFolder, silentMode) Then
+			___BRDebug.ExitMethod2(DebugMode.Normal)
 			Return False
 		End If
 		Dim settingsFilename As String = System.IO.Path.Combine(theFolder, SETTINGS_FILENAME)
