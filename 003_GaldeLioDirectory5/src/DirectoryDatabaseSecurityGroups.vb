@@ -8,7 +8,7 @@ Partial Public Class DirectoryDatabase
         Dim result As New SecurityGroup With {
             .Description = group.Description,
             .Reference = group.Reference,
-            .ParentReference = 0,
+            .ParentReference = group.ParentReference,
             .SortKey = group.SortKey
         }
         ' Exceptions are not passed on; the caller gets result as far as it had been updated.
