@@ -29,7 +29,7 @@ Public Class EnumerationExtension
                     Throw New ArgumentException("Type must be an Enum.")
                 End If
 
-                _enumType = value
+                _enumType = enumType__1
             End If
         End Set
     End Property
