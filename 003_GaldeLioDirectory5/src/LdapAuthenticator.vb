@@ -9,6 +9,7 @@ Public Class LdapAuthenticator
 
         Try
             Dim username = contact.LDAPUsername
+            If String.IsNullOrEmpty(password) Then Throw New UnauthorizedAccessException("A password is required for LDAP authentication.")
             Using directoryEntry As New DirectoryEntry(String.Format("LDAP://{0}:{1}/{2}", settings.LDAPHost, settings.LDAPPort, settings.LDAPRoot), username, password, AuthenticationTypes.None)
                 Using searcher As New DirectorySearcher(directoryEntry)
                     searcher.FindOne()
