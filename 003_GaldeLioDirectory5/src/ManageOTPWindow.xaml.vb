@@ -59,7 +59,7 @@ Partial Public Class ManageOTPWindow
             Using QRCodeData As QRCodeData = _QrGenerator.CreateQrCode(QrCodeDataSource, QRCodeGenerator.ECCLevel.Q)
                 Using QRCode As QRCode = New QRCode(QRCodeData)
                     ' 20 pixels per module. The control scales the result into 200 by 200.
-                    Dim QrCodeImage As Bitmap = QRCode.GetGraphic(20)
+                    Using QrCodeImage As Bitmap = QRCode.GetGraphic(20)
 
                     Using QrCodeStream As IO.MemoryStream = New IO.MemoryStream()
                         QrCodeImage.Save(QrCodeStream, ImageFormat.Bmp)
@@ -75,6 +75,7 @@ Partial Public Class ManageOTPWindow
                         QrCodeBitmapImage.EndInit()
 
                         QrCodeImageControl.Source = QrCodeBitmapImage
+                    End Using
                     End Using
                 End Using
             End Using
