@@ -32,15 +32,15 @@ Public Class AudioFormat
 
 	Public Shared Function GetAudioFormatTypeFromFileExtension(ByVal filename As String) As FormatTypeEnum
 		'File name format MUST be name.xxx where "xxx" is the extension
-		If (filename.IndexOf(".") > 0) Then
+		If (filename.LastIndexOf(".") > 0) Then
 			'If the Argument filename is a full path and filename,
 			'  then extract just the filename part (with extension)
 			filename = IO.Path.GetExtension(filename)
 		End If
 		' A bare extension without a dot, such as "mp3", becomes ".mp3". A name that starts with a
-		' dot is kept as it is because IndexOf returns 0. A full path such as "C:\a\b.MP3" is
-		' reduced to ".MP3" above and matched in lower case. Nothing as filename throws on
-		' IndexOf.
+		' dot and has no other dot is kept as it is because LastIndexOf returns 0. A full path
+		' such as "C:\a\b.MP3" is reduced to ".MP3" above and matched in lower case. Nothing as
+		' filename throws on LastIndexOf.
 		If Left$(filename, 1) <> "." Then
 			filename = "." & filename
 		End If
@@ -277,9 +277,9 @@ Public Class AudioFormat
 					wf.SetAutoParams()
 					Return wf.nAvgBytesPerSec
 				Case Else '--- Not a Wav file - Calculate from BitRate
-					' Multiplies by 1024, so 128 gives 128 * 1024 \ 8 = 16,384 bytes per second. A
+					' Multiplies by 1000, so 128 gives 128 * 1000 \ 8 = 16,000 bytes per second. A
 					' BitRate of 0 gives 0.
-					Return (_BitRate * 1024) \ 8
+					Return (_BitRate * 1000) \ 8
 			End Select
 		End Get
 	End Property
@@ -690,8 +690,15 @@ Public Class AudioFormat
 	End Function
 
 	Public Function CompareTo(ByVal other As AudioFormat) As Integer Implements IComparable(Of AudioFormat).CompareTo
-		' Returns 0 when Equals is True and -1 otherwise, because CInt(True) is -1 in VB. It never
-		' returns 1, so it only tells equal from not equal.
-		Return CInt(Not Me.Equals(other))
+		' Orders by type, sample rate, channels, bitrate, bits per sample and, for WAV, the format
+		' tag. Returns 0 exactly when Equals is True. Any instance sorts after Nothing.
+		If other Is Nothing Then Return 1
+		Dim c As Integer = _FormatType.CompareTo(other.FormatType)
+		If c = 0 Then c = _SampleRate.CompareTo(other.SampleRate)
+		If c = 0 Then c = _Channels.CompareTo(other.Channels)
+		If c = 0 Then c = _BitRate.CompareTo(other.BitRate)
+		If c = 0 Then c = _BitsPerSample.CompareTo(other.BitsPerSample)
+		If c = 0 AndAlso _FormatType = FormatTypeEnum.Wav Then c = _WavFormatTag.CompareTo(other.WavFormatTag)
+		Return c
 	End Function
 End Class
