@@ -109,6 +109,9 @@ Public Class OpusFileEncoder
         'open audio file
         sourceAudio.OpenFile(inputFilePath, PSqAUDIOFILE2Lib.FormatTypeConstants.DEFAULT, PSqAUDIOFILE2Lib.FlagOpen.READ)
 
+        Dim outFs As FileStream = Nothing
+        Try
+
         'conversion from other sample rates is not supported
         If (sourceAudio.Frequency = PSqAUDIOFILE2Lib.FrequencyConstants.FQ_44_KHZ) Or (CInt(sourceAudio.nChannels) <> outputChannels) Then
             ' The source is read in its own rate and layout, and the resampler converts it later.
@@ -135,10 +138,12 @@ Public Class OpusFileEncoder
             End If
         End If
 
-        If (startOffsetBytes > 0) Or (endOffsetBytes > 0) Then
+        If endOffsetBytes > 0 Then
             ' The factor of 1000 puts this in milliseconds. 120000 samples at 48000 gives 2500.
             ' The progress formula multiplies finished seconds by 1000 to match.
             totalDurationSec = CType(endOffsetBytes - startOffsetBytes, Double) / CInt(sourceAudio.Frequency) * 1000
+        ElseIf startOffsetBytes > 0 Then
+            totalDurationSec = sourceAudio.Duration - CType(startOffsetBytes, Double) / CInt(sourceAudio.Frequency) * 1000
         Else
             totalDurationSec = sourceAudio.Duration
         End If
@@ -151,7 +156,13 @@ Public Class OpusFileEncoder
             destAudio.InitEncoder(PSqAUDIOCOMPRESS2Lib.FormatTypeConstants.WAV)
         End If
 
-        Using outFs As FileStream = New FileStream(outputFilePath, FileMode.Create)
+        outFs = New FileStream(outputFilePath, FileMode.Create)
+        Catch
+            sourceAudio.CloseFile()
+            Throw
+        End Try
+
+        Using outFs
 
             Try
 
