@@ -809,9 +809,8 @@ Public Class PeakFile
             ReDim Preserve _PeakSamples(lngNewIndex - 1)
             Array.Copy(lstNewPeaks.ToArray, 0, _PeakSamples, lngOldIndex, lstNewPeaks.Count)
 
-            ' This is the total number of values in _PeakSamples, both channels counted, and it is
-            ' also what the event reports.
-            _RealtimeFileConnection.Header.NumberPeakSamples = lngNewIndex
+            ' The event reports the total number of values in _PeakSamples, both channels counted.
+            _RealtimeFileConnection.Header.NumberPeakSamples = lngNewIndex \ intAudioChannels
             RaiseEvent RealtimePeakFileSamplesWritten(Me, New RealtimePeakFileSamplesWrittenEventArgs(lngNewIndex))
         End With
         Return True
@@ -855,6 +854,7 @@ Public Class PeakFile
             UpdateCurrentHeader(.Header)
         End With
         _RealtimeFileConnection = Nothing
+        _RealTimeAudioCacheList = Nothing
 
         RaiseEvent RealtimePeakFileClosed(Me, New EventArgs)
         Scanning = False
