@@ -348,14 +348,14 @@ Public Module PsStreamWas4
 		If result <> 0 Then
 			' On failure this text is returned in place of the name, so callers always get a
 			' non-empty string here.
-			Dim notfound As String = "<Unknown (" & deviceNumber.ToString & ":" & channelsIndex.ToString
+			Dim notfound As String = "<Unknown (" & deviceNumber.ToString & ":" & channelsIndex.ToString & ")>"
 
 			___BRDebug.Append("Exit " & THIS_PROC & " - Couldn't get Device Name " & notfound, DebugMode.Normal, DebugIndent.Outdent)
 			Return notfound
 		End If
 
 		' Crop at first char(0)
-		If name.IndexOf(Chr(0)) > 0 Then
+		If name.IndexOf(Chr(0)) >= 0 Then
 			name = name.Substring(0, name.IndexOf(Chr(0)))
 		End If
 		If name = "" Then name = "<Unknown Device>"
@@ -461,7 +461,10 @@ Public Module PsStreamWas4
 		End If
 
 		' Deal with invalid passed device i.e from non-settings app like JukeBox5
-		If wasDeviceNumber > SS4WAS_GetPlaybackDeviceCount() Then Return -1
+		If wasDeviceNumber >= SS4WAS_GetPlaybackDeviceCount() Then
+			___BRDebug.Append("Exit " & THIS_PROC & " - Invalid device number", DebugMode.Normal, DebugIndent.Outdent)
+			Return -1
+		End If
 
 		' Asked for without prefix or cropping, so the device name is compared in full.
 		Dim wasName As String = GetWasPlayerName(CShort(wasDeviceNumber), 0, False, False)
