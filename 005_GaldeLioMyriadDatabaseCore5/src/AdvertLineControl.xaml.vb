@@ -230,13 +230,13 @@ Public Class AdvertLineControl
                         Exit Sub
                 End Select
 
-                HourRestrictionsPresets.Remove(ThisPreset)
             End If
 
             Dim TheResult = Presets.SavePreset(MyriadDatabase, Presets.PresetTypeEnum.AdvertRequiredPlays, x)
             ' Only an explicit False result stops the list update.
             If TheResult?.Result = False Then Exit Sub
 
+            If ThisPreset IsNot Nothing Then HourRestrictionsPresets.Remove(ThisPreset)
             HourRestrictionsPresets.Add(x)
             SelectedHourRestrictionPreset = x
         End If
@@ -267,11 +267,11 @@ Public Class AdvertLineControl
         If TheResult?.Result = False Then Exit Sub
 
         ' The selection moves to the preset that takes the deleted one's place. After deleting the
-        ' last entry, Item throws and the selection is left as it was.
+        ' last entry, the new last entry is selected, or Nothing when the list is empty.
         Dim ind = HourRestrictionsPresets.IndexOf(SelectedHourRestrictionPreset)
         HourRestrictionsPresets.Remove(SelectedHourRestrictionPreset)
         Try
-            SelectedHourRestrictionPreset = HourRestrictionsPresets.Item(ind)
+            SelectedHourRestrictionPreset = If(ind >= 0 AndAlso ind < HourRestrictionsPresets.Count, HourRestrictionsPresets.Item(ind), HourRestrictionsPresets.LastOrDefault)
         Catch ex As Exception
             'ignore
         End Try
@@ -585,7 +585,10 @@ Public Class AdvertLineControl
     ''' </summary>
     Private Sub AssignmentsGrid_Loaded(sender As Object, e As RoutedEventArgs) Handles AssignmentsGrid.Loaded
         Dim selectAllButton = HelperWpf.FindVisualChild(Of Button)(TryCast(sender, DataGrid))
-        If selectAllButton?.Command Is DataGrid.SelectAllCommand Then AddHandler selectAllButton.Click, AddressOf selectAllButtonClick
+        If selectAllButton?.Command Is DataGrid.SelectAllCommand Then
+            RemoveHandler selectAllButton.Click, AddressOf selectAllButtonClick
+            AddHandler selectAllButton.Click, AddressOf selectAllButtonClick
+        End If
     End Sub
 
     Private Sub selectAllButtonClick(ByVal sender As Object, ByVal e As RoutedEventArgs)
