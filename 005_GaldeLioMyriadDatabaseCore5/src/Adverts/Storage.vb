@@ -180,6 +180,7 @@ Public Class Storage
             ExitMethod2(DebugMode.Normal, "")
             Return True
         Catch ex As Exception
+            ReportError($"copying the AdvertLines from '{sourceStation.StationName}' to other stations", ex, silentMode)
         End Try
         ExitMethod2(DebugMode.Normal, "")
         Return False
@@ -338,7 +339,7 @@ WHERE [Media].[ItemType] = @ItemType")
         If theAdverts.Count = 0 Then Return theAdverts
 
         'now sort by starting date
-        Return theAdverts.OrderBy(Function(ad) ad.Lines.FirstOrDefault?.StartDateUtc).ThenBy(Function(ad) ad.MediaId).ToList
+        Return theAdverts.OrderBy(Function(ad) ad.Lines?.FirstOrDefault?.StartDateUtc).ThenBy(Function(ad) ad.MediaId).ToList
 
     End Function
 
@@ -442,12 +443,12 @@ WHERE [Media].[ItemType] = @ItemType")
         If Adverts IsNot Nothing Then
             For ax = 0 To Adverts.Count - 1
                 Dim thisAdvert = Adverts.Item(ax)
-                ' Except for Future and Old, adverts with no lines are dropped before any view
+                ' Except for Future, Old and Inactive, adverts with no lines are dropped before any view
                 ' model is built.
                 Select Case params.DateSearchType
-                    Case AdvertLogDateTimeSelectionEnum.Future, AdvertLogDateTimeSelectionEnum.Old
+                    Case AdvertLogDateTimeSelectionEnum.Future, AdvertLogDateTimeSelectionEnum.Old, AdvertLogDateTimeSelectionEnum.Inactive
                     Case Else
-                        If thisAdvert.Lines.Count = 0 Then Continue For
+                        If thisAdvert.Lines Is Nothing OrElse thisAdvert.Lines.Count = 0 Then Continue For
                 End Select
 
                 Dim advertVM = New AdvertViewModel(thisAdvert)
