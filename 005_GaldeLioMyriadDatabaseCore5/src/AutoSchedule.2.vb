@@ -245,16 +245,18 @@ Partial Public Class AutoSchedule
                                     ' This key is overwritten for every hour, so telemetry keeps
                                     ' only the last AddHour result.
                                     stationTelemetry("copyFromParentResult") = addHourResult.ToString
-                                    If copyFromParentProgress IsNot Nothing Then
-                                        If addHourResult Then
-                                            copyFromParentFlags = copyFromParentFlags Or LogWorkResultFlags.SomeSuccess
+                                    If addHourResult Then
+                                        copyFromParentFlags = copyFromParentFlags Or LogWorkResultFlags.SomeSuccess
+                                        If copyFromParentProgress IsNot Nothing Then
                                             copyFromParentProgress.Progress = 100
                                             copyFromParentProgress.Success = ProgressItem.SuccessEnum.Success
-                                        Else
-                                            copyFromParentFlags = copyFromParentFlags Or LogWorkResultFlags.SomeFailed
-                                            copyFromParentProgress.Success = ProgressItem.SuccessEnum.Failed
-                                            Exit Do
                                         End If
+                                    Else
+                                        copyFromParentFlags = copyFromParentFlags Or LogWorkResultFlags.SomeFailed
+                                        If copyFromParentProgress IsNot Nothing Then
+                                            copyFromParentProgress.Success = ProgressItem.SuccessEnum.Failed
+                                        End If
+                                        Exit Do
                                     End If
                                 End If
                             End If
@@ -535,7 +537,7 @@ Partial Public Class AutoSchedule
                     Dim notificationParams As GaldeLio.MyriadDatabaseCore5.Notifications.NotificationParams = GaldeLio.MyriadDatabaseCore5.Notifications.Manager.GetNotificationParams(notificationType, notificationItems)
                     ' The returned task is not awaited, so this method does not wait for the
                     ' notification to be delivered.
-                    MyriadDatabase.NotificationManager.TriggerNotificationAsync(notificationType, station.FamilySettingsStationId, notificationParams)
+                    MyriadDatabase.NotificationManager.TriggerNotificationAsync(notificationType, If(station IsNot Nothing, station.FamilySettingsStationId, StationId), notificationParams)
 
                 End If
 
