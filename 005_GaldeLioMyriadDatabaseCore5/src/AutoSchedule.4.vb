@@ -54,11 +54,13 @@ Partial Public Class AutoSchedule
             progress1.AddAction(itemsMainAction)
         End If
 
+        Try
         Await MyriadDatabase.CacheAllStationAttributesAsync()
         MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(playoutLog.AttributesStationId, params.SilentMode)
 
         Dim clockAssignments As ClockAssignmentSet = Await MyriadDatabase.ScheduleStorage.ReadClockAssignmentSetAsync(0, thisStation.FamilyStationId, params2.SilentMode)
         Dim nextHourClock As Clock = Nothing
+        Dim originalMinimumDurations As New Dictionary(Of Clock, TimeSpan)
         Dim hoursAttempted As Boolean = False
 
         Dim functionReturnValue As New AutoScheduleResult
@@ -104,7 +106,7 @@ Partial Public Class AutoSchedule
 
                 If nextHourClock Is Nothing Then
                     'Read in + Initialise next hour clock
-                    nextHourClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(hourAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, params2.SilentMode)
+                    nextHourClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(hourAssignment.ClockReference, playoutLog.AttributesStationId, True, params2.SilentMode)
                 End If
             Else 'No clock assignments (Myriad Schedule Clocks and Rules not used)
                 ' Clearing the clock sends an unassigned hour down the no-clock path below.
@@ -163,12 +165,12 @@ Partial Public Class AutoSchedule
                 Dim pointer As DateTime = hourPointer.AddHours(1)
                 Do While pointer <= EndHourUtc
 
-                    Dim pointerAssignment = clockAssignments.GetHourAssignment(pointer.ToLocalTime)
+                    Dim pointerAssignment = clockAssignments?.GetHourAssignment(pointer.ToLocalTime)
                     If pointerAssignment Is Nothing Then
                         'not assigned.
                         Exit Do
                     Else
-                        If pointerAssignment.ClockInfo.ClockReference <> hourAssignment.ClockInfo.ClockReference Then
+                        If pointerAssignment.ClockInfo.ClockReference <> nextHourClock.ClockReference Then
                             Dim nextPointerClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(pointerAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, params2.SilentMode)
                             'If changing to an existing different mode of clock, don't import log.
                             If nextPointerClock IsNot Nothing Then
@@ -191,7 +193,7 @@ Partial Public Class AutoSchedule
                                                                         .StartDateUtc = hourPointer,
                                                                         .EndDateUtc = nextHourEnd,
                                                                         .Reporting = MyriadLog.ImportLogReportingEnum.ProgressActionOnly,
-                                                                        .Progress = params2.Progress
+                                                                        .Progress = progress1
                                                                     }
                 ' Schedule-ahead runs do not record import failures.
                 If params2.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
@@ -250,7 +252,12 @@ Partial Public Class AutoSchedule
             Else
                 ' Reduces the clock minimum by what the hour already holds, and never goes below
                 ' zero. Example: minimum 60 min with 15 min existing gives 45 min.
-                nextHourClock.Settings.MinimumDuration = Max(nextHourClock.Settings.MinimumDuration - params2.ExistingHourContentsDuration, TimeSpan.Zero)
+                Dim originalMinimumDuration As TimeSpan
+                If Not originalMinimumDurations.TryGetValue(nextHourClock, originalMinimumDuration) Then
+                    originalMinimumDuration = nextHourClock.Settings.MinimumDuration
+                    originalMinimumDurations.Add(nextHourClock, originalMinimumDuration)
+                End If
+                nextHourClock.Settings.MinimumDuration = Max(originalMinimumDuration - params2.ExistingHourContentsDuration, TimeSpan.Zero)
             End If
 
             Try
@@ -366,6 +373,11 @@ Partial Public Class AutoSchedule
         params2 = Nothing
         ExitMethod2(DebugMode.Normal, "Returning " & functionReturnValue.ToString, MethodName, "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\AutoSchedule.vb", 1277)
         Return functionReturnValue
+        Catch ex As Exception When showProgressOwn AndAlso progress1 IsNot Nothing
+            params2.AppCallback.ReleaseDockedProgressBar(params2.Sender, progress1)
+            progress1 = Nothing
+            Throw
+        End Try
     End Function
 
 End Class
