@@ -34,7 +34,7 @@ Partial Public Class AutoSchedule
         Do While dateAndTime <= params.LastHourUtc
 
             ' Example: first hour 00:00, last 04:00, current 01:00 gives 0.25, shown as 25.
-            Dim currentProgress As Double = CDbl(dateAndTime.Ticks - params.FirstHourUtc.Ticks) / CDbl(params.LastHourUtc.Ticks - params.FirstHourUtc.Ticks)
+            Dim currentProgress As Double = If(params.LastHourUtc = params.FirstHourUtc, 0.0, CDbl(dateAndTime.Ticks - params.FirstHourUtc.Ticks) / CDbl(params.LastHourUtc.Ticks - params.FirstHourUtc.Ticks))
             If progress IsNot Nothing Then progress.CurrentActionProgress = 100 * currentProgress
 
             Dim clockAssignmentItem As ClockAssignmentItem = Nothing
@@ -64,7 +64,7 @@ Partial Public Class AutoSchedule
                 End If
 
                 If clock Is Nothing Then
-                    clock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignmentItem.ClockInfo.ClockReference, ourStationAttributesId, True, params.SilentMode)
+                    clock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignmentItem.ClockReference, ourStationAttributesId, True, params.SilentMode)
                 End If
             Else
                 clock = Nothing
