@@ -87,6 +87,10 @@ Partial Public Class AutoSchedule
 				MessageBox.Show("The Clock Assignment set could not be found, so scheduling could not continue", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
 				If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
 			End If
+			If showDockedProgressBar Then
+				thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+				progress = Nothing
+			End If
 			ExitMethod2(DebugMode.Normal, "Clock Assignment Set missing")
 			Return New AutoScheduleResult With {.FailureReason = "Clock Assignment Set could not be found", .SchedulingResult = False}
 		End If
@@ -96,13 +100,14 @@ Partial Public Class AutoSchedule
 		Dim overallResult As New AutoScheduleResult
 		Dim schedulingHoursDictionary As New Dictionary(Of Date, SchedulingHour)
 		Dim clockLookup As New Dictionary(Of Integer, Schedule.Clock)
+		Dim originalMinimumDurations As New Dictionary(Of Schedule.Clock, TimeSpan)
 
 		Dim hourDateUtc = startHourUtc
 		While hourDateUtc <= endHourUtc
 
 			' This is the fraction of the range already done. For example, 11:00 in a 10:00 to
 			' 13:00 range gives 1/3.
-			Dim contentsPercentComplete = (hourDateUtc.Ticks - startHourUtc.Ticks) / (endHourUtc.Ticks - startHourUtc.Ticks)
+			Dim contentsPercentComplete = (hourDateUtc.Ticks - startHourUtc.Ticks) / Math.Max(endHourUtc.Ticks - startHourUtc.Ticks, TimeSpan.FromHours(1).Ticks)
 
 			If thisParams.CreateScheduleTemplateProgress IsNot Nothing Then
 				thisParams.CreateScheduleTemplateProgress.Progress = 100 * contentsPercentComplete
@@ -179,7 +184,7 @@ Partial Public Class AutoSchedule
 
 				' When the cached or read clock's own reference differs from the assignment's, the
 				' clock is read again, bypassing the cache.
-				If templateClock Is Nothing Then templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, thisParams.SilentMode)
+				If templateClock Is Nothing Then templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignment.ClockReference, playoutLog.AttributesStationId, True, thisParams.SilentMode)
 
 			End If
 
@@ -227,6 +232,13 @@ Partial Public Class AutoSchedule
 						End If
 						templateClock = askClockResult
 					Catch ex As Exception
+						ReportError($"Choosing the clock for {hourDateUtc.ToLocalTime} ", ex, thisParams.SilentMode)
+						If showDockedProgressBar Then
+							thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+							progress = Nothing
+						End If
+						ExitMethod2(DebugMode.Normal, "Failed - no clock chosen")
+						Return New AutoScheduleResult(False, "No Clock specified")
 					Finally
 						If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
 					End Try
@@ -289,7 +301,7 @@ Partial Public Class AutoSchedule
 
 					If aFutureClockAssignment Is Nothing Then Exit While
 
-					If aFutureClockAssignment.ClockInfo.ClockReference = clockAssignment.ClockInfo.ClockReference Then
+					If aFutureClockAssignment.ClockInfo.ClockReference = templateClock.ClockReference Then
 						'we already read it so don't hit MyriadDatabase again
 						hourDateTimeUtc = hourDateUtc2.AddHours(1)
 						hourImportEndUtc = hourDateTimeUtc.AddSeconds(-1)
@@ -346,6 +358,7 @@ Partial Public Class AutoSchedule
 						If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = True
 
 						If MessageBox.Show($"The hour {hourDateUtc.ToLocalTime:g} could not be imported from the log files, do you want to schedule using Myriad Schedule instead?", GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
+							If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
 							hourDateUtc += TimeSpan.FromHours(1)
 							Continue While
 						End If
@@ -373,7 +386,12 @@ Partial Public Class AutoSchedule
 				'reduce the TotalMinutesDuration by the original contents duration so that we don't exceed an hour overall
 				templateClock.Settings.MinimumDuration = Max(TimeSpan.FromHours(1) - thisParams.ExistingHourContentsDuration, TimeSpan.Zero)
 			Else
-				templateClock.Settings.MinimumDuration = Max(templateClock.Settings.MinimumDuration - thisParams.ExistingHourContentsDuration, TimeSpan.Zero)
+				Dim originalMinimumDuration As TimeSpan
+				If Not originalMinimumDurations.TryGetValue(templateClock, originalMinimumDuration) Then
+					originalMinimumDuration = templateClock.Settings.MinimumDuration
+					originalMinimumDurations.Add(templateClock, originalMinimumDuration)
+				End If
+				templateClock.Settings.MinimumDuration = Max(originalMinimumDuration - thisParams.ExistingHourContentsDuration, TimeSpan.Zero)
 			End If
 
 			If schedulingHour.IsNew Then
@@ -605,10 +623,10 @@ itemTypesLoop:
 
 					Append2(5, $"Scheduling for : {hourDateUtc.ToLocalTime}")
 
-					Dim startPercentComplete = 100 * ((hourDateUtc.Ticks - startHourUtc.Ticks) / (endHourUtc.Ticks - startHourUtc.Ticks))
+					Dim startPercentComplete = 100 * ((hourDateUtc.Ticks - startHourUtc.Ticks) / Math.Max(endHourUtc.Ticks - startHourUtc.Ticks, TimeSpan.FromHours(1).Ticks))
 					' One hour's share of the bar is 59 minutes over the range. For example, a
 					' 3-hour range gives 100 × 59 / 180, about 32.8.
-					Dim percentCompleteInOneHour = (100 * TimeSpan.FromMinutes(59).Ticks / (endHourUtc.Ticks - startHourUtc.Ticks))
+					Dim percentCompleteInOneHour = (100 * TimeSpan.FromMinutes(59).Ticks / Math.Max(endHourUtc.Ticks - startHourUtc.Ticks, TimeSpan.FromHours(1).Ticks))
 
 					If scheduleCategory.Progress IsNot Nothing Then scheduleCategory.Progress.Progress = startPercentComplete
 
