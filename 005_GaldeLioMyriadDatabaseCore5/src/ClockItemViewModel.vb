@@ -824,9 +824,9 @@ Public Class ClockItemViewModel : Inherits LogItemViewModel
                     Dim defaultCatName As String = "(Use Goals)"
                     Select Case itemType
                         Case MyriadItemTypes.Music
-                            defaultCatName = "(Any Advert)"
+                            defaultCatName = "(Use Goals)"
                         Case MyriadItemTypes.AD
-                            defaultCatName = "(n/a)"
+                            defaultCatName = "(Any Advert)"
                     End Select
                     ' The placeholder goes at index 0 ahead of the station's categories.
                     ' AvailableCategories therefore always has at least one entry for these item
