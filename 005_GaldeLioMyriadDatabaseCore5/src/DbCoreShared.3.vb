@@ -57,6 +57,7 @@ Partial Public Class DbCoreShared
             End If
             If multiProgress IsNot Nothing Then multiProgress.CurrentActionSuccess = ProgressItem.SuccessEnum.Failed
             ExitMethod2(debugModeL, "No attributes found")
+            If attributesL Is Nothing Then attributesL = New List(Of StationAttribute)
             'We need to continue here, because we want to remove any existing attributes from the other stations if we are copying the ones from this station.
             'If there aren't any, the code will just abort later, which I think is fine
         End If
