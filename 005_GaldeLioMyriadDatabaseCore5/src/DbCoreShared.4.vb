@@ -67,9 +67,14 @@ Partial Public Class DbCoreShared
                         Await aDb.RegisterApplicationEventInfosAsync(ai.AppAreaId, ai.EventsEnum, silentMode)
 
                     Catch ex As Exception
-                        ' An event registration failure is only logged. The loop carries on and
-                        ' the area still counts as changed.
-                        Append($"Failed to register application events for '{EnumDescription(ai.AppAreaId)}' in the Directory Database", DebugMode.Normal, DebugIndent.None)
+                        ' An event registration failure stops the whole check with OtherFailure. For an
+                        ' outdated area this is before its version is raised, so its events are tried
+                        ' again on the next start; a new area was already registered above.
+                        ReportError($"registering the application events for '{EnumDescription(ai.AppAreaId)}' with the Directory", ex, False)
+
+                        ExitMethod2(DebugMode.Normal, $"failed to register application events for '{EnumDescription(ai.AppAreaId)}'")
+
+                        Return ExitCodesEnum.OtherFailure
 
                     End Try
 
