@@ -23,7 +23,8 @@ Partial Public Class DbCoreShared
     ''' Applies default permissions to the New Users, Presenters, Producers and Administrators
     ''' groups only when the directory looks unconfigured. Returns False, with nothing written, when
     ''' more than one non-guest login exists, when that login's group already has permissions, or
-    ''' when group 1 or the group list cannot be read. Otherwise returns True, including after an
+    ''' when the contacts, their permissions, group 1 or the group list cannot be read. Otherwise
+    ''' returns True, including after an
     ''' error.
     ''' </summary>
     Public Shared Async Function CheckBasicDirectorySecurityAsync(db As DirectoryDatabase, silentMode As Boolean) As Task(Of Boolean)
@@ -31,8 +32,8 @@ Partial Public Class DbCoreShared
 
             Dim cleanDB As DirectoryDatabase = db
 
-            ' A failure while reading contacts or their permissions is ignored here, so the group
-            ' checks below still run.
+            ' A failure while reading contacts or their permissions is reported and returns False,
+            ' so nothing is written.
             Try
                 Dim cs As List(Of Contact) = Await cleanDB.ReadContactsWithLoginNameAsync(silentMode)
                 If cs IsNot Nothing Then
@@ -54,10 +55,14 @@ Partial Public Class DbCoreShared
                             If csp.Items.Count > 0 Then
                                 Return False
                             End If
+                        Else
+                            Return False
                         End If
                     Next
                 End If
             Catch ex As Exception
+                ReportError("checking the default security group information in the Directory Database", ex, silentMode)
+                Return False
             End Try
 
             'next check the security groups
