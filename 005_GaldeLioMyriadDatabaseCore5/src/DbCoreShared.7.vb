@@ -184,9 +184,8 @@ Partial Public Class DbCoreShared
                     Using command = New SqlCommand("DELETE FROM StationConnections WHERE StationId=@StationId", dbconn, useless)
                         command.Parameters.AddWithValue("@StationId", settings.SettingsStationId)
                         ' This Try covers the delete, the inserts and the commit. A failure in the
-                        ' delete or the commit is reported and rolled back. Execution then carries
-                        ' on after this block, so the settings below are still written and the
-                        ' method can still reach its success return.
+                        ' delete or the commit is reported and rolled back, and the method then
+                        ' returns a failure result, so the settings below are not written.
                         Try
                             Await command.ExecuteNonQueryAsync
                             Dim ConnectionsCommandText = "INSERT INTO [StationConnections]
@@ -259,8 +258,10 @@ Partial Public Class DbCoreShared
                             ' returns from inside the loop before this line is reached.
                             useless.Commit()
                         Catch ex As Exception
-                            ReportError("clearing any existing Connections ready to save any new ones", ex, preview)
+                            Dim mymessage = ReportError("clearing any existing Connections ready to save any new ones", ex, preview)
                             useless.Rollback()
+                            ExitMethod2(DebugMode.Normal, "failed")
+                            Return New GaldeLio.MyriadCore5.Connections.Responses.BooleanResult(ex) With {.FailMessage = mymessage}
                         End Try
                     End Using
                 End Using
