@@ -47,7 +47,7 @@ Partial Public Class DbCoreShared
                     itemSerialisation = AddStringSection2(itemSerialisation, "HDInEn", item.MediaItem.Intro.End.TotalSeconds.ToString, "=", False, " ")
                     itemSerialisation = AddStringSection2(itemSerialisation, "HDEnType", CInt(item.MediaItem.Ending).ToString, "=", False, " ")
                 End If
-                serialisation &= IIf(p > 0, ",", "") & itemSerialisation
+                serialisation &= IIf(serialisation.Length > 0, ",", "") & itemSerialisation
             Catch ex As Exception
                 ___BRDebug.Append($"Error Reading Legacy Serialisation for LogItem '{item.Reference}': {ex.ToString}", DebugMode.Normal, DebugIndent.None)
             End Try
@@ -201,7 +201,7 @@ Partial Public Class DbCoreShared
         Dim d = TryCast(o, MediaListItem)
         If d IsNot Nothing Then Return d.MediaItem
         Dim l = TryCast(o, LogItemViewModel)
-        If l IsNot Nothing Then Return l.LogItem.MediaItem
+        If l IsNot Nothing Then Return l.LogItem?.MediaItem
         Dim i = TryCast(o, FavouriteItemViewModel)
         If i IsNot Nothing Then Return i.MediaItem
         Return Nothing
