@@ -123,7 +123,7 @@ Partial Public Class EditSoftTimeWindow
      _SelectedTime=value
      Me.NotifyPropertyChanged("SelectedTime")
 
-     _SelectedHour=value.ToLocalTime.Hour
+     _SelectedHour=value.Hour
      Me.NotifyPropertyChanged("SelectedHour")
     End If
    End Set
@@ -256,7 +256,9 @@ Partial Public Class EditSoftTimeWindow
 
   Private Sub TimeListSelectionChanged(sender As Object,e As SelectionChangedEventArgs)
    ' this is necessary due to a bug in the time control where just scrolling the time list could alter the value even in ReadOnly mode
-   TimeControl.Value=SelectedDateTime.Date+(DirectCast(DirectCast(sender,ListBox).SelectedItem,TimeItem).Time)
+   Dim selectedItem As TimeItem = DirectCast(DirectCast(sender,ListBox).SelectedItem,TimeItem)
+   If selectedItem Is Nothing Then Return
+   TimeControl.Value=SelectedDateTime.Date+(selectedItem.Time)
   End Sub
 
   Private Sub EditSoftTimeWindow_Unloaded(sender As Object,e As RoutedEventArgs) _
