@@ -666,7 +666,7 @@ Partial Public Class MyriadMedia
                 ret &= " Year: " & FirstReleaseYear.ToString()
             End If
             If (HasISRC) Then
-                ret &= " ISRC: " & ISRC.ToString()
+                ret &= " ISRC: " & If(ISRC, "")
             End If
             Return ret
         End Function
