@@ -89,6 +89,7 @@ Public Class GroupSettings
             If Not _SourceType.Equals(value) Then
                 _SourceType = value
                 NotifyPropertyChanged(NameOf(SourceType))
+                NotifyPropertyChanged(NameOf(ExampleSourceFilename))
                 ' The defaults below are applied through the other setters, and only when the type
                 ' actually changes. So for FTP, any PostImportAction or RequiresCredentials chosen
                 ' before SourceType is set is overwritten. Whatever sets this property, including
@@ -341,7 +342,7 @@ Public Class GroupSettings
             Return _SourceFilenamePrefix
         End Get
         Set(ByVal value As String)
-            If Not _SourceFilenamePrefix.Equals(value) Then
+            If _SourceFilenamePrefix Is Nothing OrElse Not _SourceFilenamePrefix.Equals(value) Then
                 _SourceFilenamePrefix = value
                 NotifyPropertyChanged(NameOf(SourceFilenamePrefix))
                 NotifyPropertyChanged(NameOf(ExampleSourceFilename))
@@ -355,7 +356,7 @@ Public Class GroupSettings
             Return _SourceFilenameSuffix
         End Get
         Set(ByVal value As String)
-            If Not _SourceFilenameSuffix.Equals(value) Then
+            If _SourceFilenameSuffix Is Nothing OrElse Not _SourceFilenameSuffix.Equals(value) Then
                 _SourceFilenameSuffix = value
                 NotifyPropertyChanged(NameOf(SourceFilenameSuffix))
                 NotifyPropertyChanged(NameOf(ExampleSourceFilename))
