@@ -495,13 +495,13 @@ Namespace ImporterGroups
                             _Counter.CountdownDuration = Settings.CheckAtDaily - Now.TimeOfDay
                         End If
                     Case GroupSettings.CheckTypeEnum.SpecificTimeHourly
-                        Dim startOfHour As Date = DateTime.UtcNow.Date.AddHours(DateTime.UtcNow.Hour)
+                        Dim startOfHour As Date = Now.Date.AddHours(Now.Hour)
                         ' For an hourly check at 15 minutes past, the wait at 10:10:30 is 4:30. At
                         ' 10:20:00 it moves to the next hour and is 55:00.
                         If New TimeSpan(0, Now.Minute, Now.Second) < Settings.CheckAtHourly Then
-                            _Counter.CountdownDuration = startOfHour.Add(Settings.CheckAtHourly) - DateTime.UtcNow
+                            _Counter.CountdownDuration = startOfHour.Add(Settings.CheckAtHourly) - Now
                         Else
-                            _Counter.CountdownDuration = startOfHour.AddHours(1).Add(Settings.CheckAtHourly) - DateTime.UtcNow
+                            _Counter.CountdownDuration = startOfHour.AddHours(1).Add(Settings.CheckAtHourly) - Now
                         End If
                 End Select
 
@@ -693,9 +693,9 @@ Namespace ImporterGroups
 
                 If currentMediaItem.FirstReleaseYear.HasValue Then .ForceFirstReleaseYear = currentMediaItem.FirstReleaseYear.Value
                 If Not String.IsNullOrWhiteSpace(currentMediaItem.ExternalReference) Then .ForceExternalReference = currentMediaItem.ExternalReference
-                If currentMediaItem.StartDateTime.HasValue Then .ForceStartDateUtc = currentMediaItem.StartDateTime.Value.ToLocalTime
-                If currentMediaItem.EndDateTime.HasValue Then .ForceEndDateUtc = currentMediaItem.EndDateTime.Value.ToLocalTime
-                If currentMediaItem.DeleteDateTime.HasValue Then .ForceDeleteDateUtc = currentMediaItem.DeleteDateTime.Value.ToLocalTime
+                If currentMediaItem.StartDateTime.HasValue Then .ForceStartDateUtc = currentMediaItem.StartDateTime.Value.ToUniversalTime
+                If currentMediaItem.EndDateTime.HasValue Then .ForceEndDateUtc = currentMediaItem.EndDateTime.Value.ToUniversalTime
+                If currentMediaItem.DeleteDateTime.HasValue Then .ForceDeleteDateUtc = currentMediaItem.DeleteDateTime.Value.ToUniversalTime
                 .ForceAlbumTitle = currentMediaItem.AlbumTitle
 
             End With
@@ -930,7 +930,12 @@ Namespace ImporterGroups
                 ftpConnection.Credentials = New NetworkCredential("Anonymous", "nouser@nouser.com")
             End If
 
-            Await ftpConnection.ConnectAsync()
+            Try
+                Await ftpConnection.ConnectAsync()
+            Catch
+                ftpConnection.Dispose()
+                Throw
+            End Try
             Return ftpConnection
         End Function
 
@@ -1510,6 +1515,7 @@ Namespace ImporterGroups
                         Catch ex As Exception
                             ___BRDebug.Append($"Exception {ex.Message} reading csv file '{sourceFile}'")
                             AddToLog($"Failed to read csv file '{sourceFile}' ({ex.Message})")
+                            Continue For
                         End Try
                     ElseIf isFTPImport Then
 
