@@ -98,7 +98,7 @@ Namespace ImporterGroups
                             subscription.NotificationReference = ToInvariantString(group.Reference)
                         Next
 
-                        Await storageNotification.WriteSubscriptionsAsync(NotificationClassEnum.Station, group.NotificationSubscriptions.ToList, False)
+                        Await storageNotification.WriteSubscriptionsAsync(NotificationClassEnum.AutoImporter, group.NotificationSubscriptions.ToList, False)
 
                         ' The cache is refreshed after the subscriptions are written, so readers
                         ' of the cache see the new set.
@@ -182,7 +182,7 @@ Namespace ImporterGroups
 
 
 
-                        Dim newCmd As New SqlCommand(SQLText, cn)
+                        Using newCmd As New SqlCommand(SQLText, cn)
                         newCmd.Parameters.Add("@GroupName", SqlDbType.NVarChar).Value = GroupToAdd.GroupName
                         newCmd.Parameters.Add("@LocationId", SqlDbType.Int).Value = GroupToAdd.LocationID
                         newCmd.Parameters.Add("@IsEnabled", SqlDbType.Bit).Value = GroupToAdd.IsEnabled
@@ -196,6 +196,7 @@ Namespace ImporterGroups
                         ' The caller's object now carries the database reference. Later writes
                         ' then update this row instead of inserting again.
                         group.Reference = CInt(id)
+                        End Using
 
                     End If
 
@@ -271,6 +272,7 @@ Namespace ImporterGroups
 
                 If String.IsNullOrEmpty(serializedStationSettings) Then
                     ReportError($"reading the settings from the file '{filename}'", "the file was empty.", silentMode)
+                    Return Nothing
                 End If
                 Dim group As New ImporterGroup(Me._MyriadDatabase)
                 ' The group name comes from the file name, because exports hold no name. For
