@@ -74,11 +74,12 @@ Partial Public Class MyriadAutoTrack4
                                             ' zero, so the fixed depth of 50 is used instead.
                                             sed.SearchDepth = 50
                                         Else
-                                            ' A negative depth is scaled against the category
-                                            ' size. For example, -20 with 200 songs gives -100 *
-                                            ' (-20 / 200) = 10. CInt rounds to the nearest whole
-                                            ' number, and a .5 goes to the even neighbour.
-                                            sed.SearchDepth = CInt((-100 * (sed.SearchDepth / scsdItems)))
+                                            ' A negative depth is a percentage of the category
+                                            ' size. For example, -20 with 200 songs gives 200 *
+                                            ' (20 / 100) = 40. CInt rounds to the nearest whole
+                                            ' number, and a .5 goes to the even neighbour. The
+                                            ' result is never below one.
+                                            sed.SearchDepth = Math.Max(1, CInt(scsdItems * (-sed.SearchDepth / 100)))
                                         End If
                                     End If
                                 End If
