@@ -38,8 +38,10 @@ Partial Public Class MyriadAutoTrack4
                 End If
 
                 If String.IsNullOrWhiteSpace(clockRulesReference) Then
-                    ' This message box appears even when silentMode is set.
-                    MessageBox.Show("The 'Default Clock Rules' is not set in the Myriad v4/SE database so rules cannot be imported", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                    ' This message box appears only when silentMode is not set.
+                    If Not silentMode Then
+                        MessageBox.Show("The 'Default Clock Rules' is not set in the Myriad v4/SE database so rules cannot be imported", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                    End If
                     ExitMethod2(DebugMode.Normal, "No Def Clock Rules")
                     Return Nothing
                 End If
