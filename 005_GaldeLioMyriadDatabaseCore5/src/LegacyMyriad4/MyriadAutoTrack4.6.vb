@@ -114,7 +114,7 @@ Partial Public Class MyriadAutoTrack4
                                         .ClockType = Clock.ClockTypeEnum.AdvancedClock
 
                                         Dim backColor As Integer = SafeItem(Of Integer)(sqlDR, "Information4", -1)
-                                        If backColor = 0 Then
+                                        If backColor <> -1 Then
                                             Dim oaColor As System.Windows.Media.Color
                                             HelperWpf.SetToOaColor(oaColor, backColor)
                                             .BackColor = oaColor
@@ -546,6 +546,10 @@ Partial Public Class MyriadAutoTrack4
                                     End Using
                                 End Using
                                 Dim writeOK = Await database.ScheduleStorage.WriteClockAssignmentSetAsync(mainGridSet, silentMode)
+                                If Not writeOK Then
+                                    ExitMethod2(DebugMode.Normal, "Failed to write Clock Assignment Grid")
+                                    Return False
+                                End If
                             Catch ex As Exception
                                 ReportError($"reading the Clock Assignment Grid '{mainGridName}' from the Myriad v4/SE database", ex, silentMode)
                                 Return False
