@@ -335,6 +335,7 @@ Public Class LogItemViewModel
     End Property
     Public ReadOnly Property SimpleTitle As String
         Get
+            If _LogItem Is Nothing Then Return ""
             With _LogItem
                 Select Case .ItemType
                     ' Audio breaks show only their offset, or Nothing when Information(1) is
