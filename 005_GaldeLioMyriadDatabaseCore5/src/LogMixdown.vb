@@ -131,6 +131,7 @@ Public Class LogMixdown
         End If
         Dim disposableList As New List(Of Object)
         disposableList.Add(provider)
+        Try
         Select Case AudioFormat.FormatType
             Case Multimedia5.AudioFormat.FormatTypeEnum.Wav
                 ' The mix goes to the temporary file first. A failure while mixing therefore
@@ -144,7 +145,6 @@ Public Class LogMixdown
         ' File.Copy without overwrite throws if the target exists, so the old file is removed only
         ' after mixing has succeeded.
         If System.IO.File.Exists(filename) Then GeneralEx.DFSDelete(filename)
-        Try
             System.IO.File.Copy(tempFilename, filename)
         Finally
             ' Swallowed so that a leftover temp file neither hides a copy failure nor skips the
