@@ -227,9 +227,9 @@ Public Class LogPermissions
 	Friend Overrides Sub SyncFromPermissions(ByVal permissions As GaldeLio.Directory5.PermissionsList)
 
 		'gather data from the incoming permissions list
-		CanEditLog = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanEditLog, True)
 		CanMassEditLog = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanMassEditLog, True)
 		CanMassEditLogRemotely = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanMassEditLogRemotely, True)
+		CanEditLog = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanEditLog, True)
 		CanEditOnAirHourAnywhere = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanEditOnAirHourAnywhere, False)
 		CanRecordVoiceLinks = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanRecordVoiceLinks, True)
 		CanLockUnlockItems = permissions.GetPermissionData(Of Boolean)(APP_AREA_ID, PermissionIdsEnum.CanLockUnlockItems, True)
