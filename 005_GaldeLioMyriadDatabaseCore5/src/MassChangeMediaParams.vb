@@ -199,6 +199,7 @@ Public Class MassChangeMediaParams
             If _UseRemoveArtist.Equals(value) Then Exit Property
             _UseRemoveArtist = value
             NotifyPropertyChanged("UseRemoveArtist")
+            NotifyPropertyChanged("HasAnyChanges")
         End Set
     End Property
     Private _RemoveArtistName As String
@@ -437,6 +438,7 @@ Public Class MassChangeMediaParams
             If _UseSecondaryCategory.Equals(value) Then Exit Property
             _UseSecondaryCategory = value
             NotifyPropertyChanged("UseSecondaryCategory")
+            NotifyPropertyChanged("HasAnyChanges")
         End Set
     End Property
     Private _SecondaryCategory As Integer
