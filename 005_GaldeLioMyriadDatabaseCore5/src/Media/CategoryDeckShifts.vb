@@ -34,7 +34,7 @@ Public Class CategoryDeckShifts
         ' dayNumber is 1-based. Any day or hour outside the stored lists gives a shift of 0.
         If Not dayNumber.IsInRange(1, DayShifts.Count) Then Return 0
         Dim days = DayShifts(dayNumber - 1)
-        If Not hourNumber.IsInRange(0, days.ItemCount.Count) Then Return 0
+        If Not hourNumber.IsInRange(0, days.ItemCount.Count - 1) Then Return 0
         Return days.ItemCount(hourNumber)
     End Function
 
