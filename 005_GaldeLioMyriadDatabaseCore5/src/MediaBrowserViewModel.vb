@@ -323,11 +323,11 @@ Public Class MediaBrowserViewModel
         If Not id.HasValue Then id = 1
         BrowseToId(id.Value)
     End Sub
-    Public Sub BrowseToId(id As Integer)
+    Public Async Sub BrowseToId(id As Integer)
         If id = 0 Then id = 1
-        ' This call is not awaited, so control returns before the rows are filled and the result
-        ' is dropped.
-        BrowseToIdAsync(id)
+        ' This call is awaited, so a failed load is raised rather than lost. Control still returns
+        ' before the rows are filled, and the result is dropped.
+        Await BrowseToIdAsync(id)
     End Sub
     Public ReadOnly Property SelectedMediaId As Integer
         Get
@@ -368,8 +368,9 @@ Public Class MediaBrowserViewModel
                     m.MediaItem = Nothing
                 Next
             Else
-                _BaseId = id
                 Dim baseIndex = _MediaItems.IndexOf(id)
+                If baseIndex < 0 Then Return False
+                _BaseId = id
                 Dim i = 0
                 While i < NumberRows
                     ' Stops at the end of the list; the loop below clears the remaining rows so
@@ -393,10 +394,12 @@ Public Class MediaBrowserViewModel
             With _MyriadDatabaseBasic
                 id = ToRange(id, 1, CInt(.MaxMediaId))
                 Dim mm = .MediaBasic
-                _BaseId = id
                 ' Both ends are inclusive: base 81 with 20 rows reads ids 81 to 100.
-                Dim itemsTask = mm.ReadItemsRangeAsync(_BaseId, _BaseId + _NumberRows - 1, AttributesStationId, True, MediaItem.AdditionalInfoEnum.None, True)
+                Dim itemsTask = mm.ReadItemsRangeAsync(id, id + _NumberRows - 1, AttributesStationId, True, MediaItem.AdditionalInfoEnum.None, True)
                 Dim items = Await itemsTask
+                ' The base id moves only once the read has returned, so a read that throws
+                ' leaves it and the rows as they were.
+                _BaseId = id
                 ' A Nothing result clears all rows, but the base id has already moved.
                 If items Is Nothing Then
                     For Each m In _AllViewModelItems
@@ -419,7 +422,7 @@ Public Class MediaBrowserViewModel
             End With
         End If
         ' Rows changed under the selection, so commands and SelectedMediaId are refreshed on every
-        ' path except the missing-source return.
+        ' path except the missing-source and missing-id returns.
         HelperWpf.RaiseAllDelegateCommandCanExecutes(Me)
         NotifyPropertyChanged("SelectedMediaId")
         Return result
