@@ -182,7 +182,7 @@ Private Sub SelectMediaEditor()
     With dlg
         .FileName = EditorFilename
         If .FileName > "" Then
-            .InitialDirectory = Path.GetFullPath(.FileName)
+            .InitialDirectory = Path.GetDirectoryName(Path.GetFullPath(.FileName))
         Else
             .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86)
         End If
