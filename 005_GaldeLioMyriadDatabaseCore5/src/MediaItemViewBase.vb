@@ -33,7 +33,7 @@ Public Class MediaItemViewBase
     "ViewModel",
     GetType(MediaItemViewModel),
     GetType(MediaItemViewBase),
-    New PropertyMetadata(Nothing))
+    New PropertyMetadata(Nothing, AddressOf ViewModelPropertyChanged))
 
     ''' <summary>
     ''' Gets or sets the item view model 
@@ -150,8 +150,8 @@ Public Class MediaItemViewBase
 
     ''' <summary>
     ''' Shared change callback for UseCategoryColors and UseItemTypeColors. It copies the new value
-    ''' into the current ViewModel. If ViewModel is Nothing, the change is dropped. No callback runs
-    ''' when ViewModel is assigned later, so the flags are not pushed to a new ViewModel.
+    ''' into the current ViewModel. If ViewModel is Nothing, the change is dropped here; the flags
+    ''' are pushed to a ViewModel when it is assigned later.
     ''' </summary>
     Private Shared Sub UseColorsPropertyChanged(ByVal sender As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim senderAsView As MediaItemViewBase = TryCast(sender, MediaItemViewBase)
@@ -165,6 +165,18 @@ Public Class MediaItemViewBase
             ElseIf e.Property Is UseCategoryColorsProperty Then
                 senderAsView.ViewModel.UseCategoryColors = e.NewValue
             End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Copies the current colour flags into a newly assigned ViewModel.
+    ''' </summary>
+    Private Shared Sub ViewModelPropertyChanged(ByVal sender As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+        Dim senderAsView As MediaItemViewBase = TryCast(sender, MediaItemViewBase)
+        Dim newViewModel As MediaItemViewModel = TryCast(e.NewValue, MediaItemViewModel)
+        If senderAsView IsNot Nothing AndAlso newViewModel IsNot Nothing Then
+            newViewModel.UseItemTypeColors = senderAsView.UseItemTypeColors
+            newViewModel.UseCategoryColors = senderAsView.UseCategoryColors
         End If
     End Sub
 
