@@ -117,9 +117,9 @@ Public Class MultitrackItem
         End If
 
         ' The loop runs backwards so RemoveAt doesn't shift indexes not yet visited. The kept
-        ' range is 0 to the clip end, inclusive.
+        ' range is the clip start to the clip end, inclusive.
         For _RemoveIndex = _Points.Count - 1 To 0 Step -1
-            If _Points(_RemoveIndex).Position < TimeSpan.Zero OrElse _Points(_RemoveIndex).Position > Me.SessionOffset + Me.AudioOffset.Length Then
+            If _Points(_RemoveIndex).Position < Me.SessionOffset OrElse _Points(_RemoveIndex).Position > Me.SessionOffset + Me.AudioOffset.Length Then
                 _Points.RemoveAt(_RemoveIndex)
             End If
         Next
