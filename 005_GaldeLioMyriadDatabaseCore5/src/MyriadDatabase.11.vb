@@ -29,8 +29,12 @@ Partial Public Class MyriadDatabase
             ' released before the notification check.
             Using conn = Await GetNewDbConnectionAsync(False)
                 DatabaseSettings.LoadSettings(conn)
-                For Each kvp In _SharedStationSettingsDictionary
-                    kvp.Value.ReadSettings(conn, kvp.Value.SettingsStationId, silentMode)
+                Dim sharedSettings As List(Of StationSettings)
+                SyncLock _SharedStationSettingsLock
+                    sharedSettings = _SharedStationSettingsDictionary.Values.ToList()
+                End SyncLock
+                For Each cached In sharedSettings
+                    cached.ReadSettings(conn, cached.SettingsStationId, silentMode)
                 Next
             End Using
 
@@ -42,7 +46,7 @@ Partial Public Class MyriadDatabase
             Return True
 
         Catch ex As Exception
-            ReportError("couldn't open a connection to the database to reload the settings", ex, False)
+            ReportError("couldn't open a connection to the database to reload the settings", ex, silentMode)
             Return False
         End Try
     End Function
