@@ -17,8 +17,8 @@ Partial Public Class MyriadDatabase
 
     ''' <summary>
     ''' Returns the note types ordered by NoteType, or Nothing if the connection cannot be made. An
-    ''' error while reading is swallowed, so the caller then gets the rows read so far, which may be
-    ''' none.
+    ''' error while reading is logged (silently), and the caller then gets the rows read so far,
+    ''' which may be none.
     ''' </summary>
     Public Async Function ReadNoteTypesAsync() As Task(Of ObservableCollection(Of NoteType))
         Try
@@ -36,7 +36,7 @@ Partial Public Class MyriadDatabase
                                 End While
                             End Using
                         Catch ex As Exception
-
+                            ___BRDebug.ReportError("reading the Note Types from the database", ex, True)
                         End Try
                     End Using
                     Return NoteTypes
@@ -74,6 +74,7 @@ Partial Public Class MyriadDatabase
                                 Loop
                             End Using
                         Catch ex As Exception
+                            ___BRDebug.ReportError("reading the Attribute Types from the database", ex, True)
                         End Try
                     End Using
                     Return AttributeTypes
