@@ -199,12 +199,15 @@ Partial Public Class MyriadDatabase
 		' matched against the shared attribute set.
 		If stationId > 0 Then
 			stationId = GetStationAttributesId(stationId)
-			If stationId < 0 Then Return Nothing
+			If stationId < 0 Then
+				___BRDebug.ExitMethod(DebugMode.Normal)
+				Return Nothing
+			End If
 		End If
 		Dim sql As String = "SELECT DISTINCT Media.ItemType, MediaAttributes.AttributeType, MediaAttributes.AttributeNumber
 FROM            MediaAttributes INNER JOIN
                          Media ON MediaAttributes.MediaId = Media.MediaId INNER JOIN
-                         StationAttributes ON MediaAttributes.StationId = StationAttributes.StationId AND Media.ItemType = StationAttributes.ItemType AND MediaAttributes.AttributeNumber = StationAttributes.AttributeNumber
+                         StationAttributes ON MediaAttributes.StationId = StationAttributes.StationId AND Media.ItemType = StationAttributes.ItemType AND MediaAttributes.AttributeType = StationAttributes.AttributeType AND MediaAttributes.AttributeNumber = StationAttributes.AttributeNumber
 WHERE        (MediaAttributes.StationId = @stationId) 
 ORDER BY Media.ItemType, MediaAttributes.AttributeType,MediaAttributes.AttributeNumber"
 		Try
