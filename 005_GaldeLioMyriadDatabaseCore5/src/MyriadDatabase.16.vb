@@ -69,6 +69,7 @@ Partial Public Class MyriadDatabase
         Using scope As TransactionScope = DatabaseFn.CreateTransactionScope(System.Transactions.IsolationLevel.ReadCommitted)
             Dim sql As String
             Try
+                cn.EnlistTransaction(Transaction.Current)
                 ___BRDebug.Append("Trying to delete StationAttribute's Default Rules " & attr.ToString(), DebugMode.Normal, DebugIndent.None)
                 If attribute.AttributeType = AttributeTypeInfo.AttributesTypeEnum.Category Then
                     ' Only category attributes own default rules. The filter matches either
@@ -86,7 +87,7 @@ Partial Public Class MyriadDatabase
                             ___BRDebug.ReportError(String.Format("removing the existing Default Category Rules for {0} for  station {1}", attr.Description, attr.StationId), exRules, silentMode)
                             ___BRDebug.ExitMethod2(DebugMode.Normal, "failed")
                             ' Returning here skips deleting the attribute, and the uncompleted
-                            ' scope undoes nothing of the rules delete.
+                            ' scope rolls back any part of the rules delete.
                             Return False
                         End Try
                     End Using
@@ -155,9 +156,10 @@ Partial Public Class MyriadDatabase
                                 End While
                             End Using
                         Catch exRead As Exception
-                            ' A read failure is only reported. The method still returns the
-                            ' list, empty or partly filled, rather than Nothing.
+                            ' A read failure is reported and Nothing is returned rather than
+                            ' an empty or partly filled list.
                             ___BRDebug.ReportError(String.Format("reading the list of active attributes within {0} {1} from the database", parentAttributeType, parentAttributeNumber), exRead, silentMode)
+                            Return Nothing
                         End Try
                     End Using
                     Return result
