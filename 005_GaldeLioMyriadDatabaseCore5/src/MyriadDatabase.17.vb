@@ -66,7 +66,7 @@ Partial Public Class MyriadDatabase
                                 End While
                             End Using
                         Catch ex As Exception
-
+                            ___BRDebug.ReportError("reading the Media Custom Field Types from the database", ex, True)
                         End Try
 
                     End Using
@@ -94,6 +94,7 @@ Partial Public Class MyriadDatabase
             Return newConnection
         Catch ex As Exception
             MetricsWatcher.TrackException(ex, "gettingNewDbConnection", Nothing, Nothing)
+            newConnection.Dispose()
             Throw
         End Try
     End Function
@@ -104,9 +105,11 @@ Partial Public Class MyriadDatabase
             Await newConnection.OpenAsync(cancellationToken)
             Return newConnection
         Catch ex As TaskCanceledException
+            newConnection.Dispose()
             Throw
         Catch ex As Exception
             MetricsWatcher.TrackException(ex, "gettingNewDbConnection", Nothing, Nothing)
+            newConnection.Dispose()
             Throw
         End Try
     End Function
