@@ -118,6 +118,8 @@ Partial Public Class MyriadDatabase
               End While
             End Using
           Catch ex As Exception
+            ReportError("reading the AttributeTypes from the database", ex, False)
+            Return Nothing
           End Try
         End Using
         Return AttributeTypes
