@@ -316,18 +316,18 @@ END
                             ReportError("reading the number of Media Items using a Station Attribute from the database", ex, silentMode)
                         End Try
                     End Using
-                    ' Returns -1 only when the query itself fails. Failures while building the
-                    ' command or opening the connection return 0, the same value as a category
-                    ' that no item uses.
+                    ' Returns -1 when the query fails. Failures while building the command or
+                    ' opening the connection also return -1, never the 0 of a category that no
+                    ' item uses.
                     Return -1
                 Catch ex As Exception
                     ReportError("creating a SQL Command to read the number of Media Items using a Station Attribute from the database", ex, silentMode)
-                    Return 0
+                    Return -1
                 End Try
             End Using
         Catch ex As Exception
             ReportError("opening a connection to the database to read the number of Media Items using a Station Attribute", ex, silentMode)
-            Return 0
+            Return -1
         End Try
     End Function
 #End Region
