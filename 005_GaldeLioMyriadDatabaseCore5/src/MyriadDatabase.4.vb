@@ -112,13 +112,17 @@ Partial Public Class MyriadDatabase
     End Function
 
     Public Function RefreshStationSettings(stationId As Integer, silentMode As Boolean) As Boolean
-        If Not _SharedStationSettingsDictionary.ContainsKey(stationId) Then
+        Dim cachedSS As StationSettings = Nothing
+        SyncLock _SharedStationSettingsLock
+            _SharedStationSettingsDictionary.TryGetValue(stationId, cachedSS)
+        End SyncLock
+        If cachedSS Is Nothing Then
             ' A station that was never loaded has nothing to refresh, and that counts as
             ' success.
             Return True
         Else
             Try
-                Dim SS As StationSettings = _SharedStationSettingsDictionary.Item(stationId)
+                Dim SS As StationSettings = cachedSS
 
                 Using connection As SqlConnection = GetNewDbConnection(False)
                     If Not connection Is Nothing Then
@@ -138,6 +142,7 @@ Partial Public Class MyriadDatabase
     End Function
 
     Public Overrides Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As ILog
+        SyncLock _SharedPlayoutLogDictionary
         If _SharedPlayoutLogDictionary.ContainsKey(stationId) Then
             Return _SharedPlayoutLogDictionary.Item(stationId)
         ElseIf stationId < 0 Then
@@ -150,6 +155,7 @@ Partial Public Class MyriadDatabase
                 Return InitialisePlayoutLog(stationId, silentMode)
             End If
         End If
+        End SyncLock
     End Function
 
     Private Function InitialisePlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
@@ -310,9 +316,8 @@ Partial Public Class MyriadDatabase
                     Dim st As String = String.Format("Select * FROM [MediaCustomFieldTypes] ORDER BY {0} ASC", "FieldType")
                     Using findCommand As New SqlCommand(st.ToString, connection)
                         Try
-                            ' A failure while reading is swallowed, so the result may be
-                            ' partial or empty. Nothing is returned only when the connection
-                            ' or command cannot be set up.
+                            ' A failure while reading returns Nothing, as does a failure to
+                            ' set up the connection or command.
                             Using rdr As SqlDataReader = findCommand.ExecuteReader
                                 Do While rdr.Read
                                     Dim msl As New MediaCustomFieldType(
@@ -322,7 +327,7 @@ Partial Public Class MyriadDatabase
                                 Loop
                             End Using
                         Catch ex As Exception
-
+                            Return Nothing
                         End Try
                     End Using
                     Return result
@@ -345,6 +350,7 @@ Partial Public Class MyriadDatabase
             Return connection
         Catch ex As Exception
             MetricsWatcher.TrackException(ex, "gettingNewDbConnection", Nothing, Nothing)
+            connection.Dispose()
             ' Open failures are tracked and then rethrown, so this either returns an open
             ' connection or throws.
             Throw
