@@ -37,7 +37,6 @@ Partial Public Class MyriadDatabase
                                 ' Only the first row is used. Returning here ends the loop.
                                 While Await reader.ReadAsync()
                                     Dim location As LocationInfo = FillLocationInfo(reader)
-                                    ___BRDebug.ExitMethod2(DebugMode.Normal, "Success")
                                     Return location
                                 End While
                             End Using
