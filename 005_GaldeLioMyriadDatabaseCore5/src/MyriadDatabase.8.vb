@@ -133,7 +133,11 @@ Partial Public Class MyriadDatabase
 
           For Each item As SplitGroup In items
 
-            Await WriteSplitGroupInternalAsync(cn, stationId, item, silentMode)
+            If Not Await WriteSplitGroupInternalAsync(cn, stationId, item, silentMode) Then
+              _WritingSplitGroupsInProgress = False
+              ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed to write a group to DB")
+              Return False
+            End If
 
           Next
 
