@@ -396,7 +396,7 @@ Partial Public Class MyriadLog
             If logItem.AutoTrimMode <> LogItem.AutoTrimModeEnum.Unspecified Then
                 .Item("@AutoTrimMode").Value = logItem.AutoTrimMode
                 .Item("@AutoTrim").Value = logItem.AutoTrim.TotalSeconds
-                .Item("@AutoTrimPlayRate").Value = If(logItem.HasAutoTrimPlayRate,
+                .Item("@AutoTrimPlayRate").Value = If(Not logItem.HasAutoTrimPlayRate,
                                                                 DirectCast(DBNull.Value, Object),
                                                                 logItem.AutoTrimPlayRate)
             Else
