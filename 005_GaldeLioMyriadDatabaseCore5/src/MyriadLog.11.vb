@@ -194,11 +194,11 @@ Partial Public Class MyriadLog
                         Return True
 
                     Catch ex As SqlException
-                        ReportError(String.Format("marking the Log Item '{0}' as played in the SQL database", aItem.Reference), ex, True)
+                        ReportError(String.Format("marking the Log Item '{0}' as played in the SQL database", aItem.Reference), ex, silentMode)
                         ExitMethod2(DebugMode.Maximum, "failed")
                         Return False
                     Catch ex As Exception
-                        ReportError(String.Format("marking the Log Item '{0}' as played in the database", aItem.Reference), ex, True)
+                        ReportError(String.Format("marking the Log Item '{0}' as played in the database", aItem.Reference), ex, silentMode)
                         ExitMethod2(DebugMode.Maximum, "failed")
                         Return False
                     Finally
@@ -208,7 +208,7 @@ Partial Public Class MyriadLog
             End Using
         Catch ex As Exception
             ' aItem is set before the Try block, so its reference is available in this message.
-            ReportError(String.Format("opening a connection to the database to mark the Log Item '{0}' as played", aItem.Reference), ex, True)
+            ReportError(String.Format("opening a connection to the database to mark the Log Item '{0}' as played", aItem.Reference), ex, silentMode)
             ExitMethod2(DebugMode.Maximum, "Failed")
             Return False
         End Try
