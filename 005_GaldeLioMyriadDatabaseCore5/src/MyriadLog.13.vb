@@ -266,15 +266,16 @@ Partial Public Class MyriadLog
                                         End If
                                     End Using
                                 Catch ex As Exception
-                                    MessageBox.Show(ex.ToString)
+                                    If Not silentMode Then MessageBox.Show(ex.ToString)
                                 End Try
 
                                 Dim updatePreviousItem As String = $"UPDATE [{_TableName}] SET ExtroOffset=NULL, LastEditLocationId=@LastEditLocationId, LastModifiedDateUtc=GETUTCDATE()"
 
                                 ' Item flags are put back from OriginalItemFlags and
                                 ' OriginalItemFlags is cleared, unless the adjacent entry found
-                                ' above is itself a VoiceLink. ExtroOffset is always cleared.
-                                If previousItemUseFlags <> MyriadItemTypes.VoiceLink Then
+                                ' above is itself a VoiceLink or no original flags were saved.
+                                ' ExtroOffset is always cleared.
+                                If previousItemUseFlags <> MyriadItemTypes.VoiceLink AndAlso Not (previousReader("OriginalItemFlags") Is DBNull.Value) Then
                                     updatePreviousItem &= ",ItemFlags=@ItemFlags,OriginalItemFlags=NULL"
 
                                 End If
@@ -310,7 +311,7 @@ Partial Public Class MyriadLog
                                     ' positioned on.
                                     command.Parameters.Add("@Reference", SqlDbType.Int).Value = DatabaseFn.SafeItem(Of Integer)(previousReader, "Reference", 0)
                                     command.Parameters.Add("@LastEditLocationId", SqlDbType.Int).Value = _MyriadDatabase.LocationId
-                                    If previousItemUseFlags <> MyriadItemTypes.VoiceLink Then
+                                    If previousItemUseFlags <> MyriadItemTypes.VoiceLink AndAlso Not (previousReader("OriginalItemFlags") Is DBNull.Value) Then
                                         'Restore original item flags
                                         command.Parameters.Add("@ItemFlags", SqlDbType.Int).Value = DatabaseFn.SafeItem(Of Integer)(previousReader, "OriginalItemFlags", 0)
                                     End If
@@ -535,6 +536,7 @@ Partial Public Class MyriadLog
                             ReportError("'soft deleting' the information in the Station Database Log", ex, silentMode)
 
                             transaction.Rollback()
+                            _WritingItemStatusSemaphoreSlim.Release()
 
                             ExitMethod2(DebugMode.Normal, "")
 
@@ -543,11 +545,13 @@ Partial Public Class MyriadLog
                     End Using
                 End If
 
+                Dim transactionCommitted As Boolean = False
                 Try
                     Append("Committing Transaction", DebugMode.Normal, DebugIndent.None)
                     ' Notifications and history are written only after the commit, so they
                     ' describe a change that has been saved.
                     transaction.Commit()
+                    transactionCommitted = True
                     DatabaseFn.ResetIsolationLevel(connection)
 
                     If logItemType = MyriadItemTypes.Advert Then
@@ -570,7 +574,7 @@ Partial Public Class MyriadLog
                                                                                                 If(estimatedStartDate > Date.MinValue, estimatedStartDate, referenceDateUtc).ToLocalTime.ToString,
                                                                                                 standardLogText.Trim, If(softDelete, "Soft deleted", "Permanently removed"))
                         ' The notification is triggered without being awaited.
-                        currentDatabase.NotificationManager.TriggerNotificationAsync(NotificationTypeEnum.LogEditingAdvertDeleted, StationInfo.FamilySettingsStationId, notificationParams)
+                        If StationInfo IsNot Nothing Then currentDatabase.NotificationManager.TriggerNotificationAsync(NotificationTypeEnum.LogEditingAdvertDeleted, StationInfo.FamilySettingsStationId, notificationParams)
                         currentDatabase = Nothing
 
                         LogActionWithDatesToHistory(SecurityLogging.ScheduledLogEventIdsEnum.LogAdvertsRemoved,
@@ -589,11 +593,13 @@ Partial Public Class MyriadLog
                     End If
                 Catch ex As Exception
                     ReportError("committing changes to the Station Database Log", ex, silentMode)
-                    transaction.Rollback()
+                    If Not transactionCommitted Then
+                        transaction.Rollback()
 
-                    ExitMethod2(DebugMode.Normal, "")
+                        ExitMethod2(DebugMode.Normal, "")
 
-                    Return False
+                        Return False
+                    End If
                 Finally
                     If logWriteItemSemaphoreObtained Then _WritingItemStatusSemaphoreSlim.Release()
                 End Try
