@@ -155,7 +155,9 @@ Partial Public Class MyriadLog
                                     ' This call is not awaited, so the method returns True
                                     ' without waiting for the notification. A failure in
                                     ' sending it does not change the result.
-                                    CType(Me.MyriadDatabase, MyriadDatabase).NotificationManager.TriggerNotificationAsync(notificationtype, CStr(Me.StationInfo.FamilySettingsStationId), ntfnParams)
+                                    If Me.StationInfo IsNot Nothing Then
+                                        CType(Me.MyriadDatabase, MyriadDatabase).NotificationManager.TriggerNotificationAsync(notificationtype, CStr(Me.StationInfo.FamilySettingsStationId), ntfnParams)
+                                    End If
 #Enable Warning BC42358 ' Because this call is not awaited, execution of the current method continues before the call is completed. Consider applying the 'Await' operator to the result of the call.
 
                                 End If
