@@ -21,6 +21,7 @@ Partial Public Class MyriadLog : Implements ILog, INotifyPropertyChanged
     ''' </summary>
     Public Async Function DeleteHoursAsync(ByVal params As DeleteHoursParams, reporting As ImportLogReportingEnum, progress As Common5.ProgressClass) As Task(Of Boolean)
         Dim rows As Integer
+        Dim breakRows As Integer
         Dim startSeq As Integer
         Dim endSeq As Integer
         Dim reportMessageBoxes As Boolean
@@ -40,6 +41,8 @@ Partial Public Class MyriadLog : Implements ILog, INotifyPropertyChanged
         _DebugEnterMethod($"StartDate: {params.FirstHourUtc.ToString}, EndDate: {params.LastHourUtc.ToString}, reporting: {reporting}")
 #End Region  ' Debug
 
+        ' Despite its name, this is passed as silentMode below: True (silent) unless message boxes
+        ' were asked for.
         reportMessageBoxes = (reporting <> ImportLogReportingEnum.Messageboxes)
 
         ' A DateTime compared with Nothing is compared with DateTime.MinValue, so an unset time is
@@ -190,19 +193,7 @@ Partial Public Class MyriadLog : Implements ILog, INotifyPropertyChanged
 #Region "Debug"
                             _DebugAppend($"Deleted {rows} AdvertBreaksItems")
 #End Region  ' Debug
-                            ' The break count is recorded separately from the main LogRemoved
-                            ' entry, and only when at least one break was removed.
-                            If rows > 0 Then
-                                ' record this action
-                                Dim stationInfo = _MyriadDatabase.GetStationInfo(StationId)
-                                Dim details As String = Nothing
-                                If stationInfo IsNot Nothing Then
-                                    details = stationInfo.ToString
-                                Else
-                                    details = $"ID:{StationId}"
-                                End If
-                                _MyriadDatabase.LogActionToHistory(SecurityLogging.AppAreaIdsEnum.ScheduledLog, 36, details, params.FirstHourUtc, params.LastHourUtc, $"{rows} break items removed", Directory5.EventItem.DirectoryEventStatusEnum.Success)
-                            End If
+                            breakRows = rows
                         Catch ex As SqlException
                             Try
 #Region "Debug"
@@ -244,6 +235,19 @@ Partial Public Class MyriadLog : Implements ILog, INotifyPropertyChanged
                             trans.Commit()
                             DatabaseFn.ResetIsolationLevel(db)
                             If progress IsNot Nothing Then progress.CurrentActionProgress = 100
+                            ' The break count is recorded separately from the main LogRemoved
+                            ' entry, and only when at least one break was removed.
+                            If breakRows > 0 Then
+                                ' record this action
+                                Dim stationInfo = _MyriadDatabase.GetStationInfo(StationId)
+                                Dim details As String = Nothing
+                                If stationInfo IsNot Nothing Then
+                                    details = stationInfo.ToString
+                                Else
+                                    details = $"ID:{StationId}"
+                                End If
+                                _MyriadDatabase.LogActionToHistory(SecurityLogging.AppAreaIdsEnum.ScheduledLog, 36, details, params.FirstHourUtc, params.LastHourUtc, $"{breakRows} break items removed", Directory5.EventItem.DirectoryEventStatusEnum.Success)
+                            End If
                             ' The history entry and the notification depend only on log items
                             ' removed. A range that held only breaks, notes or rejected items
                             ' returns True with neither.
@@ -265,7 +269,9 @@ Partial Public Class MyriadLog : Implements ILog, INotifyPropertyChanged
                                 ' A missing current user is shown as "(Unknown)", and the hour
                                 ' range is shown in local time.
                                 Dim notificationParams As Notifications.NotificationParams = Notifications.Manager.GetNotificationParams(notificationType, If(StationInfo IsNot Nothing, StationInfo.StationName, StationId), If(params.CurrentUser Is Nothing, "(Unknown)", params.CurrentUser.Name), params.FirstHourUtc.ToLocalTime.ToString, params.LastHourUtc.ToLocalTime.ToString)
-                                DirectCast(MyriadDatabase, MyriadDatabase).NotificationManager.TriggerNotificationAsync(notificationType, StationInfo.FamilySettingsStationId, notificationParams)
+                                If StationInfo IsNot Nothing Then
+                                    DirectCast(MyriadDatabase, MyriadDatabase).NotificationManager.TriggerNotificationAsync(notificationType, StationInfo.FamilySettingsStationId, notificationParams)
+                                End If
                             End If
 #Region "Debug"
                             _DebugExitMethod($"RecordsUpdated:{rows}")
