@@ -134,6 +134,7 @@ Partial Public Class MyriadLog
                         End Using
 
                     Catch ex As Exception
+                        ReportError("reading the Log item at offset " & offset & " from sequence " & sequence.SequenceBase & "/" & sequence.SequenceIndex, ex, silentMode)
                         Return Nothing
                     Finally
                         dbconn.Close()
@@ -142,6 +143,7 @@ Partial Public Class MyriadLog
                 End Using
             End Using
         Catch ex As Exception
+            ReportError("opening the connection/command to read the Log item at offset " & offset & " from sequence " & sequence.SequenceBase & "/" & sequence.SequenceIndex, ex, silentMode)
             Return Nothing
         End Try
 
@@ -184,8 +186,8 @@ Partial Public Class MyriadLog
 
         ' The nearest earlier item may belong to an earlier hour, or may not exist at all. The
         ' check on the next line covers both cases.
-        Dim prevSequence As LogItemSequence = ReadItemSequenceByOffset(itemSequence, -1, False)
-        If (prevSequence.SequenceBase) = Nothing Or Not (prevSequence.SequenceBase = itemSequence.SequenceBase) Then prevSequence = GetSequenceWithHourStartIndex(thisdatetime.AddHours(-1))
+        Dim prevSequence As LogItemSequence = ReadItemSequenceByOffset(itemSequence, -1, silentMode)
+        If (prevSequence.SequenceBase) = Nothing Or Not (prevSequence.SequenceBase = itemSequence.SequenceBase) Then prevSequence = GetSequenceWithHourStartIndex(thisdatetime)
         Return GetSequenceBetween(prevSequence, itemSequence)
 
     End Function
@@ -204,7 +206,8 @@ Partial Public Class MyriadLog
         If prevItemSequence.SequenceBase <> postItemSequence.SequenceBase Then Return Nothing
 
         'Calculate a prospective new sequenceindex partway between the two
-        Dim newindex As Integer = prevItemSequence.SequenceIndex + ((postItemSequence.SequenceIndex - prevItemSequence.SequenceIndex) * (1.0F / SequenceSplitFactor()))
+        Dim newindex As Integer = CInt(Math.Floor(prevItemSequence.SequenceIndex + ((CDbl(postItemSequence.SequenceIndex) - prevItemSequence.SequenceIndex) / SequenceSplitFactor())))
+        If newindex <= prevItemSequence.SequenceIndex OrElse newindex >= postItemSequence.SequenceIndex Then Return Nothing
 
         Return New LogItemSequence(postItemSequence.SequenceBase, newindex)
     End Function
@@ -240,7 +243,7 @@ Partial Public Class MyriadLog
             If AddEmptyHour(thisdatetime, silentMode) = False Then Return Nothing
         End If
 
-        Dim followingSequence As LogItemSequence = ReadItemSequenceByOffset(itemSequence, 1, False)
+        Dim followingSequence As LogItemSequence = ReadItemSequenceByOffset(itemSequence, 1, silentMode)
         ' When the next item is in a later hour or missing, the hour's last index is used as the
         ' upper bound, so the result stays inside this hour.
         If followingSequence.SequenceBase = Nothing Or Not followingSequence.SequenceBase = itemSequence.SequenceBase Then followingSequence = GetSequencesLastIndex(itemSequence)
