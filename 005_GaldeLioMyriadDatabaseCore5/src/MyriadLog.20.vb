@@ -120,7 +120,7 @@ Partial Public Class MyriadLog
                         If (reporting And ImportLogReportingEnum.Messageboxes) <> 0 Then
                             If progressStep2 IsNot Nothing Then progressStep2.Success = ProgressItem.SuccessEnum.Failure
                             'we need to correct that here than prevents any analysis. If a whole day fails, then we can ask here if continue???
-                            If IsSameHour(currentHour, substituteParams.FirstHourUtc) And IsSameHour(currentHour, substituteParams.LastHourUtc) Then
+                            If Not (IsSameHour(currentHour, substituteParams.FirstHourUtc) And IsSameHour(currentHour, substituteParams.LastHourUtc)) Then
                                 If MessageBox.Show($"The hour {currentHour.ToLocalTime.ToString("g")} could not be found in the Log, do you want to continue merging advert logs?", GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then
                                     If progressStep1 IsNot Nothing Then
                                         progressStep1.Success = ProgressItem.SuccessEnum.Failure
@@ -355,7 +355,7 @@ Partial Public Class MyriadLog
                         Catch ex As Exception
                             ' An error in one hour is reported, and the loop moves on to the next
                             ' hour.
-                            ReportError($"starting a new transaction to merge the adverts for '{currentHour.ToLocalTime.ToString("g")}'", ex, False)
+                            ReportError($"starting a new transaction to merge the adverts for '{currentHour.ToLocalTime.ToString("g")}'", ex, noMessages)
                         End Try
                     End If
                     currentHour = currentHour.AddHours(1)
@@ -394,7 +394,7 @@ Partial Public Class MyriadLog
                             notificationType = Notifications.NotificationTypeEnum.ScheduleAutoScheduledAdverts
                     End Select
                     Dim notificationParams = Notifications.Manager.GetNotificationParams(notificationType, If(StationInfo IsNot Nothing, StationInfo.StationName, StationId), If(substituteParams.CurrentUser Is Nothing, "(Unknown)", substituteParams.CurrentUser.Name), substituteParams.FirstHourUtc.ToLocalTime.ToString, substituteParams.LastHourUtc.ToLocalTime.ToString)
-                    DirectCast(MyriadDatabase, MyriadDatabase).NotificationManager.TriggerNotificationAsync(notificationType, CStr(StationInfo.FamilySettingsStationId), notificationParams)
+                    If StationInfo IsNot Nothing Then DirectCast(MyriadDatabase, MyriadDatabase).NotificationManager.TriggerNotificationAsync(notificationType, CStr(StationInfo.FamilySettingsStationId), notificationParams)
 
                 End If
 
