@@ -252,8 +252,8 @@ Partial Public Class MyriadLog
 
                 ElseIf endSequence.SequenceBase > 0 And numberItems > 0 Then
                     WhereClauseBuilder = New StringBuilder(String.Format("SELECT TOP {0} {1} ", numberItems, SelectFields))
-                    sqlWhereClause = "WHERE ( (([Log].[SequenceBase]=@startSequenceBase And [Log].[SequenceIndex]<=@EndHourIndex)" & " Or [Log].[SequenceBase]<@EndbaseHour)" & IIf(addionalWhereSQL > "", " And " & addionalWhereSQL, "") & ")"
-                    OrderByClause = "ORDER BY [Log].[SequenceBase] DESC, [Log].[SequenceIndex];"
+                    sqlWhereClause = "WHERE ( (([Log].[SequenceBase]=@EndBaseHour And [Log].[SequenceIndex]<=@EndHourIndex)" & " Or [Log].[SequenceBase]<@EndbaseHour)" & IIf(addionalWhereSQL > "", " And " & addionalWhereSQL, "") & ")"
+                    OrderByClause = "ORDER BY [Log].[SequenceBase] DESC, [Log].[SequenceIndex] DESC;"
                     reverseDirection = True
                 Else
                     Return Nothing
@@ -306,9 +306,11 @@ Partial Public Class MyriadLog
                             SqlDataReader1.Close()
                         End Using
                     Catch ex As SqlException
-                        ReportError("reading Log Items from the SQL database", ex, False)
+                        ReportError("reading Log Items from the SQL database", ex, silentMode)
+                        Return Nothing
                     Catch ex As Exception
-                        ReportError("reading Log Items from the database", ex, False)
+                        ReportError("reading Log Items from the database", ex, silentMode)
+                        Return Nothing
                     End Try
                     If numberItems > 0 And retItems.Count < numberItems Then
                         retEndReached = True
