@@ -48,7 +48,11 @@ Partial Public Class MyriadLog
                         Return False
                     End If
                 Catch ex As Exception
-                    'no op - can only hope for the best
+                    ___BRDebug.ReportError($"reading the Split Break Log Item ({splitBreak.BreakDateTimeUtc.ToString}) reference from the database", ex, True)
+
+                    ___BRDebug.ExitMethod2(MethodDebugLevel, "")
+
+                    Return False
                 End Try
 
                 'update the log item
