@@ -521,6 +521,7 @@ Partial Public Class MyriadLog
 
         ' Marked as handled before the final event is raised.
         ev.Handled = True
+        ev.Params = params
 
         RaiseEvent HourStartTimesUpdated(Me, ev)
 
