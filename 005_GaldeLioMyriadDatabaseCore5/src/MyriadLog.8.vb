@@ -434,7 +434,7 @@ Partial Public Class MyriadLog
                     End If
 
                 Next
-                If .Notes.Count > 0 Then .InformationLevel = .InformationLevel Or LogItem.AdditionalInfoEnum.FullNotes Or LogItem.AdditionalInfoEnum.HasNotes
+                If .Notes IsNot Nothing AndAlso .Notes.Count > 0 Then .InformationLevel = .InformationLevel Or LogItem.AdditionalInfoEnum.FullNotes Or LogItem.AdditionalInfoEnum.HasNotes
             End If
 
 
