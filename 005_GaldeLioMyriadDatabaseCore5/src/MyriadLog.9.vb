@@ -153,7 +153,12 @@ Partial Public Class MyriadLog
                                     ' Rejected items can only be written after the insert,
                                     ' because they are stamped with the new Reference.
                                     If logItem.RejectedItems IsNot Nothing AndAlso logItem.RejectedItems.Count > 0 Then
-                                        WriteItemTestedRejectedItems(logItem, cn, transaction, silentMode:=silentMode)
+                                        If WriteItemTestedRejectedItems(logItem, cn, transaction, silentMode:=silentMode) = False Then
+                                            transaction.Rollback()
+                                            cn.Close()
+                                            ___BRDebug.ExitMethod($"Failed to AddHour while writing logitem rejected items")
+                                            Return False
+                                        End If
                                     End If
                                     ' Note failures are treated like insert failures: the
                                     ' whole hour is rolled back, not just this item.
@@ -207,6 +212,8 @@ Partial Public Class MyriadLog
             End Using
         Catch ex As Exception
             ___BRDebug.ReportError($"opening a connection to the database to update add the hour '{hourDateTimeStartUtc.ToLocalTime.ToString}'", ex, silentMode)
+            ___BRDebug.ExitMethod($"Failed to AddHour")
+            Return False
         End Try
 
 
