@@ -312,7 +312,7 @@ Partial Public Class MyriadLog
         hourItem.HourMode = DbCoreShared.QaeModeEnum.LiveAssist
         Dim newItem As LogItem = hourItem.GetAsLogItem
         newItem.ItemStatus = LogItemStatusEnum.Bad
-        newItem.EstimatedStartDateTimeUtc = hourDateUtc
+        newItem.EstimatedStartDateTimeUtc = hourItem.HourStartDateTimeUtc
         logItems.Add(newItem)
 
         Return logItems
@@ -447,7 +447,7 @@ Partial Public Class MyriadLog
                                           " AND [ItemStatus]<>" & CStr(LogItemStatusEnum.Complete) & " " &
                                           "ORDER BY [SequenceBase],[SequenceIndex] ASC"
 
-                Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(startTime)
+                Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(startTime.ToUniversalTime)
 
                 Using sqlCmd As New SqlCommand(sqlString, sqlCn)
                     sqlCmd.Parameters.Add("@SequenceBase", SqlDbType.Int).Value = sequenceBase
