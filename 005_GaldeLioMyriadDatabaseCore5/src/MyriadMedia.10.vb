@@ -180,8 +180,8 @@ Partial Public Class MyriadMedia
                deckInsertCmd.Parameters.Add("@Position", Data.SqlDbType.Int).Value = 0
 
                ' Only category-list attributes with a positive number get a deck row. This loop
-               ' walks the full list, not the distinct one.
-               For Each attribute In attributes
+               ' walks the distinct list, like the attribute insert above.
+               For Each attribute In attributes.Distinct
                   If attribute.AttributeType = AttributeTypeInfo.AttributesTypeEnum.CategoryList AndAlso attribute.AttributeNumber > 0 Then
                      ' Each deck row takes its station from the attribute itself, so it can
                      ' differ from the stationId used for the deletes above.
