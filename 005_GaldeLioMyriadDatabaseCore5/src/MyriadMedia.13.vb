@@ -254,7 +254,7 @@ WHERE ((MediaId=@mediaId)
       'there ARE files so start copy
       If Not Await Task.Run(Function()
                               'if is one is a URL and another is on a LAN then it can be abandoned here
-                              If SourceBasePath Like "http[s]*://*" = False Then
+                              If (SourceBasePath Like "http://*" OrElse SourceBasePath Like "https://*") = False Then
                                 'can't do these checks on a URL (won't connect to the folder)
                                 ' For a source not matched as a URL, the destination folder must be reachable,
                                 ' otherwise the copy is abandoned.
