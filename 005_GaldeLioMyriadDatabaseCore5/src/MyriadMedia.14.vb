@@ -101,6 +101,7 @@ Partial Public Class MyriadMedia
         If Not deleteSuccess Then
             LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Couldn't delete destination", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("Failed to delete any existing item")
+            Return False
         End If
 
         ' files
@@ -150,6 +151,11 @@ Partial Public Class MyriadMedia
                 Function()
                     Return _MyriadDatabase.Directories.MoveFilesAsync(sourceDirFiles, silentMode:=silentMode)
                 End Function)
+            If Not filesWereMoved Then
+                LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Failed to move files", EventItem.DirectoryEventStatusEnum.Failed)
+                Call ExitMethod("Failed to move files")
+                Return False
+            End If
 
         End If
 
