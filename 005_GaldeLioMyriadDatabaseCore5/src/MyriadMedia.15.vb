@@ -90,6 +90,8 @@ Partial Public Class MyriadMedia
             ___BRDebug.ExitMethod2(DebugMode.Normal, "")
             Return result
         Catch ex As Exception
+            ___BRDebug.ReportError("deleting expired Media items", ex, True)
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "Error")
             Return result
         Finally
             _DeleteExpiredMediaSemaphore.Release()
