@@ -146,7 +146,7 @@ Partial Public Class MyriadMedia
 				LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaList, mediaId, "", "Failed to create Mixdown")
 			End If
 			___BRDebug.ExitMethod("failed to mixdown")
-			Return True
+			Return False
 		End If
 
 		' got it
@@ -212,7 +212,7 @@ Partial Public Class MyriadMedia
 				LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaList, mediaId, "", "Failed to write media Item to database")
 			End If
 			___BRDebug.ExitMethod("failed to writeItem")
-			Return True
+			Return False
 
 		End If
 
