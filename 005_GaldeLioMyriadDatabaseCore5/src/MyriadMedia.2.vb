@@ -418,9 +418,12 @@ Partial Public Class MyriadMedia : Implements IMedia
         ' database lookup. For example, if "ABC" and "ABC-1" belong to other items, "ABC-2" is
         ' returned.
         While suffix <= 10000
-            ' silentMode is True, so lookup errors are not reported from here. Such a lookup
-            ' returns 0 and is accepted at the check below.
-            Dim foundMediaId As Integer = _MyriadDatabase.Media.FindMediaIdByExternalReference(candidate, True)
+            ' Lookup errors are not reported from here. A failed lookup returns Nothing, because
+            ' the candidate cannot be confirmed as free.
+            Dim foundMediaId As Integer = 0
+            If Not TryFindMediaIdByExternalReference(candidate, foundMediaId) Then
+                Return Nothing
+            End If
 
             If foundMediaId = 0 Then
                 Return candidate
@@ -438,6 +441,30 @@ Partial Public Class MyriadMedia : Implements IMedia
 
         ' Reached only when all 10001 candidates belong to other items.
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' looks up the lowest media id holding the external reference (0 if none); returns False if the lookup failed
+    ''' </summary>
+    Private Function TryFindMediaIdByExternalReference(ByVal externalReference As String, ByRef mediaId As Integer) As Boolean
+        mediaId = 0
+        If String.IsNullOrWhiteSpace(externalReference) Then
+            Return True
+        End If
+        Try
+            Using cn As SqlClient.SqlConnection = _MyriadDatabase.GetNewDbConnection(False)
+                Using cm As New SqlClient.SqlCommand("SELECT TOP 1 MediaID FROM Media WHERE Media.ExternalReference=@ExternalReference ORDER BY MediaId", cn)
+                    cm.Parameters.AddWithValue("@ExternalReference", externalReference)
+                    Dim result As Object = cm.ExecuteScalar
+                    If result IsNot Nothing Then
+                        mediaId = CInt(result)
+                    End If
+                    Return True
+                End Using
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
     End Function
 
     ''' <summary>
