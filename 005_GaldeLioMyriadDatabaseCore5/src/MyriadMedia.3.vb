@@ -175,6 +175,7 @@ order by LastSeqNumber"
         'get the user's|player's preferences
         If user.Preferences Is Nothing OrElse user.Preferences.MediaItems Is Nothing Then Return Nothing
         'exit if the preferences show no permission for this player
+        If user.MyriadPermissions?.MediaItems Is Nothing Then Return Nothing
         If user.MyriadPermissions?.MediaItems IsNot Nothing Then
             If Not user.MyriadPermissions.MediaItems.AllowEditPersonalMedia Then
                 If Not silentMode Then MessageBox.Show(String.Format("You do not have the correct access rights to create any new Media Items in your Personal Area ({0} to {1})", user.MyriadPermissions.MediaItems.PersonalMediaRangeStartId.ToString, user.MyriadPermissions.MediaItems.PersonalMediaRangeEndId.ToString), GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
@@ -184,7 +185,7 @@ order by LastSeqNumber"
         Dim searchStartId As Integer = user.MyriadPermissions.MediaItems.PersonalMediaRangeStartId
 
         'get the first available ID after the StartId
-        Dim id As Integer = ReadFirstAvailableId(searchStartId, False)
+        Dim id As Integer = ReadFirstAvailableId(searchStartId, silentMode)
 
         'exit if there are no IDs remaining (ID will be Nothing)
         If Not IsMediaIdValid(id) Then Return Nothing
