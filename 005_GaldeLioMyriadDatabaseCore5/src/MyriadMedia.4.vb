@@ -96,7 +96,7 @@ Partial Public Class MyriadMedia
                         _DebugStream.Append($"Trying To update ItemTitle '{item.ItemTitle}'")
                         'update the ItemTitle name
                         Using titleLookupCommand = New SqlCommand("SELECT ItemTitleId,ItemTitle FROM [ItemTitles] WHERE ItemTitle=@ItemTitle", dbConnection, dbTransaction)
-                            titleLookupCommand.Parameters.Add("@ItemTitle", SqlDbType.NVarChar).Value = item.ItemTitle
+                            titleLookupCommand.Parameters.Add("@ItemTitle", SqlDbType.NVarChar).Value = StringLeft(item.ItemTitle, 250).Trim
 
                             Try
                                 ' Each reader is closed before the next command runs. Without
@@ -107,13 +107,13 @@ Partial Public Class MyriadMedia
                                     Dim titleValue = SafeItem(reader, "ItemTitle", "")
                                     item.ItemTitleId = SafeItem(Of Integer)(reader, "ItemTitleId", 0)
                                     reader.Close()
-                                    If item.ItemTitleId > 0 And titleValue <> item.ItemTitle Then
+                                    If item.ItemTitleId > 0 And titleValue <> StringLeft(item.ItemTitle, 250).Trim Then
                                         _DebugStream.Append("Case Correcting ItemTitleId: " & item.ItemTitleId)
                                         ' A failed case correction is only reported. The existing
                                         ' ItemTitleId is still used and the save goes on.
                                         Try
                                             Using updateCommand = New SqlCommand("UPDATE ItemTitles SET ItemTitle=@ItemTitle WHERE ItemTitleID=@ItemTitleId", dbConnection, dbTransaction)
-                                                updateCommand.Parameters.AddWithValue("@ItemTitle", item.ItemTitle)
+                                                updateCommand.Parameters.AddWithValue("@ItemTitle", StringLeft(item.ItemTitle, 250).Trim)
                                                 updateCommand.Parameters.AddWithValue("@ItemTitleId", item.ItemTitleId)
                                                 DatabaseFn.ExecuteNonQueryRetry(updateCommand, 5, 250)
                                             End Using
