@@ -356,7 +356,8 @@ BRDebug.Append("export using original format")
 
                     ' A failed metadata write marks this step as failed in the progress
                     ' display but does not fail the export.
-                    If mediaFile.WriteToFile(exportFilename, silentMode) = True Then
+                    Dim metadataWritten As Boolean = mediaFile.WriteToFile(exportFilename, silentMode)
+                    If metadataWritten = True Then
                         If .Progress IsNot Nothing Then
                             .Progress.CurrentActionProgress = 100
                             .Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
@@ -367,7 +368,7 @@ BRDebug.Append("export using original format")
                         End If
                     End If
 
-                    If .Progress IsNot Nothing Then
+                    If .Progress IsNot Nothing AndAlso metadataWritten Then
                         .Progress.CurrentActionProgress = 100
                         .Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
                     End If
