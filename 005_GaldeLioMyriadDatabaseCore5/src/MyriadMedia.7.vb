@@ -270,7 +270,7 @@ Partial Public Class MyriadMedia
     ''' </summary>
     Public Function CreateItemImageThumbnails(mediaImage As MediaImage) As Boolean
         Try
-            Dim mainImage As Image = Image.FromFile(mediaImage.Location)
+            Using mainImage As Image = Image.FromFile(mediaImage.Location)
             If mainImage Is Nothing Then
                 Return False
             Else
@@ -294,15 +294,17 @@ Partial Public Class MyriadMedia
                                 ' keeping its aspect ratio. Example: a 1000x500 image with a
                                 ' 100x100 setting becomes 100x100, squashed horizontally. CInt
                                 ' rounds half to even, so a width of 64.5 becomes 64.
-                                Dim bmp As New Bitmap(mainImage, CInt(thumbSize.Width), CInt(thumbSize.Height))
-                                ' Always PNG, whatever extension the target filename has.
-                                bmp.Save(filename, System.Drawing.Imaging.ImageFormat.Png)
+                                Using bmp As New Bitmap(mainImage, CInt(thumbSize.Width), CInt(thumbSize.Height))
+                                    ' Always PNG, whatever extension the target filename has.
+                                    bmp.Save(filename, System.Drawing.Imaging.ImageFormat.Png)
+                                End Using
                             Catch ex As Exception
                             End Try
                         End If
                     End If
                 Next
             End If
+            End Using
         Catch ex As Exception
             Return False
 
