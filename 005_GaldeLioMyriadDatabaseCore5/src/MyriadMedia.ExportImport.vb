@@ -255,6 +255,7 @@ Partial Public Class MyriadMedia
                         End Try
                     Catch ex As Exception
                         ReportErrorTopMost($"exporting the info for media item {mediaId} to {filename}", ex, silentMode)
+                        success = False
                     End Try
                     If pars.Progress IsNot Nothing Then
                         If success Then
