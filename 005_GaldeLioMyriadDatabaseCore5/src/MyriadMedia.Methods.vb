@@ -238,6 +238,7 @@ Partial Public Class MyriadMedia
 
           Using cmd As New SqlCommand(sql_all.Value, newConn, tran)
             cmd.Parameters.Add("@MediaId", SqlDbType.Int).Value = mediaId
+            Dim committed As Boolean = False
 
 
             Try
@@ -430,15 +431,16 @@ ELSE
               ' The commit runs only after every file has been moved or deleted, so a file
               ' failure rolls back the row deletes.
               tran.Commit()
+              committed = True
 
               ' The cache, history and ItemDeleted event are updated only if rows or files were
               ' actually removed.
               If hasDeleted Then
                 CacheRemove(mediaId)
 
-                ' The message names the recycle folder whenever wantToRecycle is set, even if
-                ' that path came back empty.
-                If writeHistory Then LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Deleted, mediaId, "", If(Not wantToRecycle, "", $"Recycled to: '{recyclePath}'"), EventItem.DirectoryEventStatusEnum.Success)
+                ' The message names the recycle folder only when wantToRecycle is set and that
+                ' path is not empty.
+                If writeHistory Then LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Deleted, mediaId, "", If(Not wantToRecycle OrElse recyclePath = "", "", $"Recycled to: '{recyclePath}'"), EventItem.DirectoryEventStatusEnum.Success)
 
                 RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs(mediaId, MyriadMediaEventArgsBase.ActionFlags.ItemDeleted))
               End If
@@ -452,7 +454,12 @@ ELSE
               Return True
             Catch ex As Exception
               ' Failures outside the per-file handlers, including the row deletes, roll back
-              ' here.
+              ' here. After the commit the item is already deleted, so a failure is only reported.
+              If committed Then
+                BRDebug.ReportError(String.Format("completing the delete of media item {0}", mediaId), ex, silentMode)
+                BRDebug.ExitMethod("Success")
+                Return True
+              End If
               tran.Rollback()
 
               If progItm IsNot Nothing Then
