@@ -202,7 +202,7 @@ Partial Public Class MyriadMedia
                     ' the whole item.
                     Dim allInfosXml As XElement = XElement.Parse(allInfos)
                     Try
-                        ' Entries for which SetXml returns False stay in the list as Nothing.
+                        ' Entries for which SetXml returns False are left out of the list.
                         Dim infos As List(Of MediaItemInfo) = allInfosXml.Descendants("i").ToList.Select(Function(x)
                                                                                                            Dim info As New MediaItemInfo
                                                                                                            If info.SetXml(x) Then
@@ -210,7 +210,7 @@ Partial Public Class MyriadMedia
                                                                                                            Else
                                                                                                                Return Nothing
                                                                                                            End If
-                                                                                                       End Function).ToList
+                                                                                                       End Function).Where(Function(i) i IsNot Nothing).ToList
 
                         Select Case .ContentType
                             Case MediaItem.ContentTypesEnum.Command
