@@ -193,7 +193,7 @@ Partial Public Class MyriadMedia
                 If params.ImportFileProgress IsNot Nothing Then params.ImportFileProgress.Success = ProgressItem.SuccessEnum.Failure
 
                 If params.WriteHistory Then
-                    LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId, params.InformationFilename, "File not found", DirectoryEventStatusEnum.Success)
+                    LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId, params.InformationFilename, ex.Message, DirectoryEventStatusEnum.Failure)
                 End If
                 Dim errorMessage = ReportErrorTopMost($"copying the file '{importFileName}' to '{destinationFilename}'", ex, silentMode)
                 ExitMethod2(DebugMode.Normal, "failed during copy/move file into place")
@@ -274,7 +274,7 @@ Partial Public Class MyriadMedia
                     End If
 
                     If params.WriteHistory Then
-                        LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId, params.InformationFilename, copyFile.GetLastErrorDescription, DirectoryEventStatusEnum.Success)
+                        LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId, params.InformationFilename, copyFile.GetLastErrorDescription, DirectoryEventStatusEnum.Failure)
                     End If
 
                     If silentMode = False Then
@@ -291,7 +291,7 @@ Partial Public Class MyriadMedia
                     isReserved = False
                 End If
                 If params.WriteHistory Then
-                    LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId, params.InformationFilename, copyFile.GetLastErrorDescription, DirectoryEventStatusEnum.Success)
+                    LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId, params.InformationFilename, copyFile.GetLastErrorDescription, DirectoryEventStatusEnum.Failure)
                 End If
                 If silentMode = False Then If params.ImportFileProgress IsNot Nothing Then params.ImportFileProgress.Success = ProgressItem.SuccessEnum.Failure
                 Dim errorText = ReportError($"importing '{importFileName}'", ex, silentMode)
