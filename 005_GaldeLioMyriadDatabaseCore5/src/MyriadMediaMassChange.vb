@@ -298,6 +298,7 @@ Partial Public Class MyriadMedia
 
           ' Enabled fields overwrite an existing value with the same field type, or add it if
           ' there is none.
+          If p.CustomFields IsNot Nothing Then
           For Each field As MassChangeCustomField In p.CustomFields
             If field.IsEnabled Then
               If item.CustomFields.ContainsKey(CInt(field.FieldType.FieldType)) Then
@@ -307,6 +308,7 @@ Partial Public Class MyriadMedia
               End If
             End If
           Next
+          End If
 
           ' From here on only params is used.
           p = Nothing
