@@ -189,7 +189,7 @@ Partial Public Class MyriadMedia
 						' NumericIntValue1..7 column for that day. The hour is a bit mask in local
 						' time: at 14:00 local the mask is 2^14 = 16384. An item passes when that
 						' bit is clear or when there is no bookings row.
-						Dim weekdayNumber As Integer = Weekday(restrictDateTime, FirstDayOfWeek.Monday)
+						Dim weekdayNumber As Integer = Weekday(restrictDateTime.ToLocalTime, FirstDayOfWeek.Monday)
 						Dim hour As Double = Math.Pow(2, restrictDateTime.ToLocalTime.Hour)
 						.AppendLine($" AND ((MediaScheduling.NumericIntValue{weekdayNumber.ToInvariantString} & {hour} =0) OR (MediaScheduling.NumericIntValue{weekdayNumber.ToInvariantString} IS NULL)) ")
 					End If
@@ -395,7 +395,7 @@ Partial Public Class MyriadMedia
 							Case SearchMediaParams.AlbumSearchEnum.Specific
 								AddParamSqlWithNullNVarchar(True, adSqlR, "Albums.AlbumTitle", "@AlbumTitle", params.AlbumTitle, adparams, " AND ")
 							Case SearchMediaParams.AlbumSearchEnum.Any
-								ConcatSql(adSqlR, "AND", " (Albums.AlbumTitle IS NOT NULL OR Albums.AlbumTitle > '')")
+								ConcatSql(adSqlR, "AND", " (Albums.AlbumTitle IS NOT NULL AND Albums.AlbumTitle > '')")
 							Case SearchMediaParams.AlbumSearchEnum.None
 								AddParamSqlWithNullNVarchar(True, adSqlR, "Albums.AlbumTitle", "@AlbumTitle", Nothing, adparams, " AND ")
 							Case Else
@@ -406,7 +406,7 @@ Partial Public Class MyriadMedia
 					If params.SearchExternalReference Then
 						Select Case params.ExternalReferenceSearchType
 							Case SearchMediaParams.FieldSearchTypeEnum.Any
-								ConcatSql(adSqlR, "AND", " (Media.ExternalReference IS NOT NULL OR Media.ExternalReference > '')")
+								ConcatSql(adSqlR, "AND", " (Media.ExternalReference IS NOT NULL AND Media.ExternalReference > '')")
 							Case SearchMediaParams.FieldSearchTypeEnum.None
 								AddParamSqlWithNullNVarchar(True, adSqlR, "Media.ExternalReference", "@ExternalReference", Nothing, adparams, " AND ")
 							Case SearchMediaParams.FieldSearchTypeEnum.Specific
