@@ -165,7 +165,9 @@ Public Class MyriadTaskManager
         runningStates.AddRange({MyriadTasks.MyriadTaskBase.TaskStatusEnum.Starting, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running,
                                    MyriadTasks.MyriadTaskBase.TaskStatusEnum.Preparing, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
                                    MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelling})
-        Return _Tasks.Where(Function(t) runningStates.Contains(t.Status)).Count
+        SyncLock _TasksLockObject
+            Return _Tasks.Where(Function(t) runningStates.Contains(t.Status)).Count
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -186,7 +188,9 @@ Public Class MyriadTaskManager
                     End If
                 Next
             ElseIf runningCount = 1 Then
-                runningTaskExample = _Tasks.First()
+                runningTaskExample = _Tasks.First(Function(t) {MyriadTasks.MyriadTaskBase.TaskStatusEnum.Starting, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running,
+                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Preparing, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
+                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelling}.Contains(t.Status))
             End If
         End SyncLock
         ' The exceptions are thrown after the lock is released. In that case the timer is left
@@ -206,36 +210,42 @@ Public Class MyriadTaskManager
 #Region " Timer Tick Handling "
 
     Public Sub Sweepup() Implements MyriadTasks.IMyriadTaskManager.Sweepup
-        If _Tasks.Count = 0 Then Exit Sub
-        ' The loop runs backwards for the same reason as in RemoveAllFinishedTasks. Null
-        ' entries are dropped without an event.
-        For i = _Tasks.Count - 1 To 0 Step -1
-            Dim myTsk As MyriadTasks.MyriadTaskBase = _Tasks(i)
-            If myTsk Is Nothing Then
-                _Tasks.RemoveAt(i)
-                Continue For
-            End If
-            Select Case myTsk.Status
-                Case MyriadTasks.MyriadTaskBase.TaskStatusEnum.Created,
-                    MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
-                    MyriadTasks.MyriadTaskBase.TaskStatusEnum.Finished,
-                    MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelled,
-                    MyriadTasks.MyriadTaskBase.TaskStatusEnum.Faulted
+        Dim removedTasks As New List(Of MyriadTasks.MyriadTaskBase)
+        SyncLock _TasksLockObject
+            If _Tasks.Count = 0 Then Exit Sub
+            ' The loop runs backwards for the same reason as in RemoveAllFinishedTasks. Null
+            ' entries are dropped without an event.
+            For i = _Tasks.Count - 1 To 0 Step -1
+                Dim myTsk As MyriadTasks.MyriadTaskBase = _Tasks(i)
+                If myTsk Is Nothing Then
+                    _Tasks.RemoveAt(i)
+                    Continue For
+                End If
+                Select Case myTsk.Status
+                    Case MyriadTasks.MyriadTaskBase.TaskStatusEnum.Created,
+                        MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
+                        MyriadTasks.MyriadTaskBase.TaskStatusEnum.Finished,
+                        MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelled,
+                        MyriadTasks.MyriadTaskBase.TaskStatusEnum.Faulted
 
-                    ' Only idle or ended tasks are swept. Starting, Running, Preparing and
-                    ' Cancelling tasks stay whatever their age. With a 24 hour limit, a task
-                    ' created at 08:00 UTC is removed at the first tick after 08:00 UTC the
-                    ' next day. The comparison is strict, so exactly 24 hours is not yet old
-                    ' enough.
-                    If myTsk.CreatedDateTimeUtc + TimeSpan.FromHours(_CleanupFreqHours) < Date.UtcNow Then
-                        ___BRDebug.Append2(DebugMode.Info, $"Removing task ({myTsk.SubTitle}, {myTsk.Summary}) as it was created more than {_CleanupFreqHours} hours ago")
-                        myTsk.Dispose()
-                        _Tasks.RemoveAt(i)
-                        ' One TasksRemoved event is raised per task here, whereas
-                        ' RemoveAllFinishedTasks raises a single event for the whole batch.
-                        RaiseEvent TasksRemoved(Me, New MyriadTasks.MyriadTaskEventArgs({myTsk}))
-                    End If
-            End Select
+                        ' Only idle or ended tasks are swept. Starting, Running, Preparing and
+                        ' Cancelling tasks stay whatever their age. With a 24 hour limit, a task
+                        ' created at 08:00 UTC is removed at the first tick after 08:00 UTC the
+                        ' next day. The comparison is strict, so exactly 24 hours is not yet old
+                        ' enough.
+                        If myTsk.CreatedDateTimeUtc + TimeSpan.FromHours(_CleanupFreqHours) < Date.UtcNow Then
+                            ___BRDebug.Append2(DebugMode.Info, $"Removing task ({myTsk.SubTitle}, {myTsk.Summary}) as it was created more than {_CleanupFreqHours} hours ago")
+                            _Tasks.RemoveAt(i)
+                            removedTasks.Add(myTsk)
+                        End If
+                End Select
+            Next
+        End SyncLock
+        For Each myTsk In removedTasks
+            myTsk.Dispose()
+            ' One TasksRemoved event is raised per task here, whereas
+            ' RemoveAllFinishedTasks raises a single event for the whole batch.
+            RaiseEvent TasksRemoved(Me, New MyriadTasks.MyriadTaskEventArgs({myTsk}))
         Next
     End Sub
 
@@ -313,7 +323,6 @@ Public Class MyriadTaskManager
             If myriadTask Is Nothing Then
                 result = New BooleanResult(False, "Task not found.")
             ElseIf myriadTask.Status = MyriadTasks.MyriadTaskBase.TaskStatusEnum.Finished OrElse
-                myriadTask.Status = MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelling OrElse
                 myriadTask.Status = MyriadTasks.MyriadTaskBase.TaskStatusEnum.Faulted OrElse
                 myriadTask.Status = MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelled Then
                 _Tasks.Remove(myriadTask)
