@@ -385,9 +385,10 @@ Public MustInherit Class MyriadTaskBase
             SetStatus(TaskStatusEnum.Starting)
             ' The token stops the work being scheduled if cancellation was already requested.
             ' StartTask does not wait for the work. Exceptions from DoTaskWorkAsync end up in the
-            ' stored task, not in the Catch blocks below. Moving the status to Running and
-            ' Finished is up to the work itself.
+            ' stored task, not in the Catch blocks below; a continuation then sets Faulted. Moving
+            ' the status to Running and Finished is up to the work itself.
             _TaskWorkload = Task.Run(Function() DoTaskWorkAsync(), CancellationToken)
+            _TaskWorkload.ContinueWith(Sub(t) SetStatusWithException(TaskStatusEnum.Faulted, t.Exception.GetBaseException()), TaskContinuationOptions.OnlyOnFaulted)
             Return New BooleanResult(True)
         Catch e As TaskCanceledException
             SetStatus(TaskStatusEnum.Cancelled)
@@ -583,9 +584,10 @@ Public MustInherit Class MyriadTaskBase
     ''' <returns></returns>
     ''' <remarks></remarks>
     Protected Sub SetProgress(progress As Single)
-        ' The update is queued on the dispatcher and runs after this method returns. CInt rounds
+        ' When a dispatcher is assigned, the update is queued on it and runs after this method
+        ' returns; otherwise it runs at once. CInt rounds
         ' half to even, so 42.5 reports 42 and 43.5 reports 44.
-        Dispatcher.InvokeAsync(Sub()
+        Dim update As Action = Sub()
                                    If Me.Progress IsNot Nothing Then
                                        'will fire two events but DP only triggers when dirty.
                                        Me.Progress.CurrentActionProgress = progress
@@ -593,7 +595,12 @@ Public MustInherit Class MyriadTaskBase
                                    End If
 
                                    TaskManager?.TaskProgressChanged(Me, New ProgressChangedEventArgs(CInt(progress), Nothing))
-                               End Sub)
+                               End Sub
+        If Dispatcher IsNot Nothing Then
+            Dispatcher.InvokeAsync(update)
+        Else
+            update()
+        End If
     End Sub
 
     ''' <summary>
@@ -732,9 +739,10 @@ Public MustInherit Class MyriadTaskBase
         TaskManager = manager
 
         ' When synchronous, the caller gets DoPrepareWorkAsync's own result. Otherwise True is
-        ' returned as soon as the work is queued, and its result is kept in _TaskWorkload. Nothing
-        ' in this class moves the status to Prepared, so DoPrepareWorkAsync must do so before
-        ' StartTask will accept the task.
+        ' returned as soon as the work is queued, and its result is kept in _TaskWorkload; if that
+        ' work throws or fails while the task is still Preparing, a continuation sets Faulted.
+        ' Nothing in this class moves the status to Prepared, so DoPrepareWorkAsync must do so
+        ' before StartTask will accept the task.
         If PrepareTaskIsSynchronous Then
             Dim prepareResult = Await DoPrepareWorkAsync(params)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "")
@@ -742,6 +750,14 @@ Public MustInherit Class MyriadTaskBase
         End If
 
         _TaskWorkload = Task.Run(Function() DoPrepareWorkAsync(params), CancellationToken)
+        _TaskWorkload.ContinueWith(Sub(t)
+                                       If Status <> TaskStatusEnum.Preparing Then Return
+                                       If t.IsFaulted Then
+                                           SetStatusWithException(TaskStatusEnum.Faulted, t.Exception.GetBaseException())
+                                       ElseIf Not t.Result.Result Then
+                                           SetStatus(TaskStatusEnum.Faulted)
+                                       End If
+                                   End Sub, TaskContinuationOptions.NotOnCanceled)
 
         ___BRDebug.ExitMethod2(DebugMode.Normal, "")
         Return New BooleanResult(True)
