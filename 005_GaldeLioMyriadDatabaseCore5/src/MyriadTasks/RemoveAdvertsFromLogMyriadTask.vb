@@ -142,7 +142,7 @@ Public Class RemoveAdvertsFromLogMyriadTask
             End If
 
         Catch ex As Exception
-            Me.TaskResult = New ObjectResult(Of UnScheduleResult)(ex)
+            Me.TaskResult = New ObjectResult(Of MyriadLog.RemoveAdvertsResult)(ex)
             Me.SetStatusWithException(TaskStatusEnum.Faulted, ex)
             Return New BooleanResult(ex)
         End Try
