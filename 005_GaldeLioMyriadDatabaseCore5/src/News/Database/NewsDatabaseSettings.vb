@@ -931,13 +931,12 @@ Public Class NewsDatabaseSettings
             'Mark the words with a unique string
             For Each highlightWord In HighlightWords
                 ' Only the start of the word is anchored by \b, so "rain" also marks the first
-                ' four letters of "rainfall". The word is inserted as regex text, not escaped, so
-                ' characters like . or ( act as pattern syntax. An invalid pattern throws
-                ' ArgumentException, and because text is ByRef, it then keeps raw markers from
-                ' earlier words. An empty or Nothing entry leaves just "(?i)\b", which matches at
+                ' four letters of "rainfall". The word is escaped before it is inserted, so
+                ' characters like . or ( match literally rather than acting as pattern syntax.
+                ' An empty or Nothing entry leaves just "(?i)\b", which matches at
                 ' every word boundary and inserts empty spans. Matching is case-insensitive
                 ' through both (?i) and the option.
-                Dim pattern As String = "(?i)" & "\b" & highlightWord
+                Dim pattern As String = "(?i)" & "\b" & System.Text.RegularExpressions.Regex.Escape(If(highlightWord, String.Empty))
                 ' The matched text (m.Value) keeps its original casing. Words are applied in list
                 ' order. With "fire" before "fireman", "fireman" becomes marker+fire+marker+"man",
                 ' so the longer word no longer matches.
