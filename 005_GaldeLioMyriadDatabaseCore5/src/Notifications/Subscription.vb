@@ -179,7 +179,7 @@ Public Class Subscription
                 _AllRecipientsString = value
                 ' Clears the current list in place rather than replacing it, so callers already
                 ' holding that list see the new contents.
-                _Recipients.Clear()
+                Recipients.Clear()
                 If Not String.IsNullOrWhiteSpace(_AllRecipientsString) Then
                     Try
                         ' Splits on commas without trimming, e.g. "a, b" gives "a" and " b".
