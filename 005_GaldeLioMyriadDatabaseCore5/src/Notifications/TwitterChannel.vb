@@ -107,6 +107,10 @@ Private _TwitterCtx As TwitterContext
         End If
 
         Dim wResults as SendSimpleNotificationResult = await SendSimpleNotificationAsync(New NotificationParams With {.FallbackInformation="This is a Test Notification from Myriad"}, {wDefaultRecipient}.ToList)
+        If wResults Is Nothing Then
+            MessageBox.Show("The Test Message was not sent", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
         If wResults.SuccessfullySent.Count > 0 Then
             MessageBox.Show($"The test notification was successfully sent to:{vbNewLine}{vbNewLine} {String.Join(vbNewLine, wResults.SuccessfullySent)}", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
         End If
@@ -192,7 +196,7 @@ Private _TwitterCtx As TwitterContext
             Try
                 ctx = New TwitterContext(_Handler.GetAuth)
             Catch ex As Exception
-                ReportError("authenticating with Twitter to send an event", ex, True)
+                wResult.FailedToSend.Add(ReportError("authenticating with Twitter to send an event", ex, True))
                 return wResult
             End Try
             _TwitterCtx = ctx
