@@ -27,9 +27,14 @@ Namespace PlayHistory
                 For Each filename As String In My.Computer.FileSystem.GetFiles(folder, FileIO.SearchOption.SearchAllSubDirectories, "*.xml")
 
                     ' XDocument.Load throws on a malformed file rather than returning Nothing.
-                    ' That throw reaches the outer Catch, which ends the scan, and templates
-                    ' already read are still returned.
-                    Dim xmlDocument As Xml.Linq.XDocument = Xml.Linq.XDocument.Load(filename)
+                    ' That throw is caught here, so the file is logged and skipped and the
+                    ' scan goes on with the remaining templates.
+                    Dim xmlDocument As Xml.Linq.XDocument = Nothing
+                    Try
+                        xmlDocument = Xml.Linq.XDocument.Load(filename)
+                    Catch ex As Exception
+                        AppendException2(ex)
+                    End Try
 
                     If xmlDocument Is Nothing Then
                         Append($"The report file {filename} could not be loaded.", DebugMode.Normal, DebugIndent.None)
