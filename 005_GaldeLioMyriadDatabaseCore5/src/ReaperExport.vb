@@ -2,6 +2,7 @@ Imports GaldeLio.Common5
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.Multimedia5
 Imports System.IO
+Imports System.Globalization
 Imports GaldeLio.MyriadCore5
 
 Public Class ReaperExport
@@ -131,7 +132,7 @@ Public Class ReaperExport
                     ' "promo.wav" gives "PROMO".
                     _Template &= String.Format(
 "  <TRACK {0}
-        NAME {1}
+        NAME ""{1}""
         PEAKCOL 16576
         BEAT -1
         AUTOMODE 0
@@ -152,7 +153,7 @@ Public Class ReaperExport
         TRACKID {2}
         PERF 0
         MIDIOUT -1
-        MAINSEND 1 0", "{" & _TrackId.ToUpper & "}", _AudioFile.Name.ToUpper.Replace(_AudioFile.Extension.ToUpper, ""), "{" & _TrackId.ToUpper & "}") & Environment.NewLine
+        MAINSEND 1 0", "{" & _TrackId.ToUpper & "}", Path.GetFileNameWithoutExtension(_AudioFile.Name).ToUpper, "{" & _TrackId.ToUpper & "}") & Environment.NewLine
 
                     _Template &=
 "    <VOLENV2
@@ -165,7 +166,7 @@ Public Class ReaperExport
                     ' seconds. Volume 100 becomes 1 and 50 becomes 0.5.
                     For Each _VolumeInstruction In _Logger.VolumeInstructionPoints
                         _Template &=
-String.Format("      PT {0} {1} 0", (_Logger.SessionOffset + _VolumeInstruction.Position).TotalSeconds, _VolumeInstruction.Volume / 100) & Environment.NewLine
+String.Format(CultureInfo.InvariantCulture, "      PT {0} {1} 0", (_Logger.SessionOffset + _VolumeInstruction.Position).TotalSeconds, _VolumeInstruction.Volume / 100) & Environment.NewLine
                     Next
                     _Template &= ">" & Environment.NewLine
                     ' Formats other than Wave and Mp3 use their file extension without the dot,
@@ -183,7 +184,7 @@ String.Format("      PT {0} {1} 0", (_Logger.SessionOffset + _VolumeInstruction.
                     ' the source, and IID counts items from 1 within the track. IGUID and GUID are
                     ' new each time.
                     _Template = _Template &
-                        String.Format(
+                        String.Format(CultureInfo.InvariantCulture,
 "    <ITEM
           POSITION {0}
           SNAPOFFS 0
@@ -208,7 +209,7 @@ String.Format("      PT {0} {1} 0", (_Logger.SessionOffset + _VolumeInstruction.
         >
       >",
             _Logger.SessionOffset.TotalSeconds, _Logger.AudioOffset.Length.TotalSeconds, "{" & Guid.NewGuid.ToString.ToUpper() & "}", (_LoggerIndex + 1), _Logger.Title, _Logger.AudioOffset.Start.TotalSeconds, "{" & Guid.NewGuid.ToString.ToUpper() & "}", _AudioFormat, _Logger.AudioPath) & Environment.NewLine
-                    If _Progress IsNot Nothing Then _Progress.CurrentActionProgress = (_LoggerIndex + 1) / tracks.Count * 100
+                    If _Progress IsNot Nothing Then _Progress.CurrentActionProgress = (tracks.IndexOf(_Track) + (_LoggerIndex + 1) / _Track.Items.Count) / _TracksToExport.Count * 100
                 Next
             Next
             ' Closes the REAPER_PROJECT block opened in the header.
