@@ -341,7 +341,8 @@ ORDER BY    sys.databases.name ", dbc)
 
                     Return True
                 Catch ex As Exception
-                    ' No error is reported here; the caller only sees False.
+                    ' The error is reported and the caller sees False.
+                    ReportError("reading the location information from the database to create the software version summary", ex, SilentMode)
                     Return False
                 End Try
 
