@@ -322,7 +322,9 @@ Namespace Schedule
                                         Case MyriadItemTypes.SongItem
                                             ruleNumber = 700000
                                     End Select
-                                    Return New RejectedItem(_StationId, itemType, selectedCatItem.MediaInfo.MediaId, ruleNumber + attrType * 100 + 10 + 3, 0, attributeNumber, attrInfo.Count, Nothing)
+                                    Return New RejectedItem(_StationId, itemType, selectedCatItem.MediaInfo.MediaId, ruleNumber + attrType * 100 + 10 + 3, 0, attributeNumber, attrInfo.Count, Nothing) With {
+                                        .RuleReason = 4
+                                    }
                                 End If
                             End If
                         Next
