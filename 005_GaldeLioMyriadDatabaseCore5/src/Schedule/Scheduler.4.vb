@@ -38,7 +38,8 @@ Partial Public Class Scheduler
         Dim currentDateAdjustedStationRules As StationRules = Await GetActiveStationRulesAsync(params.ChooseItemParams.Clock)
 
         ' The loop stops once the length strictly exceeds MinimumDuration, or at 10000 log items
-        ' when items keep adding little or no length.
+        ' when items keep adding little or no length, or when a clock without song slots can add
+        ' no link.
         Do Until runningDuration > settings.MinimumDuration Or currentParams.LogItems.Count >= 10000
             'Update generation progress dialog
             If currentParams.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
@@ -51,6 +52,7 @@ Partial Public Class Scheduler
 
             'Should We Add A Link?
             If settings.UseAutoAddLinkInterval And sameItemsInARow >= settings.AutoAddLinkInterval Then
+                Dim logItemsBeforeLink As Integer = currentParams.LogItems.Count
                 ' The counter is reset below even when there are no link slots or no link is
                 ' found, so a link is tried again only after another full interval.
                 If currentParams.LinkSlots.Count > 0 Then
@@ -124,6 +126,9 @@ Partial Public Class Scheduler
 
                     End If
 
+                End If
+                If currentParams.SongSlots.Count = 0 AndAlso currentParams.LogItems.Count = logItemsBeforeLink Then
+                    Exit Do
                 End If
                 'Always reset count
                 sameItemsInARow = 0
@@ -274,6 +279,8 @@ Partial Public Class Scheduler
                     StorePreviousItem(emergencyItem)
                 End If
 
+            ElseIf Not settings.UseAutoAddLinkInterval OrElse currentParams.LinkSlots.Count = 0 Then
+                Exit Do
             End If
 
             'Always increase count
