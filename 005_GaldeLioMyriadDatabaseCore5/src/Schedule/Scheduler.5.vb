@@ -164,7 +164,7 @@ Partial Public Class Scheduler
 
                             If cip.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
                                 Dim catText As String = catIndexSong.ToString
-                                Dim catAttribute = Me._ItStorage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexSong))
+                                Dim catAttribute = Me._ItStorage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
                                 If catAttribute IsNot Nothing Then catText = catAttribute.Description
                                 If cip.ScheduleCopyOnly Then
                                     cip.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
@@ -191,7 +191,7 @@ Partial Public Class Scheduler
                                 If catLength <= TimeSpan.Zero Then catLength = TimeSpan.FromMinutes(3.5)
                                 liTemp.ActualLength = catLength
 
-                                liTemp.SetFirstScheduledAttribute(cip.ChooseItemParams.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexSong))
+                                liTemp.SetFirstScheduledAttribute(cip.ChooseItemParams.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
 
                                 Me.StorePreviousItem(li)
 
