@@ -208,17 +208,19 @@ ORDER BY EstimatedStartDateUtc  ASC"
 $"
 SELECT * FROM
  (
+ SELECT * FROM (
   SELECT TOP(@nearestCount) [Log].EstimatedStartDateUtc,ABS(DATEDIFF(minute, @yesterdayDate, ISNULL([Log].EstimatedStartDateUtc, '2000-01-01 00:00:00'))) AS SepMins
     FROM  [Log]
     WHERE {If(params.ItemType Is Nothing, "", " [Log].ItemType=@itemType AND ")} [Log].MediaId=@mediaId and ([Log].SequenceBase>=@yesterdaySequenceStart AND [Log].SequenceBase<=@yesterdaySequenceEnd)  AND [Log].ItemStatus=@itemStatus
            AND [Log].Reference<>@ignoreLogReference
-    ORDER BY SepMins ASC
+    ORDER BY SepMins ASC) as Set1
  UNION
+ SELECT * FROM (
     SELECT TOP(@nearestCount) [Log].EstimatedStartDateUtc,ABS(DATEDIFF(minute, @tomorrowDate, ISNULL([Log].EstimatedStartDateUtc, '2000-01-01 00:00:00'))) AS SepMins
     FROM  [Log]
     WHERE {If(params.ItemType Is Nothing, "", " [Log].ItemType=@itemType AND ")} [Log].MediaId=@mediaId and ([Log].SequenceBase>=@tomorrowSequenceStart AND [Log].SequenceBase<=@tomorrowSequenceEnd)  AND [Log].ItemStatus=@itemStatus
            And [Log].Reference<>@ignoreLogReference
-    ORDER BY SepMins ASC
+    ORDER BY SepMins ASC) as Set2
   ) as t
 ORDER BY SepMins ASC"
 
@@ -246,17 +248,19 @@ ORDER BY EstimatedStartDateUtc  ASC"
 $"
 SELECT * FROM
  (
+ SELECT * FROM (
   SELECT TOP(@nearestCount) [Log].EstimatedStartDateUtc,ABS(DATEDIFF(minute, @yesterdayDate, ISNULL([Log].EstimatedStartDateUtc, '2000-01-01 00:00:00'))) AS SepMins
     FROM  [Log]
     WHERE {If(params.ItemType Is Nothing, "", " [Log].ItemType=@itemType AND ")} [Log].ItemTitleId=@ItemTitleId and ([Log].SequenceBase>=@yesterdaySequenceStart AND [Log].SequenceBase<=@yesterdaySequenceEnd)  AND [Log].ItemStatus=@itemStatus
            AND [Log].Reference<>@ignoreLogReference
-    ORDER BY SepMins ASC
+    ORDER BY SepMins ASC) as Set1
  UNION
+ SELECT * FROM (
     SELECT TOP(@nearestCount) [Log].EstimatedStartDateUtc,ABS(DATEDIFF(minute, @tomorrowDate, ISNULL([Log].EstimatedStartDateUtc, '2000-01-01 00:00:00'))) AS SepMins
     FROM  [Log]
     WHERE {If(params.ItemType Is Nothing, "", " [Log].ItemType=@itemType AND ")} [Log].ItemTitleId=@ItemTitleId and ([Log].SequenceBase>=@tomorrowSequenceStart AND [Log].SequenceBase<=@tomorrowSequenceEnd)  AND [Log].ItemStatus=@itemStatus
            And [Log].Reference<>@ignoreLogReference
-    ORDER BY SepMins ASC
+    ORDER BY SepMins ASC) as Set2
   ) as t
 ORDER BY SepMins ASC"
 
@@ -303,17 +307,19 @@ ORDER BY EstimatedStartDateUtc  ASC"
 $"
 SELECT * FROM
  (
+ SELECT * FROM (
   SELECT TOP(@nearestCount) [Log].EstimatedStartDateUtc,ABS(DATEDIFF(minute, @yesterdayDate, ISNULL([Log].EstimatedStartDateUtc, '2000-01-01 00:00:00'))) AS SepMins
     FROM  [Log] LEFT OUTER JOIN  MediaArtists ON [Log].MediaId = MediaArtists.MediaId
     WHERE {If(params.ItemType Is Nothing, "", " [Log].ItemType=@itemType AND ")} MediaArtists.ArtistId =@artistId and ([Log].SequenceBase>=@yesterdaySequenceStart AND [Log].SequenceBase<=@yesterdaySequenceEnd)  AND [Log].ItemStatus=@itemStatus
            AND [Log].Reference<>@ignoreLogReference
-    ORDER BY SepMins ASC
+    ORDER BY SepMins ASC) as Set1
  UNION
+ SELECT * FROM (
     SELECT TOP(@nearestCount) [Log].EstimatedStartDateUtc,ABS(DATEDIFF(minute, @tomorrowDate, ISNULL([Log].EstimatedStartDateUtc, '2000-01-01 00:00:00'))) AS SepMins
     FROM  [Log] LEFT OUTER JOIN  MediaArtists ON [Log].MediaId = MediaArtists.MediaId
     WHERE {If(params.ItemType Is Nothing, "", " [Log].ItemType=@itemType AND ")} MediaArtists.ArtistId =@artistId and ([Log].SequenceBase>=@tomorrowSequenceStart AND [Log].SequenceBase<=@tomorrowSequenceEnd)  AND [Log].ItemStatus=@itemStatus
            And [Log].Reference<>@ignoreLogReference
-    ORDER BY SepMins ASC
+    ORDER BY SepMins ASC) as Set2
   ) as t
 ORDER BY SepMins ASC"
 
