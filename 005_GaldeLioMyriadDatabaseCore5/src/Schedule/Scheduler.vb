@@ -111,6 +111,7 @@ Namespace Schedule
                 With info
                     .AttributeInARow.Clear()
                     .AttributeSeparation.Clear()
+                    .TagsInARow.Clear()
 
                     For Each attType In Storage.GetAvailableAttributeTypes(IsSchedulePlusEnabled, False)
                         .AttributeInARow.Add(attType, New AdjacentItemAttributeInfo)
