@@ -153,6 +153,7 @@ Public Class SelectClockWindow
           Me.SelectedClock = If(RecommendedClock, ListOfClocks.FirstOrDefault)
 
         Catch ex As Exception
+          MessageBox.Show("Unable to load the clocks: " & ex.Message, ___BRGeneral.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Try
 
       End Using
