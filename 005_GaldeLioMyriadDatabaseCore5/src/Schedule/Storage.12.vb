@@ -118,7 +118,7 @@ Namespace Schedule
                 Using conn = Await Me._MyriadDatabase.GetNewDbConnectionAsync(False)
                     Dim qry As String
                     ' The artist subquery joins names in ArtistIndex order as ", A, B". SUBSTRING
-                    ' from character 2 drops only the first comma, giving " A, B", and stops after
+                    ' from character 3 drops the leading comma and space, giving "A, B", and stops after
                     ' 10000 characters. With no artists it yields NULL, read below as "".
                     qry = "SELECT        MediaDeck.MediaId, MediaDeck.CategoryIndex, MediaDeck.CategoryNumber, MediaDeck.Position, MediaDeck.CurTimesTested, MediaDeck.AvgTimesTestedBeforeSchedule, MediaDeck.NumTimesInAverage, 
                          ItemTitles.ItemTitle, SUBSTRING((SELECT ', '+Artists.ArtistName as [text()]
@@ -127,7 +127,7 @@ Namespace Schedule
                                                     WHERE MediaId = MediaDeck.MediaId 
                                                     ORDER BY ArtistIndex 
                                                     FOR XML PATH('')
-                                                  ),2,10000) AS ItemSubTitle, Media.ExtroStart
+                                                  ),3,10000) AS ItemSubTitle, Media.ExtroStart
 FROM            MediaDeck INNER JOIN
                          Media ON MediaDeck.MediaId = Media.MediaId LEFT JOIN
                          ItemTitles ON Media.ItemTitleId = ItemTitles.ItemTitleId 
