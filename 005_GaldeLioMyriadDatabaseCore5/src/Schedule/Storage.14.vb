@@ -193,7 +193,7 @@ ORDER BY Media.MediaId,Media.ItemType,MediaAttributes.AttributeIndex,MediaAttrib
 
 FROM ( SELECT position,(row_number() over (order by Position)) * @deckspacing as newPosition 
 	   FROM MediaDeck
-	   WHERE StationId=@attributeStationId and itemType=@itemType and CategoryNumber=@categoryNumber) as m
+	   WHERE StationId=@stationId and itemType=@itemType and CategoryNumber=@categoryNumber) as m
 
 WHERE m.Position<>m.newPosition and m.Position IS NOT NULL
 "
@@ -201,7 +201,7 @@ WHERE m.Position<>m.newPosition and m.Position IS NOT NULL
                     ' position keep it. The update goes through the derived table to MediaDeck,
                     ' the single table it reads.
                     Using adoCommand As New SqlCommand(cmdText, adoConnection)
-                        adoCommand.Parameters.AddWithValue("@attributeStationId", attributeStationId)
+                        adoCommand.Parameters.AddWithValue("@stationId", stationId)
                         adoCommand.Parameters.AddWithValue("@itemType", CInt(itemType))
                         adoCommand.Parameters.AddWithValue("@categoryNumber", categoryNumber)
                         adoCommand.Parameters.AddWithValue("@deckspacing", DECK_ITEM_SPACING)
