@@ -50,10 +50,10 @@ Namespace Schedule
                             returnValue = CInt(sqlResults)
                             Return returnValue
                         Catch ex As Exception
-                            ' A failed query returns 0 with no report, while a connection failure
-                            ' returns -1 and is reported. Callers can tell the two apart only by
-                            ' that value.
-                            Return 0
+                            ' A failed query is reported and returns -1, the same as a connection
+                            ' failure, so callers do not read it as an empty deck.
+                            ___BRDebug.ReportError("reading the last position of the Scheduling Decks", ex, silentMode)
+                            Return -1
                         End Try
                     End Using
                 End Using
