@@ -7,7 +7,7 @@ Namespace Schedule
     Partial Public Class Storage : Implements INotifyPropertyChanged
 
 #Region "Properties"
-
+        <System.ThreadStatic> Private Shared _clockExpansionPath As HashSet(Of Integer)
 #End Region
 
 #Region "Asynchronous Read Clock Details"
@@ -63,9 +63,20 @@ Namespace Schedule
                                             ' is flattened too.
                                             If expandClockInClock AndAlso li.ItemType = MyriadItemTypes.ClockInClock Then
                                                 'recursively add all the lines from this clock into the current clock
-                                                Dim clockInClock As Clock = ReadClock(CInt(li.Information(1)), attributesStationId, True, silentMode)
-                                                ' If a nested clock cannot be read, its line is
-                                                ' dropped with no lines added in its place.
+                                                If _clockExpansionPath Is Nothing Then _clockExpansionPath = New HashSet(Of Integer)
+                                                Dim nestedReference As Integer = CInt(li.Information(1))
+                                                Dim clockInClock As Clock = Nothing
+                                                If nestedReference <> clockReference AndAlso Not _clockExpansionPath.Contains(nestedReference) Then
+                                                    Dim addedToPath As Boolean = _clockExpansionPath.Add(clockReference)
+                                                    Try
+                                                        clockInClock = ReadClock(nestedReference, attributesStationId, True, silentMode)
+                                                    Finally
+                                                        If addedToPath Then _clockExpansionPath.Remove(clockReference)
+                                                    End Try
+                                                End If
+                                                ' If a nested clock cannot be read, or is already
+                                                ' being expanded, its line is dropped with no
+                                                ' lines added in its place.
                                                 If clockInClock IsNot Nothing Then
                                                     For Each lineInClockInClock As LogItem In clockInClock.ClockItems
                                                         rv.ClockItems.Add(lineInClockInClock)
@@ -322,7 +333,8 @@ Namespace Schedule
                 Return TimeSpan.Zero
             ElseIf clockInClock.ClockType = Clock.ClockTypeEnum.LogImportClock Then
                 ' A static log clock's lines are not timed. Only its minimum duration is returned,
-                ' and the running time is left unchanged.
+                ' and the running time is advanced by it.
+                runningStartTime += clockInClock.Settings.MinimumDuration
                 Return clockInClock.Settings.MinimumDuration
             ElseIf clockInClock.ClockItems.Count = 0 Then
                 Return TimeSpan.Zero
