@@ -273,7 +273,7 @@ Namespace Schedule
                     Return True
                 End Using
             Catch ex As Exception
-                ReportError($"creating a transaction to write the Clock '{If(clock?.ClockName, "")}' to the database", ex, False)
+                ReportError($"creating a transaction to write the Clock '{If(clock?.ClockName, "")}' to the database", ex, silentMode)
                 Return False
             End Try
         End Function
