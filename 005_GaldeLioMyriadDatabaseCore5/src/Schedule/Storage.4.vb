@@ -273,12 +273,14 @@ ELSE
                                  ' Properties at their default values are left out of the JSON.
                                  sqlCommandLines.Parameters("@Settings").Value = JsonConvert.SerializeObject(p, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.Ignore})
                                  sqlCommandLines.Parameters("@ChainType").Value = .ChainType
-                                 ' A failed line insert is reported and the loop goes on with the
-                                 ' next line. The method still returns True.
+                                 ' A failed line insert is reported and the save ends with False.
+                                 ' Lines already written are left as they are.
                                  Try
                                     ExecuteNonQueryRetry(sqlCommandLines, 5, 250)
                                  Catch ex As Exception
                                     ReportError($"adding Clock line {lineIndex} for '{ clock.ClockName}'", ex, silentMode)
+                                    ExitMethod2(DebugMode.Normal, "Failed to write Clock lines")
+                                    Return False
                                  End Try
 
                               End With
@@ -356,7 +358,7 @@ ELSE
 
    ''' <summary>
    ''' Return values: 0 when there is no database object or the connection fails (False converts to
-   ''' 0), -1 for a negative station id, and 1 when the query fails.
+   ''' 0), -1 for a negative station id, and 0 when the query fails.
    ''' </summary>
    Public Function ReadDefaultClockAssignmentSetReference(stationId As Integer, silentMode As Boolean) As Integer
       If _MyriadDatabase Is Nothing Then
@@ -375,7 +377,7 @@ ELSE
                   Return result
                Catch ex As Exception
                   ReportError($"reading the default Clock Assignment Set for station {stationId}", ex, silentMode)
-                  Return 1
+                  Return 0
                End Try
 
             End Using
