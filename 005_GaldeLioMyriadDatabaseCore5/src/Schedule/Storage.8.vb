@@ -102,10 +102,12 @@ Partial Public Class Storage
                                                     Try
                                                         Dim itemCount As Integer = Await DatabaseFn.ExecuteNonQueryRetryAsync(itemCmd, 5, 250)
                                                     Catch ex As Exception
-                                                        ' A failed insert is reported and the loop moves on,
-                                                        ' so the remaining items are still written and the
-                                                        ' scope is still completed.
+                                                        ' A failed insert is reported and the save stops
+                                                        ' without completing the scope, so the whole set
+                                                        ' write is rolled back.
                                                         ReportError(String.Format("adding Assignment for {0} to '{1}'", .HourDateTimeUtc, assignmentSet.SetName), ex, silentMode:=silentMode)
+                                                        ExitMethod2(DebugMode.Normal, "Failed to write item", "WriteClockAssignmentSetAsync")
+                                                        Return False
                                                     End Try
                                                 End If
                                             End With
