@@ -117,9 +117,12 @@ Partial Public Class Storage : Implements INotifyPropertyChanged
             ExitMethod2(DebugMode.Normal, "Invalid stationId", methodId)
             Return False
         End If
-        ' Every set type of a positive station is written under its attributes id, for both the
-        ' delete and the insert.
-        If stationId > 0 Then stationId = _MyriadDatabase.GetStationAttributesId(stationId)
+        ' Legacy default sets of a positive station are written under its attributes id, for both
+        ' the delete and the insert, matching where they are read.
+        If stationId > 0 AndAlso (ruleSet.SetType = RuleSet.SetTypeEnum.LegacyCategoryDefault Or
+                                  ruleSet.SetType = RuleSet.SetTypeEnum.LegacyStationDefault) Then
+            stationId = _MyriadDatabase.GetStationAttributesId(stationId)
+        End If
         Dim theRuleSet = ruleSet
 
         ' The delete and the re-insert share one transaction scope. Every early Return False
