@@ -115,20 +115,21 @@ Namespace Schedule
         ''' <param name="attributesStationId"></param>
         ''' <returns></returns>
         Public Function ReadStationsItemCounts(attributesStationId as integer,silentMode as boolean) as boolean
-            Dim countRecord As List(Of ItemCountStructure) 
+            Dim sharedRecord As List(Of ItemCountStructure) 
             SyncLock AllStationsItemCountPerCategory
                 ' The existing list is cleared and reused rather than replaced, so the dictionary
                 ' entry keeps the same list object across reloads.
-                If AllStationsItemCountPerCategory.ContainsKey(attributesStationId) Then
-                    AllStationsItemCountPerCategory(attributesStationId).Clear()
-                Else
+                If Not AllStationsItemCountPerCategory.ContainsKey(attributesStationId) Then
                     AllStationsItemCountPerCategory.Add(attributesStationId,NEW List(Of ItemCountStructure))
                 End If
-                countRecord = AllStationsItemCountPerCategory(attributesStationId)
+                sharedRecord = AllStationsItemCountPerCategory(attributesStationId)
             End SyncLock
-            ' The entry for this ID has already been cleared or created at this point. Without a
-            ' database the getters therefore find an empty list and return zero values, and this
-            ' returns False.
+            ' The counts are built in a new list and copied into the entry's list at the end,
+            ' under that list's lock, which the getters take too, so they never see it half built.
+            Dim countRecord As New List(Of ItemCountStructure)
+            Try
+            ' Without a database the entry is left empty, the getters therefore return zero
+            ' values, and this returns False.
             If _MyriadDatabase Is Nothing Then Return False
             Try
                 Using ocnn as SqlConnection=_MyriadDatabase.GetNewDbConnection(FALSE)
@@ -226,6 +227,12 @@ order by ItemType,AttributeNumber"
             Catch ex As Exception
                 ___BRDebug.ReportError("opening a connection to the database to reads the Station Attributes", ex, silentMode)
                 Return False
+            End Try
+            Finally
+                SyncLock sharedRecord
+                    sharedRecord.Clear()
+                    sharedRecord.AddRange(countRecord)
+                End SyncLock
             End Try
         End Function
         ''' <summary>
