@@ -142,8 +142,11 @@ Partial Public Class ScheduledLogFile
                                         If Length <> TimeSpan.Zero Then Exit For
                                     Case "length", "scheduledlength", "referencelength"
                                         Try
-                                            ' A failed parse leaves the length at zero.
-                                            Length = TimeSpan.Parse(Val(CurrentLine(i).Replace("""", "")))
+                                            ' A failed parse leaves the length at zero. Two parts,
+                                            ' such as 3:45, are minutes and seconds.
+                                            Dim lengthText As String = CurrentLine(i).Replace("""", "").Trim()
+                                            If lengthText.Split(":"c).Length = 2 Then lengthText = "0:" & lengthText
+                                            Length = TimeSpan.Parse(lengthText)
                                         Catch ex As Exception
                                         End Try
                                         If Id <> 0 Then Exit For
@@ -157,11 +160,13 @@ Partial Public Class ScheduledLogFile
                 MyReader.Close()
             End Using
         Catch ex As Exception
+            ___BRDebug.ReportError("loading the CSV file '" & fileName & "'", ex, silentMode)
+            Return False
         End Try
 
 
-        ' Always returns True. Any exception, including a missing file, stops reading quietly, and
-        ' the rows already added stay in the schedule.
+        ' Returns True once the whole file has been read. Any exception, including a missing file,
+        ' stops reading and returns False, and the rows already added stay in the schedule.
         Return True
     End Function
 
