@@ -211,10 +211,6 @@ Partial Public Class ScheduledLogFile
                                     Integer.TryParse(mediaExternalRef, mediaId)
                                 End If
 
-                                ' An unknown id does not drop the item; it is marked PendingMedia
-                                ' instead.
-                                If Not _MyriadDatabase.IsMediaIdValid(mediaId) Then warningStatus = warningStatus Or LogItemStatusEnum.PendingMedia
-
                                 Dim mediaType = CType(0, MyriadItemTypes)
                                 Dim itemChainType = LogItemChainTypeEnum.Auto
 
@@ -252,6 +248,10 @@ Partial Public Class ScheduledLogFile
                                 End Select
 
                                 If mediaId > 0 And _MainLogAllItemsMediaOffset <> 0 Then mediaId += _MainLogAllItemsMediaOffset
+
+                                ' An unknown id does not drop the item; it is marked PendingMedia
+                                ' instead.
+                                If Not _MyriadDatabase.IsMediaIdValid(mediaId) Then warningStatus = warningStatus Or LogItemStatusEnum.PendingMedia
 
                                 Dim scheduledItem As LogItem = Nothing
 
@@ -332,7 +332,7 @@ Partial Public Class ScheduledLogFile
                                         End Select
                                     End If
                                     If isQaeModeFromSweepItem And .ChainType = LogItemChainTypeEnum.Stop Then
-                                        .ChainType = LogItemChainTypeEnum.Stop
+                                        .ChainType = LogItemChainTypeEnum.Sweep
                                     End If
                                 End With
                                 loadedLogItems.Add(scheduledItem)
