@@ -71,36 +71,39 @@ Partial Public Class ScheduledLogFile
                     Return False
                 Else
 
+                    If _UseUTCForLogItemTimes Then importdatetime = importdatetime.ToLocalTime
+
                     If currentOrNext = LoadPeriodEnum.All Then
                         hhmm = True
                     Else
 
-                        ' Unless the whole file is loaded, the hour in the file name must equal
-                        ' the requested hour exactly. Any other hour makes hhmm False and the
-                        ' import returns False below.
+                        ' Unless the whole file is loaded, an hour start is made from the file
+                        ' name only when its hour equals the requested hour. A later hour returns
+                        ' False; an earlier one reads on to the #HOURSTART lines.
                         If importdatetime.TimeOfDay = specificHour Then
                             hhmm = True
                         ElseIf importdatetime.TimeOfDay > specificHour Then
                             'we have stepped over the threshold
                             importdatetime = DateTime.MinValue
                             hhmm = False
+                            Return False
                         End If
                     End If
 
-                    If Not hhmm Then Return False
+                    If hhmm Then
+                        Dim hourevent As New ILog.HourStartItem
+                        ' The hour start taken from the file name is flagged HourScheduled as soon as
+                        ' it is created.
+                        hourevent.SequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(importdatetime.ToUniversalTime())
+                        hourevent.HourStartDateTimeUtc = importdatetime.ToUniversalTime()
+                        hourevent.ShowReference = trafficshowreference
+                        hourevent.ShowTitle = trafficshowreference
+                        hourevent.HourMode = DbCoreShared.QaeModeEnum.AutoFade
+                        hourevent.HourFlags = hourevent.HourFlags Or LogItemFlagsEnum.HourScheduled
 
-                    Dim hourevent As New ILog.HourStartItem
-                    ' The hour start taken from the file name is flagged HourScheduled as soon as
-                    ' it is created.
-                    hourevent.SequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(importdatetime.ToUniversalTime())
-                    hourevent.HourStartDateTimeUtc = importdatetime.ToUniversalTime()
-                    hourevent.ShowReference = trafficshowreference
-                    hourevent.ShowTitle = trafficshowreference
-                    hourevent.HourMode = DbCoreShared.QaeModeEnum.AutoFade
-                    hourevent.HourFlags = hourevent.HourFlags Or LogItemFlagsEnum.HourScheduled
-
-                    LastHourStartItem = hourevent.GetAsLogItem
-                    logitems.Add(LastHourStartItem)
+                        LastHourStartItem = hourevent.GetAsLogItem
+                        logitems.Add(LastHourStartItem)
+                    End If
                 End If
             ElseIf roughname.Length >= "yyyyMMdd".Length Then
                 If Not DateTime.TryParseExact(roughname, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, importdatetime) Then
