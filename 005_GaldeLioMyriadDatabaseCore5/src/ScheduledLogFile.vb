@@ -182,9 +182,9 @@ Partial Public Class ScheduledLogFile
                         .ReferenceLength = .MediaItem.Extro.Start
                     End If
 
-                    ' Every Normal-chained item added to the media list is followed by a pause
+                    ' Every Stop-chained item added to the media list is followed by a pause
                     ' entry, matching how AddMediaItem turns negative ids into pauses.
-                    If (addToMediaItems AndAlso .ChainType = LogItemChainTypeEnum.Normal) Then
+                    If (addToMediaItems AndAlso .ChainType = LogItemChainTypeEnum.Stop) Then
                         Dim myMediaItem As New MediaItem(-2, "(Pause)", TimeSpan.Zero)
                         _MediaItems.Add(myMediaItem)
                     End If
