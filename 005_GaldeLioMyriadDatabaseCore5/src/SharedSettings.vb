@@ -200,6 +200,7 @@ Public Class SharedSettings
           xeFileLoc = xmlSettings.Root.Descendants(XName.Get("FileLocations", "")).FirstOrDefault
           If xeFileLoc IsNot Nothing Then
             With Me.FileLocations
+              .ProfileName = profileName
               .Data = XmlFn.ReadSettingFromXml(xeFileLoc, "Data", "")
               .SqlConnectionSettings.ConnectionString = XmlFn.ReadSettingFromXml(xeFileLoc, "SqlServerConnect", "")
               .SqlConnectionSettings.ValidateConnectionString()
@@ -1132,7 +1133,9 @@ Public Class SharedSettings
                                                                           Dim ownWindow As New Window With {
                                                                             .Topmost = True
                                                                           }
-                                                                          If MessageBox.Show(ownWindow, String.Format("The folder '{0}' does not exist, would you like it to be created?", .Data), "Checking Settings", MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.Yes) = MessageBoxResult.No Then
+                                                                          Dim answer As MessageBoxResult = MessageBox.Show(ownWindow, String.Format("The folder '{0}' does not exist, would you like it to be created?", .Data), "Checking Settings", MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.Yes)
+                                                                          ownWindow.Close()
+                                                                          If answer = MessageBoxResult.No Then
                                                                             Dim test1 As String = "User declined creating folder"
                                                                             ExitMethod(test1)
                                                                             Return False
@@ -1376,7 +1379,9 @@ Public Class SharedSettings
 
         ' Paths starting with "\\" count as network. Otherwise the type comes from the drive
         ' whose root prefixes Data, ignoring case, so "D:\Radio" matches "D:\".
-        If .Data.StartsWith("\\") Then
+        If .Data Is Nothing Then
+          props.Add("dataLocationType", IO.DriveType.Unknown.ToString)
+        ElseIf .Data.StartsWith("\\") Then
           props.Add("dataLocationType", "NetworkUnc")
         Else
           Dim node As DriveInfo = (From drv As DriveInfo In DriveInfo.GetDrives() Where .Data.StartsWith(drv.Name, StringComparison.OrdinalIgnoreCase)).FirstOrDefault
