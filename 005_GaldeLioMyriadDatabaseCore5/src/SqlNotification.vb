@@ -372,8 +372,9 @@ Public Class SqlNotification
 
                             Return True
 
-                        Catch ex As SqlClient.SqlException When ex.Number = -2146232060
+                        Catch ex As SqlClient.SqlException When newDbConn.State <> Data.ConnectionState.Open
                             'THIS IS RAISED FROM KILLING THE SQL SERVER
+                            Me._DependencyObject = Nothing
                             _StartFailCreationCount += 1
                             ' This failure is retried about 1250 ms later and is always reported
                             ' silently, whatever SilentMode says.
@@ -381,6 +382,7 @@ Public Class SqlNotification
                             ___BRDebug.ReportError(Nothing, $"executing the request to the SQL Server to be notified of changes to the '{Me._ProductAreaDescription}' ('{cmd.CommandText}')", ex, True, False)
                             Return False
                         Catch ex As SqlClient.SqlException
+                            Me._DependencyObject = Nothing
                             _StartFailCreationCount += 1
 
                             Dim isSilent = Me._SilentMode
@@ -544,13 +546,15 @@ Public Class SqlNotification
                             ___BRDebug.ExitMethod2(DebugMode.Maximum, "Success")
                             Return True
 
-                        Catch ex As SqlClient.SqlException When ex.Number = -2146232060
+                        Catch ex As SqlClient.SqlException When newDbConn.State <> Data.ConnectionState.Open
                             'THIS IS RAISED FROM KILLING THE SQL SERVER
+                            Me._DependencyObject = Nothing
                             Me.StartNotificationDelayed()
                             ___BRDebug.ReportError($"executing the request to the SQL Server to be notified of changes to the '{Me._ProductAreaDescription}' ('{cmd.CommandText}')", ex, True)
                             ___BRDebug.ExitMethod2(DebugMode.Maximum, "failed to execute readCommand (SqlException-timeout) - marked to retry")
                             Return False
                         Catch ex As SqlClient.SqlException
+                            Me._DependencyObject = Nothing
                             ___BRDebug.ReportError($"executing the request to the SQL Server to be notified of changes to the '{Me._ProductAreaDescription}' ('{cmd.CommandText}')", ex, Me._SilentMode)
                             ___BRDebug.ExitMethod2(DebugMode.Maximum, "failed to execute readCommand (SQLException)")
                             Return False
