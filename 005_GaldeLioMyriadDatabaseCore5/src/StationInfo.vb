@@ -166,6 +166,7 @@ Public Class StationInfo
             If Not _UseParentStationSettings.Equals(value) Then
                 _UseParentStationSettings = value
                 NotifyPropertyChanged("UseParentStationSettings")
+                NotifyPropertyChanged("FamilySettingsStationId")
             End If
         End Set
         Get
