@@ -544,7 +544,7 @@ Partial Public Class StationSettings
 	Public Function IsAdvertScheduleOrImportEnabled() As Boolean
 		If Scheduling IsNot Nothing AndAlso Scheduling.ScheduleAdverts Then
 			Return True
-		ElseIf AdvertLogs IsNot Nothing AndAlso AdvertLogs.IsImportEnabled And AdvertLogs.HasFilePath Then
+		ElseIf AdvertLogs IsNot Nothing AndAlso AdvertLogs.IsImportEnabled AndAlso AdvertLogs.HasFilePath Then
 			Return True
 		End If
 		Return False
