@@ -20,7 +20,7 @@ Partial Public Class StationSettings
 
         ' The id is stored before the connection check, so it is updated even when the call
         ' returns False.
-        SettingsStationId = settingsStationId
+        Me.SettingsStationId = settingsStationId
         ' Returns before any setting is touched, so all current values stay as they were.
         If cn Is Nothing Then Return False
 
