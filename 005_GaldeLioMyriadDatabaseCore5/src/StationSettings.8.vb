@@ -240,9 +240,10 @@ Partial Public Class StationSettings
               '' clearing any existing Connections ready to save any new ones
               ___BRDebug.ReportError("clearing any existing Connections ready to save any new ones", ex, silentMode)
               ' If the delete or the commit throws, the transaction is rolled back and the error
-              ' is reported. The method then carries on writing the remaining settings and can
-              ' still return True.
+              ' is reported. The method then returns False without writing the remaining settings.
               sqlTran.Rollback()
+              ___BRDebug.ExitMethod2(DebugMode.Normal, "failed", "WriteSettingsAsync", "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Stations\StationSettings.vb", 3561)
+              Return False
             End Try
 
           End Using
