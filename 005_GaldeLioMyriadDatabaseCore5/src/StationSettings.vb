@@ -37,7 +37,7 @@ Partial Public Class StationSettings
             Dim strValue As String = Me("LastSettingsSummarisedUtc", Nothing)
             If String.IsNullOrWhiteSpace(strValue) = False Then
                 Dim d As Date
-                If Date.TryParse(strValue, d) = True Then
+                If Date.TryParse(strValue, Nothing, System.Globalization.DateTimeStyles.RoundtripKind, d) = True Then
                     ' SpecifyKind only relabels the parsed value as UTC. It does not shift the
                     ' clock time.
                     value = Date.SpecifyKind(d, DateTimeKind.Utc)
