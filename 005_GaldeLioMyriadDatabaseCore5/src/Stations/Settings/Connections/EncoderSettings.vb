@@ -48,9 +48,11 @@ Namespace Stations.Settings.Connections
                 Dim s = JsonConvert.DeserializeObject(Of InternalSettings)(settings)
 
                 ' A key missing from the JSON sets the structure default here (Nothing or False),
-                ' overriding the class defaults.
+                ' overriding the class defaults, except a missing encoder-control key, which keeps
+                ' the current value.
+                Dim allowControl As Boolean = If(String.IsNullOrEmpty(s.AllowEncoderControl), AllowEncoderControl, CBool(s.AllowEncoderControl))
                 ExternalReference = s.ExternalReference
-                AllowEncoderControl = s.AllowEncoderControl
+                AllowEncoderControl = allowControl
                 SendNowPlayingInformation = s.SendNowPlayingInformation
 
                 Return True
