@@ -161,7 +161,7 @@ Namespace Stations.Settings.Connections
                 If Not _ForceDisabled.Equals(value) Then
                     _ForceDisabled = value
                     NotifyPropertyChanged("ForceDisabled")
-                    NotifyPropertyChanged("IsEnabled")
+                    NotifyPropertyChanged("EffectiveEnabled")
                 End If
             End Set
         End Property
