@@ -39,16 +39,16 @@ Public Class AppLog
         '' *** Move the queued items into the ObservableCollection
         _DispatcherTimer.Stop()
         If _NewItems Is Nothing Then Return
-        '' *** Remove Excess (if any)
-        Do While _RecentItems.Count >= _MaxRecentItemCount
-            _RecentItems.RemoveAt(0)
-        Loop
         '' *** Add New Items
         Dim item As New AppLogItemStruct
         Do While _NewItems.IsEmpty = False
             If _NewItems.TryDequeue(item) Then
                 _RecentItems.Add(item)
             End If
+        Loop
+        '' *** Remove Excess (if any)
+        Do While _RecentItems.Count > _MaxRecentItemCount
+            _RecentItems.RemoveAt(0)
         Loop
         ' Entries queued after the drain loop ended start another tick instead of waiting for
         ' the next Add.
@@ -90,7 +90,7 @@ Public Class AppLog
     Public Sub AddMany(items As List(Of AppLogItemStruct))
         AddManyToFile(items, True)
         For Each item As AppLogItemStruct In items
-            _NewItems.Enqueue(item)
+            If _enableRecentHistory Then _NewItems.Enqueue(item)
         Next
         If _enableRecentHistory Then _DispatcherTimer.Start()
     End Sub
@@ -100,7 +100,7 @@ Public Class AppLog
         ' nor listed. The constructor always sets Now.
         If item.ItemDateTime = Date.MinValue Then Return
         AddToFile(item, True)
-        _NewItems.Enqueue(item)
+        If _enableRecentHistory Then _NewItems.Enqueue(item)
         If _enableRecentHistory Then _DispatcherTimer.Start()   '' *** Causes recentlog to be updated shortly (if not updating)
     End Sub
 
@@ -206,7 +206,9 @@ Public Class AppLog
     Private Sub AddToFile(item As AppLogItemStruct, prefixWithTime As Boolean)
         If _AppLogFileName = "" Then Return
         If _AppLogLastDate <> Now.Date And (_Flags And FileFlags.UseFilePerDay) Then
-            UpdateFileName()
+            SyncLock _AppLogLockObject
+                If _AppLogLastDate <> Now.Date Then UpdateFileName()
+            End SyncLock
         End If
         ___BRDebug.Append("AppLog: " & item.ToString(), DebugMode.Normal, DebugIndent.None)
         Dim txt As New System.Text.StringBuilder
@@ -235,7 +237,9 @@ Public Class AppLog
     Private Sub AddManyToFile(items As List(Of AppLogItemStruct), prefixWithtime As Boolean)
         If _AppLogFileName = "" Then Return
         If _AppLogLastDate <> Now.Date And (_Flags And FileFlags.UseFilePerDay) Then
-            UpdateFileName()
+            SyncLock _AppLogLockObject
+                If _AppLogLastDate <> Now.Date Then UpdateFileName()
+            End SyncLock
         End If
         Dim txt As New System.Text.StringBuilder
         With txt
@@ -369,7 +373,7 @@ Public Class AppLog
                         Dim tag As String = ParseLine(line, 0, "|", cursor, True, True)
                         ' Old-style lines begin with a time such as 12:34:56, which is 8
                         ' characters with a colon at index 2.
-                        If tag.Length = 8 And tag.Substring(2, 1) = ":" Then
+                        If tag.Length = 8 AndAlso tag.Substring(2, 1) = ":" Then
                             '' *** Old style first item is local time of day
                             Try
                                 ' Only the time of day survives; the date part is
