@@ -107,7 +107,7 @@ Namespace Connections
             ' The + host matches every host name on that port.
             helpOutput.AppendLine($"netsh http add urlacl url=http://+:{ToInvariantString(httpPort)}/ user=""{groupName}""")
             helpOutput.AppendLine()
-            helpOutput.AppendLine($"netsh advfirewall firewall delete rule name=""Myriad Playout v5 HTTP Connection"" dir=in protocol=TCP localport={ToInvariantString(httpPort)}")
+            helpOutput.AppendLine($"netsh advfirewall firewall delete rule name=""Myriad v5 HTTP Connection"" dir=in protocol=TCP localport={ToInvariantString(httpPort)}")
             helpOutput.AppendLine($"netsh advfirewall firewall add rule name=""Myriad v5 HTTP Connection"" dir=in action=allow protocol=TCP localport={ToInvariantString(httpPort)}")
 
             'now get Windows to display the output
