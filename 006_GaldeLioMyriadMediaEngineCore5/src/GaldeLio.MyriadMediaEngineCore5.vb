@@ -96,6 +96,11 @@ Public Class MediaItemMark
         End Set
     End Property
 
+    <OnDeserializing>
+    Private Sub OnDeserializingMethod(context As StreamingContext)
+        MarkerColor = Colors.Yellow
+    End Sub
+
     Public Sub New()
     End Sub
     Public Sub New(markerType As MarkType)
