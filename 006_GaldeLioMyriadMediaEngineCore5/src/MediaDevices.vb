@@ -62,21 +62,21 @@ Public Class MediaDevices
     ''' devices whose status is Closed.
     ''' </summary>
     Public Function GetAvailableDeviceCount(Optional ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum = MediaDeviceBase.StatusBaseEnum.Closed) As Integer
-        Return (From b In _Devices.Values Where b.GetStatus <= minimumStatus Select b).Count
+        Return (From b In Devices.Values Where b.GetStatus <= minimumStatus Select b).Count
     End Function
 
     'Returns -1 if everything is running and busy.
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum) As Integer
-        Return GetAvailableDeviceIndex(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, _Devices.Count, False)
+        Return GetAvailableDeviceIndex(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, Devices.Count, False)
     End Function
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum) As Integer
-        Return GetAvailableDeviceIndex(mediaContentType, minimumStatus, 1, _Devices.Count, False)
+        Return GetAvailableDeviceIndex(mediaContentType, minimumStatus, 1, Devices.Count, False)
     End Function
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer) As Integer
         Return GetAvailableDeviceIndex(mediaContentType, minimumStatus, startIndex, lastIndex, False)
     End Function
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer, ByVal skipDevicesWithLogReference As Boolean) As Integer
-        If _Devices.Count <= 0 Then
+        If Devices.Count <= 0 Then
             Return -1
         End If
 
@@ -97,7 +97,7 @@ Public Class MediaDevices
 
     'Returns nothing if everything is running and busy.
     Public Function GetAvailableDevice(ByVal mediaContentType As MediaItem.ContentTypesEnum) As MediaDeviceBase
-        Return GetAvailableDevice(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, _Devices.Count)
+        Return GetAvailableDevice(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, Devices.Count)
     End Function
     Public Function GetAvailableDevice(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer) As MediaDeviceBase
         Return GetAvailableDevice(mediaContentType, minimumStatus, startIndex, lastIndex, False)
@@ -124,14 +124,14 @@ Public Class MediaDevices
         ' be told apart from no match. The default maximumStatus, Running, is the highest
         ' value, so by default status excludes nothing. The first match in the dictionary's
         ' enumeration order wins.
-        Return (From c As KeyValuePair(Of Integer, MediaDeviceBase) In _Devices Where (mediaId = 0 OrElse mediaId = c.Value.MediaId) AndAlso (logReference.Equals(0) Or c.Value.LogReference.Equals(logReference)) AndAlso c.Value.GetStatus <= maximumStatus Select c.Key).FirstOrDefault
+        Return (From c As KeyValuePair(Of Integer, MediaDeviceBase) In Devices Where (mediaId = 0 OrElse mediaId = c.Value.MediaId) AndAlso (logReference.Equals(0) Or c.Value.LogReference.Equals(logReference)) AndAlso c.Value.GetStatus <= maximumStatus Select c.Key).FirstOrDefault
     End Function
     Public Function GetDeviceByMediaId(ByVal mediaId As Integer, Optional ByVal logReference As Integer = 0, Optional ByVal maximumStatus As MediaDeviceBase.StatusBaseEnum = MediaDeviceBase.StatusBaseEnum.Running) As MediaDeviceBase
         If mediaId = 0 And logReference.Equals(0) Then
             Return Nothing
         End If
 
-        Return (From c In _Devices.Values Where (mediaId = 0 OrElse mediaId = c.MediaId) AndAlso (logReference.Equals(0) Or c.LogReference.Equals(logReference)) AndAlso c.GetStatus <= maximumStatus Select c).FirstOrDefault
+        Return (From c In Devices.Values Where (mediaId = 0 OrElse mediaId = c.MediaId) AndAlso (logReference.Equals(0) Or c.LogReference.Equals(logReference)) AndAlso c.GetStatus <= maximumStatus Select c).FirstOrDefault
     End Function
 
 End Class
