@@ -347,8 +347,8 @@ Public Class MediaEngCoreShared
         ' rules are NOT playable - they must be converted to a playable item (see the Smart Timeline code in the Hubs module)
         ' splits are only playable if split playback is enabled
         Select Case itemType
-            ' Absolute time counts as playable here, but not as sweepable or as a media item.
-            Case MyriadItemTypes.AbsoluteTime
+            ' Clocks count as playable here, but not as sweepable or as a media item.
+            Case MyriadItemTypes.Clock
                 Return True
             Case MyriadItemTypes.BasicMediaItem, MyriadItemTypes.ChildClockedMediaItem, MyriadItemTypes.NetStreamMediaItem, MyriadItemTypes.Link, MyriadItemTypes.Advert, MyriadItemTypes.Song, MyriadItemTypes.VoiceLink, MyriadItemTypes.AutoHook
                 Return True
