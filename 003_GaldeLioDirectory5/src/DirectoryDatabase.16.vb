@@ -90,7 +90,7 @@ Partial Public Class DirectoryDatabase
                                                                                                    dr.Item("LoginName") & "",
                                                                                                    dr.Item("ContactCategoryDescription") & "",
                                                                                                    dr.Item("SecurityGroupDescription") & "",
-                                                                                                   Convert.ToBoolean(dr.Item("LoginFlags") And Contact.LoginFlagsEnum.Disabled))))
+                                                                                                   Convert.ToBoolean(If(IsDBNull(dr.Item("LoginFlags")), 0, dr.Item("LoginFlags")) And Contact.LoginFlagsEnum.Disabled))))
 
                     End If
 
