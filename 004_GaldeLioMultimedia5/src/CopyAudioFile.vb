@@ -268,12 +268,12 @@ Public Class CopyAudioFile
 
             ' OpenDstAudioFile reads tyFile.AudioFormat, so it must be set before the call.
             tyFile.AudioFormat = params.DestinationFormat
-            ' Every result other than OK and InvalidSourceFile, including DelExistingDestFileFail,
-            ' is reported as OpenDestFileFail.
+            ' A failed delete of an existing file is reported as DelExistingDestFileFail, and every
+            ' other failure as OpenDestFileFail.
             Select Case OpenDstAudioFile(fileName, tyFile, params.DestFileAttributes, silentMode)
                 Case CopyResultEnum.OK
                     'all is well, do nothing
-                Case CopyResultEnum.InvalidSourceFile
+                Case CopyResultEnum.DelExistingDestFileFail
                     'Delete failed, but file does not exist (maybe)
                     sMsg = "OpenDstAudioFile failed to delete an existing dest file"
                     Me._LastErrorCode = CopyResultEnum.DelExistingDestFileFail
@@ -451,6 +451,7 @@ Public Class CopyAudioFile
             hBuf = Runtime.InteropServices.Marshal.AllocHGlobal(Math.Max(tySource.AudioFormat.SampleRate * 4 * SECS_TO_READ, tyDestination.AudioFormat.SampleRate * 4 * SECS_TO_READ) * 2)
             RaiseEvent ScanAudioStartEvent(cancelled)
             If cancelled Then
+                Runtime.InteropServices.Marshal.FreeHGlobal(hBuf)
                 AddFromFile = CopyResultEnum.Cancelled
                 GoTo GetOutOfHere
             End If
@@ -485,6 +486,7 @@ Public Class CopyAudioFile
                 If iPercentComplete <> iLastPercentComplete Then
                     RaiseEvent ScanAudioProgressEvent(iPercentComplete, cancelled)
                     If cancelled Then
+                        Runtime.InteropServices.Marshal.FreeHGlobal(hBuf)
                         GoTo GetOutOfHere
                     End If
                     iLastPercentComplete = iPercentComplete
@@ -771,7 +773,7 @@ Public Class CopyAudioFile
             If cancelled = False Then
                 ' Only append if file has not been cancelled
                 Try
-                    If iArrTempFile Is Nothing = False AndAlso UBound(iArrTempFile) >= 0 Then
+                    If lTempSamples > 0 AndAlso iArrTempFile Is Nothing = False AndAlso UBound(iArrTempFile) >= 0 Then
                         If lRetainedSamples > 0 Then
                             ' mix sample from dest file if not adding
                             lSampleFromDest = iArrTempFile.GetUpperBound(0) + 1 'First Sample in a ReDim Preserve from the end
@@ -914,6 +916,8 @@ GetOutOfHere:
 
         If lRetainedSamples > 0 Then
             If Not tyDestination.NCTFile Is Nothing Then tyDestination.NCTFile.WriteFile(iArrRetained)
+            iArrRetained = Nothing
+            lRetainedSamples = 0
         End If
         CloseAudioFile(tyDestination)
         Me.CurrentDestinationFilename = ""
@@ -1137,6 +1141,7 @@ GetOutOfHere:
             l = OpenAudioFileRead(sourceFile, tySource)
             If l <> 0 Then
                 Me._LastErrorCode = CopyResultEnum.OpenSourceFileFail
+                DeleteTempFile(convertedFile)
                 sMsg = "Finish CopyAudioFile:" & Me._LastErrorCode.ToString
                 ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Outdent)
 
@@ -1191,6 +1196,7 @@ GetOutOfHere:
                 CloseAudioFile(tySource)
                 Me._CurrentSourceFilename = ""
                 Me._LastErrorCode = iRetCode
+                DeleteTempFile(convertedFile)
                 sMsg = "Finish CopyAudioFile : Error creating dest file"
                 ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Outdent)
 
@@ -1209,6 +1215,7 @@ GetOutOfHere:
                 Me.AbandonDestAudioFile()
                 Me.CurrentDestinationFilename = ""
                 Me._LastErrorCode = iRetCode
+                DeleteTempFile(convertedFile)
                 sMsg = "Finish CopyAudioFile:AddFromFile failed:" & Me._LastErrorCode.ToString
                 ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Outdent)
 
@@ -1232,8 +1239,8 @@ GetOutOfHere:
             End If
             Me.CurrentSourceFilename = ""
             Me.CurrentDestinationFilename = ""
-            ' The temp WAV from conversion is deleted only on this success path. "> """ means a
-            ' non-empty name.
+            ' The temp WAV from conversion is deleted here and on each failure after it was made.
+            ' "> """ means a non-empty name.
             If convertedFile > "" Then
                 Try
                     GeneralEx.DFSDelete(convertedFile)
@@ -1249,6 +1256,14 @@ GetOutOfHere:
         End With
 
     End Function 'CopyAudioFile 
+    Private Sub DeleteTempFile(ByVal path As String)
+        If path > "" Then
+            Try
+                GeneralEx.DFSDelete(path)
+            Catch ex As Exception
+            End Try
+        End If
+    End Sub
 
     ''' <summary>
     ''' This returns InvalidSourceFile when the file is missing or its format cannot be read; NCTFile
@@ -1335,6 +1350,7 @@ GetOutOfHere:
                     'IMA_ADPCM and GSM610 may work differently with the 2D NCT SetFormatPcm.
                     Dim sTempFile As String = ___BRGeneral.GetTempFilename("WAV")
                     If Not Multimedia5Shared.CreateAudioFile(sTempFile, destinationFile.AudioFormat, SilentMode) Then
+                        destinationFile.NCTFile = Nothing
                         Return CopyResultEnum.OpenDestFileFail
                     End If
                     destinationFile.NCTFile.SetFormatLikeSample(sTempFile)
