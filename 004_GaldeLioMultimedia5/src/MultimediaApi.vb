@@ -239,9 +239,9 @@ Public Module MultimediaApi
 #End Region
 
     Public Function GetMediaTypeFromFileExtension(filename As String) As MediaTypeEnum
-        ' Accepts a path, a name, ".mp3" or "mp3". A dot at index 0 or no dot at all leaves the
-        ' text as is, and the next line adds a missing dot.
-        If filename.IndexOf(".") > 0 Then filename = IO.Path.GetExtension(filename)
+        ' Accepts a path, a name, ".mp3" or "mp3". A text whose only dot is at index 0, or with no
+        ' dot at all, is left as is, and the next line adds a missing dot.
+        If filename.LastIndexOf(".") > 0 Then filename = IO.Path.GetExtension(filename)
 
         If Not Left(filename, 1) = "." Then filename = "." & filename
         ' The first matching case wins, so ".mp4" is video and ".wma" audio before
