@@ -42,8 +42,9 @@ Partial Public Class MyriadDatabase
         Dim connectString As String = SanitiseConnectionString(databaseConnect)
         ServerConnectionString = connectString
         ' ServerConnectionString keeps the string without a catalog; only the database
-        ' connection gets Initial Catalog.
-        connectString &= "Initial Catalog=" & databaseName & ";"
+        ' connection gets Initial Catalog, set through the builder so a name holding ";" or "="
+        ' is quoted. The string ends with ";" so that flags can be appended to it.
+        connectString = New SqlConnectionStringBuilder(connectString) With {.InitialCatalog = databaseName}.ConnectionString & ";"
 
         Dim createNewDatabase As Boolean = False
 
