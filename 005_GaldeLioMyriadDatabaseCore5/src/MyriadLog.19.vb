@@ -103,7 +103,7 @@ Partial Public Class MyriadLog
 
                 ' Not awaited, so the result is returned without waiting for the notification to
                 ' be sent.
-                _MyriadDatabase.NotificationManager.TriggerNotificationAsync(nType, StationInfo.FamilySettingsStationId, nparams)
+                If StationInfo IsNot Nothing Then _MyriadDatabase.NotificationManager.TriggerNotificationAsync(nType, StationInfo.FamilySettingsStationId, nparams)
 
                 DebugMsg.Append("Success")
                 DebugMsg.ToOutput(DebugMode.Normal, "RemoveAdvertsAsync")
