@@ -18,12 +18,14 @@ Partial Public Class Storage
     ''' <param name="attributesStationId">the station for which attributes will be read</param>
     ''' <param name="expandClockInClock">should sub-clocks be expanded?</param>
     ''' <param name="silentMode">if TRUE, then don't show splash screen</param>
+    ''' <param name="expansionPath">the clocks being expanded above this one (set by the recursion)</param>
     ''' <returns>Clock object</returns>
     Public Async Function ReadClockAsync(
         ByVal clockReference As Integer,
         ByVal attributesStationId As Integer,
         ByVal expandClockInClock As Boolean,
-        ByVal silentMode As Boolean
+        ByVal silentMode As Boolean,
+        Optional ByVal expansionPath As HashSet(Of Integer) = Nothing
         ) As Task(Of Clock)
         Const THIS_PROCEDURE As String = "ReadClockAsync()"
 
@@ -76,9 +78,17 @@ Partial Public Class Storage
                                         ' the line, and it is read with expansion on, so nested
                                         ' clocks are flattened at every depth and their lines take
                                         ' the place of the clock line.
-                                        Dim subClock = Await ReadClockAsync(CInt(clockItem.Information(1)), attributesStationId, True, silentMode)
-                                        ' A sub-clock that cannot be read contributes no lines,
-                                        ' and the clock line itself is dropped too.
+                                        Dim subClockReference As Integer = CInt(clockItem.Information(1))
+                                        Dim subClock As Clock = Nothing
+                                        If expansionPath Is Nothing Then expansionPath = New HashSet(Of Integer)
+                                        If subClockReference <> clockReference AndAlso Not expansionPath.Contains(subClockReference) Then
+                                            expansionPath.Add(clockReference)
+                                            subClock = Await ReadClockAsync(subClockReference, attributesStationId, True, silentMode, expansionPath)
+                                            expansionPath.Remove(clockReference)
+                                        End If
+                                        ' A sub-clock that cannot be read, or is already being
+                                        ' expanded, contributes no lines, and the clock line
+                                        ' itself is dropped too.
                                         If subClock IsNot Nothing Then
                                             For Each subClockItem In subClock.ClockItems
                                                 clock.ClockItems.Add(subClockItem)
