@@ -196,7 +196,7 @@ Partial Public Class MediaEngineSettings
                 ' elsewhere in this class follows this layout.
                 Dim WasDevice As Integer = (deviceIndex - 1000) \ 100
                 Dim WasChannel As Integer = (deviceIndex - 1000) Mod 100
-                If WasDevice > PsStreamWas4.SS4WAS_GetPlaybackDeviceCount Then
+                If WasDevice >= PsStreamWas4.SS4WAS_GetPlaybackDeviceCount Then
                     Return "Incompatible 'SMX' Device " & deviceIndex
                 Else
                     Return PsStreamWas4.GetWasPlayerName(WasDevice, WasChannel, True, True)
