@@ -67,13 +67,14 @@ Namespace Common5Tests
         End Sub
 
         ''' <summary>Starts a client against a loopback controller and returns the controller's end once the client has logged on.</summary>
-        Private Shared Async Function ConnectAndLogOn(client As ControlClient4, request As ControlClientBase.NetworkRequestEnum) As Task(Of TcpClient)
+        Private Shared Async Function ConnectAndLogOn(client As ControlClient4, request As ControlClientBase.NetworkRequestEnum,
+                                                      Optional connectedReply As String = "+CONNECTED Studio controller v4") As Task(Of TcpClient)
             Dim listener As New TcpListener(IPAddress.Loopback, 0)
             listener.Start()
             client.StartConnection("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, request, ControlClientBase.NetworkReleaseEnum.WaitRelease, "Tester", True)
             Dim peer = Await WithinSeconds(listener.AcceptTcpClientAsync())
             listener.Stop()
-            Send(peer.GetStream(), "+CONNECTED Studio controller v4")
+            Send(peer.GetStream(), connectedReply)
             Assert.Equal($"NET_CONTROL_LOGON Tester 0,{CInt(request)} {Environment.MachineName}", Await ReadMessage(peer.GetStream()))
             Return peer
         End Function
@@ -102,6 +103,15 @@ Namespace Common5Tests
                 Await client.DisconnectAsync()
                 Assert.Equal("NET_CONTROL_LOGOFF", Await ReadMessage(stream))
                 Assert.Equal(ControlClientBase.StatusEnum.NotConnected, client.Status)
+            End Using
+        End Function
+
+        <Fact>
+        Public Async Function ConnectedReplyWithoutServerInformationStillLogsOn() As Task
+            Dim client As New ControlClient4
+            Using peer = Await ConnectAndLogOn(client, ControlClientBase.NetworkRequestEnum.Polite, "+CONNECTED")
+                Assert.Equal("", client.ServerInformation)
+                Await client.DisconnectAsync()
             End Using
         End Function
 
@@ -159,6 +169,19 @@ Namespace Common5Tests
             Dim mail = addressesBack.GetMailAddressCollection()
             Assert.Equal({"news@example.org", "studio@example.org"}, mail.Select(Function(a) a.Address))
             Assert.Equal("News Desk", mail(0).DisplayName)
+        End Sub
+
+        <Fact>
+        Public Sub TlsSettingRoundTripsThroughXml()
+            Dim readBack As New EmailServerDetails
+            Assert.True(readBack.SetXml(XElement.Parse(New EmailServerDetails With {.UseTLS = True}.GetXml().ToString())))
+            Assert.True(readBack.UseTLS)
+        End Sub
+
+        <Fact>
+        Public Sub AnAddressThatCannotBeParsedIsLeftOutOfTheRecipients()
+            Dim addresses As New EmailAddresses From {New EmailAddress("not an address"), New EmailAddress("studio@example.org")}
+            Assert.Equal({"studio@example.org"}, addresses.GetMailAddressCollection().Select(Function(a) a.Address))
         End Sub
 
         <Fact>
