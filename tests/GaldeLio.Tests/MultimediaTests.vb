@@ -151,6 +151,37 @@ Public Class CopyAudioFileTests
         Assert.InRange(ToneFiles.Peak(overlapped.Skip(44100).Take(44100).ToArray()), 0.38, 0.41)
         Assert.InRange(ToneFiles.Peak(overlapped.Skip(2 * 44100).ToArray()), 0.19, 0.21)
     End Sub
+
+    <Fact>
+    Public Sub AssemblingMonoAddsNoStraySample()
+        Dim tone As String = _Files.Tone("mono.wav", 0.5, channels:=1)
+        Dim destination As String = _Files.PathOf("mono-assembled.wav")
+        Dim assembler As New CopyAudioFile
+        Dim params As New CopyAudioFile.CreateDestFileParams With {.DestinationFormat = New AudioFormat(AudioFormat.FormatTypeEnum.Wav, AudioFormat.SamplerateEnum.FQ_44_KHZ, AudioFormat.ChannelsEnum.Mono)}
+
+        Assert.Equal(CopyAudioFile.CopyResultEnum.OK, assembler.CreateDestinationFile(destination, params, True))
+        Assert.Equal(CopyAudioFile.CopyResultEnum.OK, assembler.AddFile(tone))
+        assembler.FinishDestAudioFile()
+
+        Assert.Equal(ToneFiles.ReadSamples(tone), ToneFiles.ReadSamples(destination))
+    End Sub
+
+    <Fact>
+    Public Sub ANewDestinationGetsNoTailRetainedForTheLastOne()
+        Dim first As String = _Files.Tone("reuse-first.wav", 1, 0.2)
+        Dim second As String = _Files.Tone("reuse-second.wav", 0.5, 0.3, 660)
+        Dim destination As String = _Files.PathOf("reuse-second-dest.wav")
+        Dim assembler As New CopyAudioFile
+
+        assembler.CreateDestinationFile(_Files.PathOf("reuse-first-dest.wav"), New CopyAudioFile.CreateDestFileParams With {.DestinationFormat = New AudioFormat()}, True)
+        Assert.Equal(CopyAudioFile.CopyResultEnum.OK, assembler.AddFile(first, TimeSpan.FromSeconds(0.5)))
+        assembler.FinishDestAudioFile()
+        assembler.CreateDestinationFile(destination, New CopyAudioFile.CreateDestFileParams With {.DestinationFormat = New AudioFormat()}, True)
+        Assert.Equal(CopyAudioFile.CopyResultEnum.OK, assembler.AddFile(second))
+        assembler.FinishDestAudioFile()
+
+        Assert.Equal(ToneFiles.ReadSamples(second), ToneFiles.ReadSamples(destination))
+    End Sub
 End Class
 
 Public Class PeakFileTests
