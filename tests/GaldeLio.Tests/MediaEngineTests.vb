@@ -104,6 +104,20 @@ Public Class AppLogTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AShortLineDoesNotStopTheRead()
+        Dim file = Path.GetTempFileName()
+        IO.File.WriteAllText(file, "Ocp|studio|first" & vbCrLf & "ab" & vbCrLf & "Ocp|studio|second" & vbCrLf)
+        Try
+            Dim items = AppLog.ReadLogItems(file, True)
+            Assert.NotNull(items)
+            Assert.Equal(3, items.Count)
+            Assert.Equal("second", items(2).Details)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
 End Class
 
 Public Class ItemAttributeTests
