@@ -61,6 +61,21 @@ Public Class DirectoryLoginRulesTests
         NewDirectory().CheckContactCanLogin(account, False)
     End Sub
 
+    <Fact>
+    Public Sub LogoutReportsSuccess()
+        Assert.True(NewDirectory().LogoutAsync(True).Result)
+    End Sub
+
+    <Fact>
+    Public Sub ApplicationUserStaysLoggedIn()
+        Dim directory = NewDirectory()
+        Dim account = directory.CreateNewContact(True)
+        account.GUID = New Guid("E1CF67CF-D839-471A-A1BC-C864299D4B82")
+        directory.CurrentUser = account
+        Assert.False(directory.LogoutAsync(True).Result)
+        Assert.Same(account, directory.CurrentUser)
+    End Sub
+
 End Class
 
 Public Class DirectoryDayCodeTests
@@ -129,6 +144,18 @@ Public Class DirectoryContactTests
         Assert.Contains("EMAIL;PREF;INTERNET:ada@example.test", lines)
         Assert.Contains("ADR;WORK;ENCODING=QUOTED-PRINTABLE:;;1 St James's Square=0D=0ALondon", lines)
         Assert.DoesNotContain(lines, Function(l) l.StartsWith("TITLE:"))
+    End Sub
+
+    <Fact>
+    Public Sub CloneKeepsWebsitesAndLdapLoginUnedited()
+        Dim ada As New Contact With {.Name = "Ada Lovelace", .Website1 = "http://engines.example", .Website2 = "http://notes.example",
+                                     .UseLDAPAuth = True, .LDAPUsername = "cn=ada,dc=galdelio,dc=test"}
+        Dim copy = Contact.Clone(ada)
+        Assert.Equal("http://engines.example", copy.Website1)
+        Assert.Equal("http://notes.example", copy.Website2)
+        Assert.True(copy.UseLDAPAuth)
+        Assert.Equal("cn=ada,dc=galdelio,dc=test", copy.LDAPUsername)
+        Assert.False(copy.IsEdited)
     End Sub
 
     <Fact>
@@ -203,6 +230,11 @@ Public Class DirectoryLdapTests
     <Fact>
     Public Sub WrongPasswordIsRefused()
         Assert.ThrowsAny(Of Exception)(Sub() Call New LdapAuthenticator().Authenticate(New Contact With {.LDAPUsername = USER_DN}, Settings(), "wrong"))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyPasswordIsRefused()
+        Assert.ThrowsAny(Of Exception)(Sub() Call New LdapAuthenticator().Authenticate(New Contact With {.LDAPUsername = USER_DN}, Settings(), ""))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
