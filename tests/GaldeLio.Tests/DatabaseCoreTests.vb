@@ -2,7 +2,7 @@ Imports GaldeLio.Directory5
 Imports GaldeLio.MyriadDatabaseCore5
 
 ' The core of 005 that runs without a database or WPF: where a station's log files are found, the
-' players' fade timing, and the media rights kept in a user's permissions. (The edit check itself,
+' players' fade timing, and the media and log rights kept in a user's permissions. (The edit check itself,
 ' DbCoreShared.CanEditMediaItem, sits in a class that holds WPF windows, so it is checked by
 ' reading.)
 
@@ -25,6 +25,15 @@ Public Class LogFilesLocationTests
         advertLogs.FilePaths.Add("south")
 
         Assert.Equal({Path.Combine("north", "20240115.txt"), Path.Combine("south", "20240115.txt")}, advertLogs.GetFilenames(New Date(2024, 1, 15)))
+    End Sub
+
+    <Fact>
+    Public Sub EncoderSettingsStoredWithoutTheControlKeyStillLoad()
+        Dim encoder As New Stations.Settings.Connections.EncoderSettings
+        Assert.True(encoder.SetFromSettingsString("{""ExternalReference"":""Studio2"",""SendNowPlayingInformation"":false}"))
+        Assert.Equal("Studio2", encoder.ExternalReference)
+        Assert.False(encoder.SendNowPlayingInformation)
+        Assert.True(encoder.AllowEncoderControl)
     End Sub
 
 End Class
@@ -66,6 +75,23 @@ Public Class MediaPermissionsTests
         Assert.Equal({Tuple.Create(1000, 1999), Tuple.Create(5000, 5009)}, readBack.MediaItems.WriteRanges)
         Assert.False(readBack.MediaItems.CanPublishItems)
         Assert.True(readBack.MediaItems.CanImportRemotely)
+    End Sub
+
+    <Fact>
+    Public Sub LogEditingLoadsAsStoredWhateverTheFlagsWereBefore()
+        Dim permissions As New MyriadPermissions
+        permissions.Log.CanEditLog = False
+        Dim stored As New PermissionsList
+        permissions.SyncMyriadPermissionsToPermissions(stored)
+
+        Dim readBack As New MyriadPermissions
+        readBack.Log.CanMassEditLog = False
+        readBack.Log.CanMassEditLogRemotely = False
+        readBack.SyncMyriadPermissionsFromPermissions(stored)
+
+        Assert.False(readBack.Log.CanEditLog)
+        Assert.True(readBack.Log.CanMassEditLog)
+        Assert.False(readBack.Log.CanLockUnlockItems)
     End Sub
 
 End Class
