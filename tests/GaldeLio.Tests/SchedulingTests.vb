@@ -121,6 +121,18 @@ Public Class SchedulingRulesTests
     End Sub
 
     <Fact>
+    Public Sub DeckShiftsOutsideTheStoredHoursAreZero()
+        Dim shifts As New GaldeLio.MyriadDatabaseCore5.Media.CategoryDeckShifts
+        shifts.DayShifts(0).ItemCount(23) = 3
+        shifts.DayShifts(1).ItemCount = New System.Collections.ObjectModel.ObservableCollection(Of Integer)({2, 5})
+
+        Assert.Equal(3, shifts.GetHourShift(1, 23))
+        Assert.Equal(0, shifts.GetHourShift(1, 24))
+        Assert.Equal(5, shifts.GetHourShift(2, 1))
+        Assert.Equal(0, shifts.GetHourShift(2, 2))
+    End Sub
+
+    <Fact>
     Public Sub ClockAssignmentHoursMapOntoTheBaseWeek()
         Dim wednesday2pm As New Date(2024, 1, 17, 14, 25, 0)
         Assert.Equal(Schedule.Storage.GetHourDateTimeFromDayAndHour(2, 14), Schedule.Storage.ConvertHourDateTimeToDefaultBaseHourDateTime(wednesday2pm))
