@@ -152,6 +152,13 @@ Namespace DatabaseReportsTests
             Assert.Equal("Custom 2: Radio One, {x}", custom.LongText)
         End Sub
 
+        <Fact>
+        Public Sub RecipientsTextFillsASubscriptionWhoseListWasSetToNothing()
+            Dim subscription As New Subscription With {.Recipients = Nothing}
+            subscription.AllRecipientsString = "fred@example.com,@radioone"
+            Assert.Equal({"fred@example.com", "@radioone"}, subscription.Recipients)
+        End Sub
+
     End Class
 
 End Namespace
