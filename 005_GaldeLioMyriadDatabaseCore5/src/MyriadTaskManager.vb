@@ -11,6 +11,11 @@ Public Class MyriadTaskManager
 
     Private ReadOnly _Tasks As New List(Of MyriadTasks.MyriadTaskBase)
     Private ReadOnly _TasksLockObject As New Object
+    ' Prepared and Cancelling count as running. Created, Finished, Faulted and Cancelled
+    ' tasks do not block Shutdown.
+    Private Shared ReadOnly _RunningStates As MyriadTasks.MyriadTaskBase.TaskStatusEnum() = {MyriadTasks.MyriadTaskBase.TaskStatusEnum.Starting, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running,
+                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Preparing, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
+                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelling}
     Private ReadOnly _Dispatcher As Dispatcher
     Private ReadOnly _AppLog As MyriadMediaEngineCore5.AppLog
     Private ReadOnly _Timer As DispatcherTimer
@@ -159,14 +164,8 @@ Public Class MyriadTaskManager
     ''' </summary>
     ''' <returns>An Integer number representing the number of tasks currently running in this Manager.</returns>
     Public Function GetRunningTasksCount() As Integer Implements MyriadTasks.IMyriadTaskManager.GetRunningTasksCount
-        ' Prepared and Cancelling count as running. Created, Finished, Faulted and Cancelled
-        ' tasks do not block Shutdown.
-        Dim runningStates As New List(Of MyriadTasks.MyriadTaskBase.TaskStatusEnum)
-        runningStates.AddRange({MyriadTasks.MyriadTaskBase.TaskStatusEnum.Starting, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running,
-                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Preparing, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
-                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelling})
         SyncLock _TasksLockObject
-            Return _Tasks.Where(Function(t) runningStates.Contains(t.Status)).Count
+            Return _Tasks.Where(Function(t) _RunningStates.Contains(t.Status)).Count
         End SyncLock
     End Function
 
@@ -188,9 +187,7 @@ Public Class MyriadTaskManager
                     End If
                 Next
             ElseIf runningCount = 1 Then
-                runningTaskExample = _Tasks.First(Function(t) {MyriadTasks.MyriadTaskBase.TaskStatusEnum.Starting, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running,
-                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Preparing, MyriadTasks.MyriadTaskBase.TaskStatusEnum.Prepared,
-                                   MyriadTasks.MyriadTaskBase.TaskStatusEnum.Cancelling}.Contains(t.Status))
+                runningTaskExample = _Tasks.First(Function(t) _RunningStates.Contains(t.Status))
             End If
         End SyncLock
         ' The exceptions are thrown after the lock is released. In that case the timer is left
