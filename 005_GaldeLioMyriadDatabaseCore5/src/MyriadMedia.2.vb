@@ -355,8 +355,8 @@ Partial Public Class MyriadMedia : Implements IMedia
     ''' <summary>
     ''' finds the first media id with the given external reference
     ''' </summary>
-    ''' <returns>the media id, or 0 if not found</returns>
-    Public Function FindMediaIdByExternalReference(ByVal externalReference As String, ByVal silentMode As Boolean) As Integer
+    ''' <returns>the media id, or 0 if not found; lookupFailed is set when the read fails</returns>
+    Public Function FindMediaIdByExternalReference(ByVal externalReference As String, ByVal silentMode As Boolean, Optional ByRef lookupFailed As Boolean = False) As Integer
         EnterMethod2(DebugMode.Normal, $"externalReference '{externalReference}', silentMode {silentMode}")
 
         ' A null, empty or whitespace-only reference returns 0 without a database call.
@@ -388,8 +388,9 @@ Partial Public Class MyriadMedia : Implements IMedia
                     Catch ex As Exception
                         ReportError($"reading the media id for Media item with external reference '{externalReference}'", ex, silentMode)
                         ExitMethod2(DebugMode.Normal, "Failed")
-                        ' A failed read also returns 0, the same value as "not found", so callers
-                        ' cannot tell the two apart.
+                        ' A failed read also returns 0, the same value as "not found"; only
+                        ' lookupFailed tells the two apart.
+                        lookupFailed = True
                         Return 0
                     End Try
                 End Using
@@ -397,6 +398,7 @@ Partial Public Class MyriadMedia : Implements IMedia
         Catch ex As Exception
             ReportError($"opening a connection to the database to read the  media id for Media item with external reference '{externalReference}'", ex, silentMode)
             ExitMethod2(DebugMode.Normal, "failed")
+            lookupFailed = True
             Return 0
         End Try
     End Function
@@ -418,10 +420,11 @@ Partial Public Class MyriadMedia : Implements IMedia
         ' database lookup. For example, if "ABC" and "ABC-1" belong to other items, "ABC-2" is
         ' returned.
         While suffix <= 10000
-            ' Lookup errors are not reported from here. A failed lookup returns Nothing, because
-            ' the candidate cannot be confirmed as free.
-            Dim foundMediaId As Integer = 0
-            If Not TryFindMediaIdByExternalReference(candidate, foundMediaId) Then
+            ' silentMode is True, so lookup errors are only logged. A failed lookup returns
+            ' Nothing, because the candidate cannot be confirmed as free.
+            Dim lookupFailed As Boolean = False
+            Dim foundMediaId As Integer = _MyriadDatabase.Media.FindMediaIdByExternalReference(candidate, True, lookupFailed)
+            If lookupFailed Then
                 Return Nothing
             End If
 
@@ -441,30 +444,6 @@ Partial Public Class MyriadMedia : Implements IMedia
 
         ' Reached only when all 10001 candidates belong to other items.
         Return Nothing
-    End Function
-
-    ''' <summary>
-    ''' looks up the lowest media id holding the external reference (0 if none); returns False if the lookup failed
-    ''' </summary>
-    Private Function TryFindMediaIdByExternalReference(ByVal externalReference As String, ByRef mediaId As Integer) As Boolean
-        mediaId = 0
-        If String.IsNullOrWhiteSpace(externalReference) Then
-            Return True
-        End If
-        Try
-            Using cn As SqlClient.SqlConnection = _MyriadDatabase.GetNewDbConnection(False)
-                Using cm As New SqlClient.SqlCommand("SELECT TOP 1 MediaID FROM Media WHERE Media.ExternalReference=@ExternalReference ORDER BY MediaId", cn)
-                    cm.Parameters.AddWithValue("@ExternalReference", externalReference)
-                    Dim result As Object = cm.ExecuteScalar
-                    If result IsNot Nothing Then
-                        mediaId = CInt(result)
-                    End If
-                    Return True
-                End Using
-            End Using
-        Catch ex As Exception
-            Return False
-        End Try
     End Function
 
     ''' <summary>
