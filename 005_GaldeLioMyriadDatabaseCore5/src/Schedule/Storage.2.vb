@@ -7,15 +7,16 @@ Namespace Schedule
     Partial Public Class Storage : Implements INotifyPropertyChanged
 
 #Region "Properties"
-        <System.ThreadStatic> Private Shared _clockExpansionPath As HashSet(Of Integer)
+
 #End Region
 
 #Region "Asynchronous Read Clock Details"
         ''' <summary>
         ''' Returns Nothing when there is no database, the reference is zero or negative, no clock
         ''' row exists, or any read fails. Errors are reported unless silentMode is set.
+        ''' expansionPath holds the clocks being expanded above this one (set by the recursion).
         ''' </summary>
-        Public Function ReadClock(ByVal clockReference As Integer, ByVal attributesStationId As Integer, ByVal expandClockInClock As Boolean, ByVal silentMode As Boolean) As Clock
+        Public Function ReadClock(ByVal clockReference As Integer, ByVal attributesStationId As Integer, ByVal expandClockInClock As Boolean, ByVal silentMode As Boolean, Optional ByVal expansionPath As HashSet(Of Integer) = Nothing) As Clock
             'this works from the full list of clock items from the database, and then assigns all other values (all other lines from database)
             If _MyriadDatabase Is Nothing Then
                 Return Nothing
@@ -63,16 +64,13 @@ Namespace Schedule
                                             ' is flattened too.
                                             If expandClockInClock AndAlso li.ItemType = MyriadItemTypes.ClockInClock Then
                                                 'recursively add all the lines from this clock into the current clock
-                                                If _clockExpansionPath Is Nothing Then _clockExpansionPath = New HashSet(Of Integer)
                                                 Dim nestedReference As Integer = CInt(li.Information(1))
                                                 Dim clockInClock As Clock = Nothing
-                                                If nestedReference <> clockReference AndAlso Not _clockExpansionPath.Contains(nestedReference) Then
-                                                    Dim addedToPath As Boolean = _clockExpansionPath.Add(clockReference)
-                                                    Try
-                                                        clockInClock = ReadClock(nestedReference, attributesStationId, True, silentMode)
-                                                    Finally
-                                                        If addedToPath Then _clockExpansionPath.Remove(clockReference)
-                                                    End Try
+                                                If expansionPath Is Nothing Then expansionPath = New HashSet(Of Integer)
+                                                If nestedReference <> clockReference AndAlso Not expansionPath.Contains(nestedReference) Then
+                                                    expansionPath.Add(clockReference)
+                                                    clockInClock = ReadClock(nestedReference, attributesStationId, True, silentMode, expansionPath)
+                                                    expansionPath.Remove(clockReference)
                                                 End If
                                                 ' If a nested clock cannot be read, or is already
                                                 ' being expanded, its line is dropped with no
