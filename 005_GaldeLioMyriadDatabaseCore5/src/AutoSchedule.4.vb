@@ -252,12 +252,7 @@ Partial Public Class AutoSchedule
             Else
                 ' Reduces the clock minimum by what the hour already holds, and never goes below
                 ' zero. Example: minimum 60 min with 15 min existing gives 45 min.
-                Dim originalMinimumDuration As TimeSpan
-                If Not originalMinimumDurations.TryGetValue(nextHourClock, originalMinimumDuration) Then
-                    originalMinimumDuration = nextHourClock.Settings.MinimumDuration
-                    originalMinimumDurations.Add(nextHourClock, originalMinimumDuration)
-                End If
-                nextHourClock.Settings.MinimumDuration = Max(originalMinimumDuration - params2.ExistingHourContentsDuration, TimeSpan.Zero)
+                ReduceClockMinimumDuration(nextHourClock, params2.ExistingHourContentsDuration, originalMinimumDurations)
             End If
 
             Try

@@ -386,12 +386,7 @@ Partial Public Class AutoSchedule
 				'reduce the TotalMinutesDuration by the original contents duration so that we don't exceed an hour overall
 				templateClock.Settings.MinimumDuration = Max(TimeSpan.FromHours(1) - thisParams.ExistingHourContentsDuration, TimeSpan.Zero)
 			Else
-				Dim originalMinimumDuration As TimeSpan
-				If Not originalMinimumDurations.TryGetValue(templateClock, originalMinimumDuration) Then
-					originalMinimumDuration = templateClock.Settings.MinimumDuration
-					originalMinimumDurations.Add(templateClock, originalMinimumDuration)
-				End If
-				templateClock.Settings.MinimumDuration = Max(originalMinimumDuration - thisParams.ExistingHourContentsDuration, TimeSpan.Zero)
+				ReduceClockMinimumDuration(templateClock, thisParams.ExistingHourContentsDuration, originalMinimumDurations)
 			End If
 
 			If schedulingHour.IsNew Then
@@ -1047,6 +1042,20 @@ squashDecksLoop:
 		Return overallResult
 
 	End Function
+
+	''' <summary>
+	''' Reduces the clock's minimum by what the hour already holds, never below zero. It starts
+	''' from the minimum the clock had when first seen, so a clock kept between hours is not cut
+	''' again every hour.
+	''' </summary>
+	Private Shared Sub ReduceClockMinimumDuration(clock As Schedule.Clock, existingDuration As TimeSpan, originalMinimumDurations As Dictionary(Of Schedule.Clock, TimeSpan))
+		Dim originalMinimumDuration As TimeSpan
+		If Not originalMinimumDurations.TryGetValue(clock, originalMinimumDuration) Then
+			originalMinimumDuration = clock.Settings.MinimumDuration
+			originalMinimumDurations.Add(clock, originalMinimumDuration)
+		End If
+		clock.Settings.MinimumDuration = Max(originalMinimumDuration - existingDuration, TimeSpan.Zero)
+	End Sub
 
 #End Region
 
