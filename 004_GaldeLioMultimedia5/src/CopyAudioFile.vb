@@ -1240,14 +1240,7 @@ GetOutOfHere:
             Me.CurrentSourceFilename = ""
             Me.CurrentDestinationFilename = ""
             ' The temp WAV from conversion is deleted here and on each failure after it was made.
-            ' "> """ means a non-empty name.
-            If convertedFile > "" Then
-                Try
-                    GeneralEx.DFSDelete(convertedFile)
-                Catch ex As Exception
-                    ___BRDebug.ReportError("removing the Media Foundation temporary file '" & convertedFile & "'", ex, True)
-                End Try
-            End If
+            DeleteTempFile(convertedFile)
             Me._LastErrorCode = CopyResultEnum.OK
             sMsg = "Finish CopyAudioFile:" & Me._LastErrorCode.ToString
             ___BRDebug.Append(sMsg, DebugMode.Normal, DebugIndent.Outdent)
@@ -1257,10 +1250,12 @@ GetOutOfHere:
 
     End Function 'CopyAudioFile 
     Private Sub DeleteTempFile(ByVal path As String)
+        ' "> """ means a non-empty name.
         If path > "" Then
             Try
                 GeneralEx.DFSDelete(path)
             Catch ex As Exception
+                ___BRDebug.ReportError("removing the Media Foundation temporary file '" & path & "'", ex, True)
             End Try
         End If
     End Sub

@@ -1320,14 +1320,8 @@ Public Class CopyAudioFile
             CurrentSourceFilename = ""
             CurrentDestinationFilename = ""
 
-            If newSourceFilePath > "" Then 'a wav file was converted by media foundation, so now it needs to be deleted from disk (as its no longer needed)
-                'get rid of the source file (as it has been copied now).
-                Try
-                    GeneralEx.DFSDelete(newSourceFilePath)
-                Catch ex As Exception
-                    ___BRDebug.ReportError("removing the Media Foundation temporary file '" & newSourceFilePath & "'", ex, True)
-                End Try
-            End If
+            'a wav file converted by media foundation is deleted from disk (as its no longer needed)
+            DeleteTempFile(newSourceFilePath)
 
         End With
 
@@ -1343,6 +1337,7 @@ Public Class CopyAudioFile
             Try
                 GeneralEx.DFSDelete(path)
             Catch ex As Exception
+                ___BRDebug.ReportError("removing the Media Foundation temporary file '" & path & "'", ex, True)
             End Try
         End If
     End Sub
