@@ -269,6 +269,7 @@ Partial Public Class MediaEngine
                     ' raised.
                     Try
                         If e.MediaItem IsNot Nothing AndAlso Not sender.PreviewMode Then
+                          SyncLock _MediaItemsByTypePlayedCount
                             ' The first Closing of an item type adds its entry with a count of 1;
                             ' later ones increment it.
                             If _MediaItemsByTypePlayedCount.ContainsKey(CType(e.MediaItem.ItemType, MyriadItemTypes)) Then
@@ -286,6 +287,7 @@ Partial Public Class MediaEngine
                                     _MediaItemsByTypePlayedDuration.TryAdd(CType(e.MediaItem.ItemType, MyriadItemTypes), sender.State.PlayedTimeReported)
                                 End If
                             End If
+                          End SyncLock
                         End If
                     Catch ex As Exception
 
@@ -933,7 +935,7 @@ Partial Public Class MediaEngine
     End Sub
 
     ''' <summary>
-    ''' Settings must be loaded, since player orders are read below. sharedProps is copied into each
+    ''' Player orders are included only when settings are loaded. sharedProps is copied into each
     ''' dictionary, so the caller's dictionary is not modified.
     ''' </summary>
     Public Sub SendMetricsStatistics(sharedProps As Dictionary(Of String, String))
@@ -949,9 +951,11 @@ Partial Public Class MediaEngine
             ' The order is labelled Descending when FirstPlayer > LastPlayer, the same rule
             ' GetPlayersByItemType uses for direction. Each ItemType must appear only once,
             ' because Add throws on a repeated key.
-            For Each playerOrder In _Settings.PlayerOrders.MediaTypes.Select(Function(p) New With {.order = If(p.FirstPlayer > p.LastPlayer, "Descending", "Ascending"), .playerType = p.ItemType})
-                playersProps.Add(String.Format("playerOrder.{0}", playerOrder.playerType.ToString), playerOrder.order)
-            Next
+            If _Settings IsNot Nothing Then
+                For Each playerOrder In _Settings.PlayerOrders.MediaTypes.Select(Function(p) New With {.order = If(p.FirstPlayer > p.LastPlayer, "Descending", "Ascending"), .playerType = p.ItemType})
+                    playersProps.Add(String.Format("playerOrder.{0}", playerOrder.playerType.ToString), playerOrder.order)
+                Next
+            End If
 
             Dim playerTypes = .Players.Values.
                 GroupBy(Function(p) p.DeviceContentType,
