@@ -255,6 +255,10 @@ Public Class MediaEngineRemote
 
                     binding.CloseTimeout = My.Settings.RemoteEngineCloseTimeout
                     binding.OpenTimeout = My.Settings.RemoteEngineOpenTimeout
+                    Dim oldComm As ICommunicationObject = _RemoteEngineIComm
+                    _RemoteEngineIComm = Nothing
+                    If oldComm IsNot Nothing Then oldComm.Abort()
+                    If _RemoteEngineChannelFactory IsNot Nothing Then _RemoteEngineChannelFactory.Abort()
                     _RemoteEngineChannelFactory = New DuplexChannelFactory(Of IMediaEngineServer)(Me, binding, remoteEngineAddress)
                     _RemoteEngineChannel = _RemoteEngineChannelFactory.CreateChannel
                     _RemoteEngineIComm = _RemoteEngineChannel
