@@ -197,10 +197,12 @@ Partial Public Class MediaItem
         Dim refX = CustomFieldsXElement.Attributes("index").FirstOrDefault
         If (refX IsNot Nothing) Then
           Dim valueStr As String = XmlFn.ReadSettingFromXml(CustomFieldsXElement, "value", "")
-          ' Val turns a non-numeric index into 0. Any exception in this loop, such as Add
-          ' rejecting a repeated index, is swallowed and stops the remaining fields. Fields
-          ' already added stay.
-          If (valueStr > "") Then CustomFields.Add(CInt(Val(refX.Value)), valueStr)
+          ' Val turns a non-numeric index into 0. A field that Add rejects, such as a repeated
+          ' index, is skipped and the remaining fields are still read. Fields already added stay.
+          Try
+            If (valueStr > "") Then CustomFields.Add(CInt(Val(refX.Value)), valueStr)
+          Catch ex As Exception
+          End Try
         End If
       Next
     Catch ex As Exception
