@@ -113,14 +113,14 @@ Partial Public Class MediaItem
                                           ' throw, and the outer Try ends the list; entries
                                           ' already added stay.
                                           For e As Integer = 0 To getEntries.Length \ 13
-                                             If e * 13 >= getEntries.Length - 1 Then Exit For
+                                             If e * 13 >= getEntries.Length - 1 OrElse e >= lenText Then Exit For
                                              Dim getEntry As String = getEntries.Substring(e * 13, 12)
                                              If Not String.IsNullOrWhiteSpace(getEntry) Then
                                                 ' Records starting with a null are skipped, and the
                                                 ' rest are cut at their first null.
                                                 If getEntry(0) <> vbNullChar Then
                                                    ' check for null termination
-                                                   Dim chr0 As Integer = getEntry.IndexOf(vbNullChar, StringComparison.InvariantCultureIgnoreCase)
+                                                   Dim chr0 As Integer = getEntry.IndexOf(vbNullChar, StringComparison.Ordinal)
                                                    If chr0 > 0 Then
                                                       getEntry = getEntry.Substring(0, chr0)
                                                    End If
