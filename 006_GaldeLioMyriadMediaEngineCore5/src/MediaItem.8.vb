@@ -88,13 +88,13 @@ Partial Public Class MediaItem
 #End Region
 
         ' When the tag text holds a full mediaItem element it replaces all tag parsing below,
-        ' including the cue timers. A parse failure is swallowed and the result is still
-        ' AdvancedMetadata.
+        ' including the cue timers. A parse failure returns only the cart chunk result,
+        ' SimpleMetadata.
         If tagText.Contains("<mediaItem") Then
             Try
                 Me.SetXml(XElement.Parse(tagText))
             Catch ex As Exception
-                Exit Try
+                Return result
             End Try
             Return ReadFromFileResultEnum.AdvancedMetadata
 
