@@ -218,13 +218,13 @@ Partial Public Class MediaItem
 
 				' Marker pairs are written only when both slots fit, so a start is never
 				' stored without its end.
-				If M + 2 < .PostTimer.Count - 1 And _Hook.HasLength Then
+				If M + 2 <= .PostTimer.Count - 1 And _Hook.HasLength Then
 					M = M + 1 : .PostTimer(M) = New CART_TIMER_TAG("MRK" & CStr(1), WaveFile.SampleRate * _Hook.Start.TotalSeconds)
 					M = M + 1 : .PostTimer(M) = New CART_TIMER_TAG("MRK" & CStr(2), WaveFile.SampleRate * _Hook.End.TotalSeconds)
 				End If
 				If Loops.Count > 0 Then
 					Dim firstLoop As MediaLoopTiming = _Loops.First
-					If M + 2 < .PostTimer.Count - 1 And firstLoop.HasLength Then
+					If M + 2 <= .PostTimer.Count - 1 And firstLoop.HasLength Then
 						M = M + 1 : .PostTimer(M) = New CART_TIMER_TAG("MRK" & CStr(3), WaveFile.SampleRate * firstLoop.Start.TotalSeconds)
 						M = M + 1 : .PostTimer(M) = New CART_TIMER_TAG("MRK" & CStr(4), WaveFile.SampleRate * firstLoop.End.TotalSeconds)
 					End If
