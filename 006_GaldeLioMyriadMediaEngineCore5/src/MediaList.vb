@@ -43,10 +43,21 @@ Public Class MediaList
     End Get
     Set(ByVal value As ObservableCollection(Of MediaListItem))
       ' Equals is reference equality here. Assigning a new collection rewires CollectionChanged
-      ' through WithEvents but does not recalculate.
+      ' through WithEvents, moves item observation to the new items and recalculates.
       If _Items Is Nothing OrElse Not (_Items.Equals(value)) Then
+        If _Items IsNot Nothing AndAlso _ObserveItemChanges Then
+          For Each p As Object In _Items
+            If p IsNot Nothing Then RemoveHandler DirectCast(p, INotifyPropertyChanged).PropertyChanged, AddressOf _Items_ItemPropertyChangedEvent
+          Next
+        End If
         _Items = value
+        If _Items IsNot Nothing AndAlso _ObserveItemChanges Then
+          For Each p As Object In _Items
+            If p IsNot Nothing Then AddHandler DirectCast(p, INotifyPropertyChanged).PropertyChanged, AddressOf _Items_ItemPropertyChangedEvent
+          Next
+        End If
         NotifyPropertyChanged("Items")
+        If _Items IsNot Nothing Then UpdateInternalVars()
       End If
     End Set
   End Property
@@ -165,6 +176,9 @@ Public Class MediaList
   ''' Clears the list
   ''' </summary>
   Public Sub ClearItems()
+    For Each m As Object In Me.Items
+      If m IsNot Nothing Then RemoveHandler DirectCast(m, INotifyPropertyChanged).PropertyChanged, AddressOf _Items_ItemPropertyChangedEvent
+    Next
     Me.Items.Clear()
   End Sub
 
@@ -265,7 +279,7 @@ Public Class MediaList
     Dim i As Integer
     For i = 0 To itemStartTime - 1
       With _Items(i)
-        If .ListItemType <> MediaListItem.ListItemTypeEnum.Pause AndAlso .MediaItem.HasLength Then itemLengths += .ImpactLength
+        If .ListItemType <> MediaListItem.ListItemTypeEnum.Pause AndAlso .MediaItem IsNot Nothing AndAlso .MediaItem.HasLength Then itemLengths += .ImpactLength
       End With
     Next
     Return itemLengths
@@ -284,7 +298,7 @@ Public Class MediaList
     Dim i As Integer
     For i = itemStartTime + 1 To _Items.Count - 1
       With _Items(i)
-        If .ListItemType <> MediaListItem.ListItemTypeEnum.Pause AndAlso .MediaItem.HasLength Then itemLengths += .ImpactLength
+        If .ListItemType <> MediaListItem.ListItemTypeEnum.Pause AndAlso .MediaItem IsNot Nothing AndAlso .MediaItem.HasLength Then itemLengths += .ImpactLength
       End With
     Next
     Return itemLengths
@@ -396,7 +410,7 @@ Public Class MediaList
     'sets list item types for full/hook/separator
     _InhibitUpdateInternalVars = True
     For Each n In _Items
-      If n.ListItemType <> MediaListItem.ListItemTypeEnum.Pause Then
+      If n.ListItemType <> MediaListItem.ListItemTypeEnum.Pause AndAlso n.MediaItem IsNot Nothing Then
         ' Items whose hook has no length become plain Full, which drops any other flags they
         ' carried.
         If n.MediaItem.Hook.HasLength Then
@@ -503,7 +517,7 @@ Public Class MediaList
       If (lastItem.ListItemType And MediaListItem.ListItemTypeEnum.Hook) <> 0 Then
         ' The fixed 0.25 second extro applies whenever the last item carries the Hook flag.
         ExtroLength = TimeSpan.FromSeconds(0.25) 'if last item is hook, use 0.25 seconds as earlier just gives a very late fade
-      ElseIf CBool(lastItem.ListItemType And MediaListItem.ListItemTypeEnum.Full) Then
+      ElseIf CBool(lastItem.ListItemType And MediaListItem.ListItemTypeEnum.Full) AndAlso lastItem.MediaItem IsNot Nothing Then
         ExtroLength = lastItem.MediaItem.Extro.Length
       Else
         ExtroLength = TimeSpan.Zero
