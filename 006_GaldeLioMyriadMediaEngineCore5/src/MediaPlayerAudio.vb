@@ -541,6 +541,7 @@ Friend Class MediaPlayerAudio
 
         If CheckFileExists(newFile) Then
           Dim openResult As AudioPlayer.OpenAudioResult = Nothing
+          Dim openFailMessage As String = ""
           Dim reportErrors As Boolean = .ReportErrors
           ' Errors are muted during the open and restored in the Finally, even if the open
           ' throws.
@@ -548,6 +549,7 @@ Friend Class MediaPlayerAudio
           Try
             openResult = Await SmoothPlayer.OpenAudioAsync(OpenParams)
           Catch ex As Exception
+            openFailMessage = ex.Message
           Finally
             .ReportErrors = reportErrors
           End Try
@@ -615,9 +617,9 @@ Friend Class MediaPlayerAudio
             state = True
           ElseIf openResult.Result <> AudioPlayer.OpenAudioResultEnum.UserStop Then
             If .ReportErrors Then
-              Task.Run(Sub() ReportError($"opening the media item into a player '{newFile}'", If(openResult.FailMessage, ""), False))
+              Task.Run(Sub() ReportError($"opening the media item into a player '{newFile}'", If(openResult.FailMessage, openFailMessage), False))
             Else
-              ReportError($"opening the media item into a player '{newFile}'", If(openResult.FailMessage, ""), True)
+              ReportError($"opening the media item into a player '{newFile}'", If(openResult.FailMessage, openFailMessage), True)
             End If
           End If
         End If
