@@ -134,6 +134,7 @@ Public Class MediaPlayerRemote
                         .OpenTimeout = My.Settings.RemoteEngineOpenTimeout
                     }
 
+                    If _RemotePlayerChannelFactory IsNot Nothing Then _RemotePlayerChannelFactory.Abort()
                     _RemotePlayerChannelFactory = New DuplexChannelFactory(Of IMediaEngineServerPlayer)(Me, binding, address)
                     _RemotePlayerChannel = _RemotePlayerChannelFactory.CreateChannel
 
@@ -287,6 +288,7 @@ Public Class MediaPlayerRemote
 
     Private Sub _RemotePlayerIComm_Closed(sender As Object, e As EventArgs) Handles _RemotePlayerIComm.Closed
         Call ___BRDebug.Append(Of String)(String.Format("Closed Player Reference {0}", _Reference))
+        If ConnectionState = MediaEngineRemote.ConnectionStateEnum.Connected Then ConnectionState = MediaEngineRemote.ConnectionStateEnum.Closed
     End Sub
 
     Private Sub _RemotePlayerIComm_Faulted(sender As Object, e As EventArgs) Handles _RemotePlayerIComm.Faulted
@@ -312,7 +314,8 @@ Public Class MediaPlayerRemote
 
         If _RemotePlayerIComm.State = ServiceModel.CommunicationState.Faulted Or (
                 _RemotePlayerIComm.State = ServiceModel.CommunicationState.Closed AndAlso _ShouldBeConnected) Then
-            Return Reconnect(True) = IMediaEngineServer.ReturnCodeEnum.Ok
+            Reconnect(False)
+            Return False
         End If
 
         Return True
