@@ -75,11 +75,13 @@ Public Class MediaPlayers
 
     Function GetAvailablePlayerIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaPlayerState.StatusEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer, ByVal skipPlayersWithLogReference As Boolean) As Integer
         If _Players.Count <= 0 Then Return -1
-        ' Walks keys from startIndex to lastIndex, so players are expected under keys 1 to Count.
+        ' Walks keys from startIndex to lastIndex within keys 1 to the highest key; missing keys are skipped.
         ' The step is -1 when startIndex is greater than lastIndex. The direction comes from the
         ' raw arguments, not from the ToRange results. For example, startIndex 4 and lastIndex 1
         ' scan keys 4, 3, 2, 1.
-        For j As Object = ToRange(startIndex, 1, _Players.Count) To ToRange(lastIndex, 1, _Players.Count) Step IIf(startIndex > lastIndex, -1, 1)
+        Dim maxKey As Integer = (From t As KeyValuePair(Of Integer, MediaPlayerBase) In _Players Select t.Key).Max()
+        For j As Object = ToRange(startIndex, 1, maxKey) To ToRange(lastIndex, 1, maxKey) Step IIf(startIndex > lastIndex, -1, 1)
+            If Not _Players.ContainsKey(j) Then Continue For
             Dim ply As MediaPlayerBase = _Players(j)
             With ply
                 ' Lower status values count as more available, so a player qualifies when its
