@@ -716,7 +716,7 @@ Partial Public Class MediaRecorderAudio : Inherits MediaDeviceBase
     ' Set before the recorder call so the position reset below raises no PositionChangedEvent.
     ClosingInProgress = True
 
-    Dim result As Boolean = _SmoothRecorder.AbandonRecording
+    Dim result As Boolean = _SmoothRecorder IsNot Nothing AndAlso _SmoothRecorder.AbandonRecording
     If result Then
       actionParameters.Handled = True
       RaiseEvent ActionEvent(Me, actionParameters)
