@@ -519,9 +519,9 @@ Public Class PlayLogItem : Implements INotifyPropertyChanged
     ' Milliseconds, for example a 3 minute play gives 180000.
     result.Add("playedDuration", _PlayedDuration.TotalMilliseconds)
     'Just get the completed percentage that the item played
-    If Not ModGeneral.IsTimeNear(Me.PlayedDuration, Me.MediaLength, 0.1) Then
+    If Not ModGeneral.IsTimeNear(Me.PlayedDuration, Me.MediaLength, 0.1) AndAlso Me.MediaLength.TotalSeconds > 0 Then
       ' A fraction, not a percentage: 90 seconds played of a 180 second item gives 0.5. Only
-      ' written when IsTimeNear returns False for the two lengths.
+      ' written when IsTimeNear returns False for the two lengths and the media length is known.
       result.Add("playedPercent", Me.PlayedDuration.TotalSeconds / Me.MediaLength.TotalSeconds)
     End If
     If Me.ContentType <> MediaItem.ContentTypesEnum.AudioFile Then
