@@ -55,11 +55,14 @@ Public Class PlayLogItemViewModel : Implements INotifyPropertyChanged
     End Get
     Set(value As PlayLogItem)
       If _PlayLog Is Nothing OrElse Not _PlayLog.Equals(value) Then
-        ' Only "PlayLog" is announced. StartDateLocal, OnAirCaption and SegmentCaption are
+        ' "PlayLog" is announced along with StartDateLocal, OnAirCaption and SegmentCaption, which are
         ' computed from it on each read. Changes inside the item are not relayed, because its
         ' PropertyChanged is not subscribed here.
         _PlayLog = value
         Me.NotifyPropertyChanged("PlayLog")
+        Me.NotifyPropertyChanged("StartDateLocal")
+        Me.NotifyPropertyChanged("OnAirCaption")
+        Me.NotifyPropertyChanged("SegmentCaption")
       End If
     End Set
   End Property
