@@ -28,8 +28,8 @@ Public Class DayHourRestriction
     End Property
 
     ''' <summary>
-    ''' Data contract reading runs neither this initializer nor New, so the collection is only
-    ''' filled when the HourRestrictions value is read.
+    ''' Data contract reading runs neither this initializer nor New, so the collection is
+    ''' filled before reading starts and replaced when the HourRestrictions value is read.
     ''' </summary>
     Private _HourRestrictions As ObjectModel.ObservableCollection(Of Integer) = New ObjectModel.ObservableCollection(Of Integer)
 
@@ -64,6 +64,11 @@ Public Class DayHourRestriction
             SetDayHourRestrictionValue(value)
         End Set
     End Property
+
+    <OnDeserializing()>
+    Private Sub OnDeserializingHourRestrictions(ByVal context As StreamingContext)
+        SetDayHourRestrictionValue(0)
+    End Sub
 
     ''' <summary>
     ''' Bit i is set when hour i is non-zero, e.g. hours 0 and 3 give 1 + 8 = 9. More than 31
