@@ -23,7 +23,7 @@ Public Class ILikeMusicCSV
     <Name("Composer(s)")>
     Public Property Composers As String
 
-    <Name("Publisher(s")>
+    <Name("Publisher(s)")>
     Public Property Publishers As String
 
     Public Property Label As String
