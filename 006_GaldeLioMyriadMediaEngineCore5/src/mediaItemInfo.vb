@@ -66,7 +66,7 @@ Public Class MediaItemInfo
         Set(ByVal value As Integer)
             If Not _Value.Equals(value) Then
                 _Value = value
-                NotifyPropertyChanged("value")
+                NotifyPropertyChanged("Value")
             End If
         End Set
     End Property
