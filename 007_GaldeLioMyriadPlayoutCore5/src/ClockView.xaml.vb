@@ -474,7 +474,7 @@ Public Class ClockView
                                 ' FadeFirePercent 20 and a 2 s fade, the fraction is 0.8 and
                                 ' fadeStart is 1.6 s before the current played time. The fade
                                 ' therefore behaves as though it began 1.6 s ago.
-                                Dim fadeFraction As Single = (defaultVolume - defaultVolume * (dbSettings.PlayerVolumes.FadeFirePercent / 100.0F)) / defaultVolume
+                                Dim fadeFraction As Single = If(dbSettings Is Nothing, 0.0F, (defaultVolume - defaultVolume * (dbSettings.PlayerVolumes.FadeFirePercent / 100.0F)) / defaultVolume)
                                 Dim fadeStart As TimeSpan = player.State.PlayedTimeActual - TimeSpan.FromSeconds(fadeDuration.TotalSeconds * fadeFraction)
                                 player.Fade(fadeStart, fadeDuration, -1, MediaPlayerState.VolumeChangeReasonEnum.ClockAutoPlay)
                             End If
