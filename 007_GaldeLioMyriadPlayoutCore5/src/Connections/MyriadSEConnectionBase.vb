@@ -339,17 +339,17 @@ Namespace Connections
 
                 Try
                     If Await _SendInProgressSemaphore.WaitAsync(1250) Then
-                        ' This builds, for example, SET_SHOW Show="ref" Title="title". A missing
-                        ' presenter login or name is sent as an empty value, giving Presenter=""
-                        ' Fullname="".
-                        message = $"SET_SHOW Show=""{ModGeneral.ReplaceTypographics2(stationInfo.ShowInformation.Reference)}"" Title=""{ModGeneral.ReplaceTypographics2(stationInfo.ShowInformation.Title)}"""
-                        presenterMessage = $"SET_PRESENTER Presenter=""{If(stationInfo?.ShowInformation?.PresenterLoginName, "")}"" Fullname=""{If(stationInfo?.ShowInformation?.PresenterName, "")}"""
-
                         Try
+                            ' This builds, for example, SET_SHOW Show="ref" Title="title". A missing
+                            ' presenter login or name is sent as an empty value, giving Presenter=""
+                            ' Fullname="".
+                            message = $"SET_SHOW Show=""{ModGeneral.ReplaceTypographics2(stationInfo.ShowInformation.Reference)}"" Title=""{ModGeneral.ReplaceTypographics2(stationInfo.ShowInformation.Title)}"""
+                            presenterMessage = $"SET_PRESENTER Presenter=""{If(stationInfo?.ShowInformation?.PresenterLoginName, "")}"" Fullname=""{If(stationInfo?.ShowInformation?.PresenterName, "")}"""
+
                             Try
                                 sentOk = Await _Connection.SendMessageAsync(message, True)
 
-                                sentOk = _Connection.SendMessage(presenterMessage, True)
+                                sentOk = _Connection.SendMessage(presenterMessage, True) And sentOk
                             Catch ex As Exception
                                 ___BRDebug.ReportError(String.Format("sending message '{0}'to {1}", message, ConnectionType), ex, True)
                             End Try
@@ -366,7 +366,7 @@ Namespace Connections
                 ___BRDebug.ExitMethod("Result: " & sentOk.ToString)
 
 
-                Return True
+                Return sentOk
             End If
 
         End Function
@@ -476,10 +476,11 @@ Namespace Connections
 
             sMsg = ModGeneral.AddStringSection2(sMsg, "Message", message, "=", True, " ")
 
+            Dim sentOk As Boolean = False
+
             Try
                 If Await _SendInProgressSemaphore.WaitAsync(1000) Then
                     Try
-                        Dim sentOk As Boolean
 
                         Try
                             sentOk = _Connection.SendMessage(sMsg, True)
@@ -498,7 +499,7 @@ Namespace Connections
 
             ___BRDebug.ExitMethod()
 
-            Return True
+            Return sentOk
         End Function
 
 
