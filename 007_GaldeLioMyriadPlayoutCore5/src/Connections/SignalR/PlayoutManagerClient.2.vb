@@ -461,7 +461,11 @@ Namespace Connections.SignalR
                     End If
 
                 Catch ex As Exception
+                    ReportError("reading the open Stations from Myriad", ex, silentMode)
 
+                    Call DisconnectAsync()
+                    ExitMethod2(DebugMode.Normal, "Station Get Open Stations Failed")
+                    Return ConnectResultEnum.GetSettingsFailure
                 End Try
 
                 'check the new Selected Station and if open means that the Station has been restarted so we need to reload what we are playing
@@ -502,6 +506,7 @@ Namespace Connections.SignalR
 
                                                 'need to get the settings for the Sound Cards and QAE
                                                 If Not Await Me.MediaEngineRemote.SetupMediaPlayersAsync(False, silentMode) Then
+                                                    Await Me.DisconnectAsync()
                                                     Me.ConnectionState = ConnectionStateEnum.Failed
                                                     Return ConnectResultEnum.SetupMediaPlayersFailure
 
@@ -514,6 +519,7 @@ Namespace Connections.SignalR
                                                 settingsUpdated = True
 
                                                 If Not Await Me.MediaEngineRemote.SetupMediaPlayersAsync(False, silentMode) Then
+                                                    Await Me.DisconnectAsync()
                                                     Me.ConnectionState = ConnectionStateEnum.Failed
 
                                                     Return ConnectResultEnum.SetupMediaPlayersFailure
@@ -533,6 +539,7 @@ Namespace Connections.SignalR
 
 
                         Catch ex As Exception
+                            ReportError("reading the Station Enabler Code from Myriad", ex, silentMode)
 
                         End Try
 
@@ -611,7 +618,7 @@ Namespace Connections.SignalR
                             Me.SmartInfo = task22.Result.Result
 
                         Else
-                            ReportError("reading the Smart Information from Myriad", task22.Result.ExceptionMessage, silentMode)
+                            ReportError("reading the Smart Information from Myriad", "no information was received", silentMode)
                         End If
                     End If
 
@@ -621,7 +628,7 @@ Namespace Connections.SignalR
                             Me.SmartInfoWeatherReport = task23.Result.Result
 
                         Else
-                            ReportError("reading the Smart Weather from Myriad", task23.Result.ExceptionMessage, silentMode)
+                            ReportError("reading the Smart Weather from Myriad", "no information was received", silentMode)
 
                         End If
                     End If
@@ -632,7 +639,7 @@ Namespace Connections.SignalR
                             Me.SmartInfoTrafficReport = task24.Result.Result
 
                         Else
-                            ReportError("reading the Smart Traffic from Myriad", task24.Result.ExceptionMessage, silentMode)
+                            ReportError("reading the Smart Traffic from Myriad", "no information was received", silentMode)
 
                         End If
                     End If
@@ -673,7 +680,7 @@ Namespace Connections.SignalR
 
                 RaiseEvent ConnectionStateException(Me, New ConnectionStateExceptionEventArgs(ConnectionStateExceptionStateEnum.StartFailed, ex))
 
-                Return ConnectResultEnum.SetupMediaPlayersFailure
+                Return ConnectResultEnum.CouldNotConnectError
 
             End Try
 
