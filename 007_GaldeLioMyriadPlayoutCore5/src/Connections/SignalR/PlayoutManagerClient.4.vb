@@ -58,7 +58,7 @@ Namespace Connections.SignalR
 
                 ' Only a non-null state replaces the cached QaeState, so the last known state
                 ' survives an empty reply.
-                If result.Result IsNot Nothing Then
+                If result?.Result IsNot Nothing Then
                     QaeState = result.Result
                 End If
 
