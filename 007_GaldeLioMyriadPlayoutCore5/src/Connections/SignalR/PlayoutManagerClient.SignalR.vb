@@ -109,6 +109,7 @@ Partial Public Class PlayoutManagerClient
                 End If
             End If
         Catch ex As Exception
+            ___BRDebug.ReportError(String.Format("Changing QAE Events to {0}", newvalue), ex, True)
         End Try
     End Sub
 
