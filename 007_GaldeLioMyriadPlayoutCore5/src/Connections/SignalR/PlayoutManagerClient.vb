@@ -61,7 +61,7 @@ Partial Public Class PlayoutManagerClient
         SyncLock QaeCurrentItems
             QaeCurrentItems.ClearAll()
 
-            If items IsNot Nothing Then
+            If items IsNot Nothing AndAlso items.Cart IsNot Nothing Then
                 For Each item In items.Cart
                     QaeCurrentItems.AddItem(item)
                 Next
@@ -105,7 +105,7 @@ Partial Public Class PlayoutManagerClient
         Dim changeReference = reference
 
         If QaeCurrentItems?.Cart IsNot Nothing Then
-            SyncLock QaeCurrentItems.Cart
+            SyncLock QaeCurrentItems
                 ' Matches are taken from a copy made under the lock. Every cart item whose log
                 ' item has this reference is updated, so duplicates all get the new value.
                 Dim tempList = QaeCurrentItems.Cart.ToList()
