@@ -121,7 +121,6 @@ Public Class DashboardViewModel
                             If _MaxNumberDisplayItems.HasValue Then
                                 numberItemsToDisplay = _MaxNumberDisplayItems.Value
                             End If
-                            Me.PopulateWithQaeItems(.ActiveItems, numberItemsToDisplay)
 
                             'StationInfoViewModel
                             Try
@@ -131,8 +130,12 @@ Public Class DashboardViewModel
                             Catch ex As Exception
                                 Me.StationInfoViewModel = Nothing
                             End Try
+                            Me.PopulateWithQaeItems(.ActiveItems, numberItemsToDisplay)
                         Else
                             'Not using database
+                            Me._QaeSettings = Nothing
+                            Me._QaeActiveItems = Nothing
+                            Me.StationInfoViewModel = Nothing
                             If .ActiveItems IsNot Nothing Then
                                 ' Without a database the slot count follows the current item
                                 ' count, unless MaxNumberDisplayItems is set.
