@@ -43,7 +43,7 @@ Public Class DuplicateMediaFinder
 #Region "Public Enums"
     <Flags>
     Public Enum FindDuplicateTypeEnum
-        Title = 0
+        Title = 2
         Artist = 1
         All = Artist Or Title
     End Enum
