@@ -253,12 +253,18 @@ Public Class FavouritesModel
         If updateFromDisk Then
             'There is a bug where if we do not add a new set when we have deleted the last one, the only sets list will then refuse to update from disk, causing the 
             'current active item to be null and causing a crash. So make sure we add a new item from disk when we delete the last one in the personal or shared list
-            If ActiveSetList.Items.Count() <= 1 AndAlso (setType = DbCoreShared.FavouritesTypeEnum.Shared Or setType = DbCoreShared.FavouritesTypeEnum.Personal) Then
+            Dim DeletedList As FavouriteSetList = If(setType = DbCoreShared.FavouritesTypeEnum.Personal, PersonalSets, SharedSets)
+            Dim DeletedUri As Uri = If(setType = DbCoreShared.FavouritesTypeEnum.Personal, PersonalSetsUri, SharedSetsUri)
+            If (setType = DbCoreShared.FavouritesTypeEnum.Shared Or setType = DbCoreShared.FavouritesTypeEnum.Personal) AndAlso DeletedList.Items.Count() <= 1 Then
                 Dim NewFilename As SimpleResult = Nothing
-                Dim Result As SimpleResult = DbCoreShared.CreateNewSet(CurrentSetType, NewFilename)
-                Dim SetItem As FavouritesSetListItem = ActiveSetList.Add(Path.Combine(CurrentSetUri.AbsolutePath, NewFilename.Message))
+                Dim Result As SimpleResult = DbCoreShared.CreateNewSet(setType, NewFilename)
+                Dim SetItem As FavouritesSetListItem = DeletedList.Add(Path.Combine(DeletedUri.AbsolutePath, NewFilename.Message))
                 If SetItem IsNot Nothing Then
-                    SelectSet(SetItem)
+                    If setType = CurrentSetType Then
+                        SelectSet(SetItem)
+                    Else
+                        DeletedList.SetCurrentList(SetItem)
+                    End If
                 End If
             End If
             If setType = CurrentSetType Then
