@@ -71,6 +71,7 @@ Public Class FavouritesSetList
             If _BaseDirectory Is Nothing OrElse Not _BaseDirectory.Equals(value) Then
                 ' Clearing the WithEvents field unhooks the handlers, so events from the
                 ' previous folder no longer reach this list.
+                Me._DirectoryWatcher?.Dispose()
                 Me._DirectoryWatcher = Nothing
                 _BaseDirectory = value
                 ' Both "" and Nothing fail this test, so no folder is created and no watcher
@@ -150,6 +151,7 @@ Public Class FavouritesSetList
             If Not _IsEditable.Equals(value) Then
                 _IsEditable = value
                 NotifyPropertyChanged("IsEditable")
+                _AddSetCommand?.RaiseCanExecuteChanged()
             End If
         End Set
     End Property
@@ -249,9 +251,10 @@ Public Class FavouritesSetList
     End Sub
 
     Private Sub _DirectoryWatcher_Deleted(sender As Object, e As FileSystemEventArgs) Handles _DirectoryWatcher.Deleted
-        Dim index As Integer = IndexOf(e.FullPath)
-        If index < 0 Then Return
-        Application.Current.Dispatcher.Invoke(New Action(Sub() Items.RemoveAt(index)))
+        Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                             Dim index As Integer = IndexOf(e.FullPath)
+                                                             If index >= 0 Then Items.RemoveAt(index)
+                                                         End Sub))
     End Sub
 
     Private Sub _DirectoryWatcher_Renamed(sender As Object, e As RenamedEventArgs) Handles _DirectoryWatcher.Renamed
@@ -299,7 +302,9 @@ Public Class FavouritesSetList
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                ' Only the items are cleared here.
+                ' The watcher is released and the items are cleared here.
+                Me._DirectoryWatcher?.Dispose()
+                Me._DirectoryWatcher = Nothing
                 Me._Items.Clear()
             End If
             Me.disposedValue = True
