@@ -26,7 +26,7 @@ Public Class FavouritesSetListItem : Implements INotifyPropertyChanged
       Return _Filename
     End Get
     Set(value As String)
-      If Not _Filename.Equals(value) Then
+      If Not String.Equals(_Filename, value) Then
         _Filename = value
         NotifyPropertyChanged("Filename")
         ' VB string comparison treats Nothing as "", so a null or empty filename takes the Else
