@@ -429,6 +429,7 @@ Public Class FavouritesSetView : Inherits UserControl : Implements INotifyProper
                 dropInfo.Effects = DragDropEffects.None
             Else
                 Dim CurrentSet As FavouritesSet = _ViewModel.CurrentSet
+                If CurrentSet.SetType = DbCoreShared.FavouritesTypeEnum.Network Then Exit Sub
                 If (dropInfo.KeyStates And DragDropKeyStates.ControlKey) = DragDropKeyStates.ControlKey Then
                     'COPY
                     dropInfo.Effects = DragDropEffects.Copy
@@ -454,6 +455,7 @@ Public Class FavouritesSetView : Inherits UserControl : Implements INotifyProper
                 dropInfo.Effects = DragDropEffects.None
             Else
                 Dim CurrentSet As FavouritesSet = _ViewModel.CurrentSet
+                If CurrentSet.SetType = DbCoreShared.FavouritesTypeEnum.Network Then Exit Sub
                 'COPY
                 dropInfo.Effects = DragDropEffects.Copy
                 CurrentSet.SetFavourite(TargetItemViewModel.FavouriteIndex, MediaItem.DeepCopy)
