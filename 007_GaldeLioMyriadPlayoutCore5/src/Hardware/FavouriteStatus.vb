@@ -116,11 +116,11 @@ Public Class FavouriteStatus
   End Function
 
   ''' <summary>
-  ''' Only Display is checked; FavouriteIndex is kept positive by the Xml setter.
+  ''' Display must be a defined value and FavouriteIndex must be positive.
   ''' </summary>
   Public Overrides ReadOnly Property IsValid As Boolean
     Get
-      Return [Enum].IsDefined(GetType(DisplayEnum), Display)
+      Return [Enum].IsDefined(GetType(DisplayEnum), Display) AndAlso FavouriteIndex > 0
     End Get
   End Property
 
