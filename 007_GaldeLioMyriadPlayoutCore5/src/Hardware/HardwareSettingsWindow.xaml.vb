@@ -130,6 +130,7 @@ Partial Public Class HardwareSettingsWindow
             connectionBeingAdded.ServerPort = addDeviceWindow.ServerPort
             connectionBeingAdded.Description = addDeviceWindow.Description
             connectionBeingAdded.DeviceReference = addDeviceWindow.DeviceReference
+            connectionBeingAdded.DeviceConfiguration = addDeviceWindow.GetSelectedDeviceConfiguration
             DeviceConnections.Add(connectionBeingAdded)
 
             MessageBox.Show("You will need to click OK to close this Hardware Settings Window (to save this new connection) before you can add any Lines that use it", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
