@@ -55,10 +55,10 @@ Partial Public Class LogView
       For n As Integer = 1 To 2
 
         ' see if that found it
-        If Me._CurrentSequenceLogDisplayItems IsNot Nothing AndAlso (From l In Me._CurrentSequenceLogDisplayItems Where l.ItemSequence.DateTimeUtc = inputTime Select l).Any Then
+        If Me._CurrentSequenceLogDisplayItems IsNot Nothing Then
           Dim targetLogItem As LogItem = (From l In Me._CurrentSequenceLogDisplayItems Where l.ItemSequence.DateTimeUtc = inputTime Select l).FirstOrDefault
           If targetLogItem Is Nothing Then
-            targetLogItem = (From l In Me._CurrentSequenceLogDisplayItems Where l.ItemSequence.DateTimeUtc.Second <= 1 And l.ItemSequence.QueueId = 0 Select l).FirstOrDefault
+            targetLogItem = (From l In Me._CurrentSequenceLogDisplayItems Where l.ItemSequence.SequenceBase = hourStartSequence.SequenceBase And l.ItemSequence.DateTimeUtc.Second <= 1 And l.ItemSequence.QueueId = 0 Select l).FirstOrDefault
           End If
 
           If targetLogItem IsNot Nothing Then
@@ -102,6 +102,9 @@ Partial Public Class LogView
       Next
 
     Catch ex As Exception
+      BRDebug.ReportError("while jumping to a time in the Log Display", ex, False)
+      ExitMethod(DebugMode.Normal)
+      Return False
     End Try
 
     ExitMethod(DebugMode.Normal)
@@ -195,9 +198,9 @@ Partial Public Class LogView
         ' IndexOfItemSequence gives a negative index when the highlighted item is not loaded;
         ' start from the first loaded item then.
         If baseLogItemIndex <= 0 Then baseLogItemIndex = 0
-        If baseLogItemIndex + logItemIndex >= 0 Then
+        If baseLogItemIndex - numberItems >= 0 Then
           ' scroll within the available sequence
-          Dim baseItemIndex As Integer = ToRange(baseLogItemIndex + logItemIndex, 0, Me._CurrentSequenceLogDisplayItems.Count - 1)
+          Dim baseItemIndex As Integer = ToRange(baseLogItemIndex - numberItems, 0, Me._CurrentSequenceLogDisplayItems.Count - 1)
           Me._BaseLogItemSequence = Me._CurrentSequenceLogDisplayItems(baseItemIndex).ItemSequence
           Await Me.SetLogViewItemsAsync(PreserveLogViewSelection.DontSelect)
         Else
