@@ -142,7 +142,7 @@ Partial Public Class LogView
                 mainItemSequence = _VisibleLogViewItems.HighlitItem.LogItem.ItemSequence
             Catch ex As Exception
             End Try
-            If mainItemSequence.SequenceBase = 0 And _VisibleLogViewItems.Count > 0 Then
+            If mainItemSequence.SequenceBase = 0 AndAlso _VisibleLogViewItems IsNot Nothing AndAlso _VisibleLogViewItems.Count > 0 Then
                 Try
                     mainItemSequence = _VisibleLogViewItems.FirstOrDefault().LogItem.ItemSequence
                 Catch ex As Exception
