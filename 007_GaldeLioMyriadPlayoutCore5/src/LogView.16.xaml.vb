@@ -195,7 +195,9 @@ Partial Public Class LogView
 
                             'write it, do not refresh
                             'then refresh the display, preserving the highlit index
-                            If _Log.WriteNewItem(newItem, False) AndAlso newMedia.HasBoundItem Then
+                            If Not _Log.WriteNewItem(newItem, False) Then Exit Sub
+
+                            If newMedia.HasBoundItem Then
                                 'write any bound item for the new item
 
                                 'create a log-item
@@ -224,9 +226,9 @@ Partial Public Class LogView
 
                                     End If
                                 End If
-
-                                Await RefreshDisplayAsync()
                             End If
+
+                            Await RefreshDisplayAsync()
 
                         Case MyriadItemTypes.Video, MyriadItemTypes.VideoAudio
                             'get the new media item, which will be shown and played
