@@ -149,7 +149,7 @@ Partial Public Class LogView
 
         Dim filesToImport As String() = openFileDialog.FileNames
         ' The folder and filter are remembered only once a file has actually been picked.
-        If openFileDialog.FileName > "" Then
+        If openFileDialog.FileName > "" AndAlso CurrentUser?.Preferences IsNot Nothing Then
             CurrentUser.Preferences.LogItems.LastImportPath = Path.GetDirectoryName(openFileDialog.FileName)
             CurrentUser.Preferences.LogItems.LastImportFilterIndex = openFileDialog.FilterIndex
         End If
