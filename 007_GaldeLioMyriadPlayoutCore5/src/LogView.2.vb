@@ -66,7 +66,7 @@ Partial Public Class LogView
 
             ' A missing user or permission path yields Nothing, which converts to False, so
             ' editing is not allowed.
-            Dim myCanEdit As Boolean = CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog
+            Dim myCanEdit As Boolean = If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False)
 
             ' Items already in the log are moved or copied, never inserted again as new items.
             Dim myLogItem = GetLogItemFromObject(myDropInfo.Data)
@@ -139,7 +139,11 @@ Partial Public Class LogView
                                 ' list keeps its order. And binds tighter than Or here.
                                 If myDropInfo.InsertPosition And RelativeInsertPosition.AfterTargetItem Or myDropList.IndexOf(myDropItem) > 0 Then
                                     myInsertSequence = _Log.GetInsertSequenceAfter(myNextSequence, myCanEdit, False)
-                                    myNewLogItem.EstimatedStartDateTimeUtc = myQaeData.LogItem.EstimatedEndUtc
+                                    If myDropInfo.InsertPosition And RelativeInsertPosition.AfterTargetItem Then
+                                        myNewLogItem.EstimatedStartDateTimeUtc = myQaeData.LogItem.EstimatedEndUtc
+                                    Else
+                                        myNewLogItem.EstimatedStartDateTimeUtc = myQaeData.LogItem.EstimatedStartDateTimeUtc
+                                    End If
                                 Else
                                     myInsertSequence = _Log.GetInsertSequenceBefore(myNextSequence, myCanEdit, False)
                                     myNewLogItem.EstimatedStartDateTimeUtc = myQaeData.LogItem.EstimatedStartDateTimeUtc
