@@ -420,7 +420,7 @@ Partial Public Class LogView
             End If
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError("opening the log item editor", ex, False)
         End Try
     End Sub
 
@@ -528,7 +528,7 @@ Partial Public Class LogView
         ' Only the date of this default survives, because the week start below uses
         ' startTime.Date.
         Dim startTime As DateTime = (DateTime.Now.Date).AddHours(DateTime.Now.Hour)
-        If _VisibleLogViewItems IsNot Nothing AndAlso _VisibleLogViewItems.HighlitIndex >= 0 Then
+        If _VisibleLogViewItems IsNot Nothing AndAlso _VisibleLogViewItems.HighlitIndex >= 0 AndAlso _VisibleLogViewItems.HighlitItem?.LogItem IsNot Nothing Then
             startTime = _VisibleLogViewItems.HighlitItem.LogItem.SequenceBaseDateTimeUtc.ToLocalTime()
         End If
         ' The default range starts one week before the start of the highlit week and runs
