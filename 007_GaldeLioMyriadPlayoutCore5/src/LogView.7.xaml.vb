@@ -106,9 +106,10 @@ Partial Public Class LogView
                     ' Work on a copy taken under the lock so other readers never see a
                     ' half-merged list. The whole list is swapped in afterwards.
                     UpdatedLogDisplayItems.AddRange(_CurrentSequenceLogDisplayItems.ToList)
+                    IndexInView = Math.Max(0, UpdatedLogDisplayItems.IndexOfItemSequence(SequenceBase, MyriadLog.HourStartIndex))
 
                 Catch ex As Exception
-
+                    Throw
                 End Try
             End SyncLock
 
