@@ -112,6 +112,8 @@ Partial Public Class LogView
             waitCursor = New WaitCursor
         End If
 
+        Try
+
         ' Wait for the update to finish.
 
         If Me._Qae IsNot Nothing AndAlso Me._Qae.GetUpdatingLogItemTimingStatus <> UpdatingLogItemTimingStatusEnum.Inactive Then
@@ -167,12 +169,16 @@ Partial Public Class LogView
             newLastHourUtc = LogItemSequence.GetUtcDateTimeFromSequenceBase(lastItemIndex)
         End If
 
+        Finally
+
         ' Dispose the cursor 
 
         If waitCursor IsNot Nothing Then
             waitCursor.Dispose()
             waitCursor = Nothing
         End If
+
+        End Try
 
         Me.FirstHourUtc = newFirstHourUtc
         Me.LastHourUtc = newLastHourUtc
@@ -236,6 +242,9 @@ Partial Public Class LogView
 
 
         Catch ex As Exception
+
+            ___BRDebug.Append($"SetLogViewItemsAsync failed (StationId:{StationId}): {ex.Message}")
+            Throw
 
         End Try
 
