@@ -260,10 +260,9 @@ Partial Public Class LogView
                             li.ActualLength = br.EffectiveLength
                             li.Information(5) = CSng(br.ShortestLength.TotalSeconds)
                             li.Information(6) = CSng(br.LongestLength.TotalSeconds)
-                            ' Unlike the group case, this assigns the status outright, so any
-                            ' other flags on the item, such as ValidationErrors, are cleared
-                            ' and only BreakEmpty or BreakNotEmpty remains.
-                            li.ItemStatus = If(br.EffectiveLength.TotalSeconds > 0, LogItemStatusEnum.BreakNotEmpty, LogItemStatusEnum.BreakEmpty)
+                            ' As in the group case, only the two break flags are switched; all
+                            ' other status bits, such as ValidationErrors, are kept.
+                            li.ItemStatus = If(br.EffectiveLength.TotalSeconds > 0, (li.ItemStatus And Not LogItemStatusEnum.BreakEmpty) Or LogItemStatusEnum.BreakNotEmpty, (li.ItemStatus And Not LogItemStatusEnum.BreakNotEmpty) Or LogItemStatusEnum.BreakEmpty)
 
 
                         Case ILog.ItemChangeTypeEnum.QaeDetailsUpdated
