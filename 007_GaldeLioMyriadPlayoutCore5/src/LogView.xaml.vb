@@ -132,6 +132,9 @@ Partial Public Class LogView : Inherits UserControl : Implements INotifyProperty
                         ' notification is created only for that type.
                         _DatabaseNotification = New SqlNotification("LogView", DirectCast(_MyriadDatabaseBasic, MyriadDatabase).GetDatabaseConnectionString(), 65, False)
                     End If
+                    Dim currentStationId As Int32 = _InternalStationId
+                    _InternalStationId = -1
+                    StationId = currentStationId
                 Else
                     ' _MyriadDatabaseBasic is already Nothing at this point, so StationId = -1
                     ' skips the lock substitution and takes the branch that clears Log and
