@@ -106,7 +106,7 @@ Partial Public Class MediaGridView
     End Sub
 
     Private Overloads Function CanExecutePublishMedia() As Boolean
-        If CurrentUser?.MyriadPermissions?.MediaItems?.CanPublishItems <> True Then Return False
+        If Not If(CurrentUser?.MyriadPermissions?.MediaItems?.CanPublishItems, False) Then Return False
         If _AllViewModelItems Is Nothing OrElse _AllViewModelItems.Count = 0 Then Return False
         Dim selectedItem As MediaItemViewModel = _AllViewModelItems.SelectedItem
         If selectedItem?.MediaItem Is Nothing Then Return False
@@ -322,7 +322,7 @@ Partial Public Class MediaGridView
             ' With reference 0 as well, the same mass-edit permission is required that
             ' ExecuteAddToLog passes to GetInsertSequenceAfter.
             If lis.Reference = 0 Then
-                If CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog <> True Then Return False
+                If Not If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False) Then Return False
             End If
         End If
 
