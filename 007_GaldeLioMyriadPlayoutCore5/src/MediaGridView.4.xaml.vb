@@ -61,11 +61,6 @@ Partial Public Class MediaGridView
                     End If
                 Next
 
-                If reservedWidth <= 0 Then
-                    ' prevent divide by 0 error
-                    Exit Sub
-                End If
-
                 Dim availableWidth As Double = maxWidth - reservedWidth
                 Dim widthPerAutoColumn = availableWidth / 8
 
