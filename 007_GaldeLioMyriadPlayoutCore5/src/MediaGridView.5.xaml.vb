@@ -53,10 +53,12 @@ Partial Public Class MediaGridView
             _AllViewModelItems.SelectedIndex -= 1
         Else
             If _BaseMediaId > 1 Then
-                SetBaseMediaId(Math.Max(CType(1, Long), _BaseMediaId - _NumberRows), True)
-                ' Selects the last slot of the first column, the Id just before the old first
-                ' slot, e.g. base 21 with 10 rows becomes base 11 and index 9 selects Id 20.
-                Await UpdateMediaDisplayAsync(CType(_NumberRows - 1, MediaGridView.MediaItemSelection), False)
+                Dim newBaseMediaId As Long = Math.Max(CType(1, Long), _BaseMediaId - _NumberRows)
+                Dim newSelectionIndex As Integer = CInt(_BaseMediaId - 1 - newBaseMediaId)
+                SetBaseMediaId(newBaseMediaId, True)
+                ' Selects the Id just before the old first slot, e.g. base 21 with 10 rows
+                ' becomes base 11 and index 9 selects Id 20.
+                Await UpdateMediaDisplayAsync(CType(newSelectionIndex, MediaGridView.MediaItemSelection), False)
             End If
         End If
     End Sub
@@ -181,7 +183,7 @@ Partial Public Class MediaGridView
             newBaseMediaId = Me._BaseMediaId + CType(jumpBy, Integer)
             ' Caps the jump so the page starts no later than MaxMediaId minus the visible count,
             ' e.g. max 500, 40 items, base 450 jumping 100 gives 460 instead of 550.
-            newBaseMediaId = Math.Min(newBaseMediaId, CType(MyriadDatabase.MaxMediaId - Me._AllViewModelItems.Count, Long))
+            newBaseMediaId = Math.Max(Me._BaseMediaId, Math.Min(newBaseMediaId, CType(MyriadDatabase.MaxMediaId - Me._AllViewModelItems.Count, Long)))
         Else
             newBaseMediaId = CType(Me._BaseMediaId + Me._AllViewModelItems.Count, Long)
         End If
