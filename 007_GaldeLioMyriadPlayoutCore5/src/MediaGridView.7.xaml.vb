@@ -75,7 +75,10 @@ Partial Public Class MediaGridView
         ' declines.
         If mediaItem Is Nothing OrElse MessageBox.Show(
             $"Are you sure you want to replace the audio for '{mediaItem.ToString}' with the audio from '{ofdMainAudioFile.FileName}'?",
-            ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then Exit Sub
+            ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then
+            If AppCallback IsNot Nothing Then AppCallback.ReleaseDockedProgressBar(Me, dpb)
+            Exit Sub
+        End If
 
         'Create new import parameters to replace the audio
         Dim paramsMain = New ImportMediaFileParams With {.Flags = ImportMediaFileParams.ImportFlags.SimpleImport}
