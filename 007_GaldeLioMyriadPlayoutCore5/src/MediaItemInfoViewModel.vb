@@ -280,7 +280,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                         ' Sequence bases are derived from UTC, so the local week bounds are
                         ' converted first; the artist query reuses the same bounds.
                         cmd.Parameters.AddWithValue("@StartSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.StartDateTime.ToUniversalTime)) ' First millisecond
-                        cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.ToUniversalTime)) ' Last millisecond
+                        cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.AddDays(1).AddMilliseconds(-1).ToUniversalTime)) ' Last millisecond
                         cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.LogPlayed)
                         Try
                             Using rdr As SqlDataReader = Await cmd.ExecuteReaderAsync(ct)
@@ -358,7 +358,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                     Using cmd As New SqlCommand(historySql, cn)
                         cmd.Parameters.AddWithValue("@artistId", 0) ' dummy placeholder - set later in loop below
                         cmd.Parameters.AddWithValue("@StartSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.StartDateTime.ToUniversalTime)) ' First millisecond
-                        cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.ToUniversalTime)) ' Last millisecond
+                        cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.AddDays(1).AddMilliseconds(-1).ToUniversalTime)) ' Last millisecond
                         cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.LogPlayed)
                         ' The item's own plays are excluded, so ArtistPlayCount counts only
                         ' other items.
@@ -519,7 +519,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                     ' rather than of one item.
                     cmd.Parameters.AddWithValue("@Information", attributeNumber)
                     cmd.Parameters.AddWithValue("@StartSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.StartDateTime.ToUniversalTime)) ' First millisecond
-                    cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.ToUniversalTime)) ' Last millisecond
+                    cmd.Parameters.AddWithValue("@EndSequence", LogItemSequence.GetSequenceBaseFromUtcDateTime(Me.EndDateTime.AddDays(1).AddMilliseconds(-1).ToUniversalTime)) ' Last millisecond
                     cmd.Parameters.AddWithValue("@itemStatus", LogItemStatusEnum.LogPlayed)
                     Try
                         Using rdr As SqlDataReader = Await cmd.ExecuteReaderAsync(ct)
@@ -681,7 +681,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                                                                                     RuleResult.ResultEnum.Info)
                                                   If Math.Abs(minNextDayDistance.separation.TotalSeconds) <= settings.Scheduling.ItemSepYestTomWarningThreshold.TotalSeconds Then
                                                       nextPrevious.Result = RuleResult.ResultEnum.Failed
-                                                  Else
+                                                  ElseIf nextPrevious.Result <> RuleResult.ResultEnum.Failed Then
                                                       nextPrevious.Result = RuleResult.ResultEnum.OK
                                                   End If
                                                   DispatchService.Invoke(Sub() nextPrevious.Details.Add(nextDayRule))
@@ -698,7 +698,7 @@ Public Class MediaItemInfoViewModel : Implements INotifyPropertyChanged
                                   End Function))
         ' Artist checks run only when the first artist has a positive id; otherwise the rule
         ' is marked as having no artist and stays OK.
-        If MediaItemViewModel.MediaItem.Artists.Count > 0 AndAlso
+        If MediaItemViewModel.MediaItem IsNot Nothing AndAlso MediaItemViewModel.MediaItem.Artists.Count > 0 AndAlso
           MediaItemViewModel.MediaItem.Artists.FirstOrDefault.ArtistId > 0 Then
             ' NEAREST PLAY of Item's artists
             warningTasks.Add(Task.Run(Async Function()
