@@ -342,17 +342,20 @@ Public Class MediaItemJumpSet
 	End Property
 
 	Private WithEvents _FileWatcher As IO.FileSystemWatcher
+	Private ReadOnly _ReloadFileTimerLock As New Object
 	''' <summary>
 	''' Each change event restarts a 100 ms one-shot timer, so a burst of events from one write
 	''' causes a single reload.
 	''' </summary>
 	Private Sub _FileWatcher_Changed(sender As Object, e As IO.FileSystemEventArgs) Handles _FileWatcher.Changed
-		If _ReloadFileTimer Is Nothing Then
-			_ReloadFileTimer = New Timers.Timer(100) With {.AutoReset = False}
-		Else
-			_ReloadFileTimer.Stop()
-		End If
-		_ReloadFileTimer.Start()
+		SyncLock _ReloadFileTimerLock
+			If _ReloadFileTimer Is Nothing Then
+				_ReloadFileTimer = New Timers.Timer(100) With {.AutoReset = False}
+			Else
+				_ReloadFileTimer.Stop()
+			End If
+			_ReloadFileTimer.Start()
+		End SyncLock
 	End Sub
 
 	Private Sub _FileWatcher_Deleted(sender As Object, e As IO.FileSystemEventArgs) Handles _FileWatcher.Deleted
@@ -360,10 +363,17 @@ Public Class MediaItemJumpSet
 
 	Private WithEvents _ReloadFileTimer As Timers.Timer
 	Private Sub _ReloadFileTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _ReloadFileTimer.Elapsed
-		_ReloadFileTimer.Stop()
-		' Clearing the timer means the next change event creates a fresh one.
-		_ReloadFileTimer = Nothing
-		RefreshFromFile()
+		SyncLock _ReloadFileTimerLock
+			If _ReloadFileTimer IsNot Nothing Then _ReloadFileTimer.Stop()
+			' Clearing the timer means the next change event creates a fresh one.
+			_ReloadFileTimer = Nothing
+		End SyncLock
+		Dim app As Application = Application.Current
+		If app IsNot Nothing Then
+			app.Dispatcher.BeginInvoke(New Action(AddressOf RefreshFromFile))
+		Else
+			RefreshFromFile()
+		End If
 	End Sub
 
 
