@@ -80,9 +80,9 @@ Partial Public Class MediaLibraryView
             ' locate and remove item from local cache
             Try
                 Dim mediaItems = _ViewModel.FilteredDisplayItems
-                ' This removes the entry at the current selection so the grid drops the deleted
+                ' This removes the deleted item's own entry so the grid drops the deleted
                 ' item without reloading the catalogue.
-                mediaItems.RemoveAt(mediaItems.SelectedIndex)
+                mediaItems.Remove(mediaItemViewModel)
 
             Catch ex As Exception
 
