@@ -102,6 +102,7 @@ Partial Public Class MediaLibraryView
         Dim IntAddedItems As Integer
         Dim DictionaryData As Dictionary(Of String, String)
         Dim CallerType As DelegateCommandCallerTypeEnum
+        Dim BlnCanSave As Boolean = True
 
         If _FavouritesModel Is Nothing Then Exit Sub
 
@@ -147,16 +148,16 @@ Partial Public Class MediaLibraryView
 
                 Case FavouritesTypeEnum.Personal
                     ' Save the Personal Favourites (need "Personal" Write access)
-                    If CurrentUser.MyriadPermissions.Favourites.CanEditPersonal = False Then Exit Sub
+                    If CurrentUser.MyriadPermissions.Favourites.CanEditPersonal = False Then BlnCanSave = False
 
                 Case FavouritesTypeEnum.Shared
                     ' Save the Shared Favourites (need "Shared" Write access)
-                    If CurrentUser.MyriadPermissions.Favourites.CanEditShared = False Then Exit Sub
+                    If CurrentUser.MyriadPermissions.Favourites.CanEditShared = False Then BlnCanSave = False
 
             End Select
 
             ' Write the modified favourites to disk
-            ObjCurrentFavouritesSet.SaveToFile()
+            If BlnCanSave Then ObjCurrentFavouritesSet.SaveToFile()
 
         End If
 
@@ -559,12 +560,17 @@ Partial Public Class MediaLibraryView
         End If
 
         _ReadItemInformationCts = New CancellationTokenSource
+        Dim ObjCts = _ReadItemInformationCts
         Task.Run(
             Async Function()
 
                 Return Await selectedItem.MediaItem.GetIsValidMediaItem(False)
 
-            End Function)
+            End Function, ObjCts.Token).ContinueWith(
+            Sub(t)
+                If ObjCts.IsCancellationRequested OrElse t.Status <> TaskStatus.RanToCompletion Then Return
+                ItemInformation = New MediaItemInfoViewModel(selectedItem, 0)
+            End Sub, TaskScheduler.FromCurrentSynchronizationContext())
 
     End Sub
 
