@@ -285,8 +285,8 @@ Partial Public Class MediaLibraryViewModel
                 Next
                 ' Set only after every item was converted, so a cancelled search never reports
                 ' its limit.
-                NumberOfResultsLimitedTo = SearchMediaResults.NumberOfResultsLimitedTo
                 If __CancellationToken.IsCancellationRequested Then Return
+                NumberOfResultsLimitedTo = SearchMediaResults.NumberOfResultsLimitedTo
             End If
         End If
 
