@@ -85,7 +85,7 @@ Partial Public Class MediaLibraryViewModel
                             If (attributeCategory IsNot Nothing) Then
                                 filterAttributeCategory = New FilterStationAttribute(attributeCategory) With {.IsSearchResults = True, .ItemsLoaded = True}
                                 If (ShowTypeFields) Then
-                                    For Each typeNumber As Integer In allItemsOfMediaItemType.Where(Function(i) i.CategoryAttribute.AttributeNumber = categoryNumber).OrderBy(Function(i) i.TypeAttribute.AttributeNumber).Select(Function(i) i.TypeAttribute.AttributeNumber).Distinct
+                                    For Each typeNumber As Integer In allItemsOfMediaItemType.Where(Function(i) (i.CategoryAttribute IsNot Nothing) AndAlso i.HasTypeAttribute AndAlso (i.CategoryAttribute.AttributeNumber = categoryNumber)).OrderBy(Function(i) i.TypeAttribute.AttributeNumber).Select(Function(i) i.TypeAttribute.AttributeNumber).Distinct
                                         ' The child holds its parent only through a weak
                                         ' reference, so it does not keep the parent node alive.
                                         filterAttributeCategory.Items.Add(New FilterStationAttribute(_MyriadDatabaseBasic.GetStationAttribute(_AttributesStationId, mediaItemType, AttributeTypeInfo.AttributesTypeEnum.Type, typeNumber)) With {.IsSearchResults = True, .ParentFilterItem = New WeakReference(Of FilterItemBase)(filterAttributeCategory)})
@@ -117,7 +117,7 @@ Partial Public Class MediaLibraryViewModel
                                 Dim attributeType = _MyriadDatabaseBasic.GetStationAttribute(_AttributesStationId, mediaItemType, AttributeTypeInfo.AttributesTypeEnum.Type, typeNumber)
                                 If (attributeType IsNot Nothing) Then
                                     filterAttributeType = New FilterStationAttribute(attributeType) With {.IsSearchResults = True, .ItemsLoaded = True}
-                                    For Each categoryNumber As Integer In allItemsOfMediaItemType.Where(Function(i) i.TypeAttribute.AttributeNumber = typeNumber).OrderBy(Function(i) i.CategoryAttribute.AttributeNumber).Select(Function(i) i.CategoryAttribute.AttributeNumber).Distinct
+                                    For Each categoryNumber As Integer In allItemsOfMediaItemType.Where(Function(i) i.HasTypeAttribute AndAlso (i.CategoryAttribute IsNot Nothing) AndAlso (i.TypeAttribute.AttributeNumber = typeNumber)).OrderBy(Function(i) i.CategoryAttribute.AttributeNumber).Select(Function(i) i.CategoryAttribute.AttributeNumber).Distinct
                                         filterAttributeType.Items.Add(New FilterStationAttribute(_MyriadDatabaseBasic.GetStationAttribute(_AttributesStationId, mediaItemType, AttributeTypeInfo.AttributesTypeEnum.Category, categoryNumber)) With {.IsSearchResults = True, .ParentFilterItem = New WeakReference(Of FilterItemBase)(filterAttributeType)})
                                     Next
                                     filterItemCurrentLevel.Items.Add(filterAttributeType)
