@@ -10,8 +10,8 @@ Imports DevComponents.WPF.Controls
 
 ''' <summary>
 ''' Mirrors MediaList.Items as MediaItemViewModel entries in the same order. Drops edit
-''' _MediaList.Items, and in this class Items changes only in the constructor and in
-''' _MediaList_ListChangedEvent.
+''' _MediaList.Items, and in this class Items changes only in the constructor, in the
+''' MediaList setter and in _MediaList_ListChangedEvent.
 ''' </summary>
 Public Class MediaListViewModel
     Implements INotifyPropertyChanged
@@ -54,7 +54,7 @@ Public Class MediaListViewModel
                             .Effects = DragDropEffects.Copy
                         End If
                     Else
-                        .Effects = DragDropEffects.Copy
+                        .Effects = If(DbCoreShared.GetMediaItemFromObject(.Data) Is Nothing, DragDropEffects.None, DragDropEffects.Copy)
                     End If
                 End If
             End If
@@ -140,6 +140,12 @@ Public Class MediaListViewModel
         Set(value As MediaList)
             If _MediaList Is Nothing OrElse Not _MediaList.Equals(value) Then
                 _MediaList = value
+                Items.Clear()
+                If value IsNot Nothing Then
+                    For Each item As MediaListItem In value.Items
+                        Items.Add(New MediaItemViewModel(item.MediaItem, True))
+                    Next
+                End If
                 NotifyPropertyChanged("MediaList")
             End If
         End Set
@@ -186,7 +192,7 @@ Public Class MediaListViewModel
     ''' mediaList must not be Nothing, because its Items are read straight away.
     ''' </summary>
     Public Sub New(ByVal mediaList As MediaList)
-        Me.MediaList = mediaList
+        _MediaList = mediaList
         For Each item As MediaListItem In Me.MediaList.Items
             Items.Add(New MediaItemViewModel(item.MediaItem, True))
         Next
