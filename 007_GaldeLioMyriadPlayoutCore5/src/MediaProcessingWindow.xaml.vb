@@ -329,7 +329,7 @@ Partial Public Class MediaProcessingWindow
                             item.ResultDescription = ""
                         Catch ex As Exception
                             item.Status = MassMediaProcessingItem.ProcessStatusEnum.Failed
-                            item.ResultDescription = cr.ToString
+                            item.ResultDescription = ex.Message
                         End Try
                     Catch ex As Exception
                         item.Status = MassMediaProcessingItem.ProcessStatusEnum.Failed
@@ -446,12 +446,11 @@ Partial Public Class MediaProcessingWindow
             Dim thres As Single = _myriadDatabase.DatabaseSettings.Media.AutoExtroThresholdPercent
             Dim extro As TimeSpan
             Dim cr = c.AutoFindExtro(item.MediaItem.MediaLocation, thres, extro)
-            ' The in-memory item gets the detected extro, running to the media end, whatever the
-            ' result. It is saved to the database only on Success.
-            item.MediaItem.Extro.SetStartAndEnd(extro, item.MediaItem.MediaLength.End)
-            item.MediaItem.CheckTimings()
-
+            ' The in-memory item gets the detected extro, running to the media end, only on
+            ' Success, when it is also saved to the database.
             If cr = CopyAudioFile.CopyResultEnum.Success Then
+                item.MediaItem.Extro.SetStartAndEnd(extro, item.MediaItem.MediaLength.End)
+                item.MediaItem.CheckTimings()
                 item.ResultDescription = "Updating media item"
                 If _myriadDatabase.Media.WriteItem(item.MediaItem, MediaItem.AdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None) Then
                     item.Status = MassMediaProcessingItem.ProcessStatusEnum.Succeeded
@@ -557,7 +556,7 @@ Partial Public Class MediaProcessingWindow
             Dim str As New Text.StringBuilder
             str.AppendLine("Media Id, Title, Action, Status, Info")
             For Each it As MassMediaProcessingItem In Me.ItemsListView.SelectedItems
-                str.AppendLine($"{it.MediaItem.MediaId},{it.MediaItem.ItemTitle},{it.Action.ToString},{EnumDescription(it.Status)},{it.ResultDescription}")
+                str.AppendLine($"{it.MediaItem.MediaId},{CsvField(it.MediaItem.ItemTitle)},{it.Action.ToString},{CsvField(EnumDescription(it.Status))},{CsvField(it.ResultDescription)}")
             Next
 
             Try
@@ -571,11 +570,17 @@ Partial Public Class MediaProcessingWindow
         End If
     End Sub
 
+    Private Shared Function CsvField(value As String) As String
+        If value Is Nothing Then Return ""
+        If value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
+        Return """" & value.Replace("""", """""") & """"
+    End Function
+
     ''' <summary>
-    ''' Closing is refused while a run is active; it has to be cancelled first.
+    ''' Closing is refused while a run is active or still unwinding after a cancel.
     ''' </summary>
     Private Sub MediaProcessingWindow_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
-        If Me._IsProcessing Then
+        If Me._IsProcessing OrElse Not Me._event.WaitOne(0) Then
             e.Cancel = True
         End If
     End Sub
@@ -705,7 +710,7 @@ Partial Public Class MediaProcessingWindow
 
     Private Async Sub OkButton_Click(sender As Object, e As RoutedEventArgs) Handles OkButton.Click
 
-        If Me.IsProcessing Then
+        If Me.IsProcessing OrElse Not Me._event.WaitOne(0) Then
             Me._cancelled = True
             ' The wait runs on a worker thread because the event is only set at the end of
             ' DoProcessingAsync, whose continuations resume on the UI thread. Blocking the UI
