@@ -231,7 +231,7 @@ Public Module MultimediaApi
             ' \ operator truncates, so 12-bit counts as 1 byte per sample.
             nBlockAlign = nChannels * (wBitsPerSample \ 8)
             nAvgBytesPerSec = nBlockAlign * nSamplesPerSec
-            cbSize = Marshal.SizeOf(Me)
+            cbSize = 0
         End Sub
 
     End Structure
