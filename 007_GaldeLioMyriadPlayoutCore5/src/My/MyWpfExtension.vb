@@ -90,7 +90,11 @@ Namespace My
                     ' the same type from inside that constructor throws above instead of
                     ' recursing.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
