@@ -587,7 +587,7 @@ Public MustInherit Class MyriadNetConnectionBase
                                             End If
                                         End If
                                 End Select
-                                If log.Count - 1 > numToSend Then Exit For
+                                If log.Count - 1 >= numToSend Then Exit For
                             Next
                         End If
                     End If
