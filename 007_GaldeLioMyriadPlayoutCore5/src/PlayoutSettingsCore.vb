@@ -289,7 +289,6 @@ Public Class PlayoutSettingsCore
 
         ' Whenever no settings file was loaded, these startup fields end with these values,
         ' including AutoOpenDatabase False, which is unlike its True field initialiser.
-        Me.Guid = Guid.NewGuid()
         Me.Startup.AutoOpenDatabase = False
         Me.Startup.InitialDatabase = ""
         Me.Startup.AutoOpenStation = OpenOnStartupEnum.Always
@@ -557,7 +556,7 @@ Public Class PlayoutSettingsCore
 
         Select Case _SoftwareType
             Case LocationInfo.SoftwareTypeEnum.RADPRECORDER5
-            Case LocationInfo.SoftwareTypeEnum.RADPSCHEDULER5 Or LocationInfo.SoftwareTypeEnum.ASSETMANAGER
+            Case LocationInfo.SoftwareTypeEnum.RADPSCHEDULER5, LocationInfo.SoftwareTypeEnum.ASSETMANAGER
                 Me.Updates.DefaultSourceLocation = UpdateSettings.SCHEDULE5_UPDATE_LOCATION
             Case LocationInfo.SoftwareTypeEnum.RADPPLAYOUT5 Or LocationInfo.SoftwareTypeEnum.NO_HARDWARE
                 Me.Updates.DefaultSourceLocation = UpdateSettings.PLAYOUT5_UPDATE_LOCATION
@@ -598,7 +597,7 @@ Public Class PlayoutSettingsCore
                 Select Case Me._SoftwareType
                     Case LocationInfo.SoftwareTypeEnum.RADPPLAYOUT5
                         Me._HkcuRegistryKey = "SOFTWARE\GaldeLio\Profiles\" & Me._ProfileName & "\Myriad v5\PlayoutEngine"
-                    Case LocationInfo.SoftwareTypeEnum.RADPSCHEDULER5 Or LocationInfo.SoftwareTypeEnum.ASSETMANAGER
+                    Case LocationInfo.SoftwareTypeEnum.RADPSCHEDULER5, LocationInfo.SoftwareTypeEnum.ASSETMANAGER
                         Me._HkcuRegistryKey = "SOFTWARE\GaldeLio\Profiles\" & Me._ProfileName & "\Myriad v5\Schedule"
                     Case Else
                         Me._HkcuRegistryKey = "SOFTWARE\GaldeLio\Profiles\" & Me._ProfileName & "\Myriad v5\Playout"
@@ -610,7 +609,7 @@ Public Class PlayoutSettingsCore
                         ' a different configuration file to the assisted/attended station to avoid both pointing to 
                         ' the same position file and causing a conflict.
                         Me._SettingsFilename = MediaEngCoreShared.GetMyriadLocalFilesDirectory(Me._ProfileName) & "\PlayoutEngineSettings.xml"
-                    Case LocationInfo.SoftwareTypeEnum.RADPSCHEDULER5 Or LocationInfo.SoftwareTypeEnum.ASSETMANAGER
+                    Case LocationInfo.SoftwareTypeEnum.RADPSCHEDULER5, LocationInfo.SoftwareTypeEnum.ASSETMANAGER
                         Me._SettingsFilename = MediaEngCoreShared.GetMyriadLocalFilesDirectory(Me._ProfileName) & "\ScheduleSettings.xml"
                     Case Else
                         Me._SettingsFilename = MediaEngCoreShared.GetMyriadLocalFilesDirectory(Me._ProfileName) & "\PlayoutSettings.xml"
