@@ -700,7 +700,7 @@ Partial Public MustInherit Class QaeBaseItem
 
                 'Played time of the main item only
                 totalPlayed = Me.PlayedTime
-                SecondaryInformationPercentPlayed = 100 * ToRange(Me.PlayedTime.Ticks / SecondaryStartOffset.Ticks, 0, 100)
+                SecondaryInformationPercentPlayed = ToRange(100 * (Me.PlayedTime.Ticks / SecondaryStartOffset.Ticks), 0, 100)
 
             End If
 
@@ -1186,7 +1186,8 @@ Partial Public MustInherit Class QaeBaseItem
                 ' PercentPlayed is measured against the time to the next item, and
                 ' OverallPercentPlayed against the whole item. For example, 30s played, 10s to
                 ' next and 20s overall remaining give 75 and 60.
-                PercentPlayed = 100 * Min(playedTs.TotalSeconds / (playedTs + remainToStartNextTs).TotalSeconds, 100)
+                Dim toNextTotalTs As TimeSpan = playedTs + remainToStartNextTs
+                PercentPlayed = If(toNextTotalTs > TimeSpan.Zero, Min(100 * playedTs.TotalSeconds / toNextTotalTs.TotalSeconds, 100), 100)
                 OverallPercentPlayed = 100 * (playedTs.TotalSeconds / (playedTs + remainOverallTs).TotalSeconds)
             End If
 
@@ -1441,6 +1442,7 @@ Partial Public MustInherit Class QaeBaseItem
             ' CueInProgress also stops SetPlayedPositions from issuing an urgent cue of this
             ' item while it is cueing as a secondary.
             CueInProgress = True
+            Try
 
             If _SecondaryQaeItem IsNot Nothing Then
 
@@ -1538,9 +1540,11 @@ Partial Public MustInherit Class QaeBaseItem
             'Do actual cue work 
             Dim result As CueResultEnum = DoCueWork(level)
 
-            CueInProgress = False
-
             Return result
+
+            Finally
+                CueInProgress = False
+            End Try
 
         End Using
 
@@ -1626,6 +1630,7 @@ Partial Public MustInherit Class QaeBaseItem
                 End If
 
             Catch ex As Exception
+                DebugWrite("Failed - exception while starting: {0}", ex.ToString)
             Finally
 
                 _IsStarting = False
