@@ -70,8 +70,8 @@ Imports GaldeLio.MyriadMediaEngineCore5
         ' Nothing to do
         CueLevel = level
 
-        ' Checks passing is not enough: any level short of FullyCued reports Failed.
-        Return If(CueLevel = CueLevelEnum.FullyCued, CueResultEnum.Success, CueResultEnum.Failed)
+        ' Once the checks pass, a level short of FullyCued reports PartCued.
+        Return If(CueLevel = CueLevelEnum.FullyCued, CueResultEnum.Success, CueResultEnum.PartCued)
 
     End Function
 
