@@ -60,7 +60,7 @@ Public Class QaeLogItemViewModel : Inherits LogItemViewModel : Implements IDispo
     If isLogItemChanged Then
       NotifyPropertyChanged(Nothing)
     ElseIf isPlayoutItemChanged Then
-      NotifyPropertyChanged("qItem")
+      NotifyPropertyChanged("QaeItem")
     End If
   End Sub
 
