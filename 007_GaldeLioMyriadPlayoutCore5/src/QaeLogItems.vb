@@ -304,7 +304,7 @@ Public Class QaeSplitItem : Inherits QaeBaseItem
         ' Cue the next track if we have not done so already and
         ' the time offset (ActualLength + Extro Offset) is less than the
         ' calculated amount of time remaining.
-        If Me.IsNextItemCued = False AndAlso (DateTime.UtcNow >= Me.StartDateTimeUtc - Me.PreCueTime) Then
+        If Me.IsNextItemCued = False AndAlso (DateTime.UtcNow >= Me.StartDateTimeUtc + item.ActualLength - item.ExtroOffset - Me.PreCueTime) Then
             Me.CueNextItemNeeded(CueNextItemNeededReasonEnum.TimeRemainToNextReachedCueTime)
         End If
 
