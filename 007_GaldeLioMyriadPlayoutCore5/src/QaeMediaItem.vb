@@ -68,7 +68,7 @@ Public Class QaeMediaItem
                         If .MediaItem Is Nothing Then
                             If Not item.MediaList.Items(i).MediaItem Is Nothing Then Return False
                         Else
-                            If Not .MediaItem.MediaId.Equals(item.MediaList.Items(i).MediaItem.MediaId) Then Return False
+                            If item.MediaList.Items(i).MediaItem Is Nothing OrElse Not .MediaItem.MediaId.Equals(item.MediaList.Items(i).MediaItem.MediaId) Then Return False
                         End If
                     End With
 
