@@ -244,7 +244,9 @@ Partial Public Class QnxtAudioEngine
             _ActiveItems.AddItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Adding item to active items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to add to active items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -296,7 +298,9 @@ Partial Public Class QnxtAudioEngine
             _ActiveItems.RemoveItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Removing item from active items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to remove from active items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -368,7 +372,9 @@ Partial Public Class QnxtAudioEngine
             _CompletingItems.AddItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Adding item to completing items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to add to completing items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
