@@ -99,7 +99,7 @@ Partial Public Class QnxtAudioEngine
                         Dim itemIndex As Short
                         For itemIndex = firstItemindex To CShort(items.Count - 1)
                             With items(itemIndex)
-                                If .ItemType = MyriadItemTypes.TimeOfDay And
+                                If .ItemType = MyriadItemTypes.TimeOfDay Or
                                    .ItemType = MyriadItemTypes.ControlStart Then
                                     Exit For
                                 End If
@@ -531,6 +531,7 @@ Partial Public Class QnxtAudioEngine
             ' inside the lock, so two callers cannot both queue the same item.
             If oldQaeItems IsNot Nothing AndAlso oldQaeItems.Count > 0 _
                     AndAlso oldQaeItems.Any(Function(oldQaeItem) oldQaeItem.logItem.Reference = item.LogItem.Reference) Then
+                _MarkDoneTimer?.Start()
                 ___BRDebug.ExitMethod2(DebugMode.Normal, "already in Queue to be marked as done")
                 Return False
             End If
