@@ -248,14 +248,14 @@ Partial Public Class QnxtAudioEngine
 
         Else
             'We are changing mode while already running
-            If workingParams.NewMode <> DbCoreShared.QaeModeEnum.AutoFade And (_OnAirControl IsNot Nothing AndAlso _OnAirControl.IsController) Then
+            If newMode <> DbCoreShared.QaeModeEnum.AutoFade And (_OnAirControl IsNot Nothing AndAlso _OnAirControl.IsController) Then
                 'If we are not going to Auto Fade
                 'AND we are the On-Air Controller
                 'Then Remove all Trim info
                 Append("Changing mode to non AutoFade Mode and DO have on-air control so clearing any trims....")
                 ' Iterates a ToList snapshot, so the item collection is not enumerated live while
                 ' the awaited calls run.
-                For Each qaeItem As QaeBaseItem In _ActiveItems.Items.ToList.Where(Function(g) g.RemainingDuration < TimeSpan.Zero)
+                For Each qaeItem As QaeBaseItem In _ActiveItems.Items.ToList.Where(Function(g) g.RemainingDuration > TimeSpan.Zero)
                     'Only change it if it is running
                     Append("Removing AutoFade and Restoring")
                     RemoveAutoFadeAndRestoreDropped(qaeItem.LogItem.ItemSequence, True)
