@@ -325,7 +325,7 @@ Partial Public Class QnxtAudioEngine
                                         ___BRDebug.Append($"Skipping item '{checkItem.ToString}' as no media item", DebugMode.Maximum, DebugIndent.None)
 
                                         itemsReadFromScheduledLog.Remove(checkItem)
-                                    Else
+                                    ElseIf checkItem.MediaItem IsNot Nothing Then
 
                                         ' This flattens the item and its related items for the
                                         ' item's estimated start time, using the shared Random.
@@ -427,7 +427,7 @@ Partial Public Class QnxtAudioEngine
                     ___BRDebug.Append($"Requesting additional {extraItemsToRead} items for QAE from {nextIxToRead.ToString}", DebugMode.Maximum, DebugIndent.None)
 
                     itemsReadFromScheduledLog = Me._Log.ReadItems(nextIxToRead,
-                                                                  numberItemsToRequest,
+                                                                  extraItemsToRead,
                                                                   LogItem.AdditionalInfoEnum.MediaItems,
                                                                   Includ,
                                                                   Me._SilentMode)
