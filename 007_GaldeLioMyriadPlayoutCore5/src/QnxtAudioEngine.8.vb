@@ -100,7 +100,7 @@ Partial Public Class QnxtAudioEngine
 
                 Case MyriadItemTypes.ImportedLogItem
                     'Bombay imported Items
-                    If activeItemsUsed = 0 And currentItemIfAny IsNot Nothing Then
+                    If activeItemsUsed = 0 And currentItemIfAny IsNot Nothing AndAlso currentItemIfAny.LogItem.Reference = completeNewQaeItemGeneric.Reference Then
                         'See if current Playing segment is the same as the new root Item, 
                         'if it is copy the Reference details as the download may have adjusted these in Wbc
                         completeNewQaeItemGeneric.MediaId = currentItemIfAny.LogItem.MediaId
