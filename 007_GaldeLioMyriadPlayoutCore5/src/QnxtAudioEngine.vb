@@ -138,12 +138,13 @@ Partial Public Class QnxtAudioEngine
     Public Sub SendMetrics(clearCounters As Boolean, sharedProps As Dictionary(Of String, String))
         ' In seg edit mode nothing is sent and the counters are left untouched.
         If Not SegEditMode Then
-            MetricsWatcher.TrackMetric("ItemsStartedCount", _ItemsStartedCount, sharedProps)
-            MetricsWatcher.TrackMetric("ItemsDumpedCount", _ItemsDumpedCount, sharedProps)
             If clearCounters Then
-                ' Each counter is reset on its own after its value has been sent.
-                Interlocked.Exchange(_ItemsStartedCount, 0)
-                Interlocked.Exchange(_ItemsDumpedCount, 0)
+                ' Each counter is read and reset on its own in one step, and that value is sent.
+                MetricsWatcher.TrackMetric("ItemsStartedCount", Interlocked.Exchange(_ItemsStartedCount, 0), sharedProps)
+                MetricsWatcher.TrackMetric("ItemsDumpedCount", Interlocked.Exchange(_ItemsDumpedCount, 0), sharedProps)
+            Else
+                MetricsWatcher.TrackMetric("ItemsStartedCount", _ItemsStartedCount, sharedProps)
+                MetricsWatcher.TrackMetric("ItemsDumpedCount", _ItemsDumpedCount, sharedProps)
             End If
         End If
     End Sub
