@@ -113,6 +113,7 @@ Partial Friend Class SearchForTwitterUserWindow
     Private Sub SearchForArtist()
         _WindowWatcher.TrackEvent("SearchTwitterForUser", Common5.Metrics.GetPropertiesFromPairsArray({"artistName", ArtistName}), Nothing)
 
+        If _CancelSource IsNot Nothing Then _CancelSource.Cancel()
         _CancelSource = New CancellationTokenSource
         SearchTwitterForArtistAsync(_CancelSource.Token)
     End Sub
