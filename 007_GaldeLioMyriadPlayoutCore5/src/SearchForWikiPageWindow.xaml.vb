@@ -100,6 +100,9 @@ Friend Class SearchForWikiPageWindow
 
     Private Sub SearchForArtist()
         _WindowWatcher.TrackEvent("SearchWikipediaForUser", GetPropertiesFromPairsArray({"artistName", ArtistName}), Nothing)
+        If _CancelSource IsNot Nothing Then
+            _CancelSource.Cancel()
+        End If
         _CancelSource = New CancellationTokenSource
         SearchWikipediaForArtistAsync(_CancelSource.Token, False)
     End Sub
@@ -202,6 +205,7 @@ Friend Class SearchForWikiPageWindow
         ' Old results are cleared first so a failed or empty search never leaves the previous list
         ' showing.
         WikipediaSearchResults = Nothing
+        WikipediaInfoLevel = InformationLevelEnum.Loading
 
         ' In Visual Basic, Nothing = "" is True, so a missing name also ends here. The None level
         ' matches no trigger, so the status text stays hidden.
@@ -213,8 +217,14 @@ Friend Class SearchForWikiPageWindow
 
         ' The artist name is URL-encoded and appended to the configured lookup URL.
         Dim result = Await WebUtilitiesShared.GetURLContentsAsStringAsync(_MyriadDatabase.DatabaseSettings.InternetServices.Urls(DatabaseSettings.InternetServicesSettings.UrlsEnum.WikipediaLookup).Url & WebUtility.UrlEncode(ArtistName), ct)
-        ' A cancelled request or an empty response is reported as no results, not as an error.
-        If ct.IsCancellationRequested Or result = "" Then
+        ' A cancelled request leaves the newer search's state alone; an empty response is reported
+        ' as no results, not as an error.
+        If ct.IsCancellationRequested Then
+            Exit Sub
+
+        End If
+
+        If result = "" Then
             WikipediaInfoLevel = InformationLevelEnum.NoResults
             Exit Sub
 
@@ -283,6 +293,7 @@ Friend Class SearchForWikiPageWindow
             WikipediaInfoLevel = InformationLevelEnum.Results
 
         Catch ex As Exception
+            WikipediaInfoLevel = InformationLevelEnum.NoResults
 
         End Try
 
