@@ -23,11 +23,12 @@ Partial Public Class SegueEditor
         If segItems Is Nothing Then Return
         If _Log?.StationSettings Is Nothing Then Return
         If _MyriadDatabaseBase?.DatabaseSettings Is Nothing Then Return
-        ' Re-entrant calls return at once without queuing. The flag is only cleared after the
-        ' whole loop has finished.
+        ' Re-entrant calls return at once without queuing. The flag is cleared when the update
+        ' ends, whether or not it completed.
         If _UpdateSegueItemTimingsInProgress Then Return
 
         _UpdateSegueItemTimingsInProgress = True
+        Try
 
         Dim startTimeInSegue As TimeSpan = TimeSpan.Zero
         Dim overSweeperTimeLeft As TimeSpan = TimeSpan.Zero
@@ -123,6 +124,7 @@ Partial Public Class SegueEditor
                         nextItemWhichWillBeSwept = segItems(it)
                         If nextItemWhichWillBeSwept Is Nothing Then Exit For
                         Dim l As LogItem = nextItemWhichWillBeSwept.LogItem
+                        If l Is Nothing Then Continue For
                         If l.ItemStatus = LogItemStatusEnum.Good And l.ItemType <> MyriadItemTypes.Audioverlay And Not (l.ItemType = MyriadItemTypes.Advert And l.MediaItem Is Nothing) Then
 
                             ' The OrElse only evaluates HasLength when the first part is false,
@@ -621,7 +623,9 @@ Partial Public Class SegueEditor
         ' Notified once after all items so bindings read the final state.
         NotifyPropertyChanged(NameOf(HasEdits))
         NotifyPropertyChanged(NameOf(IsDeletable))
+        Finally
         _UpdateSegueItemTimingsInProgress = False
+        End Try
 
     End Function
 
