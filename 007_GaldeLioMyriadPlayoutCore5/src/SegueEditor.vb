@@ -183,6 +183,7 @@ Partial Public Class SegueEditor
 		' Set only after every early return, so the IsUpdating guard above only blocks calls made
 		' while a load is in progress.
 		IsUpdating = True
+		Try
 
 		' 0001: get current peak files
 		Dim originalPeakFiles As List(Of Pair(Of PeakFile, Integer)) = (From q In SegueItems Select q.PeakFileWithIndex).ToList
@@ -325,7 +326,9 @@ Partial Public Class SegueEditor
 		NotifyPropertyChanged("IsDeletable")
 		RaiseEvent StatusChanged(Me, Status)
 
-		IsUpdating = False
+		Finally
+			IsUpdating = False
+		End Try
 
 		___BRDebug.ExitMethod2(DebugMode.Normal, "")
 
