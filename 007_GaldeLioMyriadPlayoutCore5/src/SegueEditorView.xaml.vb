@@ -59,6 +59,7 @@ Public Class SegueEditorView
 				If _MyriadDatabaseBase IsNot Nothing Then
 					' A new SegueEditor is built from RemoteMode as it stands at this moment.
 					' RemoteMode must therefore be set before the database is assigned.
+					If (SegueEditor IsNot Nothing) Then SegueEditor.Dispose()
 					SegueEditor = New SegueEditor(_MyriadDatabaseBase, Me.RemoteMode)
 				Else
 					If (SegueEditor IsNot Nothing) Then
@@ -310,7 +311,7 @@ Public Class SegueEditorView
 				If e.Notification.Message IsNot Nothing AndAlso TypeOf e.Notification.Message Is LogItemHighlitNotificationMessage Then
 					Dim n = CType(e.Notification.Message, LogItemHighlitNotificationMessage)
 					' Only selections on the station this tile shows are followed.
-					If n.StationId = SegueEditor.StationId Then
+					If SegueEditor IsNot Nothing AndAlso n.StationId = SegueEditor.StationId Then
 						___BRDebug.Append($"{TypeName(Me)}.EventNotification: LogView:{If(n.LogItem Is Nothing, "Unknown selected", n.LogItem.ToString())}")
 						SegueEditor.DisplaySegueAsync(n.LogItem, n.RelatedLogItems, _TilePreferences.ShowWaveforms, False)
 					End If
@@ -370,9 +371,9 @@ Public Class SegueEditorView
 	Private Sub _SegueEditor_SegueSaved(sender As SegueEditor, items As LogItems) Handles _SegueEditor.SegueSaved
 		'Send an event notification here
 		If items Is Nothing Then Return
-		' Other tiles are told only when more than one item was saved. Activity is recorded either
+		' Other tiles are told whenever at least one item was saved. Activity is recorded either
 		' way.
-		If items.Count > 1 Then
+		If items.Count > 0 Then
 			RaiseEvent SendEventNotification(Me, New EventNotificationStructure(EventNotificationStructure.SourceEnum.SegueEditor, New SegueSavedNotificationMessage(sender.StationId, items.Select(Function(i) i.ItemSequence).ToList())))
 		End If
 		UpdateUserLastActive()
