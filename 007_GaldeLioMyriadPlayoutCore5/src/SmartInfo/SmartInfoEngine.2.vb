@@ -13,7 +13,7 @@ Partial Public Class SmartInfoEngine
         ' returns True.
         If MyriadDatabaseBasic IsNot Nothing Then
             ' One connection is shared by the three lookups. Whichever lookup runs first opens it,
-            ' and it is closed once at the end.
+            ' and it is closed once at the end, or before cancellation is raised.
             Dim l_Connection As SqlClient.SqlConnection = Nothing
 
             '#################
@@ -79,7 +79,13 @@ Partial Public Class SmartInfoEngine
 
             ' The queries swallow their own exceptions, including cancellation, so cancellation
             ' surfaces here between steps.
-            If ct.IsCancellationRequested Then ct.ThrowIfCancellationRequested()
+            If ct.IsCancellationRequested Then
+                If l_Connection IsNot Nothing Then
+                    l_Connection.Close()
+                    l_Connection.Dispose()
+                End If
+                ct.ThrowIfCancellationRequested()
+            End If
 
             ' Runs when either handle is blank. Values already on the item are kept, and the
             ' database only fills the blanks.
@@ -129,7 +135,11 @@ Partial Public Class SmartInfoEngine
                     Catch ex As System.Exception
 
                     End Try
-                    If ct.IsCancellationRequested Then ct.ThrowIfCancellationRequested()
+                    If ct.IsCancellationRequested Then
+                        l_Connection.Close()
+                        l_Connection.Dispose()
+                        ct.ThrowIfCancellationRequested()
+                    End If
                 End If
             End If
 
