@@ -38,10 +38,12 @@ Namespace SmartInfo
                 Return False
             Else
                 _ReadingTrafficInProgress = True
-                ' The loading state only appears when nothing is shown yet, so a refresh keeps the
-                ' current report visible.
-                If LatestTrafficReport Is Nothing Then Await Application.Current.Dispatcher.InvokeAsync(AddressOf ShowTrafficLoading)
             End If
+
+            Try
+            ' The loading state only appears when nothing is shown yet, so a refresh keeps the
+            ' current report visible.
+            If LatestTrafficReport Is Nothing Then Await Application.Current.Dispatcher.InvokeAsync(AddressOf ShowTrafficLoading)
 
             Dim readReport As TrafficReport = Nothing
             Try
@@ -82,8 +84,10 @@ Namespace SmartInfo
                 End If
             End If
 
-            _ReadingTrafficInProgress = False
             Return True
+            Finally
+            _ReadingTrafficInProgress = False
+            End Try
         End Function
 #End Region
 
