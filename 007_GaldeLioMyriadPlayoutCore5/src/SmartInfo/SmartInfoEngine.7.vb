@@ -152,10 +152,9 @@ Namespace SmartInfo
                                     Dim message As String = String.Format("Requesting image file '{0}'", imageUrl)
                                     ___BRDebug.Append(message, Common5.DebugMode.Maximum, Common5.DebugIndent.None)
                                     client.DownloadFile(Api.GetImageRequestUri(imageUrl), tempFile)
-                                    Dim importImage As Boolean = True
+                                    Dim importImage As Boolean = Not checkContentType
                                     If checkContentType Then
-                                        ' Only a failure to read the response header clears
-                                        ' importImage.
+                                        ' Only a matching content type sets importImage.
                                         Try
                                             Dim contentType As String = client.ResponseHeaders("Content-Type")
                                             If MimeMapping.GetMimeMapping(tempFile).Equals(contentType, StringComparison.CurrentCultureIgnoreCase) Then
