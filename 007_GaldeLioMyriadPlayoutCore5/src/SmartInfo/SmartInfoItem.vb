@@ -351,7 +351,7 @@ Public Class SmartInfoItem
       Return _SelectedItemNoteIndex
     End Get
     Set(value As Integer)
-      If _ItemNotes Is Nothing OrElse _ItemNotes.Count < 0 Then
+      If _ItemNotes Is Nothing OrElse _ItemNotes.Count = 0 Then
         value = -1
       Else
         value = ToRange(value, 0, _ItemNotes.Count - 1)
@@ -396,7 +396,7 @@ Public Class SmartInfoItem
       Return _SelectedImageLocationIndex
     End Get
     Set(value As Integer)
-      If _ImageLocations Is Nothing OrElse _ImageLocations.Count < 0 Then
+      If _ImageLocations Is Nothing OrElse _ImageLocations.Count = 0 Then
         value = -1
       Else
         value = ToRange(value, 0, _ImageLocations.Count - 1)
@@ -404,6 +404,7 @@ Public Class SmartInfoItem
 
       If Not _SelectedImageLocationIndex.Equals(value) Then
         _SelectedImageLocationIndex = value
+        _SelectedImage = Nothing
         NotifyPropertyChanged("SelectedImageLocationIndex")
         NotifyPropertyChanged("SelectedImageLocation")
         NotifyPropertyChanged("SelectedImage")
@@ -646,7 +647,7 @@ Public Class SmartInfoItem
       Dim artistList = If(item IsNot Nothing, item.Artists.ToList, Nothing)
       ' Media item artists, when there are any, take precedence over the log's own artists.
       If item?.MediaItem?.Artists IsNot Nothing AndAlso item.MediaItem.Artists.Count > 0 Then artistList = item.MediaItem.Artists.ToList
-      If artistList IsNot Nothing AndAlso item.Artists.Any Then
+      If artistList IsNot Nothing AndAlso artistList.Any Then
         Dim artists As New ObservableCollection(Of GaldeLio.MyriadMediaEngineCore5.ArtistInfo)
         For Each artist In artistList
           ' In VB a Nothing name compares equal to "", so artists with null or empty names are
@@ -684,6 +685,7 @@ Public Class SmartInfoItem
           ' collection), and each run builds new ItemNote objects. Only notes that are valid now
           ' are taken, ordered by NoteType.
           Dim s = From n In item.MediaItem.Notes Where n.IsValidNow Order By n.NoteType Select New GaldeLio.MyriadMediaEngineCore5.ItemNote(n.Notes, n.NoteType)
+          If Me.ItemNotes Is Nothing Then Me.ItemNotes = New ObservableCollection(Of GaldeLio.MyriadMediaEngineCore5.ItemNote)
           For Each note In s
             ' A note is a duplicate when NoteType matches and the text matches ignoring case under
             ' the current culture.
