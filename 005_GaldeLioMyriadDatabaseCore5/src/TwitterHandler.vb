@@ -240,6 +240,7 @@ Public Class TwitterHandler
 
             Dim ctx As New TwitterContext(auth)
             _TwitterAuth = auth
+            _IsUserAuthenticated = False
 
             _IsAppAuthenticated = True
             Working = False
@@ -247,6 +248,7 @@ Public Class TwitterHandler
         Catch ex As Exception
             ' Clearing here also drops any authoriser stored by an earlier user sign-in.
             _TwitterAuth = Nothing
+            _IsUserAuthenticated = False
             ___BRDebug.ReportError("connecting to Twitter", ex, silentMode)
         End Try
         Working = False
@@ -296,7 +298,6 @@ Public Class TwitterHandler
     Async Function GetLatestTweetsSinceIdAsync(ByVal screenName As String, ByVal sinceId As Decimal, ByVal silentMode As Boolean) As Task(Of IEnumerable(Of Status))
         Dim thisScreenName As String = screenName
         Dim thisSinceId As Decimal = sinceId
-        Contract.Ensures(Contract.Result(Of IEnumerable(Of Status)) IsNot Nothing)
         ___BRDebug.EnterMethod()
         Dim response As IEnumerable(Of Status) = Nothing
         If _IsAppAuthenticated = False Then
