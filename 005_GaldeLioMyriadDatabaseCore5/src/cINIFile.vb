@@ -104,25 +104,21 @@ Public Class cINIFile
         hBuffer = Runtime.InteropServices.Marshal.AllocHGlobal(Runtime.InteropServices.Marshal.SystemDefaultCharSize * 10000)
         'We could have used Pointer object and more code, but this is easier
         nResult = NativeMethods.GetPrivateProfileSection(Section, hBuffer, 10000, mstrFilename)
-        ' nResult counts characters, so with 2-byte characters the data spans nResult * 2 bytes.
-        For i As Integer = 0 To (nResult * 2) - 1
-            bReadByte = Runtime.InteropServices.Marshal.ReadByte(hBuffer, i)
-            sBuffer &= Convert.ToChar(bReadByte)
-        Next
+        ' nResult counts characters, including the nulls between entries.
+        sBuffer = Runtime.InteropServices.Marshal.PtrToStringAuto(hBuffer, nResult)
 
         ReDim baReturn(Runtime.InteropServices.Marshal.SizeOf(chReadChar) * 20000)
-        'Convert from Unicode to Ansi
-        baReturn = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.ASCII, System.Text.Encoding.Default.GetBytes(sBuffer))
-        sReturn = System.Text.Encoding.Default.GetString(baReturn)
+        'Characters are returned as read, without converting the encoding
+        sReturn = sBuffer
         'Free ram
         Runtime.InteropServices.Marshal.FreeHGlobal(hBuffer)
         Return sReturn
     End Function
     Private Sub Flush()
-        Dim sSection As String = 0
-        Dim sKey As String = 0
-        Dim sValue As String = 0
-        Dim sFileName As String = ""
+        Dim sSection As String = Nothing
+        Dim sKey As String = Nothing
+        Dim sValue As String = Nothing
+        Dim sFileName As String = mstrFilename
         NativeMethods.WritePrivateProfileString(sSection, sKey, sValue, sFileName)
     End Sub
     Public Sub New(ByVal Filename As String)
