@@ -129,7 +129,8 @@ Friend Class SearchForTwitterUserWindow
     Private Sub SearchForArtist()
         _WindowWatcher.TrackEvent("SearchTwitterForUser", GetPropertiesFromPairsArray(New String() {"artistName", ArtistName}), Nothing)
 
-        ' A new source is created for every search.
+        ' A new source is created for every search, and the previous one is cancelled.
+        If _CancelSource IsNot Nothing Then _CancelSource.Cancel()
         _CancelSource = New CancellationTokenSource
         SearchTwitterForArtistAsync(_CancelSource.Token, False)
     End Sub
@@ -243,9 +244,11 @@ Friend Class SearchForTwitterUserWindow
 
             Dim searchList = Await TwitterHandler.GetUserSearchResultsAsync(ArtistName, 40, silentMode)
 
-            ' Cancellation, a null list and an empty list are all shown as RetrievalFailed. The
-            ' token is only checked after the search has returned.
-            If ct.IsCancellationRequested OrElse searchList Is Nothing OrElse searchList.Count = 0 Then
+            ' A cancelled search leaves the window to the newer search. A null list and an empty
+            ' list are shown as RetrievalFailed. The token is only checked after the search has
+            ' returned.
+            If ct.IsCancellationRequested Then Exit Sub
+            If searchList Is Nothing OrElse searchList.Count = 0 Then
                 TwitterInfoLevel = SmartInfoItem.InformationLevelEnum.RetrievalFailed
             Else
                 ' The collection is built and assigned on the UI thread. If wrapping any item
