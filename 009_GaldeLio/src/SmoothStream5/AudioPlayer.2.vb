@@ -171,8 +171,8 @@ Partial Public Class AudioPlayer
 
     Public Function RemoveVolumeChange(reference As Int32) As Boolean
         AppendToSsDebugFile("AudPlay", _PlayerReference, "Start RemoveVolumeChange:" & CStr(reference), DebugMode.Normal, DebugIndent.Indent)
+        Dim result As Boolean
         Try
-            Dim result As Boolean
             SyncLock _VolumeChanges
                 result = _VolumeChanges.Remove(_VolumeChanges.Where(Function(v) v.Reference = reference).Select(Function(v) v).FirstOrDefault)
             End SyncLock
@@ -188,9 +188,9 @@ Partial Public Class AudioPlayer
 
         End Try
         AppendToSsDebugFile("AudPlay", _PlayerReference, "Finish RemoveVolumeChange", DebugMode.Normal, DebugIndent.Outdent)
-        ' Returns True whether or not a matching reference was found, and also after an exception
-        ' has been swallowed.
-        Return True
+        ' Returns whether a matching reference was removed, including after an exception has
+        ' been swallowed.
+        Return result
     End Function
 
     Private Sub CheckVolumeChangeTimes()
@@ -392,15 +392,19 @@ Partial Public Class AudioPlayer
     End Sub
     Private Sub TriggerPositionNotification(eventIndex As Integer)
         AppendToSsDebugFile("AudPlay", _PlayerReference, "Start FinishedPositionNotifyEvent(" & CStr(eventIndex) & ")", DebugMode.Normal, DebugIndent.Indent)
-        If eventIndex < 0 Or eventIndex >= _PositionNotifications.Count Then
-            AppendToSsDebugFile("AudPlay", _PlayerReference, "Exit as Event not found", DebugMode.Normal, DebugIndent.Outdent)
-            Exit Sub
-        End If
+        Dim notification As PositionNotification
+        SyncLock _PositionNotifications
+            If eventIndex < 0 Or eventIndex >= _PositionNotifications.Count Then
+                AppendToSsDebugFile("AudPlay", _PlayerReference, "Exit as Event not found", DebugMode.Normal, DebugIndent.Outdent)
+                Exit Sub
+            End If
+            notification = _PositionNotifications(eventIndex)
+        End SyncLock
         ' Exceptions from event handlers are swallowed here, so the debug indent may not be
         ' closed.
         Try
             Dim fileCount As Int32
-            With _PositionNotifications(eventIndex)
+            With notification
                 If Not .Active Then
                     AppendToSsDebugFile("AudPlay", _PlayerReference, "Exit as not Active", DebugMode.Normal, DebugIndent.Outdent)
                     Exit Sub
@@ -417,7 +421,7 @@ Partial Public Class AudioPlayer
                 .Notified = True
 
                 AppendToSsDebugFile("AudPlay", _PlayerReference, "Raise event PositionNotifyEndNotify(" & CStr(.Reference) & ")", DebugMode.Normal, DebugIndent.None)
-                RaiseEvent PositionNotifyEvent(Me, New PositionNotifyEventArgs(_PositionNotifications(eventIndex)))
+                RaiseEvent PositionNotifyEvent(Me, New PositionNotifyEventArgs(notification))
                 If fileCount <> _OpenedFileCounter Then
                     AppendToSsDebugFile("AudPlay", _PlayerReference, "Exit as file has changed", DebugMode.Normal, DebugIndent.Outdent)
                     Exit Sub
