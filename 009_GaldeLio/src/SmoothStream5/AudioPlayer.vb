@@ -457,7 +457,7 @@ Partial Public Class AudioPlayer : Implements IPlayerCallback, INotifyPropertyCh
         Get
             ' Engines without play-rate support always report 1.0, and the setter ignores values
             ' for them.
-            If (_CurrentEngine.Flags And PlayerBase.EngineFlags.SupportsPlayRate) <> 0 Then
+            If _CurrentEngine IsNot Nothing AndAlso (_CurrentEngine.Flags And PlayerBase.EngineFlags.SupportsPlayRate) <> 0 Then
                 Return _PlayRate
             Else
                 Return 1.0F
@@ -590,8 +590,9 @@ Partial Public Class AudioPlayer : Implements IPlayerCallback, INotifyPropertyCh
         failingActiveLoopRef = _ActiveLoopReference
 
         ' In Cued status the loop is discarded rather than completed, and LoopDiscardedEvent is
-        ' raised instead of LoopCompletedEvent. This path returns True.
+        ' raised instead of LoopCompletedEvent. With no active loop it returns False, else True.
         If _Status = StatusEnum.Cued Then
+            If failingActiveLoopRef = 0 Then Return False
             ' The Audio is in Cued status - can't seek the audio as it isn't associated with an active file
             _CurrentEngine.SetActiveLoop(Nothing)
             _ActiveLoopReference = 0
@@ -813,7 +814,7 @@ Partial Public Class AudioPlayer : Implements IPlayerCallback, INotifyPropertyCh
                     End If
                 End If
             Else
-                _CurrentEngine.DeviceSubIndex = CShort(_DeviceIndex)
+                If _CurrentEngine IsNot Nothing Then _CurrentEngine.DeviceSubIndex = value
             End If
             NotifyPropertyChanged("DeviceSubIndex")
             NotifyPropertyChanged("DeviceName")
