@@ -193,7 +193,7 @@ Public MustInherit Class AudioRecorderBase
             delMetricsValues.Add("actualMaximumLength", actualMaximumLength.TotalMilliseconds)
             MaximumLength = actualMaximumLength
             RecordedTime = TimeSpan.Zero
-            RemainingTime = [params].MaximumLength
+            RemainingTime = actualMaximumLength
             If [params].WritePeakFile Then
                 Dim peBar = New PeakFile
                 Dim peakFilename = ""
@@ -272,7 +272,7 @@ Public MustInherit Class AudioRecorderBase
                 ' can do this
             Case Else
                 _DebugWriter.ExitMethod2(DebugMode.Normal, "Cannot switch to Waiting For Level from " & _Status.ToString)
-                Return True
+                Return False
         End Select
 
         ' OK switch modes
