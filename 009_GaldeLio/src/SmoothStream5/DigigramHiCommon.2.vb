@@ -40,7 +40,7 @@ Public Function GetDigigramOutputName(ByRef ChannelPair As Short) As String
 	' Board index is the pair's first channel, e.g. pair 3 gives (3-1)*2+1 = 5; a zero return
 	' falls back to the generic name.
 	If TOOLGetBoardName(CShort((ChannelPair - 1)*2+1), 0, Len(strtmp), strtmp) = 0 Then	' get output board pair name
-		strtmp = "Digigram Channel Out " & (ChannelPair - 100)	' indicate programmatic names
+		strtmp = "Digigram Channel Out " & ChannelPair	' indicate programmatic names
 	Else
 		strtmp = "Digigram " & ParseLine(strtmp, 1, vbNullChar, 0, True, True) & " Out " & ChannelPair & " (Native)"	' Name introduced in DigigramLib
 	End If
