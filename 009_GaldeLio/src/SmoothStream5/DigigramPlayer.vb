@@ -77,6 +77,7 @@ Partial Friend Class DigigramPlayer
       If Not CallBack Is Nothing Then
         CallBack.EndOfFileReached(Me, New IPlayerCallback.EndOfFileReachedEventArgs() With {.FromPositionUpdate = False})
       End If
+      Exit Sub
     End If
 
     If lSecs >= mlFileNumberSamples Or lSample = 0 Then
@@ -105,7 +106,7 @@ Partial Friend Class DigigramPlayer
 
     End If
 
-    Return True
+    Return Not mlPipeHandle = 0
 
   End Function
 
@@ -742,6 +743,7 @@ Partial Friend Class DigigramPlayer
       If DigigramHiCommon.TOOLPlayFile(mlPipeHandle, mlStreamHandle, .MediaLocation, 1, 0, 0, 0, 2, 0, 0, 0, 0, 0, 0, -1999, 0) = 0 Then
         ' Clearing the name makes SeekMedia and CloseMedia return False for this stream.
         mstrFilename = ""
+        mlStreamHandle = 0
 
         ' Raise Error
         If (Not (Me.CallBack Is Nothing)) Then
