@@ -28,22 +28,28 @@ Public NotInheritable Class FocusBehavior
   Private Shared Sub OnFocusFirstPropertyChanged(obj As DependencyObject, args As DependencyPropertyChangedEventArgs)
     Dim control As Control = TryCast(obj, Control)
     If control IsNot Nothing _
-    AndAlso TypeOf args.NewValue Is Boolean _
-    AndAlso CBool(args.NewValue) Then
-      ' A handler is added each time the value changes to True and is never removed, so it also
-      ' runs on every later Loaded event.
-      AddHandler control.Loaded, Sub(sender, e)
-                                   Try
-                                     ' ContextIdle waits until layout and rendering have finished,
-                                     ' so the target elements exist and can take focus. Any
-                                     ' exception is swallowed.
-                                     control.Dispatcher.Invoke(Sub() control.MoveFocus(
-                                       New System.Windows.Input.TraversalRequest(System.Windows.Input.
-                                         FocusNavigationDirection.First)), DispatcherPriority.ContextIdle)
-                                   Catch ex As Exception
-                                   End Try
-                                 End Sub
+    AndAlso TypeOf args.NewValue Is Boolean Then
+      ' The handler is attached once while the value is True and removed when it becomes False,
+      ' so it runs once on every later Loaded event while the value stays True.
+      RemoveHandler control.Loaded, AddressOf OnControlLoaded
+      If CBool(args.NewValue) Then
+        AddHandler control.Loaded, AddressOf OnControlLoaded
+      End If
     End If
+  End Sub
+
+  Private Shared Sub OnControlLoaded(sender As Object, e As RoutedEventArgs)
+    Dim control As Control = TryCast(sender, Control)
+    If control Is Nothing Then Return
+    Try
+      ' ContextIdle waits until layout and rendering have finished,
+      ' so the target elements exist and can take focus. Any
+      ' exception is swallowed.
+      control.Dispatcher.Invoke(Sub() control.MoveFocus(
+        New System.Windows.Input.TraversalRequest(System.Windows.Input.
+          FocusNavigationDirection.First)), DispatcherPriority.ContextIdle)
+    Catch ex As Exception
+    End Try
   End Sub
 End Class
 End Namespace
