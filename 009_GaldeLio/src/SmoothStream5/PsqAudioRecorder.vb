@@ -38,6 +38,7 @@ Partial Public Class PsqAudioRecorder
     ' Save for later…
     _WriteDataBufferList.Clear()
     _PreviousBuffer = Nothing
+    _BufferQueue = New ConcurrentQueue(Of AudioArrayBuffer)
 
     ' Create Capture Device Object
     _WaveInRecorder = New WaveInEvent() With {
@@ -241,6 +242,7 @@ Partial Public Class PsqAudioRecorder
     ' Holds the caller's choice only from here until the file is closed, then it is reset to
     ' False.
     _WriteAllFinalBuffers = writeLastAudio
+    Dim saved As Boolean = True
 
     ' Reset before stopping so that Wait(1000) waits for this stop's RecordingStopped, not the
     ' initial set state. After one second it carries on regardless.
@@ -261,12 +263,19 @@ Partial Public Class PsqAudioRecorder
 
       ' The writer loop is finished before the file is closed and released, because the loop calls
       ' _AudioFile.WriteFile.
-      FinishFileWriterLoop()
+      Try
+        FinishFileWriterLoop()
+      Catch ex As Exception
+        _DebugWriter.ReportError("writing the recording", ex, SilentMode)
+        saved = False
+      End Try
 
       With _AudioFile
         Try
           .CloseFile()
         Catch ex As Exception
+          _DebugWriter.ReportError("closing the AudioFile", ex, SilentMode)
+          saved = False
         End Try
       End With
       _PositionTimer.Stop()
@@ -287,8 +296,8 @@ Partial Public Class PsqAudioRecorder
       _BaseCurrentSamplesAtLastResume = 0
       _TimeRecordedBeforeLastPause = TimeSpan.Zero
     End With
-    _DebugWriter.ExitMethod("Success")
-    Return True
+    _DebugWriter.ExitMethod(If(saved, "Success", "Failed to save"))
+    Return saved
   End Function
 
 
@@ -443,15 +452,16 @@ Partial Public Class PsqAudioRecorder
 
           Const bufferTimeoutMs As Integer = 100
 
-          While Not cToken.IsCancellationRequested
+          Dim lastPass As Boolean = False
+          While Not lastPass
+            lastPass = cToken.IsCancellationRequested
             Try
               ' Returns on a Set or after 100 ms, so queued buffers are moved at least that often
-              ' without any signal. If cancellation is already requested, this throws and the loop
-              ' ends at once, skipping the dequeue and flush of that pass.
+              ' without any signal. If cancellation is already requested, this throws and the pass
+              ' goes on to its dequeue and flush.
               _ProcessBuffersRequested.Wait(bufferTimeoutMs, cToken)
             Catch ex As OperationCanceledException
               ' This will be triggered via cancellation token
-              Exit While
             Catch ex As Exception
             End Try
             Try
@@ -501,7 +511,12 @@ Partial Public Class PsqAudioRecorder
                   ' Let's actually write something to disk
                   _DebugWriter.Append($"Flushing to disk '{ToInvariantString(numBuffersToWrite)}'")
                   ' Written outside the lock, so the disk write does not hold _WriteDataLock.
-                  _AudioFile.WriteFile(bufBytes)
+                  Try
+                    _AudioFile.WriteFile(bufBytes)
+                  Catch ex As Exception
+                    _DebugWriter.ReportError("writing to the AudioFile", ex, True)
+                    TriggerRecorderErrorEvent(Me, New RecorderErrorEventArgs(ex.HResult, ex.Message))
+                  End Try
                 End If
               End If
 
@@ -537,8 +552,8 @@ Partial Public Class PsqAudioRecorder
     ' than only by cancellation.
     _ProcessBuffersRequested.Set() ' stops the infinite signal wait
     _FileWriterCancellationTokenSource.Cancel()
-    ' Blocks until the loop task ends. Any exception that ended the loop, such as one from
-    ' WriteFile, is rethrown to the caller here.
+    ' Blocks until the loop task ends. Any exception that ended the loop is rethrown to the
+    ' caller here.
     _FileWriterLoopTask.GetAwaiter().GetResult()
     _FileWriterLoopTask = Nothing
     _FileWriterCancellationTokenSource = Nothing
