@@ -248,7 +248,7 @@ Friend Class SMX4PlayerWrapper
         'precondition are we initialised?
         If _WasPlayerId = -1 Then Exit Sub
 
-        If Not Application.Current.Dispatcher Is Nothing Then
+        If Not Application.Current?.Dispatcher Is Nothing Then
             ' CShort rounds to the nearest whole value, e.g. 99.6 becomes 100. Per the note above,
             ' volumes run 0 to 200.
             Application.Current.Dispatcher.Invoke(Sub() SS4WAS_SetVolumePlayer(_WasPlayerId, CShort(newVolume)))
