@@ -239,6 +239,7 @@ Namespace SmoothStream5
             ' Removing the handler and dropping the reference stops further metadata polls against
             ' the disposed player.
             If _metadataTimer IsNot Nothing Then
+                _metadataTimer.Stop()
                 RemoveHandler _metadataTimer.Tick, AddressOf MetadataTimerTick
                 _metadataTimer = Nothing
             End If
@@ -465,11 +466,12 @@ Namespace SmoothStream5
         End Sub
 
         Private Sub _smxPlayer_LoopEnded(sender As Object, e As SmxLoopEndedEventArgs) Handles _smxPlayer.LoopEnded
-            Monitor.Enter(_smxPlayer)
+            Dim playerLock As SmxPlayer = _smxPlayer
+            Monitor.Enter(playerLock)
             ' The iteration count is one more than the repeats the engine reports. It is updated
             ' under the same lock as LoopStarted.
             _activeLoop.CurrentIteration = e.RepeatsCompleted + 1
-            Monitor.Exit(_smxPlayer)
+            Monitor.Exit(playerLock)
             CallBack?.LoopCompleted(Me, e)
         End Sub
 
@@ -658,7 +660,7 @@ Namespace SmoothStream5
                 If _OpenParams.AudioSourceType = SmxTypes.AudioSourceTypeEnum.File Then
                     If paramsDerived.LoopItems?.Any = True Then
                         ' Keep a copy of the loop parameters in scope
-                        _loops = paramsDerived.LoopItems
+                        _loops = New List(Of LoopItem)(paramsDerived.LoopItems)
                         ' ToRange bounds the last index by Smx.MaxLoops, so loops past that bound
                         ' are never given to the engine.
                         For counter = 0 To ToRange(_loops.Count - 1, 0, Smx.MaxLoops)
