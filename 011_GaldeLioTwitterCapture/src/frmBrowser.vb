@@ -16,7 +16,7 @@ Public Class frmBrowser
     Public Sub ShowForm()
         If Me.InvokeRequired Then
             Dim ShowForm As New ShowFormDelegate(AddressOf Me.ShowForm)
-            ShowForm.Invoke()
+            Me.Invoke(ShowForm)
         Else
             If webMain.InvokeRequired Then
                 Dim ShowWebView As New MethodInvoker(AddressOf webMain.Show)
