@@ -58,7 +58,7 @@ Partial Public Class MediaEngineSettings
     Public Sub New(minimumPlayers As Integer, maximumPlayers As Integer)
         Me.New
         If maximumPlayers < minimumPlayers Then
-            MessageBox.Show("Please contact GaldeLio and report that this application is attempting to set MaxNumberPlayers(" & maximumPlayers & ") less than MinNumberPlayers (" & MinPlayers & ")", "Audio Settings Initialisation", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show("Please contact GaldeLio and report that this application is attempting to set MaxNumberPlayers(" & maximumPlayers & ") less than MinNumberPlayers (" & minimumPlayers & ")", "Audio Settings Initialisation", MessageBoxButton.OK, MessageBoxImage.Error)
         End If
         ' Keeps 0 <= MinPlayers <= MaxPlayers. New(4, 2) ends with 4 and 4.
         _MinPlayers = Math.Max(0, minimumPlayers)
@@ -583,7 +583,7 @@ Partial Public Class MediaEngineSettings
             Dim waveInCaps As New MultimediaApi.WAVEINCAPS
             MultimediaApi.waveInGetDevCaps(WavedeviceIn, waveInCaps, Marshal.SizeOf(waveInCaps))
             If waveInCaps.wMid = &HD4 And (waveInCaps.wPid And &HF00S) / 256 = 0 Then
-                _MediaDevices.RecordAudio = CShort(WavedeviceIn + 1)
+                _MediaDevices.RecordAudio = CShort(WavedeviceIn)
                 Exit For
             End If
         Next
@@ -727,7 +727,7 @@ Partial Public Class MediaEngineSettings
 
         'Find the recording device
         _MediaDevices.RecordAudio = FindMatchingWaveInDevice("DVS Receive  1-2*", "", True)
-        Return KnownSoundDevicesEnum.Axia
+        Return KnownSoundDevicesEnum.Dante
     End Function
 
 #Region "Public Functions"
@@ -771,7 +771,7 @@ Partial Public Class MediaEngineSettings
         'Find the recording device
         'Will default to 'Line 2' if possible, otherwise 'Line 1'
         Dim recordAudio As Short = FindMatchingWaveInDevice("Line 2*", "", True)
-        If recordAudio > 0 Then
+        If recordAudio > 0 OrElse (MultimediaApi.waveInGetNumDevs > 0 AndAlso MultimediaApi.GetWaveInDeviceName(0) Like "Line 2*") Then
             _MediaDevices.RecordAudio = recordAudio
         Else
             _MediaDevices.RecordAudio = FindMatchingWaveInDevice("Line 1*", "", True)
@@ -823,7 +823,7 @@ Partial Public Class MediaEngineSettings
             PlayerNumber = 0
             If InStr(1, NamePnameIn, "Duo-Capture", CompareMethod.Text) > 0 Then
                 '-- It is a Duo-Capture - assign the players
-                For PlayerNumber = 1 To 4
+                For PlayerNumber = 1 To CShort(Math.Min(4, NumberPlayers))
                     _Players.Item(PlayerNumber).SetDevice(MediaDeviceTypeEnum.SteroTool, 1000 + (Index * 100))
                 Next
                 Exit For
@@ -966,7 +966,7 @@ Partial Public Class MediaEngineSettings
                         foundCount = foundCount + 1
                         ' Echo devices that are neither Analog nor Virtual are numbered in the
                         ' order found.
-                        _Players.Item(foundCount).SetDevice(MediaDeviceTypeEnum.SteroTool, 1000 + Index * 100)
+                        If foundCount <= NumberPlayers Then _Players.Item(foundCount).SetDevice(MediaDeviceTypeEnum.SteroTool, 1000 + Index * 100)
                     End If
                 End If
 
@@ -1082,7 +1082,7 @@ Partial Public Class MediaEngineSettings
                         End If
                     ElseIf InStr(1, findDeviceName, "Multi", CompareMethod.Text) = 0 And InStr(1, findDeviceName, "S/PDIF", CompareMethod.Text) = 0 Then
                         foundCount = foundCount + 1
-                        _Players.Item(foundCount).SetDevice(MediaDeviceTypeEnum.SteroTool, 1000 + Index * 100)
+                        If foundCount <= NumberPlayers Then _Players.Item(foundCount).SetDevice(MediaDeviceTypeEnum.SteroTool, 1000 + Index * 100)
                     End If
                 End If
             Next Index
