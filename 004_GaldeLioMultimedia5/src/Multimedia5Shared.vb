@@ -239,7 +239,7 @@ Public Module Multimedia5Shared
     Private Function GetStringFromNullTerminatedCharArray(sourceChars() As Char) As String
         Try
             Dim result As String = New String(sourceChars)
-            Dim pos As Integer = result.IndexOf(vbNullChar, 0)
+            Dim pos As Integer = result.IndexOf(vbNullChar, 0, StringComparison.Ordinal)
             If 0 <= pos Then Return result.Substring(0, pos)
             Return result
         Catch ex As Exception
