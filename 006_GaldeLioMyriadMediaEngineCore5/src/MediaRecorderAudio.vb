@@ -772,7 +772,7 @@ Partial Public Class MediaRecorderAudio : Inherits MediaDeviceBase
     ' RecordingSaved only updates the item if the recorder raises it before MediaItem is cleared
     ' below, that is, from within this call. Anything arriving later finds no item and is
     ' ignored.
-    _SmoothRecorder.CloseAndSaveRecording(closeParams)
+    If _SmoothRecorder IsNot Nothing Then _SmoothRecorder.CloseAndSaveRecording(closeParams)
 
     MediaItem = Nothing
     _ExtroSetManually = False
