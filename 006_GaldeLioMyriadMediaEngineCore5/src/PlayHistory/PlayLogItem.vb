@@ -551,10 +551,9 @@ Public Class PlayLogItem
         'Adds master properties
         myProps.Add("playedDuration", _PlayedDuration.TotalMilliseconds)
         myProps.Add("PlayRate", PlayRate)
-        ' The ratio is only added when IsTimeNear reports the two durations are not near. For
-        ' example, 90 s played of 180 s gives 0.5. A zero MediaLength gives Infinity or NaN rather
-        ' than an exception.
-        If Not ModGeneral.IsTimeNear(_PlayedDuration, _MediaLength, 0.1) Then myProps.Add("playedPercent", _PlayedDuration.TotalSeconds / _MediaLength.TotalSeconds)
+        ' The ratio is only added when IsTimeNear reports the two durations are not near and the
+        ' media length is known. For example, 90 s played of 180 s gives 0.5.
+        If Not ModGeneral.IsTimeNear(_PlayedDuration, _MediaLength, 0.1) AndAlso _MediaLength.TotalSeconds > 0 Then myProps.Add("playedPercent", _PlayedDuration.TotalSeconds / _MediaLength.TotalSeconds)
         'Adds potential properties
         If _ContentType <> MediaItem.ContentTypesEnum.AudioFile Then myProps.Add("contentType", CInt(_ContentType))
         If _ItemType <> MediaItemTypes.BasicMediaItem Then myProps.Add("itemType", CInt(_ItemType))
