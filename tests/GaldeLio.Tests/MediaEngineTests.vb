@@ -140,3 +140,36 @@ Public Class ItemAttributeTests
     End Sub
 
 End Class
+
+Public Class DayHourRestrictionTests
+
+    <Fact>
+    Public Sub ReadingBackNoAllowedHoursGivesAnEmptyMask()
+        ' A mask of 0 is left out when saved, so nothing sets the hours while reading it back.
+        Dim serializer As New Runtime.Serialization.DataContractSerializer(GetType(DayHourRestriction))
+        Using stream As New MemoryStream
+            serializer.WriteObject(stream, New DayHourRestriction With {.DayOfWeek = 2})
+            stream.Position = 0
+            Dim read = CType(serializer.ReadObject(stream), DayHourRestriction)
+            Assert.Equal(0, read.GetDayHourRestrictionValue)
+        End Using
+    End Sub
+
+End Class
+
+Public Class ILikeMusicCsvTests
+
+    <Fact>
+    Public Sub ReadsThePublishersColumn()
+        ' Read as the media import reads the catalogue file.
+        Dim csv = "Album ID,Track No,Song Title,Artist Name,Composer(s),Publisher(s),Label,ISRC,PRS TuneCode,ISWC Number,Album Title,Duration,Product Artist,TrackNoB,Work Title,Track Release Year,Product Release Year" & vbLf &
+                  "7,1,Song,Artist,Writer,Music Publishing Ltd,Label,GBAAA0000001,T1,W1,Album,00:03:30,Artist,1,Work,2020,2020" & vbLf
+        Using reader As New CsvHelper.CsvReader(New StringReader(csv), New CsvHelper.Configuration.CsvConfiguration(Globalization.CultureInfo.InvariantCulture) With {.MissingFieldFound = Nothing, .Delimiter = ","})
+            reader.Read()
+            reader.ReadHeader()
+            Assert.True(reader.Read())
+            Assert.Equal("Music Publishing Ltd", reader.GetRecord(Of ILikeMusicCSV).Publishers)
+        End Using
+    End Sub
+
+End Class
