@@ -242,12 +242,12 @@ Public Class FavouritesSetList
     End Sub
 
     Private Sub _DirectoryWatcher_Created(sender As Object, e As FileSystemEventArgs) Handles _DirectoryWatcher.Created
-        Dim index As Integer = IndexOf(e.FullPath)
-        If index >= 0 Then Return
-        ' Watcher events arrive on a worker thread, so the bound collection is only changed
-        ' through the UI dispatcher. A path already in the list is skipped, so an item added
-        ' elsewhere is not duplicated.
-        Application.Current.Dispatcher.Invoke(New Action(Sub() Items.Add(New FavouritesSetListItem(e.FullPath, SetType, IsEditable))))
+        ' Watcher events arrive on a worker thread, so the bound collection is only read and
+        ' changed through the UI dispatcher. A path already in the list is skipped, so an item
+        ' added elsewhere is not duplicated.
+        Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                             If IndexOf(e.FullPath) < 0 Then Items.Add(New FavouritesSetListItem(e.FullPath, SetType, IsEditable))
+                                                         End Sub))
     End Sub
 
     Private Sub _DirectoryWatcher_Deleted(sender As Object, e As FileSystemEventArgs) Handles _DirectoryWatcher.Deleted
@@ -258,10 +258,10 @@ Public Class FavouritesSetList
     End Sub
 
     Private Sub _DirectoryWatcher_Renamed(sender As Object, e As RenamedEventArgs) Handles _DirectoryWatcher.Renamed
-        Dim index As Integer = IndexOf(e.OldFullPath)
         ' If the old name is not in the list, the whole list is rebuilt from the folder rather
         ' than patched.
         Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                             Dim index As Integer = IndexOf(e.OldFullPath)
                                                              If index >= 0 Then
                                                                  Items(index).Filename = e.FullPath
                                                              Else
