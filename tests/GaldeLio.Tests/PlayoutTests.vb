@@ -45,6 +45,12 @@ Public Class PlayoutTests
     End Sub
 
     <Fact>
+    Public Sub FavouriteStatusNeedsAFavouriteFromOne()
+        Assert.True(New FavouriteStatus(FavouriteStatus.DisplayEnum.IsEmpty, 1).IsValid)
+        Assert.False(New FavouriteStatus(FavouriteStatus.DisplayEnum.IsEmpty, 0).IsValid)
+    End Sub
+
+    <Fact>
     Public Sub EditedCopyLeavesTheAssignmentAlone()
         Dim original As New LineAssignment(New LogControl(LogControl.ActionEnum.SoftDelete))
         original.Address.AddressString = "{1:4}"
