@@ -52,7 +52,7 @@ Partial Public Class LogView
 
             If _VisibleLogViewItems IsNot Nothing AndAlso _VisibleLogViewItems.HighlitIndex >= 0 Then
 
-                Dim thisLogCanMassEditLog = CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog
+                Dim thisLogCanMassEditLog = If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False)
                 ' Resolved once here and passed to every GetInsertSequenceBefore call for the new
                 ' entry. Bound items always pass False instead.
                 Dim canMassEditLog = CType(thisLogCanMassEditLog, Boolean)

@@ -237,7 +237,7 @@ Partial Public Class LogView
         Dim firstItem As LogItem = _Log.ReadItem(first.Reference, LogItem.AdditionalInfoEnum.None)
         Dim secondItem As LogItem = _Log.ReadItem(second.Reference, LogItem.AdditionalInfoEnum.None)
         If Not PlayoutCoreShared.IsLogItemEditable(firstItem, _Log, True) OrElse Not PlayoutCoreShared.IsLogItemEditable(secondItem, _Log, True) Then Return
-        Dim canMassEdit As Boolean = CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog <> False
+        Dim canMassEdit As Boolean = If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False)
         Using New WaitCursor
             Dim afterFirst As LogItemSequence = _Log.ReadNextItemSequence(first)
             If afterFirst.IsSameSequence(second) Then

@@ -176,7 +176,7 @@ Partial Public Class LogView
         Dim target As LogItem = If(item, _VisibleLogViewItems?.HighlitItem)?.LogItem
         If items Is Nothing OrElse target Is Nothing OrElse _Log Is Nothing Then Return
         If PlayoutCoreShared.CanEditHourResult(_Log, target.SequenceBaseDateTimeUtc, True) <> PlayoutCoreShared.CanEditHourResultEnum.Yes Then Return
-        Dim canMassEdit As Boolean = CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog = True
+        Dim canMassEdit As Boolean = If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False)
         If SelectionMode = LogItemSelectedEnum.Cut Then
             If MoveCutItemsAfter(target, canMassEdit) Then Await ReadAndUpdateLogDisplayAsync(PreserveLogViewSelection.PreserveSequence, True, RestartNotificationEnum.Instant, False)
             Return

@@ -364,7 +364,7 @@ Partial Public Class MediaGridView
                 Dim newLogItem As LogItem = .GetNewLogItemFromMediaItem(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy)
                 If newLogItem Is Nothing Then Exit Sub
 
-                newLogItem.ItemSequence = .GetInsertSequenceAfter(_Qae.LastHighlightedLogItemSequence, Me.CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog = True, False)
+                newLogItem.ItemSequence = .GetInsertSequenceAfter(_Qae.LastHighlightedLogItemSequence, If(Me.CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False), False)
                 ' A sequence base of 0 means no insert position was found, and nothing is written.
                 If newLogItem.ItemSequence.SequenceBase = 0 Then Exit Sub
 
