@@ -36,7 +36,7 @@ Partial Public Class LogView
         ' item replaces it with that item's own scheduled time in local time.
         Dim dateTimeStart As DateTime = DateTime.Now.Date.AddHours(DateTime.Now.Hour)
         If _VisibleLogViewItems IsNot Nothing AndAlso
-            _VisibleLogViewItems.HighlitIndex >= 0 Then
+            _VisibleLogViewItems.HighlitIndex >= 0 AndAlso _VisibleLogViewItems.HighlitItem?.LogItem IsNot Nothing Then
             dateTimeStart = _VisibleLogViewItems.HighlitItem.LogItem.SequenceBaseDateTimeUtc.ToLocalTime
         End If
         ' The end defaults to 23:59:59 on the start's day, so the report covers the rest of that
@@ -71,7 +71,7 @@ Partial Public Class LogView
 
         Dim dateTimeStart As DateTime = DateTime.Now.Date.AddHours(DateTime.Now.Hour)
         If _VisibleLogViewItems IsNot Nothing AndAlso
-            _VisibleLogViewItems.HighlitIndex >= 0 Then
+            _VisibleLogViewItems.HighlitIndex >= 0 AndAlso _VisibleLogViewItems.HighlitItem?.LogItem IsNot Nothing Then
             dateTimeStart = _VisibleLogViewItems.HighlitItem.LogItem.SequenceBaseDateTimeUtc.ToLocalTime
         End If
         Dim dateTimeEnd As DateTime = dateTimeStart.Date.Add(New TimeSpan(23, 59, 59))
