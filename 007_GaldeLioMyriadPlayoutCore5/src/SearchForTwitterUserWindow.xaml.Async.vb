@@ -16,8 +16,10 @@ Partial Friend Class SearchForTwitterUserWindow
         TwitterInfoLevel = SmartInfo.SmartInfoItem.InformationLevelEnum.Loading
         Dim users = Await TwitterHandler.GetUserSearchResultsAsync(ArtistName, 40, silentMode)
 
-        ' A cancelled token, a Nothing result and an empty result all end in NoResults.
-        If Not ct.IsCancellationRequested AndAlso users IsNot Nothing AndAlso users.Count > 0 Then
+        ' A cancelled search leaves the window to the newer search. A Nothing result and an empty
+        ' result end in NoResults.
+        If ct.IsCancellationRequested Then Return
+        If users IsNot Nothing AndAlso users.Count > 0 Then
             ' The bound collection is created and assigned on the UI thread.
             Application.Current.Dispatcher.Invoke(Function()
                                                       Dim col As New ObjectModel.ObservableCollection(Of SmartInfo.TwitterUserItemClass)
