@@ -128,4 +128,26 @@ Public Class TwitterHandlerTests
         Assert.Null(Handler.GetUserSearchResultsAsync("sbt", 10, True).Result)
         Assert.False(Handler.IsUserAuthenticated)
     End Sub
+
+    <Fact>
+    Public Sub UserSearchSignsInAgainAfterAFailedApplicationSignIn()
+        _Server.AddTweet("sbtrkt", "New single out today")
+        Dim Page As String = ""
+        Dim Pin As New LinqToTwitter.PinAuthorizer With {
+            .CredentialStore = New LinqToTwitter.InMemoryCredentialStore With {.ConsumerKey = "key", .ConsumerSecret = "secret"},
+            .GoToTwitterAuthorization = Sub(Link) Page = New Net.WebClient().DownloadString(Link),
+            .GetPin = Function() Text.RegularExpressions.Regex.Match(Page, "oauth_pin"">(\d+)<").Groups(1).Value}
+        Pin.AuthorizeAsync().Wait()
+        Dim Handler As New GaldeLio.MyriadPlayoutCore5.TwitterHandler With {.AuthorizationToken = Pin.CredentialStore.OAuthToken, .AuthorizationSecret = Pin.CredentialStore.OAuthTokenSecret}
+        Assert.True(Handler.AuthenticateUserAsync(True).Result)
+
+        ' Twitter cannot be reached for the application sign-in, which drops the user's authoriser.
+        LinqToTwitter.TwitterApiSettings.BaseAddress = "http://127.0.0.1:1/"
+        Assert.Null(Handler.GetLatestTweetsAsync("sbtrkt", True).Result)
+        LinqToTwitter.TwitterApiSettings.BaseAddress = _Server.BaseAddress
+
+        Dim Users = Handler.GetUserSearchResultsAsync("sbt", 10, True).Result
+        Assert.NotNull(Users)
+        Assert.Contains("sbtrkt", Users.Select(Function(u) u.ScreenNameResponse))
+    End Sub
 End Class
