@@ -269,7 +269,9 @@ Partial Public Class QnxtAudioEngine
             _ActiveItems.ReplaceItemAt(index, newItem)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Replacing item in active items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to replace in active items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -403,7 +405,9 @@ Partial Public Class QnxtAudioEngine
             _CompletingItems.RemoveItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Removing item from completing items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to remove from completing items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
