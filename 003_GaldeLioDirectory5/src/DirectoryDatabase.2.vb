@@ -290,10 +290,11 @@ Partial Public Class DirectoryDatabase
         For Each item In _EventItemsAddedByTypeCount
             MetricsWatcher.TrackMetric($"EventItemsAddedCount.{item.Key.ToString}", item.Value, Nothing)
         Next
-        MetricsWatcher.TrackMetric("EventItemsAddedCount", _EventItemsAddedCount, sharedProps)
         If clearCounters Then
-            Interlocked.Exchange(_EventItemsAddedCount, 0)
+            MetricsWatcher.TrackMetric("EventItemsAddedCount", Interlocked.Exchange(_EventItemsAddedCount, 0), sharedProps)
             _EventItemsAddedByTypeCount.Clear()
+        Else
+            MetricsWatcher.TrackMetric("EventItemsAddedCount", _EventItemsAddedCount, sharedProps)
         End If
 
     End Sub
