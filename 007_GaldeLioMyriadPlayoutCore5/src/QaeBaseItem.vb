@@ -704,7 +704,7 @@ Partial Public MustInherit Class QaeBaseItem
 
             End If
 
-            SecondaryOverallPercentPlayed = totalPlayed.Ticks / totalSecondaryLength.Ticks * ToRange(100, 0, 100)
+            SecondaryOverallPercentPlayed = ToRange(100 * (totalPlayed.Ticks / totalSecondaryLength.Ticks), 0, 100)
 
         End If
 
