@@ -418,6 +418,7 @@ Partial Public Class MediaGridView
         With _FavouritesModel.CurrentSet
             Dim targetFavourite As FavouriteItemViewModel = .FavouritesList.FirstOrDefault(Function(fav) fav.MediaItem Is Nothing)
             If targetFavourite Is Nothing Then Exit Sub
+            If .SetType = DbCoreShared.FavouritesTypeEnum.Network Then Exit Sub
 
             ' The slot is filled in memory before the permission check below. Only the save to
             ' file depends on the check.
@@ -425,8 +426,8 @@ Partial Public Class MediaGridView
             ' With no current user, the change is never saved to file.
             If CurrentUser Is Nothing Then Exit Sub
 
-            ' Personal and Shared sets save only with the matching edit permission. Other set
-            ' types reach SaveToFile with no permission check.
+            ' Personal and Shared sets save only with the matching edit permission. A Network
+            ' set is read only and is left unchanged above.
             Select Case .SetType
                 Case DbCoreShared.FavouritesTypeEnum.Personal
                     If CurrentUser.MyriadPermissions.Favourites.CanEditPersonal = False Then Exit Sub

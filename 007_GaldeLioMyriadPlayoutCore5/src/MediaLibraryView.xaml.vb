@@ -115,6 +115,7 @@ Partial Public Class MediaLibraryView
 
 
         ObjCurrentFavouritesSet = _FavouritesModel.CurrentSet
+        If ObjCurrentFavouritesSet.SetType = FavouritesTypeEnum.Network Then Exit Sub
         IntAddedItems = 0
 
         ' Each selected item takes the first empty slot at that moment, so slots fill in list
