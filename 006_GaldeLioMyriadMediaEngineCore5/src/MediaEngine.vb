@@ -1016,7 +1016,7 @@ Partial Public Class MediaEngine
             _MetricsWatcher.TrackMetric("ItemsPlayedCount." & item.Key.ToString, item.Value, Nothing)
         Next
         ' This total includes preview plays, which the per-type counts exclude.
-        _MetricsWatcher.TrackMetric("ItemsPlayedCount", _MediaItemsPlayedCount, sharedProps)
+        _MetricsWatcher.TrackMetric("ItemsPlayedCount", If(clearCounters, Threading.Interlocked.Exchange(_MediaItemsPlayedCount, 0), _MediaItemsPlayedCount), sharedProps)
 
         For Each timeItem In _MediaItemsByTypePlayedDuration
             _MetricsWatcher.TrackMetric("ItemsPlayedDuration." & timeItem.Key.ToString, timeItem.Value.TotalMilliseconds, Nothing)
@@ -1028,7 +1028,7 @@ Partial Public Class MediaEngine
         For Each item In _MediaItemsByTypeRecordedCount
             _MetricsWatcher.TrackMetric("ItemsRecordedCount." & item.Key.ToString, item.Value, Nothing)
         Next
-        _MetricsWatcher.TrackMetric("ItemsRecordedCount", _MediaItemsRecordedCount, sharedProps)
+        _MetricsWatcher.TrackMetric("ItemsRecordedCount", If(clearCounters, Threading.Interlocked.Exchange(_MediaItemsRecordedCount, 0), _MediaItemsRecordedCount), sharedProps)
 
         For Each timeItem In _MediaItemsByTypeRecordedDuration
             _MetricsWatcher.TrackMetric("ItemsRecordedDuration." & timeItem.Key.ToString, timeItem.Value.TotalMilliseconds, Nothing)
@@ -1039,11 +1039,9 @@ Partial Public Class MediaEngine
         ' Counters are reset only after they have been reported, so each report covers the period
         ' since the last clearing call.
         If clearCounters Then
-            Threading.Interlocked.Exchange(_MediaItemsPlayedCount, 0)
             _MediaItemsByTypePlayedCount.Clear()
             _MediaItemsByTypePlayedDuration.Clear()
 
-            Threading.Interlocked.Exchange(_MediaItemsRecordedCount, 0)
             _MediaItemsByTypeRecordedCount.Clear()
             _MediaItemsByTypeRecordedDuration.Clear()
         End If
