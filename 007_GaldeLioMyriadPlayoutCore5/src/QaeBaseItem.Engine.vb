@@ -52,8 +52,8 @@ Partial Public MustInherit Class QaeBaseItem
         FatallyFailed = -3
         Failed = -2
         RetryableFailure = -1
-        PartCued = 0
-        CuedSuccessfully = 1
+        CuedSuccessfully = 0
+        PartCued = 1
         Success = 2
     End Enum
 
