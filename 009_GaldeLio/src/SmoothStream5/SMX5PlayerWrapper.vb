@@ -477,13 +477,14 @@ Namespace SmoothStream5
 
         Private Sub _smxPlayer_LoopStarted(sender As Object, e As SmxLoopStartedEventArgs) Handles _smxPlayer.LoopStarted
 
-            Monitor.Enter(_smxPlayer)
+            Dim playerLock As SmxPlayer = _smxPlayer
+            Monitor.Enter(playerLock)
             ' The count moves from 0 to 1 only on the first start after SetActiveLoop. Later
             ' starts leave the LoopEnded value in place.
             If _activeLoop.CurrentIteration = 0 Then
                 _activeLoop.CurrentIteration = 1
             End If
-            Monitor.Exit(_smxPlayer)
+            Monitor.Exit(playerLock)
         End Sub
 
         Private Sub _smxPlayer_MetadataChanged(sender As Object, e As EventArgs) Handles _smxPlayer.MetadataChanged
