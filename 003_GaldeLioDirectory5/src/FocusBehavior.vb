@@ -29,14 +29,18 @@ Public NotInheritable Class FocusBehavior
 
     Private Shared Sub OnFocusFirstPropertyChanged(ByVal obj As DependencyObject, ByVal args As DependencyPropertyChangedEventArgs)
         Dim control = TryCast(obj, Control)
-        If control IsNot Nothing AndAlso TypeOf args.NewValue Is Boolean AndAlso CBool(args.NewValue) Then
-            AddHandler control.Loaded, Sub(sender, e)
-                                           Try
-                                               control.Dispatcher.Invoke(Sub() control.MoveFocus(New TraversalRequest(FocusNavigationDirection.First)), DispatcherPriority.ContextIdle)
-                                           Catch ex As Exception
-                                           End Try
-                                       End Sub
+        If control IsNot Nothing AndAlso TypeOf args.NewValue Is Boolean Then
+            RemoveHandler control.Loaded, AddressOf OnControlLoaded
+            If CBool(args.NewValue) Then AddHandler control.Loaded, AddressOf OnControlLoaded
         End If
+    End Sub
+
+    Private Shared Sub OnControlLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim control = DirectCast(sender, Control)
+        Try
+            control.Dispatcher.Invoke(Sub() control.MoveFocus(New TraversalRequest(FocusNavigationDirection.First)), DispatcherPriority.ContextIdle)
+        Catch ex As Exception
+        End Try
     End Sub
 
 End Class
