@@ -42,3 +42,15 @@ Public Class SmoothStreamSettingsTests
         End Using
     End Function
 End Class
+
+Public Class SmoothStreamPlayerTests
+    ' A player gets its engine at the first open; until then its play rate is 1 and a device sub-index is only kept.
+    <Fact>
+    Public Sub APlayerWithNoEngineYetReportsPlayRateOneAndKeepsADeviceSubIndex()
+        Using player As New AudioPlayer()
+            Assert.Equal(1.0F, player.PlayRate)
+            player.DeviceSubIndex = 2
+            Assert.Equal(2S, player.DeviceSubIndex)
+        End Using
+    End Sub
+End Class
