@@ -269,6 +269,7 @@ Partial Public Class MediaEngine
                     ' raised.
                     Try
                         If e.MediaItem IsNot Nothing AndAlso Not sender.PreviewMode Then
+                          SyncLock _MediaItemsByTypePlayedCount
                             ' The first Closing of an item type adds its entry with a count of 1;
                             ' later ones increment it.
                             If _MediaItemsByTypePlayedCount.ContainsKey(CType(e.MediaItem.ItemType, MyriadItemTypes)) Then
@@ -286,6 +287,7 @@ Partial Public Class MediaEngine
                                     _MediaItemsByTypePlayedDuration.TryAdd(CType(e.MediaItem.ItemType, MyriadItemTypes), sender.State.PlayedTimeReported)
                                 End If
                             End If
+                          End SyncLock
                         End If
                     Catch ex As Exception
 
@@ -933,7 +935,7 @@ Partial Public Class MediaEngine
     End Sub
 
     ''' <summary>
-    ''' Settings must be loaded, since player orders are read below. sharedProps is copied into each
+    ''' Player orders are included only when settings are loaded. sharedProps is copied into each
     ''' dictionary, so the caller's dictionary is not modified.
     ''' </summary>
     Public Sub SendMetricsStatistics(sharedProps As Dictionary(Of String, String))
@@ -949,9 +951,11 @@ Partial Public Class MediaEngine
             ' The order is labelled Descending when FirstPlayer > LastPlayer, the same rule
             ' GetPlayersByItemType uses for direction. Each ItemType must appear only once,
             ' because Add throws on a repeated key.
-            For Each playerOrder In _Settings.PlayerOrders.MediaTypes.Select(Function(p) New With {.order = If(p.FirstPlayer > p.LastPlayer, "Descending", "Ascending"), .playerType = p.ItemType})
-                playersProps.Add(String.Format("playerOrder.{0}", playerOrder.playerType.ToString), playerOrder.order)
-            Next
+            If _Settings IsNot Nothing Then
+                For Each playerOrder In _Settings.PlayerOrders.MediaTypes.Select(Function(p) New With {.order = If(p.FirstPlayer > p.LastPlayer, "Descending", "Ascending"), .playerType = p.ItemType})
+                    playersProps.Add(String.Format("playerOrder.{0}", playerOrder.playerType.ToString), playerOrder.order)
+                Next
+            End If
 
             Dim playerTypes = .Players.Values.
                 GroupBy(Function(p) p.DeviceContentType,
@@ -1012,7 +1016,7 @@ Partial Public Class MediaEngine
             _MetricsWatcher.TrackMetric("ItemsPlayedCount." & item.Key.ToString, item.Value, Nothing)
         Next
         ' This total includes preview plays, which the per-type counts exclude.
-        _MetricsWatcher.TrackMetric("ItemsPlayedCount", _MediaItemsPlayedCount, sharedProps)
+        _MetricsWatcher.TrackMetric("ItemsPlayedCount", If(clearCounters, Threading.Interlocked.Exchange(_MediaItemsPlayedCount, 0), _MediaItemsPlayedCount), sharedProps)
 
         For Each timeItem In _MediaItemsByTypePlayedDuration
             _MetricsWatcher.TrackMetric("ItemsPlayedDuration." & timeItem.Key.ToString, timeItem.Value.TotalMilliseconds, Nothing)
@@ -1024,7 +1028,7 @@ Partial Public Class MediaEngine
         For Each item In _MediaItemsByTypeRecordedCount
             _MetricsWatcher.TrackMetric("ItemsRecordedCount." & item.Key.ToString, item.Value, Nothing)
         Next
-        _MetricsWatcher.TrackMetric("ItemsRecordedCount", _MediaItemsRecordedCount, sharedProps)
+        _MetricsWatcher.TrackMetric("ItemsRecordedCount", If(clearCounters, Threading.Interlocked.Exchange(_MediaItemsRecordedCount, 0), _MediaItemsRecordedCount), sharedProps)
 
         For Each timeItem In _MediaItemsByTypeRecordedDuration
             _MetricsWatcher.TrackMetric("ItemsRecordedDuration." & timeItem.Key.ToString, timeItem.Value.TotalMilliseconds, Nothing)
@@ -1035,11 +1039,9 @@ Partial Public Class MediaEngine
         ' Counters are reset only after they have been reported, so each report covers the period
         ' since the last clearing call.
         If clearCounters Then
-            Threading.Interlocked.Exchange(_MediaItemsPlayedCount, 0)
             _MediaItemsByTypePlayedCount.Clear()
             _MediaItemsByTypePlayedDuration.Clear()
 
-            Threading.Interlocked.Exchange(_MediaItemsRecordedCount, 0)
             _MediaItemsByTypeRecordedCount.Clear()
             _MediaItemsByTypeRecordedDuration.Clear()
         End If

@@ -716,7 +716,7 @@ Partial Public Class MediaRecorderAudio : Inherits MediaDeviceBase
     ' Set before the recorder call so the position reset below raises no PositionChangedEvent.
     ClosingInProgress = True
 
-    Dim result As Boolean = _SmoothRecorder.AbandonRecording
+    Dim result As Boolean = _SmoothRecorder IsNot Nothing AndAlso _SmoothRecorder.AbandonRecording
     If result Then
       actionParameters.Handled = True
       RaiseEvent ActionEvent(Me, actionParameters)
@@ -772,7 +772,7 @@ Partial Public Class MediaRecorderAudio : Inherits MediaDeviceBase
     ' RecordingSaved only updates the item if the recorder raises it before MediaItem is cleared
     ' below, that is, from within this call. Anything arriving later finds no item and is
     ' ignored.
-    _SmoothRecorder.CloseAndSaveRecording(closeParams)
+    If _SmoothRecorder IsNot Nothing Then _SmoothRecorder.CloseAndSaveRecording(closeParams)
 
     MediaItem = Nothing
     _ExtroSetManually = False

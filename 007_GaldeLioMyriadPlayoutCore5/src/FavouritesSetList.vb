@@ -71,6 +71,7 @@ Public Class FavouritesSetList
             If _BaseDirectory Is Nothing OrElse Not _BaseDirectory.Equals(value) Then
                 ' Clearing the WithEvents field unhooks the handlers, so events from the
                 ' previous folder no longer reach this list.
+                Me._DirectoryWatcher?.Dispose()
                 Me._DirectoryWatcher = Nothing
                 _BaseDirectory = value
                 ' Both "" and Nothing fail this test, so no folder is created and no watcher
@@ -150,6 +151,7 @@ Public Class FavouritesSetList
             If Not _IsEditable.Equals(value) Then
                 _IsEditable = value
                 NotifyPropertyChanged("IsEditable")
+                _AddSetCommand?.RaiseCanExecuteChanged()
             End If
         End Set
     End Property
@@ -240,25 +242,26 @@ Public Class FavouritesSetList
     End Sub
 
     Private Sub _DirectoryWatcher_Created(sender As Object, e As FileSystemEventArgs) Handles _DirectoryWatcher.Created
-        Dim index As Integer = IndexOf(e.FullPath)
-        If index >= 0 Then Return
-        ' Watcher events arrive on a worker thread, so the bound collection is only changed
-        ' through the UI dispatcher. A path already in the list is skipped, so an item added
-        ' elsewhere is not duplicated.
-        Application.Current.Dispatcher.Invoke(New Action(Sub() Items.Add(New FavouritesSetListItem(e.FullPath, SetType, IsEditable))))
+        ' Watcher events arrive on a worker thread, so the bound collection is only read and
+        ' changed through the UI dispatcher. A path already in the list is skipped, so an item
+        ' added elsewhere is not duplicated.
+        Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                             If IndexOf(e.FullPath) < 0 Then Items.Add(New FavouritesSetListItem(e.FullPath, SetType, IsEditable))
+                                                         End Sub))
     End Sub
 
     Private Sub _DirectoryWatcher_Deleted(sender As Object, e As FileSystemEventArgs) Handles _DirectoryWatcher.Deleted
-        Dim index As Integer = IndexOf(e.FullPath)
-        If index < 0 Then Return
-        Application.Current.Dispatcher.Invoke(New Action(Sub() Items.RemoveAt(index)))
+        Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                             Dim index As Integer = IndexOf(e.FullPath)
+                                                             If index >= 0 Then Items.RemoveAt(index)
+                                                         End Sub))
     End Sub
 
     Private Sub _DirectoryWatcher_Renamed(sender As Object, e As RenamedEventArgs) Handles _DirectoryWatcher.Renamed
-        Dim index As Integer = IndexOf(e.OldFullPath)
         ' If the old name is not in the list, the whole list is rebuilt from the folder rather
         ' than patched.
         Application.Current.Dispatcher.Invoke(New Action(Sub()
+                                                             Dim index As Integer = IndexOf(e.OldFullPath)
                                                              If index >= 0 Then
                                                                  Items(index).Filename = e.FullPath
                                                              Else
@@ -299,7 +302,9 @@ Public Class FavouritesSetList
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                ' Only the items are cleared here.
+                ' The watcher is released and the items are cleared here.
+                Me._DirectoryWatcher?.Dispose()
+                Me._DirectoryWatcher = Nothing
                 Me._Items.Clear()
             End If
             Me.disposedValue = True

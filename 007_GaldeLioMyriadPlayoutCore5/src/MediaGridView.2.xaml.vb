@@ -106,7 +106,7 @@ Partial Public Class MediaGridView
     End Sub
 
     Private Overloads Function CanExecutePublishMedia() As Boolean
-        If CurrentUser?.MyriadPermissions?.MediaItems?.CanPublishItems <> True Then Return False
+        If Not If(CurrentUser?.MyriadPermissions?.MediaItems?.CanPublishItems, False) Then Return False
         If _AllViewModelItems Is Nothing OrElse _AllViewModelItems.Count = 0 Then Return False
         Dim selectedItem As MediaItemViewModel = _AllViewModelItems.SelectedItem
         If selectedItem?.MediaItem Is Nothing Then Return False
@@ -322,7 +322,7 @@ Partial Public Class MediaGridView
             ' With reference 0 as well, the same mass-edit permission is required that
             ' ExecuteAddToLog passes to GetInsertSequenceAfter.
             If lis.Reference = 0 Then
-                If CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog <> True Then Return False
+                If Not If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False) Then Return False
             End If
         End If
 
@@ -364,7 +364,7 @@ Partial Public Class MediaGridView
                 Dim newLogItem As LogItem = .GetNewLogItemFromMediaItem(_AllViewModelItems.SelectedItem.MediaItem.DeepCopy)
                 If newLogItem Is Nothing Then Exit Sub
 
-                newLogItem.ItemSequence = .GetInsertSequenceAfter(_Qae.LastHighlightedLogItemSequence, Me.CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog = True, False)
+                newLogItem.ItemSequence = .GetInsertSequenceAfter(_Qae.LastHighlightedLogItemSequence, If(Me.CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False), False)
                 ' A sequence base of 0 means no insert position was found, and nothing is written.
                 If newLogItem.ItemSequence.SequenceBase = 0 Then Exit Sub
 
@@ -418,6 +418,7 @@ Partial Public Class MediaGridView
         With _FavouritesModel.CurrentSet
             Dim targetFavourite As FavouriteItemViewModel = .FavouritesList.FirstOrDefault(Function(fav) fav.MediaItem Is Nothing)
             If targetFavourite Is Nothing Then Exit Sub
+            If .SetType = DbCoreShared.FavouritesTypeEnum.Network Then Exit Sub
 
             ' The slot is filled in memory before the permission check below. Only the save to
             ' file depends on the check.
@@ -425,8 +426,8 @@ Partial Public Class MediaGridView
             ' With no current user, the change is never saved to file.
             If CurrentUser Is Nothing Then Exit Sub
 
-            ' Personal and Shared sets save only with the matching edit permission. Other set
-            ' types reach SaveToFile with no permission check.
+            ' Personal and Shared sets save only with the matching edit permission. A Network
+            ' set is read only and is left unchanged above.
             Select Case .SetType
                 Case DbCoreShared.FavouritesTypeEnum.Personal
                     If CurrentUser.MyriadPermissions.Favourites.CanEditPersonal = False Then Exit Sub

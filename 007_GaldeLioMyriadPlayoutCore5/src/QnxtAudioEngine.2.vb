@@ -244,7 +244,9 @@ Partial Public Class QnxtAudioEngine
             _ActiveItems.AddItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Adding item to active items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to add to active items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -267,7 +269,9 @@ Partial Public Class QnxtAudioEngine
             _ActiveItems.ReplaceItemAt(index, newItem)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Replacing item in active items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to replace in active items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -296,7 +300,9 @@ Partial Public Class QnxtAudioEngine
             _ActiveItems.RemoveItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Removing item from active items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to remove from active items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -368,7 +374,9 @@ Partial Public Class QnxtAudioEngine
             _CompletingItems.AddItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Adding item to completing items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to add to completing items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
@@ -397,7 +405,9 @@ Partial Public Class QnxtAudioEngine
             _CompletingItems.RemoveItem(item)
 
         Catch ex As Exception
-
+            ___BRDebug.ReportError($"Removing item from completing items list", ex, SilentMode)
+            ___BRDebug.ExitMethod2(methodDebugMode, "Failed to remove from completing items list")
+            Exit Sub
         End Try
 
         ___BRDebug.ExitMethod2(methodDebugMode, "Success")
