@@ -290,11 +290,9 @@ Partial Public Class DirectoryDatabase
         For Each item In _EventItemsAddedByTypeCount
             MetricsWatcher.TrackMetric($"EventItemsAddedCount.{item.Key.ToString}", item.Value, Nothing)
         Next
+        MetricsWatcher.TrackMetric("EventItemsAddedCount", If(clearCounters, Interlocked.Exchange(_EventItemsAddedCount, 0), _EventItemsAddedCount), sharedProps)
         If clearCounters Then
-            MetricsWatcher.TrackMetric("EventItemsAddedCount", Interlocked.Exchange(_EventItemsAddedCount, 0), sharedProps)
             _EventItemsAddedByTypeCount.Clear()
-        Else
-            MetricsWatcher.TrackMetric("EventItemsAddedCount", _EventItemsAddedCount, sharedProps)
         End If
 
     End Sub

@@ -138,14 +138,10 @@ Partial Public Class QnxtAudioEngine
     Public Sub SendMetrics(clearCounters As Boolean, sharedProps As Dictionary(Of String, String))
         ' In seg edit mode nothing is sent and the counters are left untouched.
         If Not SegEditMode Then
-            If clearCounters Then
-                ' Each counter is read and reset on its own in one step, and that value is sent.
-                MetricsWatcher.TrackMetric("ItemsStartedCount", Interlocked.Exchange(_ItemsStartedCount, 0), sharedProps)
-                MetricsWatcher.TrackMetric("ItemsDumpedCount", Interlocked.Exchange(_ItemsDumpedCount, 0), sharedProps)
-            Else
-                MetricsWatcher.TrackMetric("ItemsStartedCount", _ItemsStartedCount, sharedProps)
-                MetricsWatcher.TrackMetric("ItemsDumpedCount", _ItemsDumpedCount, sharedProps)
-            End If
+            ' When clearing, each counter is read and reset on its own in one step, and that value
+            ' is sent.
+            MetricsWatcher.TrackMetric("ItemsStartedCount", If(clearCounters, Interlocked.Exchange(_ItemsStartedCount, 0), _ItemsStartedCount), sharedProps)
+            MetricsWatcher.TrackMetric("ItemsDumpedCount", If(clearCounters, Interlocked.Exchange(_ItemsDumpedCount, 0), _ItemsDumpedCount), sharedProps)
         End If
     End Sub
 
