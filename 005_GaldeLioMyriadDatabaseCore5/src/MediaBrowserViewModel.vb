@@ -392,7 +392,7 @@ Public Class MediaBrowserViewModel
             Return False
         Else
             With _MyriadDatabaseBasic
-                id = ToRange(id, 1, CInt(.MaxMediaId))
+                id = ToRange(id, 1, .MaxMediaId)
                 Dim mm = .MediaBasic
                 ' Both ends are inclusive: base 81 with 20 rows reads ids 81 to 100.
                 Dim itemsTask = mm.ReadItemsRangeAsync(id, id + _NumberRows - 1, AttributesStationId, True, MediaItem.AdditionalInfoEnum.None, True)

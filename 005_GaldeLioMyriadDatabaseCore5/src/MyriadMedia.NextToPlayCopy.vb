@@ -55,7 +55,7 @@ Partial Public Class MyriadMedia
                              Where kvp.Key.Item1 = mediaId _
                                 OrElse kvp.Key.Item2 = mediaId
     For Each kvp In ReadItemCacheLocal.ToList
-      If kvp.Value.MediaItem IsNot Nothing Then kvp.Value.MediaItem.SelectedRelatedMediaItemIndex = CType(nextToPlayIndex, Integer)
+      If kvp.Value.MediaItem IsNot Nothing Then kvp.Value.MediaItem.SelectedRelatedMediaItemIndex = nextToPlayIndex
     Next
 
     Try

@@ -157,7 +157,7 @@ Partial Public Class MyriadMedia : Implements IMedia
 
         ' lastMediaId is passed through ToRange with firstMediaId and MaxMediaId before it is used
         ' both as the query's upper bound and as the limit of the trailing filler loop.
-        lastMediaId = lastMediaId.ToRange(firstMediaId, CInt(_MyriadDatabase.MaxMediaId))
+        lastMediaId = lastMediaId.ToRange(firstMediaId, _MyriadDatabase.MaxMediaId)
 
         Dim result As New MediaItems
 

@@ -324,7 +324,7 @@ Partial Public Class MyriadMedia
 
                 If (additionalInfo And MediaItem.AdditionalInfoEnum.Copyright) = MediaItem.AdditionalInfoEnum.Copyright Then
                     With .Copyright
-                        .StartOffset = TimeSpan.FromSeconds(CDbl(SafeItem(Of Double)(mediaItemReader, "StartOffset", 0)))
+                        .StartOffset = TimeSpan.FromSeconds(SafeItem(Of Double)(mediaItemReader, "StartOffset", 0))
                         .CopyrightTitle = SafeItem(mediaItemReader, "CopyrightTitle", "")
                         .Performer = SafeItem(mediaItemReader, "Performer", "")
                         .RecordingNumber = SafeItem(mediaItemReader, "RecordingNumber", "")
@@ -571,7 +571,7 @@ Partial Public Class MyriadMedia
                 Or (additionalInfo And MediaItem.AdditionalInfoEnum.FirstImage) = MediaItem.AdditionalInfoEnum.FirstImage Then
                     ' The second argument is True only when ImageFiles is not requested. ImageRefs
                     ' alone gives True, and ImageFiles with or without ImageRefs gives False.
-                    Dim mediaFileLocations As List(Of MediaImage) = ReadItemImages(.MediaId, CBool((additionalInfo And MediaItem.AdditionalInfoEnum.AllImages) <> MediaItem.AdditionalInfoEnum.AllImages))
+                    Dim mediaFileLocations As List(Of MediaImage) = ReadItemImages(.MediaId, (additionalInfo And MediaItem.AdditionalInfoEnum.AllImages) <> MediaItem.AdditionalInfoEnum.AllImages)
                     If mediaFileLocations IsNot Nothing AndAlso mediaFileLocations.Count > 0 Then
                         .SetImageLocations(mediaFileLocations)
                     End If

@@ -50,8 +50,8 @@ Public Class AdvertScheduler
 
         Dim scheduling = log.StationSettings.Scheduling
         Dim diagnostics As Boolean = scheduling.AdvertsDiagnosticMode
-        Dim maxItems As Integer = If(scheduling.LimitMaxAdvertsInBreak, CInt(scheduling.MaxAdvertsInBreak), 0)
-        Dim maxDuration As TimeSpan = If(scheduling.LimitMaxAdvertBreakDuration, CType(scheduling.MaxAdvertBreakDuration, TimeSpan), TimeSpan.Zero)
+        Dim maxItems As Integer = If(scheduling.LimitMaxAdvertsInBreak, scheduling.MaxAdvertsInBreak, 0)
+        Dim maxDuration As TimeSpan = If(scheduling.LimitMaxAdvertBreakDuration, scheduling.MaxAdvertBreakDuration, TimeSpan.Zero)
         Dim attributesStationId = _MyriadDatabase.GetStationAttributesId(_Params.StationId)
 
         Try

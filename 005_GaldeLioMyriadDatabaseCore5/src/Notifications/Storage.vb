@@ -121,9 +121,9 @@ Namespace Notifications
                     End Select
 
                     'get the generic details
-                    newChannel.ChannelReference = DatabaseFn.SafeItem(dr, "ChannelReference", CType(0, Integer))
+                    newChannel.ChannelReference = DatabaseFn.SafeItem(dr, "ChannelReference", 0)
                     newChannel.Description = DatabaseFn.SafeItem(dr, "Description", "")
-                    newChannel.IsEnabled = DatabaseFn.SafeItem(dr, "IsEnabled", CType(False, Boolean))
+                    newChannel.IsEnabled = DatabaseFn.SafeItem(dr, "IsEnabled", False)
 
                     'ok, set that as unedited now
                     newChannel.SetEdited(False)
@@ -363,14 +363,14 @@ ELSE
                     'generic
                     Dim newItem As New Subscription
                     With newItem
-                      .SubscriptionReference = DatabaseFn.SafeItem(dr, "SubscriptionReference", CType(0, Integer))
+                      .SubscriptionReference = DatabaseFn.SafeItem(dr, "SubscriptionReference", 0)
                       .NotificationType = DatabaseFn.SafeItem(dr, "NotificationType", NotificationTypeEnum.Unknown)
-                      Dim channelReference As Integer = DatabaseFn.SafeItem(dr, "ChannelReference", CType(0, Integer))
+                      Dim channelReference As Integer = DatabaseFn.SafeItem(dr, "ChannelReference", 0)
                       ' A null or 0 ChannelReference column leaves ChannelReference as Nothing. On
                       ' write, Nothing goes back as DBNull.
                       If channelReference > 0 Then .ChannelReference = CType(channelReference, Integer?)
                       .NotificationReference = DatabaseFn.SafeItem(dr, "NotificationReference", CType(Nothing, String))
-                      .IsEnabled = DatabaseFn.SafeItem(dr, "IsEnabled", CType(False, Boolean))
+                      .IsEnabled = DatabaseFn.SafeItem(dr, "IsEnabled", False)
 
                       'load the recipients from the json text
                       Dim recipientsText As String = DatabaseFn.SafeItem(dr, "Recipients", "")
