@@ -42,13 +42,13 @@ Partial Public Class MyriadMedia
         ' Edit rights are needed on both source and destination. A refusal is logged as a failed
         ' Moved event.
         If Not DbCoreShared.CanEditMediaItem(sourceMediaId, _MyriadDatabase.CurrentUser, silentMode) Then
-            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "No permissions to edit source item", EventItem.DirectoryEventStatusEnum.Failed)
+            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "No permissions to edit source item", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("No permissions to source mediaId")
             Return False ' No action
         End If
 
         If Not DbCoreShared.CanEditMediaItem(destMediaId, _MyriadDatabase.CurrentUser, silentMode) Then
-            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "No permissions to edit destination item", EventItem.DirectoryEventStatusEnum.Failed)
+            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "No permissions to edit destination item", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("No permissions to destination mediaId")
             Return False ' No action
         End If
@@ -72,7 +72,7 @@ Partial Public Class MyriadMedia
 
         Dim sourceItem As MediaItem = ReadEntireItem(sourceMediaId, silentMode)
         If sourceItem Is Nothing Then
-            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Source item not found", EventItem.DirectoryEventStatusEnum.Failed)
+            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "Source item not found", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("No Source Media item found")
             Return False ' No action
         End If
@@ -88,7 +88,7 @@ Partial Public Class MyriadMedia
         End If
 
         If sourceItem.TotalLength < TimeSpan.Zero Then
-            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Source item is empty", EventItem.DirectoryEventStatusEnum.Failed)
+            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "Source item is empty", EventItem.DirectoryEventStatusEnum.Failed)
             If Not silentMode Then
                 HelperWpf.TopMostMessageBox.Show(String.Format("Media item {0} is empty so cannot be moved to {1}", sourceMediaId, destMediaId), GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             End If
@@ -99,7 +99,7 @@ Partial Public Class MyriadMedia
         ' The destination slot is cleared before anything is moved into it.
         Dim deleteSuccess = Await _MyriadDatabase.Media.DeleteItemAsync(destMediaId, Nothing, silentMode)
         If Not deleteSuccess Then
-            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Couldn't delete destination", EventItem.DirectoryEventStatusEnum.Failed)
+            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "Couldn't delete destination", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("Failed to delete any existing item")
             Return False
         End If
@@ -152,7 +152,7 @@ Partial Public Class MyriadMedia
                     Return _MyriadDatabase.Directories.MoveFilesAsync(sourceDirFiles, silentMode:=silentMode)
                 End Function)
             If Not filesWereMoved Then
-                LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Failed to move files", EventItem.DirectoryEventStatusEnum.Failed)
+                LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "Failed to move files", EventItem.DirectoryEventStatusEnum.Failed)
                 Call ExitMethod("Failed to move files")
                 Return False
             End If
@@ -174,7 +174,7 @@ Partial Public Class MyriadMedia
         End If
 
         If Not WriteItem(sourceItem, MediaItem.AdditionalInfoEnum.Full, writeFlags) Then
-            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "Failed to write to destination item", EventItem.DirectoryEventStatusEnum.Failed)
+            LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "Failed to write to destination item", EventItem.DirectoryEventStatusEnum.Failed)
             Call ExitMethod("Failed to write dest item")
             Return False
         End If
@@ -200,7 +200,7 @@ Partial Public Class MyriadMedia
 
         Await DeleteItemAsync(sourceMediaId, Nothing, writeFlags2)
 
-        LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, CInt(sourceMediaId.ToString), destMediaId.ToString, "", EventItem.DirectoryEventStatusEnum.Success)
+        LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.Moved, sourceMediaId, destMediaId.ToString, "", EventItem.DirectoryEventStatusEnum.Success)
 
         RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs(sourceMediaId, MyriadMediaEventArgsBase.ActionFlags.ItemMoved) With {.ParamValue = destMediaId, .ParamObject = sourceItem})
 
