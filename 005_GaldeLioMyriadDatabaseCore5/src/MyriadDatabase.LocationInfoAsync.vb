@@ -36,8 +36,7 @@ Partial Public Class MyriadDatabase
                             Using reader As SqlDataReader = Await DatabaseFn.ExecuteReaderRetryAsync(cmd, 5, 250)
                                 ' Only the first row is used. Returning here ends the loop.
                                 While Await reader.ReadAsync()
-                                    Dim location As LocationInfo = FillLocationInfo(reader)
-                                    Return location
+                                    Return FillLocationInfo(reader)
                                 End While
                             End Using
                         Catch ex As Exception

@@ -82,8 +82,7 @@ Partial Public Class MyriadDatabase
                     Try
                         Using sig = New SqlCommand(countSQL, conn)
                             Dim res = Await sig.ExecuteScalarAsync()
-                            Dim count = res
-                            metricsProps.Add("mediaItemsCount", count)
+                            metricsProps.Add("mediaItemsCount", res)
                         End Using
                         Using sig = New SqlCommand(lengthSQL, conn)
                             Dim res = Await sig.ExecuteScalarAsync()

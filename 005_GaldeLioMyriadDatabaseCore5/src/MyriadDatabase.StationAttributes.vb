@@ -310,8 +310,7 @@ END
                         cmd.Parameters.AddWithValue("@attributeType", attributeType)
                         cmd.Parameters.AddWithValue("@attributeNumber", attributeNumber)
                         Try
-                            Dim res = CInt(ExecuteScalarRetry(cmd, 5, 250))
-                            Return res
+                            Return CInt(ExecuteScalarRetry(cmd, 5, 250))
                         Catch ex As Exception
                             ReportError("reading the number of Media Items using a Station Attribute from the database", ex, silentMode)
                         End Try
