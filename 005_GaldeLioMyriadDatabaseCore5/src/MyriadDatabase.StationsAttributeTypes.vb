@@ -414,7 +414,7 @@ ELSE
               Using myReader As SqlDataReader = sqlReadStationAttributesCmd.ExecuteReader()
                 While (myReader.Read())
                   Dim sa As New StationAttribute() With {.StationId = SafeItem(Of Integer)(myReader, "StationId", 0),
-                  .ItemType = SafeItem(Of MediaItemTypes)(myReader, "ItemType", CType(2, MediaItemTypes)),
+                  .ItemType = SafeItem(Of MediaItemTypes)(myReader, "ItemType", MediaItemTypes.BasicMediaItem),
                   .AttributeType = SafeItem(Of AttributeTypeInfo.AttributesTypeEnum)(myReader, "AttributeType", CType(0, AttributeTypeInfo.AttributesTypeEnum)),
                   .AttributeNumber = SafeItem(Of Integer)(myReader, "AttributeNumber", 0),
                   .Description = SafeItem(myReader, "Description", ""),

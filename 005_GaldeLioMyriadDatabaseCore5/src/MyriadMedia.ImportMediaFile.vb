@@ -82,7 +82,7 @@ Partial Public Class MyriadMedia
 
 		' An item whose status is 0 and whose length is non-negative is treated as occupied, so an
 		' import never overwrites it.
-		If (status IsNot Nothing AndAlso status.ItemStatus = 0 AndAlso status.TotalLength >= TimeSpan.Zero) Then
+		If (status IsNot Nothing AndAlso status.ItemStatus = MediaItem.ItemStatusFlags.Normal AndAlso status.TotalLength >= TimeSpan.Zero) Then
 			If (params.WriteHistory) Then
 				LogActionToHistory(SecurityLogging.MediaWallEventIdsEnum.ImportedMediaFile, mediaId.ToString, params.InformationFilename, "Media item is already in use")
 			End If

@@ -163,7 +163,7 @@ Partial Public Class MyriadMedia
             ' A zero TotalLength means the placeholder was never opened, so the row is deleted
             ' outright, bypassing recycle and history. Any row with a length, or with status 0,
             ' goes to Pending instead.
-            If existingItem.ItemStatus <> 0 And existingItem.TotalLength = TimeSpan.Zero Then
+            If existingItem.ItemStatus <> MediaItem.ItemStatusFlags.Normal And existingItem.TotalLength = TimeSpan.Zero Then
                 ' we've reserved this item, but never actually used it ...
                 ' ... and this is the original Nexgen item (not a replicated or cloned item) ...
                 ' ... return it to Imported status

@@ -341,8 +341,8 @@ Partial Public Class MyriadMedia : Implements IMedia
 
         If populateMissingItems Then
             ' Only entries that were neither cached nor returned by the query get a filler. Its
-            ' ContentExists is set to -1 cast into the enum.
-            items.Where(Function(r) r.MediaItem Is Nothing).ToList.ForEach(Sub(i) i.MediaItem = New MediaItem(i.MediaId) With {.ContentExists = CType(-1, MediaItem.ContentExistsEnum)})
+            ' ContentExists is set to No (-1).
+            items.Where(Function(r) r.MediaItem Is Nothing).ToList.ForEach(Sub(i) i.MediaItem = New MediaItem(i.MediaId) With {.ContentExists = MediaItem.ContentExistsEnum.No})
         End If
 
         ExitMethod(DebugMode.Maximum)

@@ -186,8 +186,8 @@ WHERE Media.MediaId=@MediaId"
                                     ' Length is read as seconds, e.g. 185.5 gives 00:03:05.5. A
                                     ' missing value gives a zero length.
                                     .TotalLength = TimeSpan.FromSeconds(reader.SafeItem(Of Double)("Length", 0.0))
-                                    ' A missing status reads as the flags value 0.
-                                    .ItemStatus = reader.SafeItem(Of MediaItem.ItemStatusFlags)("ItemStatus", CType(0, MediaItem.ItemStatusFlags))
+                                    ' A missing status reads as Normal, the flags value 0.
+                                    .ItemStatus = reader.SafeItem(Of MediaItem.ItemStatusFlags)("ItemStatus", MediaItem.ItemStatusFlags.Normal)
                                     .ItemStatusReference = reader.SafeItem("ItemStatusReference", "")
                                 End With
                                 ___BRDebug.ExitMethod2(DebugMode.Normal, "Found item, returning status")

@@ -867,7 +867,7 @@ Public Class GroupSettings
                         ' CType between enums keeps only the underlying number. This text
                         ' therefore relies on each DestinationTypeEnum value meaning the same item
                         ' type in MyriadItemTypes.
-                        Return "'" & MediaEngCoreShared.GetItemTypeName(CType(_DestinationMediaItemType, MyriadItemTypes), CType(1, GaldeLio.Common5.ItemDescriptionTypeEnum)) & "' range"
+                        Return "'" & MediaEngCoreShared.GetItemTypeName(CType(_DestinationMediaItemType, MyriadItemTypes), GaldeLio.Common5.ItemDescriptionTypeEnum.Normal) & "' range"
                 End Select
             End If
             If DestinationIsDirectory Then
