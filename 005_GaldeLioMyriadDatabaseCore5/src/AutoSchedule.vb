@@ -38,7 +38,7 @@ Partial Public Class AutoSchedule
 
     Public StationId As Integer
 
-    Public Function aim(params As AutoScheduleParams) As AutoScheduleResult
+    Public Function AutoSchedule(params As AutoScheduleParams) As AutoScheduleResult
         ' Blocks the calling thread until the async run finishes. GetResult rethrows the
         ' original exception rather than wrapping it in an AggregateException.
         Return AutoScheduleAsync(params).GetAwaiter().GetResult()
