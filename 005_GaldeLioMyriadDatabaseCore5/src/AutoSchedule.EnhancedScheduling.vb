@@ -332,11 +332,11 @@ Partial Public Class AutoSchedule
 				' and only the save and timing steps see it.
 				If Await playoutLog.ImportLogAsync(importParams) Then
 
-					Dim tXTraceData As New Dictionary(Of String, String)
-					Dim doubX2traceData As New Dictionary(Of String, Double)
-					tXTraceData.Add("ClockType", templateClock.ClockType.ToString)
-					tXTraceData.Add("HourMode", templateClock.HourMode.ToString)
-					_ObjectWatcher.TrackEvent("ScheduleImportedHour", tXTraceData, doubX2traceData)
+					Dim reportDictText As New Dictionary(Of String, String)
+					Dim reportDictNumbers As New Dictionary(Of String, Double)
+					reportDictText.Add("ClockType", templateClock.ClockType.ToString)
+					reportDictText.Add("HourMode", templateClock.HourMode.ToString)
+					_ObjectWatcher.TrackEvent("ScheduleImportedHour", reportDictText, reportDictNumbers)
 
 					hourDateUtc += TimeSpan.FromHours(1)
 					Continue While
@@ -437,15 +437,15 @@ Partial Public Class AutoSchedule
 							schedulingHour.NeedsWork = True
 							schedulingHour.IsNew = False
 
-							Dim tXTraceData As New Dictionary(Of String, String)
-							Dim doubX2traceData As New Dictionary(Of String, Double)
-							tXTraceData.Add("ClockType", templateClock.ClockType.ToString)
-							tXTraceData.Add("HourMode", templateClock.HourMode.ToString)
+							Dim reportDictText As New Dictionary(Of String, String)
+							Dim reportDictNumbers As New Dictionary(Of String, Double)
+							reportDictText.Add("ClockType", templateClock.ClockType.ToString)
+							reportDictText.Add("HourMode", templateClock.HourMode.ToString)
 
 							Dim countCounts = schedulingHour.LogItems.GroupBy(Function(i) i.ItemType, Function(a) a, Function(iType, a) New With {.iType = iType, .Group = a}).Select(Function(a) New With {.itemType = a.iType, .itemCount = a.Group.Count})
 
 							For Each countItem In countCounts
-								doubX2traceData(countItem.itemType.ToString) = countItem.itemCount
+								reportDictNumbers(countItem.itemType.ToString) = countItem.itemCount
 							Next
 
 							Dim activeRules = Await scheduler.GetActiveStationRulesAsync(templateClock)
@@ -463,19 +463,19 @@ Partial Public Class AutoSchedule
 										' This is the share of weighted criteria that have
 										' prevent-follow entries, as 0 when none are weighted. For
 										' example, 1 of 4 gives 25.
-										doubX2traceData($"{itemType.ToString}{attributeType.ToString}WithPreventFollowsPercent") = Math.Round(If(itemsWithPrevents.ToList.Count = 0, 0, (100 * itemsWithPrevents.Count(Function(c) hasPreventFollows.Contains(c))) / itemsWithPrevents.ToList.Count), 0)
+										reportDictNumbers($"{itemType.ToString}{attributeType.ToString}WithPreventFollowsPercent") = Math.Round(If(itemsWithPrevents.ToList.Count = 0, 0, (100 * itemsWithPrevents.Count(Function(c) hasPreventFollows.Contains(c))) / itemsWithPrevents.ToList.Count), 0)
 
 									Next
 
 									Dim ruleSets = If(itemType = MyriadItemTypes.Audio, activeRules.SongCategoriesRuleSet, activeRules.LinkCategoriesRuleSet)
 
-									If ruleSets IsNot Nothing Then doubX2traceData($"{itemType.ToString}CategoriesWithRuleOverridePercent") = Math.Round(If(ruleSets.Values.Count = 0, 0, 100 * ruleSets.Values.Where(Function(c) c.OverrideDefaultRules).Count / ruleSets.Values.Count), 0)
+									If ruleSets IsNot Nothing Then reportDictNumbers($"{itemType.ToString}CategoriesWithRuleOverridePercent") = Math.Round(If(ruleSets.Values.Count = 0, 0, 100 * ruleSets.Values.Where(Function(c) c.OverrideDefaultRules).Count / ruleSets.Values.Count), 0)
 
 								Next
 
 							End If
 
-							_ObjectWatcher.TrackEvent("ScheduledHourEnhanced", tXTraceData, doubX2traceData)
+							_ObjectWatcher.TrackEvent("ScheduledHourEnhanced", reportDictText, reportDictNumbers)
 
 						Else
 
@@ -706,15 +706,15 @@ itemTypesLoop:
 										hoursStartItem2.SaveNeeded = True
 
 									End If
-									Dim tXTraceData As New Dictionary(Of String, String)
-									Dim doubX2traceData As New Dictionary(Of String, Double)
-									tXTraceData("itemType") = itemType.ToString
-									tXTraceData("doShuffle") = doAnyShift
-									tXTraceData("doKicks") = doKicks > 0
-									doubX2traceData("kickCount") = doKicks
-									doubX2traceData("categoryNumber") = categoryNumber
-									doubX2traceData("categoryItemCount") = deckItems.Count
-									_ObjectWatcher.TrackEvent("DeckShifted", tXTraceData, doubX2traceData)
+									Dim reportDictText As New Dictionary(Of String, String)
+									Dim reportDictNumbers As New Dictionary(Of String, Double)
+									reportDictText("itemType") = itemType.ToString
+									reportDictText("doShuffle") = doAnyShift
+									reportDictText("doKicks") = doKicks > 0
+									reportDictNumbers("kickCount") = doKicks
+									reportDictNumbers("categoryNumber") = categoryNumber
+									reportDictNumbers("categoryItemCount") = deckItems.Count
+									_ObjectWatcher.TrackEvent("DeckShifted", reportDictText, reportDictNumbers)
 								End If
 
 								' The hour start is queued for writing only when a shift flag
