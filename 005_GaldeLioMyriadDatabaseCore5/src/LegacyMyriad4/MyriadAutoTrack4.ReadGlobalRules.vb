@@ -26,14 +26,14 @@ Partial Public Class MyriadAutoTrack4
             globalRulesCmd.Parameters.Add("@Reference", SqlDbType.NVarChar).Value = globalRulesReference
 
             ' Read all available Station Rules settings for the chosen schedule
-            Using s41 = Await globalRulesCmd.ExecuteReaderAsync
-                If Await s41.ReadAsync Then
+            Using reader = Await globalRulesCmd.ExecuteReaderAsync
+                If Await reader.ReadAsync Then
 
                     ' Following are settings (not rules)
                     ' String additions must be separated by spaces (" ")
                     ' After reading this data, it is parsed (at some performance loss) to produce the final result.
 
-                    Dim s = SafeItem(s41, "Settings", "")
+                    Dim s = SafeItem(reader, "Settings", "")
                     ' An empty or missing Settings value skips all of the parsing below, including
                     ' the pass that marks the non-category criteria as allowed.
                     If s > "" Then
