@@ -17,23 +17,21 @@ Partial Public Class AutoSchedule
         Const MethodName As String = "ScheduleHoursIntoLogBasicAsync"
 
         'Pre AutoScheduling Housekeeping
-        Dim params2 = params
-
         Dim showProgressOwn As Boolean = False
-        Dim progress1 = params2.Progress
+        Dim progress1 = params.Progress
         ' True only when the range covers more than two hours. Example: 10:00 to 11:00 is two
         ' hours but gives False, so no per-hour progress item is shown.
         Dim isScheduleAhead As Boolean = EndHourUtc > StartHourUtc.AddHours(1)
 
         ' A progress bar is created here only when the caller supplied none, the run is not silent
         ' and a callback exists. showProgressOwn marks that every exit path must release it.
-        If progress1 Is Nothing AndAlso (params2.SilentMode = False And params2.AppCallback IsNot Nothing) Then
+        If progress1 Is Nothing AndAlso (params.SilentMode = False And params.AppCallback IsNot Nothing) Then
             'we will be showing our own progress bar then
             showProgressOwn = True
-            progress1 = params2.AppCallback.RequestDockedProgressBar(params2.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
+            progress1 = params.AppCallback.RequestDockedProgressBar(params.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
             progress1.MultiLineCaption = "Schedule - AutoAdd Hour" & If(isScheduleAhead, "s", "") 'MultiLineCaption makes it apply to just this control (if needed)
             progress1.ShowSuccess = True
-            params2.AppCallback.DisplayDockedProgressBar(params2.Sender, progress1)
+            params.AppCallback.DisplayDockedProgressBar(params.Sender, progress1)
         End If
 
         Dim hourMainAction As ProgressItem = Nothing
@@ -58,7 +56,7 @@ Partial Public Class AutoSchedule
         Await MyriadDatabase.CacheAllStationAttributesAsync()
         MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(playoutLog.AttributesStationId, params.SilentMode)
 
-        Dim clockAssignments As ClockAssignmentSet = Await MyriadDatabase.ScheduleStorage.ReadClockAssignmentSetAsync(0, thisStation.FamilyStationId, params2.SilentMode)
+        Dim clockAssignments As ClockAssignmentSet = Await MyriadDatabase.ScheduleStorage.ReadClockAssignmentSetAsync(0, thisStation.FamilyStationId, params.SilentMode)
         Dim nextHourClock As Clock = Nothing
         Dim originalMinimumDurations As New Dictionary(Of Clock, TimeSpan)
         Dim hoursAttempted As Boolean = False
@@ -76,7 +74,7 @@ Partial Public Class AutoSchedule
             End If
             ' An hour that already has a start item counts as a success even though nothing is
             ' added to it.
-            If playoutLog.ReadHourStartItem(hourPointer, params2.SilentMode) IsNot Nothing Then
+            If playoutLog.ReadHourStartItem(hourPointer, params.SilentMode) IsNot Nothing Then
                 'Already Scheduled, so move on
                 functionReturnValue.SchedulingResult = True
                 hourPointer += TimeSpan.FromHours(1)
@@ -106,7 +104,7 @@ Partial Public Class AutoSchedule
 
                 If nextHourClock Is Nothing Then
                     'Read in + Initialise next hour clock
-                    nextHourClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(hourAssignment.ClockReference, playoutLog.AttributesStationId, True, params2.SilentMode)
+                    nextHourClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(hourAssignment.ClockReference, playoutLog.AttributesStationId, True, params.SilentMode)
                 End If
             Else 'No clock assignments (Myriad Schedule Clocks and Rules not used)
                 ' Clearing the clock sends an unassigned hour down the no-clock path below.
@@ -116,31 +114,31 @@ Partial Public Class AutoSchedule
             ' With no clock there are three outcomes. An emergency schedule aborts the whole run.
             ' Silent mode skips the hour and records why. Otherwise the user is asked for a clock.
             If nextHourClock Is Nothing Then
-                If params2.EmergencySchedule Then
+                If params.EmergencySchedule Then
                     If showProgressOwn Then
-                        params2.AppCallback.ReleaseDockedProgressBar(params2.Sender, progress1)
+                        params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress1)
                         progress1 = Nothing
                     End If
                     ExitMethod2(DebugMode.Normal, "No Clock specified", MethodName, "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\AutoSchedule.vb", 983)
                     Return New AutoScheduleResult(False, "No Clock specified")
-                ElseIf params2.SilentMode Then
+                ElseIf params.SilentMode Then
                     ' This reason survives only if no later hour reaches the point where a clock
                     ' is set, because the reason is cleared there.
                     functionReturnValue.FailureReason = "No Clock Specified for " & hourPointer.ToLocalTime.ToString("g")
                     hourPointer += TimeSpan.FromHours(1)
                     Continue Do
                 Else
-                    MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(playoutLog.AttributesStationId, params2.SilentMode)
+                    MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(playoutLog.AttributesStationId, params.SilentMode)
                     ' The cursor override is turned off for the duration of the prompt and
                     ' restored afterwards.
-                    If params2.WaitCursor IsNot Nothing Then params2.WaitCursor.DisableCursorOverride = True
-                    Dim clockAssigned = Await DbCoreShared.PromptForClockSettingsAsync(TryCast(params2.Sender, FrameworkElement), MyriadDatabase, thisStation, hourPointer)
-                    If params2.WaitCursor IsNot Nothing Then params2.WaitCursor.DisableCursorOverride = False
+                    If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = True
+                    Dim clockAssigned = Await DbCoreShared.PromptForClockSettingsAsync(TryCast(params.Sender, FrameworkElement), MyriadDatabase, thisStation, hourPointer)
+                    If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
 
                     'show settings dialog
                     If clockAssigned Is Nothing Then
                         If showProgressOwn Then
-                            params2.AppCallback.ReleaseDockedProgressBar(params2.Sender, progress1)
+                            params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress1)
                             progress1 = Nothing
                         End If
                         ExitMethod2(DebugMode.Normal, "Failed - user cancelled", MethodName, "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\AutoSchedule.vb", 1017)
@@ -171,7 +169,7 @@ Partial Public Class AutoSchedule
                         Exit Do
                     Else
                         If pointerAssignment.ClockInfo.ClockReference <> nextHourClock.ClockReference Then
-                            Dim nextPointerClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(pointerAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, params2.SilentMode)
+                            Dim nextPointerClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(pointerAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, params.SilentMode)
                             'If changing to an existing different mode of clock, don't import log.
                             If nextPointerClock IsNot Nothing Then
                                 If nextPointerClock.ClockType <> Clock.ClockTypeEnum.LogImportClock Then
@@ -196,7 +194,7 @@ Partial Public Class AutoSchedule
                                                                         .Progress = progress1
                                                                     }
                 ' Schedule-ahead runs do not record import failures.
-                If params2.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
+                If params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
                     importParams.LogImportFailures = False
                 End If
                 ' Only one hour is advanced after an import. The later hours it covered are
@@ -219,24 +217,24 @@ Partial Public Class AutoSchedule
                 ' Changing ClockType changes the cached clock object. Later hours with the same
                 ' clock reference reuse it, so they also run as a simple clock for the rest of
                 ' this run.
-                If params2.EmergencySchedule Then
+                If params.EmergencySchedule Then
                     nextHourClock.ClockType = Clock.ClockTypeEnum.SimpleClock
 
-                ElseIf params2.SilentMode = True Or params2.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
+                ElseIf params.SilentMode = True Or params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
                     'We're not going to be prompted, so ....
                     hourPointer += TimeSpan.FromHours(1)
                     Continue Do
                 Else
 
-                    If params2.WaitCursor IsNot Nothing Then params2.WaitCursor.DisableCursorOverride = True
+                    If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = True
                     ' Answering No leaves the hour empty. Answering Yes schedules it with a simple
                     ' clock and tags the clock name so the log shows the fallback.
                     If MessageBox.Show(String.Format("The hour {0} could not be imported from the log files, do you want to schedule using Myriad Schedule instead?", hourPointer.ToLocalTime.ToString("g")), GetApplicationTitle, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
-                        If params2.WaitCursor IsNot Nothing Then params2.WaitCursor.DisableCursorOverride = False
+                        If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
                         hourPointer += TimeSpan.FromHours(1)
                         Continue Do
                     Else
-                        If params2.WaitCursor IsNot Nothing Then params2.WaitCursor.DisableCursorOverride = False
+                        If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
                         nextHourClock.ClockType = Clock.ClockTypeEnum.SimpleClock
                         nextHourClock.ClockName &= " (Auto-schedule fallback)"
                     End If
@@ -248,18 +246,18 @@ Partial Public Class AutoSchedule
             If nextHourClock.ClockType = Clock.ClockTypeEnum.AdvancedClock Then
                 'for multi-hour adv. clocks, constrain the min length to be no less than one hour,
                 'since we're only scheduling one hour.
-                nextHourClock.Settings.MinimumDuration = Max(TimeSpan.FromHours(1) - params2.ExistingHourContentsDuration, TimeSpan.Zero)
+                nextHourClock.Settings.MinimumDuration = Max(TimeSpan.FromHours(1) - params.ExistingHourContentsDuration, TimeSpan.Zero)
             Else
                 ' Reduces the clock minimum by what the hour already holds, and never goes below
                 ' zero. Example: minimum 60 min with 15 min existing gives 45 min.
-                ReduceClockMinimumDuration(nextHourClock, params2.ExistingHourContentsDuration, originalMinimumDurations)
+                ReduceClockMinimumDuration(nextHourClock, params.ExistingHourContentsDuration, originalMinimumDurations)
             End If
 
             Try
                 ' A new scheduler is created and loaded from the database for every hour
                 ' scheduled.
                 Dim scheduler As New Scheduler(MyriadDatabase.ScheduleStorage, thisStation.StationId)
-                Await scheduler.LoadFromDatabaseAsync(False, params2.SilentMode)
+                Await scheduler.LoadFromDatabaseAsync(False, params.SilentMode)
 
                 Dim choosingTask As Task(Of LogItems) = scheduler.ChooseItemsBasicAsync(New Scheduler.ChooseItemsParams With {
                                     .Clock = nextHourClock,
@@ -271,7 +269,7 @@ Partial Public Class AutoSchedule
                                     .ReadItemsProgress = itemsInitialAction,
                                     .ChooseItemsProgress = itemsMainAction,
                                     .ReturnRejectedItems = playoutLog.StationSettings.Scheduling.KeepTestedItemsList,
-                                    .SilentMode = params2.SilentMode})
+                                    .SilentMode = params.SilentMode})
 
                 Dim chosen As LogItems = Await choosingTask
                 ' Nothing chosen is not a failure. The hour is left empty and the result is
@@ -328,7 +326,7 @@ Partial Public Class AutoSchedule
                         functionReturnValue.SchedulingResult = True
                     Else
                         If showProgressOwn Then
-                            params2.AppCallback.ReleaseDockedProgressBar(params2.Sender, progress1)
+                            params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress1)
                             progress1 = Nothing
                         End If
                         ExitMethod2(DebugMode.Normal, "Failed - couldn't add hour to Log", MethodName, "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\AutoSchedule.vb", 1233)
@@ -337,7 +335,7 @@ Partial Public Class AutoSchedule
                 End If
             Catch ex As Exception
                 playoutLog.LogActionWithDatesToHistory(SecurityLogging.ScheduledLogEventIdsEnum.LogAdded, hourPointer, hourPointer, $"Schedule:{nextHourClock.ClockName} - {ex.Message}", Directory5.EventItem.DirectoryEventStatusEnum.Failed)
-                ReportError($"Filling {hourPointer.ToLocalTime} in the log ", ex, params2.SilentMode)
+                ReportError($"Filling {hourPointer.ToLocalTime} in the log ", ex, params.SilentMode)
             End Try
 
             hourPointer += TimeSpan.FromHours(1)
@@ -361,15 +359,14 @@ Partial Public Class AutoSchedule
         End If
 
         If showProgressOwn Then
-            params2.AppCallback.ReleaseDockedProgressBar(params2.Sender, progress1)
+            params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress1)
             progress1 = Nothing
         End If
 
-        params2 = Nothing
         ExitMethod2(DebugMode.Normal, "Returning " & functionReturnValue.ToString, MethodName, "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\AutoSchedule.vb", 1277)
         Return functionReturnValue
         Catch ex As Exception When showProgressOwn AndAlso progress1 IsNot Nothing
-            params2.AppCallback.ReleaseDockedProgressBar(params2.Sender, progress1)
+            params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress1)
             progress1 = Nothing
             Throw
         End Try

@@ -12,7 +12,6 @@ Partial Public Class AutoSchedule
 
 		EnterMethod2(DebugMode.Normal, "")
 
-		Dim thisParams = params
 		' This is true when the range ends more than one hour after the start. For example, 10:00
 		' to 12:00 gives true and 10:00 to 11:00 gives false. It pluralises the caption and adds
 		' the hour-template progress line.
@@ -22,21 +21,21 @@ Partial Public Class AutoSchedule
 		Dim showDockedProgressBar As Boolean = False
 		' The docked bar is created here only when the caller gave no progress object, the run is
 		' not silent and an app callback exists. It is released only in that case.
-		If progress Is Nothing AndAlso Not thisParams.SilentMode AndAlso thisParams.AppCallback IsNot Nothing Then
+		If progress Is Nothing AndAlso Not params.SilentMode AndAlso params.AppCallback IsNot Nothing Then
 			showDockedProgressBar = True
-			progress = thisParams.AppCallback.RequestDockedProgressBar(thisParams.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
+			progress = params.AppCallback.RequestDockedProgressBar(params.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
 			progress.MultiLineCaption = "Schedule - AutoAdd Hour" & If(autoAddOnlyOneHour, "s", "")
 			progress.ShowSuccess = True
-			thisParams.AppCallback.DisplayDockedProgressBar(thisParams.Sender, progress)
+			params.AppCallback.DisplayDockedProgressBar(params.Sender, progress)
 		End If
 
-		Dim thisStationEnablerCodeInfo = Await MyriadDatabase.ReadStationEnablerCodeAsync(thisStation.FamilyStationId, , , thisParams.SilentMode)
+		Dim thisStationEnablerCodeInfo = Await MyriadDatabase.ReadStationEnablerCodeAsync(thisStation.FamilyStationId, , , params.SilentMode)
 		Dim schedulePlusEnabled = thisStationEnablerCodeInfo IsNot Nothing AndAlso thisStationEnablerCodeInfo.SchedulePlus
 		Dim deckShiftsList As List(Of CategoryDeckShifts) = Nothing
 		' Deck shifts and kicks apply only in enhanced mode with SchedulePlus enabled. Otherwise
 		' deckShiftsList stays Nothing and the decks keep their order.
 		If MyriadDatabase.DatabaseSettings.Scheduling.EnhancedMode AndAlso schedulePlusEnabled Then
-			deckShiftsList = Await MyriadDatabase.ScheduleStorage.ReadDeckShiftsAsync(thisStation.StationId, Nothing, Nothing, Nothing, thisParams.SilentMode)
+			deckShiftsList = Await MyriadDatabase.ScheduleStorage.ReadDeckShiftsAsync(thisStation.StationId, Nothing, Nothing, Nothing, params.SilentMode)
 		End If
 
 		Dim stationAttributesId = MyriadDatabase.GetStationAttributesId(thisStation.FamilyStationId)
@@ -48,11 +47,11 @@ Partial Public Class AutoSchedule
 		' When the caller gives no order, every category attribute is scheduled by attribute
 		' number, audio categories for songs and link categories for links. Each order is filled
 		' only if it is missing.
-		If thisParams.SongCategoryScheduleOrder Is Nothing OrElse thisParams.LinkCategoryScheduleOrder Is Nothing Then
-			Dim attributes = Await MyriadDatabase.ReadStationAttributesAsync(stationAttributesId, MediaItemTypes.All, AttributeTypeInfo.AttributesTypeEnum.Category, thisParams.SilentMode)
+		If params.SongCategoryScheduleOrder Is Nothing OrElse params.LinkCategoryScheduleOrder Is Nothing Then
+			Dim attributes = Await MyriadDatabase.ReadStationAttributesAsync(stationAttributesId, MediaItemTypes.All, AttributeTypeInfo.AttributesTypeEnum.Category, params.SilentMode)
 			If attributes IsNot Nothing Then
-				If thisParams.SongCategoryScheduleOrder Is Nothing Then thisParams.SongCategoryScheduleOrder = (From a In attributes Where a.ItemType = MyriadItemTypes.Audio Order By a.AttributeNumber Select New ScheduleLogParams.CategoryDisplayTask(a, True)).ToList
-				If thisParams.LinkCategoryScheduleOrder Is Nothing Then thisParams.LinkCategoryScheduleOrder = (From a In attributes Where a.ItemType = MyriadItemTypes.Link Order By a.AttributeNumber Select New ScheduleLogParams.CategoryDisplayTask(a, True)).ToList
+				If params.SongCategoryScheduleOrder Is Nothing Then params.SongCategoryScheduleOrder = (From a In attributes Where a.ItemType = MyriadItemTypes.Audio Order By a.AttributeNumber Select New ScheduleLogParams.CategoryDisplayTask(a, True)).ToList
+				If params.LinkCategoryScheduleOrder Is Nothing Then params.LinkCategoryScheduleOrder = (From a In attributes Where a.ItemType = MyriadItemTypes.Link Order By a.AttributeNumber Select New ScheduleLogParams.CategoryDisplayTask(a, True)).ToList
 			End If
 		End If
 
@@ -67,7 +66,7 @@ Partial Public Class AutoSchedule
 			End If
 			' The read and choose progress lines exist only when at least one item type will be
 			' scheduled.
-			If Not thisParams.BypassLinkScheduling OrElse Not thisParams.BypassSongScheduling Then
+			If Not params.BypassLinkScheduling OrElse Not params.BypassSongScheduling Then
 				readItemsProgressItem = New ProgressItem("")
 				progress.AddAction(readItemsProgressItem)
 				chooseItemsProgressItem = New ProgressItem("")
@@ -80,15 +79,15 @@ Partial Public Class AutoSchedule
 
 		'get the clock assignment set for the destination station - or if Inheriting then get it from the root station
 		'*** NOTE that if the root station Is a family station And its set as "use family clock assignment set" then the assignments themselves will be unique (ie the destination station's ID) ONCE THE FILES HAVE BEEN REPLACED ***
-		Dim clockAssignmentSet = Await MyriadDatabase.ScheduleStorage.ReadClockAssignmentSetAsync(0, thisStation.FamilyStationId, thisParams.SilentMode)
+		Dim clockAssignmentSet = Await MyriadDatabase.ScheduleStorage.ReadClockAssignmentSetAsync(0, thisStation.FamilyStationId, params.SilentMode)
 		If clockAssignmentSet Is Nothing Then
-			If Not thisParams.SilentMode Then
-				If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = True
+			If Not params.SilentMode Then
+				If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = True
 				MessageBox.Show("The Clock Assignment set could not be found, so scheduling could not continue", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-				If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
+				If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
 			End If
 			If showDockedProgressBar Then
-				thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+				params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress)
 				progress = Nothing
 			End If
 			ExitMethod2(DebugMode.Normal, "Clock Assignment Set missing")
@@ -109,8 +108,8 @@ Partial Public Class AutoSchedule
 			' 13:00 range gives 1/3.
 			Dim contentsPercentComplete = (hourDateUtc.Ticks - startHourUtc.Ticks) / Math.Max(endHourUtc.Ticks - startHourUtc.Ticks, TimeSpan.FromHours(1).Ticks)
 
-			If thisParams.CreateScheduleTemplateProgress IsNot Nothing Then
-				thisParams.CreateScheduleTemplateProgress.Progress = 100 * contentsPercentComplete
+			If params.CreateScheduleTemplateProgress IsNot Nothing Then
+				params.CreateScheduleTemplateProgress.Progress = 100 * contentsPercentComplete
 			End If
 
 			If createHoursProgressItem IsNot Nothing Then
@@ -137,7 +136,7 @@ Partial Public Class AutoSchedule
 			' by its UTC start.
 			schedulingHoursDictionary.Add(hourDateUtc, schedulingHour)
 
-			Dim logHourItems = playoutLog.ReadItems(MyriadLog.GetSequenceWithHourStartIndex(hourDateUtc), MyriadLog.GetSequenceWithLastIndex(hourDateUtc), LogItem.AdditionalInfoEnum.Full, Nothing, thisParams.SilentMode)
+			Dim logHourItems = playoutLog.ReadItems(MyriadLog.GetSequenceWithHourStartIndex(hourDateUtc), MyriadLog.GetSequenceWithLastIndex(hourDateUtc), LogItem.AdditionalInfoEnum.Full, Nothing, params.SilentMode)
 			If logHourItems IsNot Nothing AndAlso logHourItems.Count > 0 Then
 				Dim hourItem = logHourItems.FirstOrDefault(Function(i) i.ItemType = MyriadItemTypes.HourStart)
 				' An hour needs work when its hour start lacks the HourScheduled flag, or when any
@@ -173,7 +172,7 @@ Partial Public Class AutoSchedule
 				' database once.
 				clockLookup.TryGetValue(clockAssignment.ClockInfo.ClockReference, templateClock)
 				If templateClock Is Nothing Then
-					templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, thisParams.SilentMode)
+					templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, params.SilentMode)
 					If templateClock IsNot Nothing Then clockLookup.Add(clockAssignment.ClockInfo.ClockReference, templateClock)
 				End If
 
@@ -184,16 +183,16 @@ Partial Public Class AutoSchedule
 
 				' When the cached or read clock's own reference differs from the assignment's, the
 				' clock is read again, bypassing the cache.
-				If templateClock Is Nothing Then templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignment.ClockReference, playoutLog.AttributesStationId, True, thisParams.SilentMode)
+				If templateClock Is Nothing Then templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockAssignment.ClockReference, playoutLog.AttributesStationId, True, params.SilentMode)
 
 			End If
 
 			' Per-hour clock answers from the caller are used before any prompt.
-			If templateClock Is Nothing AndAlso thisParams.AskForClockForHoursAnswers IsNot Nothing Then
+			If templateClock Is Nothing AndAlso params.AskForClockForHoursAnswers IsNot Nothing Then
 				Dim clockReference As Integer = 0
-				If thisParams.AskForClockForHoursAnswers.TryGetValue(hourDateUtc, clockReference) Then
+				If params.AskForClockForHoursAnswers.TryGetValue(hourDateUtc, clockReference) Then
 					'we got a specific hour answer for the clock
-					templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockReference, playoutLog.AttributesStationId, True, thisParams.SilentMode)
+					templateClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(clockReference, playoutLog.AttributesStationId, True, params.SilentMode)
 				End If
 			End If
 
@@ -201,30 +200,30 @@ Partial Public Class AutoSchedule
 				' With no clock, an emergency schedule ends the whole run. Silent mode records the
 				' failure and moves on to the next hour. Otherwise the user is asked, and
 				' cancelling ends the run.
-				If thisParams.EmergencySchedule Then
+				If params.EmergencySchedule Then
 
 					If showDockedProgressBar Then
-						thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+						params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress)
 						progress = Nothing
 					End If
 					ExitMethod2(DebugMode.Normal, "No Clock specified")
 					Return New AutoScheduleResult(False, "No Clock specified")
 
-				ElseIf thisParams.SilentMode Then
+				ElseIf params.SilentMode Then
 					overallResult.FailureReason = "No Clock Specified for " & hourDateUtc.ToLocalTime.ToString("g")
 					hourDateUtc += TimeSpan.FromHours(1)
 					Continue While
 				Else
 
-					MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(playoutLog.AttributesStationId, thisParams.SilentMode)
+					MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(playoutLog.AttributesStationId, params.SilentMode)
 
-					If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = True
-					Dim sender As FrameworkElement = TryCast(thisParams.Sender, FrameworkElement)
+					If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = True
+					Dim sender As FrameworkElement = TryCast(params.Sender, FrameworkElement)
 					Try
 						Dim askClockResult = Await DbCoreShared.PromptForClockSettingsAsync(sender, MyriadDatabase, thisStation, hourDateUtc)
 						If askClockResult Is Nothing Then
 							If showDockedProgressBar Then
-								thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+								params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress)
 								progress = Nothing
 							End If
 							ExitMethod2(DebugMode.Normal, "Failed - user cancelled")
@@ -232,15 +231,15 @@ Partial Public Class AutoSchedule
 						End If
 						templateClock = askClockResult
 					Catch ex As Exception
-						ReportError($"Choosing the clock for {hourDateUtc.ToLocalTime} ", ex, thisParams.SilentMode)
+						ReportError($"Choosing the clock for {hourDateUtc.ToLocalTime} ", ex, params.SilentMode)
 						If showDockedProgressBar Then
-							thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+							params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress)
 							progress = Nothing
 						End If
 						ExitMethod2(DebugMode.Normal, "Failed - no clock chosen")
 						Return New AutoScheduleResult(False, "No Clock specified")
 					Finally
-						If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
+						If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
 					End Try
 				End If
 
@@ -258,23 +257,23 @@ Partial Public Class AutoSchedule
 			' years above 1900 are kept.
 			If templateClock.HasAskYear Then
 				Dim itemAskedYear As Integer = 0
-				If thisParams.AskForClockYearAnswers IsNot Nothing Then
-					If thisParams.AskForClockYearAnswers.TryGetValue(hourDateUtc, itemAskedYear) Then
+				If params.AskForClockYearAnswers IsNot Nothing Then
+					If params.AskForClockYearAnswers.TryGetValue(hourDateUtc, itemAskedYear) Then
 						If itemAskedYear > 0 Then schedulingHour.SelectedAskedYear = itemAskedYear
 					End If
 				End If
-				If itemAskedYear = 0 AndAlso Not thisParams.EmergencySchedule AndAlso Not thisParams.SilentMode AndAlso templateClock.HasAskYear Then
+				If itemAskedYear = 0 AndAlso Not params.EmergencySchedule AndAlso Not params.SilentMode AndAlso templateClock.HasAskYear Then
 
 					Dim inputYear As String = ""
-					If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = True
+					If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = True
 					Try
-						Dim sender As FrameworkElement = TryCast(thisParams.Sender, FrameworkElement)
+						Dim sender As FrameworkElement = TryCast(params.Sender, FrameworkElement)
 						If GoodInputbox.Show(sender, $"One or more items in the {hourDateUtc.ToLocalTime:g} hour are set to 'Ask' - what Year do you want to use?", inputYear, "", "Select Year", New GoodInputBoxParams(GoodInputBoxParams.ValidCharsEnum.Numbers, 4)) AndAlso Val(inputYear) > 1900 Then
 							schedulingHour.SelectedAskedYear = CShort(Val(inputYear))
 						End If
 					Catch ex As Exception
 					End Try
-					If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
+					If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
 
 				End If
 
@@ -309,7 +308,7 @@ Partial Public Class AutoSchedule
 						Continue While
 					Else
 						'In case We're asking for the clock in future
-						Dim aFutureClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(aFutureClockAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, thisParams.SilentMode)
+						Dim aFutureClock = Await MyriadDatabase.ScheduleStorage.ReadClockAsync(aFutureClockAssignment.ClockInfo.ClockReference, playoutLog.AttributesStationId, True, params.SilentMode)
 						If aFutureClock IsNot Nothing AndAlso aFutureClock.ClockType = Schedule.Clock.ClockTypeEnum.LogImportClock Then
 							'we'll treat it as another in the group of import hours so just continue
 							hourDateTimeUtc = hourDateUtc2.AddHours(1)
@@ -323,8 +322,8 @@ Partial Public Class AutoSchedule
 
 				Dim importParams As New MyriadLog.ImportLogParams With {.StartDateUtc = hourDateUtc, .EndDateUtc = hourImportEndUtc}
 				importParams.Reporting = MyriadLog.ImportLogReportingEnum.ProgressActionOnly
-				importParams.Progress = thisParams.Progress
-				If thisParams.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
+				importParams.Progress = params.Progress
+				If params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
 					importParams.LogImportFailures = False
 				End If
 
@@ -342,28 +341,28 @@ Partial Public Class AutoSchedule
 					Continue While
 				Else
 
-					If thisParams.EmergencySchedule Then
+					If params.EmergencySchedule Then
 
 						' In an emergency schedule a failed import falls back to a simple clock
 						' without asking. Silent mode or schedule-ahead skips the hour instead.
 						templateClock.ClockType = Schedule.Clock.ClockTypeEnum.SimpleClock
 
-					ElseIf thisParams.SilentMode OrElse thisParams.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
+					ElseIf params.SilentMode OrElse params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
 
 						hourDateUtc += TimeSpan.FromHours(1)
 						Continue While
 
 					Else
 
-						If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = True
+						If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = True
 
 						If MessageBox.Show($"The hour {hourDateUtc.ToLocalTime:g} could not be imported from the log files, do you want to schedule using Myriad Schedule instead?", GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
-							If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
+							If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
 							hourDateUtc += TimeSpan.FromHours(1)
 							Continue While
 						End If
 
-						If thisParams.WaitCursor IsNot Nothing Then thisParams.WaitCursor.DisableCursorOverride = False
+						If params.WaitCursor IsNot Nothing Then params.WaitCursor.DisableCursorOverride = False
 
 						templateClock.ClockType = Schedule.Clock.ClockTypeEnum.SimpleClock
 
@@ -384,9 +383,9 @@ Partial Public Class AutoSchedule
 			' 30.
 			If templateClock.ClockType = Schedule.Clock.ClockTypeEnum.AdvancedClock Then
 				'reduce the TotalMinutesDuration by the original contents duration so that we don't exceed an hour overall
-				templateClock.Settings.MinimumDuration = Max(TimeSpan.FromHours(1) - thisParams.ExistingHourContentsDuration, TimeSpan.Zero)
+				templateClock.Settings.MinimumDuration = Max(TimeSpan.FromHours(1) - params.ExistingHourContentsDuration, TimeSpan.Zero)
 			Else
-				ReduceClockMinimumDuration(templateClock, thisParams.ExistingHourContentsDuration, originalMinimumDurations)
+				ReduceClockMinimumDuration(templateClock, params.ExistingHourContentsDuration, originalMinimumDurations)
 			End If
 
 			If schedulingHour.IsNew Then
@@ -394,7 +393,7 @@ Partial Public Class AutoSchedule
 				Try
 
 					Dim scheduler = New Schedule.Scheduler(MyriadDatabase.ScheduleStorage, thisStation.StationId)
-					Await scheduler.LoadFromDatabaseAsync(, thisParams.SilentMode)
+					Await scheduler.LoadFromDatabaseAsync(, params.SilentMode)
 
 					' Clock type 0 is converted to an advanced clock, because only advanced clocks
 					' produce items through ScheduleCopyAsync.
@@ -413,7 +412,7 @@ Partial Public Class AutoSchedule
 							.ReadItemsProgress = readItemsProgressItem,
 							.ChooseItemsProgress = chooseItemsProgressItem,
 							.ReturnRejectedItems = playoutLog.StationSettings.Scheduling.KeepTestedItemsList,
-							.SilentMode = thisParams.SilentMode}
+							.SilentMode = params.SilentMode}
 
 						Dim hourLogItems = Await scheduler.ScheduleCopyAsync(chooseItemsParam, schedulePlusEnabled)
 						schedulingHour.LogItems = hourLogItems
@@ -432,7 +431,7 @@ Partial Public Class AutoSchedule
 
 						' If the hour cannot be added to the log, the whole run ends and the
 						' docked progress bar is released.
-						If playoutLog.AddHour(hourDateUtc, schedulingHour.LogItems, True, $"Schedule:{templateClock.ClockName}", False, thisParams.SilentMode) Then
+						If playoutLog.AddHour(hourDateUtc, schedulingHour.LogItems, True, $"Schedule:{templateClock.ClockName}", False, params.SilentMode) Then
 
 							schedulingHour.NeedsWork = True
 							schedulingHour.IsNew = False
@@ -480,7 +479,7 @@ Partial Public Class AutoSchedule
 						Else
 
 							If showDockedProgressBar Then
-								thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+								params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress)
 								progress = Nothing
 							End If
 							ExitMethod2(DebugMode.Normal, "Failed - couldn't add hour to Log")
@@ -493,7 +492,7 @@ Partial Public Class AutoSchedule
 				Catch ex As Exception
 
 					playoutLog.LogActionWithDatesToHistory(SecurityLogging.ScheduledLogEventIdsEnum.LogAdded, hourDateUtc, hourDateUtc, $"Creating Schedule Template:{templateClock.ClockName} - {ex.Message}", Directory5.EventItem.DirectoryEventStatusEnum.Failed)
-					ReportError($"Filling {hourDateUtc.ToLocalTime} in the log ", ex, thisParams.SilentMode)
+					ReportError($"Filling {hourDateUtc.ToLocalTime} in the log ", ex, params.SilentMode)
 
 				End Try
 
@@ -504,14 +503,14 @@ Partial Public Class AutoSchedule
 		End While
 
 
-		If thisParams.CreateScheduleTemplateProgress IsNot Nothing Then
-			thisParams.CreateScheduleTemplateProgress.Progress = 100
-			thisParams.CreateScheduleTemplateProgress.Success = ProgressItem.SuccessEnum.Success
+		If params.CreateScheduleTemplateProgress IsNot Nothing Then
+			params.CreateScheduleTemplateProgress.Progress = 100
+			params.CreateScheduleTemplateProgress.Success = ProgressItem.SuccessEnum.Success
 		End If
 
 		Dim itemTypesToSchedule As New List(Of MyriadItemTypes)
-		If Not thisParams.BypassSongScheduling Then itemTypesToSchedule.Add(MyriadItemTypes.Audio)
-		If Not thisParams.BypassLinkScheduling Then itemTypesToSchedule.Add(MyriadItemTypes.Link)
+		If Not params.BypassSongScheduling Then itemTypesToSchedule.Add(MyriadItemTypes.Audio)
+		If Not params.BypassLinkScheduling Then itemTypesToSchedule.Add(MyriadItemTypes.Link)
 
 		If createHoursProgressItem IsNot Nothing Then
 			createHoursProgressItem.Caption = "Scheduling Items"
@@ -521,7 +520,7 @@ Partial Public Class AutoSchedule
 		' A single scheduler serves all item types and categories in the filling phase. Its
 		' per-category state is reset further down.
 		Dim schedulingScheduler As New Schedule.Scheduler(MyriadDatabase.ScheduleStorage, thisStation.StationId)
-		Await schedulingScheduler.LoadFromDatabaseAsync(, thisParams.SilentMode)
+		Await schedulingScheduler.LoadFromDatabaseAsync(, params.SilentMode)
 
 itemTypesLoop:
 
@@ -529,7 +528,7 @@ itemTypesLoop:
 
 			Append($"Scheduling  {itemType}s", DebugMode.Normal, DebugIndent.None)
 
-			Dim categorySetToSchedule = If(itemType = MyriadItemTypes.Audio, thisParams.SongCategoryScheduleOrder, thisParams.LinkCategoryScheduleOrder)
+			Dim categorySetToSchedule = If(itemType = MyriadItemTypes.Audio, params.SongCategoryScheduleOrder, params.LinkCategoryScheduleOrder)
 
 			Dim options = (From c In categorySetToSchedule Where c.IsActive).ToList
 
@@ -551,7 +550,7 @@ itemTypesLoop:
 
 			' Decks for the item type are checked and rebuilt if needed before any of its
 			' categories is read.
-			Await MyriadDatabase.ScheduleStorage.CheckAndRebuildDeckIfNeeded(thisStation.StationId, itemType, thisParams.SilentMode)
+			Await MyriadDatabase.ScheduleStorage.CheckAndRebuildDeckIfNeeded(thisStation.StationId, itemType, params.SilentMode)
 
 			If chooseItemsProgressItem IsNot Nothing Then
 				chooseItemsProgressItem.Caption = $"Checking {EnumDescription(itemType)} decks"
@@ -582,7 +581,7 @@ itemTypesLoop:
 				'now read the items locally
 				'read here - new system - through singleton pool object
 
-				Dim deckItems = Await schedulingScheduler.ReadDeckItemsAsync(itemType, categoryNumber, thisStation.StationId,, rnd, thisParams.SilentMode)
+				Dim deckItems = Await schedulingScheduler.ReadDeckItemsAsync(itemType, categoryNumber, thisStation.StationId,, rnd, params.SilentMode)
 
 				' A deck shift for this specific category wins. The one marked for all categories
 				' is used only when no specific one exists.
@@ -739,7 +738,7 @@ itemTypesLoop:
 							.ReadItemsProgress = readItemsProgressItem,
 							.ChooseItemsProgress = chooseItemsProgressItem,
 							.ReturnRejectedItems = playoutLog.StationSettings.Scheduling.KeepTestedItemsList,
-							.SilentMode = thisParams.SilentMode}
+							.SilentMode = params.SilentMode}
 
 						Append($"Current hour contains {foundHourItem.LogItems.Count} items", DebugMode.Normal, DebugIndent.None)
 
@@ -882,12 +881,12 @@ itemTypesLoop:
 							' A nonzero Reference updates an existing log row. A zero Reference is
 							' written as new only when the item has a positive SequenceBase.
 							If createdItem.Reference <> 0 Then
-								If playoutLog.WriteItem(createdItem, False, thisParams.SilentMode) Then
+								If playoutLog.WriteItem(createdItem, False, params.SilentMode) Then
 									createdItem.SaveNeeded = False
 								End If
 							Else
 								If createdItem.SequenceBase > 0 Then
-									If playoutLog.WriteNewItem(createdItem, False, thisParams.SilentMode) Then
+									If playoutLog.WriteNewItem(createdItem, False, params.SilentMode) Then
 										createdItem.SaveNeeded = False
 									End If
 								Else
@@ -902,7 +901,7 @@ itemTypesLoop:
 				' Only deck items marked SaveNeeded by a shuffle, kick or scheduling are written
 				' back, and null entries are skipped.
 				Dim modifiedItems = (From i In deckItems Where i?.MediaDeckItem IsNot Nothing AndAlso i.MediaDeckItem.SaveNeeded).Select(Function(i) i.MediaDeckItem).ToList
-				Await MyriadDatabase.ScheduleStorage.WriteDeckItemSchedulingChangesAsync(modifiedItems, thisParams.SilentMode)
+				Await MyriadDatabase.ScheduleStorage.WriteDeckItemSchedulingChangesAsync(modifiedItems, params.SilentMode)
 
 			Next
 
@@ -943,7 +942,7 @@ itemTypesLoop:
 						' update.
 						If chooseItemsProgressItem IsNot Nothing Then chooseItemsProgressItem.Progress = 90 * (schedulingHour.LogItems.IndexOf(createdItem) / schedulingHour.LogItems.Count)
 
-						If playoutLog.WriteItem(createdItem, False, thisParams.SilentMode) Then
+						If playoutLog.WriteItem(createdItem, False, params.SilentMode) Then
 							createdItem.SaveNeeded = False
 						End If
 
@@ -965,7 +964,7 @@ itemTypesLoop:
 
 				' Timing is recalculated from index 0 of the hour, with auto-fade info, and the
 				' changes are written.
-				Dim result = playoutLog.UpdateHourStartTimes(setTimeStructure, thisParams.SilentMode)
+				Dim result = playoutLog.UpdateHourStartTimes(setTimeStructure, params.SilentMode)
 
 				If readItemsProgressItem IsNot Nothing Then
 					readItemsProgressItem.Progress = 100 * ((c + 1) / schedulingHoursDictionary.Count)
@@ -994,7 +993,7 @@ squashDecksLoop:
 			End If
 
 			'Do the squash
-			Dim categorySetToSchedule = If(itemType = MyriadItemTypes.Audio, thisParams.SongCategoryScheduleOrder, thisParams.LinkCategoryScheduleOrder)
+			Dim categorySetToSchedule = If(itemType = MyriadItemTypes.Audio, params.SongCategoryScheduleOrder, params.LinkCategoryScheduleOrder)
 
 			Dim options = (From c In categorySetToSchedule Where c.IsActive).ToList
 
@@ -1027,14 +1026,14 @@ squashDecksLoop:
 		End If
 
 		If promptedForClock Then
-			playoutLog.LogActionWithDatesToHistory(SecurityLogging.ScheduledLogEventIdsEnum.LogAdded, startHourUtc, endHourUtc, "Scheduled by Myriad Schedule, Reason: " & EnumDescription(thisParams.Reason), If(overallResult.SchedulingResult, Directory5.EventItem.DirectoryEventStatusEnum.Success, Directory5.EventItem.DirectoryEventStatusEnum.Failed))
+			playoutLog.LogActionWithDatesToHistory(SecurityLogging.ScheduledLogEventIdsEnum.LogAdded, startHourUtc, endHourUtc, "Scheduled by Myriad Schedule, Reason: " & EnumDescription(params.Reason), If(overallResult.SchedulingResult, Directory5.EventItem.DirectoryEventStatusEnum.Success, Directory5.EventItem.DirectoryEventStatusEnum.Failed))
 		End If
 
 		' Listeners are told about the whole range, whatever the outcome.
 		playoutLog.TriggerHoursChangedEvent(startHourUtc, endHourUtc, ILog.HoursChangeTypeEnum.HoursScheduled)
 
 		If showDockedProgressBar Then
-			thisParams.AppCallback.ReleaseDockedProgressBar(thisParams.Sender, progress)
+			params.AppCallback.ReleaseDockedProgressBar(params.Sender, progress)
 			progress = Nothing
 		End If
 

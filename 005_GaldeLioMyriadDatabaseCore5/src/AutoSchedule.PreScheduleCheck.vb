@@ -9,7 +9,6 @@ Partial Public Class AutoSchedule
     Public Async Function PreScheduleCheckAsync(ByVal params As AutoScheduleParams) As Task(Of PreScheduleCheckResult)
         ___BRDebug.EnterMethod()
         Dim result As New PreScheduleCheckResult
-        Dim originalParams = params
         Dim progress As ProgressClass = params.Progress
 
         Dim stationInfo As StationInfo = MyriadDatabase.GetStationInfo(StationId)
@@ -94,7 +93,6 @@ Partial Public Class AutoSchedule
 
         Loop
 
-        originalParams = Nothing
         ___BRDebug.ExitMethod()
         Return result
     End Function

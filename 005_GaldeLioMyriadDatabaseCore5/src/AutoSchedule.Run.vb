@@ -30,10 +30,8 @@ Partial Public Class AutoSchedule
             End Try
         End If
 
-        Dim staticParams As AutoScheduleParams = params
-
         Dim stationTelemetry As New Dictionary(Of String, String)
-        stationTelemetry("reason") = staticParams.Reason.ToString
+        stationTelemetry("reason") = params.Reason.ToString
         Dim stationScheduleMetrics As Dictionary(Of String, Double) = New Dictionary(Of String, Double)
 
         Dim success As Boolean = False
@@ -51,7 +49,7 @@ Partial Public Class AutoSchedule
         ' check.
         MyriadDatabase.Stations.TryGetValue(StationId, station)
         Dim parentStationId As Integer = If(station Is Nothing, Me.StationId, station.FamilyStationId)
-        Dim playoutLog As MyriadLog = MyriadDatabase.GetSharedPlayoutLog(StationId, staticParams.SilentMode)
+        Dim playoutLog As MyriadLog = MyriadDatabase.GetSharedPlayoutLog(StationId, params.SilentMode)
 
         ' Only one AutoSchedule may run per shared playout log. This waits up to one second and
         ' then gives up with a failed result rather than queueing. From here on, every return
@@ -68,25 +66,25 @@ Partial Public Class AutoSchedule
 
             Try
 
-                Dim stationSettings As StationSettings = MyriadDatabase.GetStationSettings(StationId, staticParams.SilentMode)
+                Dim stationSettings As StationSettings = MyriadDatabase.GetStationSettings(StationId, params.SilentMode)
 
-                Dim firstHourDateTimeUtc As DateTime = staticParams.FirstHourUtc
+                Dim firstHourDateTimeUtc As DateTime = params.FirstHourUtc
                 ' The last hour is cut back to the top of its hour and then 59 minutes added, so
                 ' the range covers the whole final hour. For example, a LastHourUtc of 14:35
                 ' becomes 14:59. The first hour is used exactly as given.
-                Dim lastHourDateTimeUtc As DateTime = staticParams.LastHourUtc.Date.AddHours(staticParams.LastHourUtc.Hour).AddMinutes(59)
+                Dim lastHourDateTimeUtc As DateTime = params.LastHourUtc.Date.AddHours(params.LastHourUtc.Hour).AddMinutes(59)
 
                 ' Copying needs a known station that has a parent station.
-                doCopyFromParent = staticParams.TryCopyFromParent AndAlso (station?.ParentStationId IsNot Nothing)
-                doImport = staticParams.TryLogImport AndAlso stationSettings.MainLogs.IsImportEnabled AndAlso stationSettings.LogImport.Priority = StationSettings.LogImportPriorityEnum.Importing AndAlso stationSettings.MainLogs.HasFilePath
-                doScheduleHours = staticParams.TryMyriadSchedule
-                doScheduleAdverts = (staticParams.ForceAdvertMerge Or staticParams.TryAdvertMerge) AndAlso stationSettings.IsAdvertScheduleOrImportEnabled
+                doCopyFromParent = params.TryCopyFromParent AndAlso (station?.ParentStationId IsNot Nothing)
+                doImport = params.TryLogImport AndAlso stationSettings.MainLogs.IsImportEnabled AndAlso stationSettings.LogImport.Priority = StationSettings.LogImportPriorityEnum.Importing AndAlso stationSettings.MainLogs.HasFilePath
+                doScheduleHours = params.TryMyriadSchedule
+                doScheduleAdverts = (params.ForceAdvertMerge Or params.TryAdvertMerge) AndAlso stationSettings.IsAdvertScheduleOrImportEnabled
 
                 ' Unless the merge is forced or this is an emergency, stations that delay advert
                 ' log merging only get adverts on schedule-ahead runs, local or remote. Every
                 ' other reason drops the advert step.
-                If (Not staticParams.ForceAdvertMerge AndAlso Not staticParams.EmergencySchedule AndAlso doScheduleAdverts AndAlso stationSettings.Scheduling.DelayAdvertLogMerge) Then
-                    Select Case staticParams.Reason
+                If (Not params.ForceAdvertMerge AndAlso Not params.EmergencySchedule AndAlso doScheduleAdverts AndAlso stationSettings.Scheduling.DelayAdvertLogMerge) Then
+                    Select Case params.Reason
                         Case AutoScheduleParams.ReasonEnum.ScheduleAhead, AutoScheduleParams.ReasonEnum.RemoteScheduleAhead
                         Case Else
                             doScheduleAdverts = False
@@ -97,8 +95,8 @@ Partial Public Class AutoSchedule
                     ' In non-enhanced mode, a single-hour request is treated as done when its hour
                     ' start item already has the HourScheduled flag. All three filling steps are
                     ' turned off and success is set. Multi-hour ranges are not checked here.
-                    If IsSameHour(staticParams.FirstHourUtc, staticParams.LastHourUtc) AndAlso Not MyriadDatabase.DatabaseSettings.Scheduling.EnhancedMode Then
-                        Dim hourStartItem As ILog.HourStartItem = playoutLog.ReadHourStartItem(staticParams.FirstHourUtc, staticParams.SilentMode)
+                    If IsSameHour(params.FirstHourUtc, params.LastHourUtc) AndAlso Not MyriadDatabase.DatabaseSettings.Scheduling.EnhancedMode Then
+                        Dim hourStartItem As ILog.HourStartItem = playoutLog.ReadHourStartItem(params.FirstHourUtc, params.SilentMode)
                         If hourStartItem IsNot Nothing AndAlso (hourStartItem.HourFlags And LogItemFlagsEnum.HourScheduled) <> 0 Then
                             doCopyFromParent = False
                             doImport = False
@@ -112,19 +110,19 @@ Partial Public Class AutoSchedule
                     success = True
                 End If
 
-                If staticParams.Progress Is Nothing AndAlso Not staticParams.SilentMode AndAlso staticParams.AppCallback IsNot Nothing Then
+                If params.Progress Is Nothing AndAlso Not params.SilentMode AndAlso params.AppCallback IsNot Nothing Then
                     usedProgressActionContainer = True
-                    staticParams.Progress = staticParams.AppCallback.RequestDockedProgressBar(staticParams.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-                    staticParams.Progress.MultiLineCaption = "AutoSchedule " & If(Not IsSameHour(firstHourDateTimeUtc, lastHourDateTimeUtc), Math.Round((lastHourDateTimeUtc - firstHourDateTimeUtc).TotalHours, 0), firstHourDateTimeUtc.ToLocalTime.ToString) & " hours"
-                    staticParams.Progress.ShowSuccess = True
-                    staticParams.AppCallback.DisplayDockedProgressBar(staticParams.Sender, staticParams.Progress)
+                    params.Progress = params.AppCallback.RequestDockedProgressBar(params.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
+                    params.Progress.MultiLineCaption = "AutoSchedule " & If(Not IsSameHour(firstHourDateTimeUtc, lastHourDateTimeUtc), Math.Round((lastHourDateTimeUtc - firstHourDateTimeUtc).TotalHours, 0), firstHourDateTimeUtc.ToLocalTime.ToString) & " hours"
+                    params.Progress.ShowSuccess = True
+                    params.AppCallback.DisplayDockedProgressBar(params.Sender, params.Progress)
                 End If
 
                 Dim copyFromParentActionProgress As GaldeLio.Common5.ProgressItem = Nothing
                 Dim copyFromParentProgress As GaldeLio.Common5.ProgressItem = Nothing
 
                 If doCopyFromParent AndAlso station?.ParentStationId IsNot Nothing Then
-                    Dim masterLog As ILog = MyriadDatabase.GetSharedPlayoutLog(station.ParentStationId, staticParams.SilentMode)
+                    Dim masterLog As ILog = MyriadDatabase.GetSharedPlayoutLog(station.ParentStationId, params.SilentMode)
                     If masterLog IsNot Nothing Then
 
                         Dim parentStation As GaldeLio.MyriadDatabaseCore5.StationInfo = Nothing
@@ -135,11 +133,11 @@ Partial Public Class AutoSchedule
                             }
                         End If
 
-                        If staticParams.Progress IsNot Nothing Then
+                        If params.Progress IsNot Nothing Then
                             copyFromParentActionProgress = New Common5.ProgressItem("Copying from Parent Log")
-                            staticParams.Progress.AddAction(copyFromParentActionProgress)
+                            params.Progress.AddAction(copyFromParentActionProgress)
                             copyFromParentProgress = New Common5.ProgressItem("")
-                            staticParams.Progress.AddAction(copyFromParentProgress)
+                            params.Progress.AddAction(copyFromParentProgress)
                         End If
 
                         Dim copyFromParentFlags As LogWorkResultFlags = LogWorkResultFlags.NoWorkNeeded
@@ -148,7 +146,7 @@ Partial Public Class AutoSchedule
                         Do While d <= lastHourDateTimeUtc
                             ' Only hours with no hour start item in this log are copied. Hours
                             ' that already exist are left untouched and do not change the flags.
-                            If playoutLog.ReadHourStartItem(d, staticParams.SilentMode) Is Nothing Then
+                            If playoutLog.ReadHourStartItem(d, params.SilentMode) Is Nothing Then
 
                                 If copyFromParentActionProgress IsNot Nothing Then
                                     With copyFromParentActionProgress
@@ -178,26 +176,26 @@ Partial Public Class AutoSchedule
                                     ' turn off the import and scheduling fallbacks but keep
                                     ' copying. Otherwise the user is asked. If both fallbacks are
                                     ' already off, the hour is skipped and nothing is recorded.
-                                    If staticParams.EmergencySchedule Then
+                                    If params.EmergencySchedule Then
                                         copyFromParentFlags = copyFromParentFlags Or LogWorkResultFlags.SomeFailed
-                                    ElseIf staticParams.SilentMode OrElse staticParams.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
+                                    ElseIf params.SilentMode OrElse params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
                                         doImport = False
                                         doScheduleHours = False
                                     ElseIf doImport OrElse doScheduleHours Then
                                         copyFromParentFlags = copyFromParentFlags Or LogWorkResultFlags.SomeFailed
 
                                         Dim result As MessageBoxResult = MessageBoxResult.No
-                                        If Not staticParams.SilentMode Then
-                                            If staticParams.WaitCursor IsNot Nothing Then
-                                                staticParams.WaitCursor.DisableCursorOverride = True
+                                        If Not params.SilentMode Then
+                                            If params.WaitCursor IsNot Nothing Then
+                                                params.WaitCursor.DisableCursorOverride = True
                                             End If
 
                                             result = MessageBox.Show($"The hour {d.ToLocalTime} could not be copied from the Parent Log ('{parentStation.StationName}')" & vbNewLine & vbNewLine &
                                                                      $"Do you want to continue importing/scheduling and try using Log File Import/Myriad Schedule instead for any hours that can't be copied?",
                                                                      GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
 
-                                            If staticParams.WaitCursor IsNot Nothing Then
-                                                staticParams.WaitCursor.DisableCursorOverride = False
+                                            If params.WaitCursor IsNot Nothing Then
+                                                params.WaitCursor.DisableCursorOverride = False
                                             End If
                                         End If
                                         ' Yes keeps copying with the fallbacks enabled. Cancel
@@ -241,7 +239,7 @@ Partial Public Class AutoSchedule
 
                                     Append("Writing copy of hour from Parent log to this Log " & d.ToLocalTime.ToString("g"), DebugMode.Normal, DebugIndent.None)
 
-                                    Dim addHourResult As Boolean = playoutLog.AddHour(d, newItems, True, "Copied from Parent Log", False, staticParams.SilentMode)
+                                    Dim addHourResult As Boolean = playoutLog.AddHour(d, newItems, True, "Copied from Parent Log", False, params.SilentMode)
                                     ' This key is overwritten for every hour, so telemetry keeps
                                     ' only the last AddHour result.
                                     stationTelemetry("copyFromParentResult") = addHourResult.ToString
@@ -301,9 +299,9 @@ Partial Public Class AutoSchedule
                         .EndDateUtc = lastHourDateTimeUtc
                     }
                     importParams.Reporting = MyriadLog.ImportLogReportingEnum.ProgressActionOnly
-                    importParams.Progress = staticParams.Progress
+                    importParams.Progress = params.Progress
                     ' ScheduleAhead imports do not record import failures.
-                    If staticParams.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then importParams.LogImportFailures = False
+                    If params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then importParams.LogImportFailures = False
                     Dim importFromFileResult As Boolean = Await playoutLog.ImportLogAsync(importParams)
 
                     stationTelemetry("importLogResult") = importFromFileResult.ToString
@@ -315,12 +313,12 @@ Partial Public Class AutoSchedule
                         failureReason = "Failed to import logs from files"
                         ' On an import failure, emergency runs keep scheduling enabled. Silent and
                         ' ScheduleAhead runs drop it. Otherwise the user decides.
-                        If Not staticParams.EmergencySchedule Then
-                            If staticParams.SilentMode OrElse staticParams.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
+                        If Not params.EmergencySchedule Then
+                            If params.SilentMode OrElse params.Reason = AutoScheduleParams.ReasonEnum.ScheduleAhead Then
                                 doScheduleHours = False
                             ElseIf doScheduleHours Then
-                                If staticParams.WaitCursor IsNot Nothing Then
-                                    staticParams.WaitCursor.DisableCursorOverride = True
+                                If params.WaitCursor IsNot Nothing Then
+                                    params.WaitCursor.DisableCursorOverride = True
                                 End If
 
                                 If MessageBox.Show($"The hour(s) {firstHourDateTimeUtc.ToLocalTime.ToString("g")} to {lastHourDateTimeUtc.ToLocalTime.ToString("g")} could not be imported from the log files, do you want to schedule using Myriad Schedule instead?",
@@ -328,8 +326,8 @@ Partial Public Class AutoSchedule
                                     doScheduleHours = False
                                 End If
 
-                                If staticParams.WaitCursor IsNot Nothing Then
-                                    staticParams.WaitCursor.DisableCursorOverride = False
+                                If params.WaitCursor IsNot Nothing Then
+                                    params.WaitCursor.DisableCursorOverride = False
                                 End If
                             End If
                         End If
@@ -424,21 +422,21 @@ Partial Public Class AutoSchedule
                         End Select
 
                         Dim adScheduler As IAdvertScheduler = New AdvertScheduler(MyriadDatabase, scheduleAdvertsParams)
-                        adScheduler.SingleProgress = staticParams.MergeAdvertsProgress
-                        adScheduler.CurrentProgress = staticParams.MergeAdvertsProgress
+                        adScheduler.SingleProgress = params.MergeAdvertsProgress
+                        adScheduler.CurrentProgress = params.MergeAdvertsProgress
                         ' With no dedicated merge progress item, the scheduler reuses the
                         ' copy-from-parent action item. A new item is created only if there was
                         ' none and a progress container exists.
                         If adScheduler.SingleProgress Is Nothing Then
-                            If staticParams.Progress IsNot Nothing AndAlso copyFromParentActionProgress Is Nothing Then
+                            If params.Progress IsNot Nothing AndAlso copyFromParentActionProgress Is Nothing Then
                                 copyFromParentActionProgress = New Common5.ProgressItem("Scheduling/Merging Adverts")
-                                staticParams.Progress.AddAction(copyFromParentActionProgress)
+                                params.Progress.AddAction(copyFromParentActionProgress)
                             End If
                             adScheduler.CurrentProgress = copyFromParentActionProgress
                             adScheduler.SingleProgress = copyFromParentActionProgress
                         Else
-                            If staticParams.MergeAdvertsProgress IsNot Nothing AndAlso staticParams.Progress IsNot Nothing AndAlso Not staticParams.Progress.Actions.Contains(staticParams.MergeAdvertsProgress) Then
-                                staticParams.Progress.AddAction(staticParams.MergeAdvertsProgress)
+                            If params.MergeAdvertsProgress IsNot Nothing AndAlso params.Progress IsNot Nothing AndAlso Not params.Progress.Actions.Contains(params.MergeAdvertsProgress) Then
+                                params.Progress.AddAction(params.MergeAdvertsProgress)
                             End If
                         End If
                         Try
@@ -452,11 +450,11 @@ Partial Public Class AutoSchedule
                         stationTelemetry("scheduleAdvertLogResult") = advertsMerged.ToString
                     Else
                         Append("Calling MergeAdvertLogs", DebugMode.Normal, DebugIndent.None)
-                        Dim mal As New MyriadLog.MergeAdvertLogsParams(firstHourDateTimeUtc, lastHourDateTimeUtc, True, staticParams.CurrentUser, staticParams.Reason) With {
+                        Dim mal As New MyriadLog.MergeAdvertLogsParams(firstHourDateTimeUtc, lastHourDateTimeUtc, True, params.CurrentUser, params.Reason) With {
                             .OverWriteExistingBreaks = False,
                             .SingleProgress = params.MergeAdvertsProgress
                         }
-                        Dim mergeResult As MyriadLog.MergeAdvertLogResult = Await playoutLog.MergeAdvertLogAsync(mal, MyriadLog.ImportLogReportingEnum.ProgressActionOnly, staticParams.Progress)
+                        Dim mergeResult As MyriadLog.MergeAdvertLogResult = Await playoutLog.MergeAdvertLogAsync(mal, MyriadLog.ImportLogReportingEnum.ProgressActionOnly, params.Progress)
                         advertsMerged = mergeResult.Success
 
                         stationTelemetry("mergeAdvertLogResult") = advertsMerged.ToString
@@ -467,7 +465,7 @@ Partial Public Class AutoSchedule
 
                 ' Year > 1 excludes an unset (MinValue) first hour. Purging also needs a positive
                 ' retention period.
-                If firstHourDateTimeUtc.Year > 1 AndAlso staticParams.AutoPurge AndAlso stationSettings.Scheduling.RemoveLogEntriesAfterDays > 0 Then
+                If firstHourDateTimeUtc.Year > 1 AndAlso params.AutoPurge AndAlso stationSettings.Scheduling.RemoveLogEntriesAfterDays > 0 Then
                     Dim firstSequence As LogItemSequence = playoutLog.ReadFirstSequence()
                     ' A SequenceBase of 0 is treated as an empty log, so there is nothing to
                     ' purge.
@@ -488,28 +486,28 @@ Partial Public Class AutoSchedule
                             .Reason = MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.RemoveOldEntries,
                             .CurrentUser = params.CurrentUser
                         }
-                        If staticParams.Progress IsNot Nothing Then
-                            staticParams.Progress.AddAction("Removing old Log entries")
+                        If params.Progress IsNot Nothing Then
+                            params.Progress.AddAction("Removing old Log entries")
                         End If
-                        Dim deleteResult As Boolean = Await playoutLog.DeleteHoursAsync(params1, MyriadLog.ImportLogReportingEnum.ProgressActionOnly, staticParams.Progress)
+                        Dim deleteResult As Boolean = Await playoutLog.DeleteHoursAsync(params1, MyriadLog.ImportLogReportingEnum.ProgressActionOnly, params.Progress)
 
                         stationTelemetry("autoPurgeResult") = deleteResult.ToString
-                        If staticParams.Progress IsNot Nothing Then
-                            staticParams.Progress.CurrentActionSuccess = If(deleteResult, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failed)
+                        If params.Progress IsNot Nothing Then
+                            params.Progress.CurrentActionSuccess = If(deleteResult, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failed)
                         End If
                     End If
                 End If
 
-                If firstHourDateTimeUtc.Year > 1 AndAlso Not staticParams.EmergencySchedule AndAlso staticParams.AutoPurge AndAlso stationSettings.Scheduling.KeepTestedItemsList AndAlso stationSettings.Scheduling.RemoveTestedItemsAfterDays > 0 Then
-                    If staticParams.Progress IsNot Nothing Then
-                        staticParams.Progress.AddAction("Removing old tested item information")
+                If firstHourDateTimeUtc.Year > 1 AndAlso Not params.EmergencySchedule AndAlso params.AutoPurge AndAlso stationSettings.Scheduling.KeepTestedItemsList AndAlso stationSettings.Scheduling.RemoveTestedItemsAfterDays > 0 Then
+                    If params.Progress IsNot Nothing Then
+                        params.Progress.AddAction("Removing old tested item information")
                     End If
                     ' The last action, the one just added when a progress container exists,
                     ' receives the purge progress.
-                    Dim result As BooleanResult = Await MyriadDatabase.PurgeRejectedItemsAsync(playoutLog.StationId, playoutLog.StationSettings.Scheduling.RemoveTestedItemsAfterDays, staticParams.Progress?.Actions.LastOrDefault)
-                    If staticParams.Progress IsNot Nothing Then
+                    Dim result As BooleanResult = Await MyriadDatabase.PurgeRejectedItemsAsync(playoutLog.StationId, playoutLog.StationSettings.Scheduling.RemoveTestedItemsAfterDays, params.Progress?.Actions.LastOrDefault)
+                    If params.Progress IsNot Nothing Then
                         ' A missing result is treated as a failure.
-                        staticParams.Progress.CurrentActionSuccess = If(result?.Result, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failed)
+                        params.Progress.CurrentActionSuccess = If(result?.Result, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failed)
                     End If
                     stationTelemetry("autoPurgeTestedItemsResult") = result?.Result.ToString
                 End If
@@ -553,8 +551,8 @@ Partial Public Class AutoSchedule
             ' The docked bar is released only if this method created it. A progress container
             ' supplied by the caller is left alone.
             If usedProgressActionContainer Then
-                staticParams.AppCallback.ReleaseDockedProgressBar(staticParams.Sender, staticParams.Progress)
-                staticParams.Progress = Nothing
+                params.AppCallback.ReleaseDockedProgressBar(params.Sender, params.Progress)
+                params.Progress = Nothing
             End If
         End Try
 
