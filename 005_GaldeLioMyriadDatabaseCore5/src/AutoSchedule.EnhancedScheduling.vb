@@ -397,7 +397,7 @@ Partial Public Class AutoSchedule
 
 					' Clock type 0 is converted to an advanced clock, because only advanced clocks
 					' produce items through ScheduleCopyAsync.
-					If templateClock.ClockType = 0 Then templateClock.ConvertToAdvancedClock(MyriadDatabase)
+					If templateClock.ClockType = Schedule.Clock.ClockTypeEnum.SimpleClock Then templateClock.ConvertToAdvancedClock(MyriadDatabase)
 
 					If templateClock.ClockType = Schedule.Clock.ClockTypeEnum.AdvancedClock Then
 

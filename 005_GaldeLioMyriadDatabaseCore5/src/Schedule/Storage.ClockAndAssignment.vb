@@ -247,7 +247,7 @@ ELSE
                                           ' Information(4). A missing attribute or one with a
                                           ' non-positive number is stored as -1. This changes the
                                           ' log item's own Information array before it is saved.
-                                          For attributeType As AttributeTypeInfo.AttributesTypeEnum = CType(1, AttributeTypeInfo.AttributesTypeEnum) To CType(4, AttributeTypeInfo.AttributesTypeEnum)
+                                          For attributeType As AttributeTypeInfo.AttributesTypeEnum = AttributeTypeInfo.AttributesTypeEnum.Category To AttributeTypeInfo.AttributesTypeEnum.Era
                                              Dim currentAttributeType As AttributeTypeInfo.AttributesTypeEnum = attributeType
                                              Dim selectedAttribute = .SchedulerSettings.ItemAttributes.
                                                Where(Function(w) w.AttributeType = currentAttributeType).

@@ -167,9 +167,9 @@ Partial Public Class Storage
                         Command.Parameters.AddWithValue("@SetType", RuleSet.SetTypeEnum.ClockCategory)
                         Command.Parameters.AddWithValue("@SetReference", clockReference)
                         Try
-                            Command.Parameters("@ItemType").Value = CType(7, MyriadItemTypes)
+                            Command.Parameters("@ItemType").Value = MyriadItemTypes.Song
                             DatabaseFn.ExecuteNonQueryRetry(Command, 5, 10)
-                            Command.Parameters("@ItemType").Value = CType(3, MyriadItemTypes)
+                            Command.Parameters("@ItemType").Value = MyriadItemTypes.Link
                             DatabaseFn.ExecuteNonQueryRetry(Command, 5, 10)
                         Catch ex As Exception
                             ReportError($"deleting the Rules for Clock {clockReference} from the database", ex, silentMode)
