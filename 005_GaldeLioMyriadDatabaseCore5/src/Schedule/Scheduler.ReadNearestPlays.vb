@@ -44,14 +44,11 @@ Partial Public Class Scheduler
             ' Searches the later plays for the latest one at or before TestTimeUtc, so it only
             ' finds something when TestTimeUtc is past the test time the lists were built for.
             ' With no match, FirstOrDefault gives DateTime.MinValue, which means none.
-            Dim test = (From itm In Me.NextPlaysUtc
-                Let _item = CType(itm, DateTime)
-                Where _item.Kind = DateTimeKind.Utc AndAlso
-                    _item <= TestTimeUtc
-                Order By _item Descending
-                Select _item).FirstOrDefault
-
-            Return test
+            Return (From itm In Me.NextPlaysUtc
+                Where itm.Kind = DateTimeKind.Utc AndAlso
+                    itm <= TestTimeUtc
+                Order By itm Descending
+                Select itm).FirstOrDefault
         End Function
 
         ''' <summary>
@@ -66,14 +63,11 @@ Partial Public Class Scheduler
             End If
             ' Example: earlier plays at 09:00 and 11:00 UTC with TestTimeUtc 10:00 return 09:00.
             ' With 08:00 they return DateTime.MinValue.
-            Dim test = (From itm In Me.PreviousPlaysUtc
-                Let _item = CType(itm, DateTime)
-                Where _item.Kind = DateTimeKind.Utc AndAlso
-                    _item <= TestTimeUtc
-                Order By _item Descending
-                Select _item).FirstOrDefault
-
-            Return test
+            Return (From itm In Me.PreviousPlaysUtc
+                Where itm.Kind = DateTimeKind.Utc AndAlso
+                    itm <= TestTimeUtc
+                Order By itm Descending
+                Select itm).FirstOrDefault
         End Function
 
         ''' <summary>
@@ -88,14 +82,11 @@ Partial Public Class Scheduler
             End If
             ' Example: later plays at 13:00 and 15:00 with TestTimeUtc 13:00 return 15:00, because
             ' equal times are excluded.
-            Dim test = (From itm In Me.NextPlaysUtc
-                Let _item = CType(itm, DateTime)
-                Where _item.Kind = DateTimeKind.Utc AndAlso
-                    _item > TestTimeUtc
-                Order By _item
-                Select _item).FirstOrDefault
-
-            Return test
+            Return (From itm In Me.NextPlaysUtc
+                Where itm.Kind = DateTimeKind.Utc AndAlso
+                    itm > TestTimeUtc
+                Order By itm
+                Select itm).FirstOrDefault
         End Function
 
         ''' <summary>
@@ -110,14 +101,11 @@ Partial Public Class Scheduler
             End If
             ' Only finds something when TestTimeUtc is before the test time the lists were built
             ' for. Returns DateTime.MinValue when there is none.
-            Dim test = (From itm In Me.PreviousPlaysUtc
-                Let _item = CType(itm, DateTime)
-                Where _item.Kind = DateTimeKind.Utc AndAlso
-                    _item > TestTimeUtc
-                Order By _item
-                Select _item).FirstOrDefault
-
-            Return test
+            Return (From itm In Me.PreviousPlaysUtc
+                Where itm.Kind = DateTimeKind.Utc AndAlso
+                    itm > TestTimeUtc
+                Order By itm
+                Select itm).FirstOrDefault
         End Function
 
 
