@@ -89,8 +89,8 @@ ORDER BY indexstats.avg_fragmentation_in_percent desc", dbc)
                                         With item
                                             .TableName = SafeItem(dr, "TableName", "")
                                             .IndexName = SafeItem(dr, "IndexName", "")
-                                            .Fragmentation = SafeItem(dr, "Fragmentation", CDbl(0.0))
-                                            .PageCount = SafeItem(dr, "PageCount", CDbl(0.0))
+                                            .Fragmentation = SafeItem(dr, "Fragmentation", 0.0)
+                                            .PageCount = SafeItem(dr, "PageCount", 0.0)
                                             ' An index is flagged only when both limits are met,
                                             ' and both are inclusive: 200 pages at exactly 30%
                                             ' gets "Rebuild Index". Other rows leave

@@ -172,7 +172,7 @@ ELSE
             Select Case .ItemType
                 Case MediaItemTypes.Message
                     'scrub the title line removing everything after the first carriage return/ newline
-                    Dim title = CStr(.InformationString(1))
+                    Dim title = .InformationString(1)
                     ' All line endings are normalised to LF before splitting. CR+LF is replaced
                     ' first so a Windows line break becomes one LF rather than two.
                     title = Replace(title, CR & LF, LF)

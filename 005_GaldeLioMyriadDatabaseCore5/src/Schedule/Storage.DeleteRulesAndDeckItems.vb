@@ -169,7 +169,7 @@ WHERE        (MediaDeck.StationId = @StationId) AND (MediaDeck.ItemType = @itemT
                                 item.ItemSubTitle = st
                                 ' ExtroStart is held as seconds, so 12.5 becomes 00:00:12.5. A
                                 ' NULL value becomes zero.
-                                item.ExtroStart = TimeSpan.FromSeconds(CDbl(BARCore.DatabaseFn.SafeItem(Of Double)(rdr, "ExtroStart", 0)))
+                                item.ExtroStart = TimeSpan.FromSeconds(BARCore.DatabaseFn.SafeItem(Of Double)(rdr, "ExtroStart", 0))
                                 ' StationId and ItemType come from the arguments rather than the
                                 ' row. The WHERE clause guarantees they match.
                                 item.StationId = stationId
