@@ -173,7 +173,7 @@ Namespace PlayHistory
 
             If inputObject Is Nothing Then Return Nothing
 
-            'KL-209: Exception can leak out of routine.
+            'Exception can leak out of routine.
             Dim result As Object = Nothing
             Try
                 result = inputObject.GetType.InvokeMember(propertyInfo.Name, BindingFlags.GetProperty, Nothing, inputObject, Nothing)
@@ -234,7 +234,7 @@ Namespace PlayHistory
                     ' follow play order. Inside each group, plays keep their input order.
                     Dim collatedItems As New Dictionary(Of Integer, List(Of PlayLogItemViewModel))
                     For Each playlog As PlayLogItemViewModel In [params].PlayLogs
-                        'KL-4: Omit preview plays unless "Include Preview" is set in the report format
+                        'Omit preview plays unless "Include Preview" is set in the report format
                         If playlog.PlayLog.PreviewMode AndAlso Not [params].Format.IncludePreview Then Continue For
                         'Group together same media id.
 
@@ -254,7 +254,7 @@ Namespace PlayHistory
                 Else
 
                     For Each pl As PlayLogItemViewModel In [params].PlayLogs
-                        'KL-4: Omit preview plays unless "Include Preview" is set in the report format
+                        'Omit preview plays unless "Include Preview" is set in the report format
                         If pl.PlayLog.PreviewMode AndAlso Not [params].Format.IncludePreview Then Continue For
                         Dim item As New PlayLogReportItem()
                         item.PlayLogs.Add(pl)
@@ -349,17 +349,16 @@ Namespace PlayHistory
 
                                     Case "playcount"
                                         'This is the play count. The collated value will be the number of items.
-                                        'KL-64
                                         value = playLogReportItem.PlayLogs.Count
 
                                     Case "medialength"
-                                        'PCL-655 TEMP - just round up to the next second.
+                                        'TEMP - just round up to the next second.
                                         value = playLogReportItem.PlayLogs(0).PlayLog.MediaLength.RoundUpToSecond
 
 
                                     Case Else
                                         'Assume it is a real PlayLog field
-                                        'KL-76: Column field name not present or misspelled
+                                        'Column field name not present or misspelled
                                         Dim propInfo As PropertyInfo = playLogType.GetProperty(col.FieldName)
                                         If propInfo Is Nothing Then
                                             ' Type.GetProperty is case-sensitive, so this fallback
@@ -431,7 +430,6 @@ Namespace PlayHistory
                                 'Read the media item.
                                 Dim mi As MediaItem = Await ReadMediaItemFromPlayLogAsync([params].MyriadDatabase, playLogReportItem.PlayLogs(0), mediaItemsCache, True)
                                 Dim gotOutput As Boolean = False
-                                'KL-143                                
                                 If mi IsNot Nothing Then
                                     Select Case col.FieldName.ToLower
 
@@ -532,7 +530,6 @@ Namespace PlayHistory
                                         Case "0"
                                             'This is a special case. It just returns the number of seconds.
 
-                                            'KL-118
                                             'This is notionally a time span without hours, eg, "91" = 91 seconds. 
                                             'Excel seems to misinterpret this (as times less than one day). Return it as a number
                                             resultItem.Values(colCounter) = CStr(ts.TotalSeconds)
@@ -609,7 +606,7 @@ Namespace PlayHistory
                     result = mediaItemsCache(pl.PlayLog.MediaId)
                 Else
                     'Need to retrieve from the database itself. This will be slow.
-                    'KL-149: Need to use attributes of the computer
+                    'Need to use attributes of the computer
                     Dim attrId As Integer = database.GetStationAttributesId(pl.PlayLog.StationId)
                     Dim response As ObjectResult(Of MediaItem) = Await database.Media.ReadItemAsync(pl.PlayLog.MediaId, attrId, MediaItem.AdditionalInfoEnum.Copyright Or MediaItem.AdditionalInfoEnum.CustomFields, True)
                     result = response?.Result

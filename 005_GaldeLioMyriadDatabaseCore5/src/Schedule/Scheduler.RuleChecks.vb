@@ -19,7 +19,7 @@ Namespace Schedule
 #Region "Create"
 
 #Region "Rule Checks"
-        Private Sub FillCategoryItemFromRecordset(ByVal item As CategoryItem, ByVal reader As SqlDataReader, attributesStationId As Integer, destinationDateTimeUtc As Date?, generator As Random, silentMode As Boolean) 'WAV-75
+        Private Sub FillCategoryItemFromRecordset(ByVal item As CategoryItem, ByVal reader As SqlDataReader, attributesStationId As Integer, destinationDateTimeUtc As Date?, generator As Random, silentMode As Boolean)
             'CAUTION - DO NOT EDIT THIS WITHOUT CHECKING PRELOADEDITEMS INFORMATION IN CategoryItem class
             'If you add any extra items for Intended Schedule - modify DT
             'This is a High Speed version
