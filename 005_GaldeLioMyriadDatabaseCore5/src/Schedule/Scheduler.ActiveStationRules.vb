@@ -43,11 +43,11 @@ Partial Public Class Scheduler
       End If
 
       'Get the rules for this clock
-      Dim rules As Rules.StationRules = Await _ItStorage.ReadStationRulesAsync(rulesReference, True)
+      Dim rules As Rules.StationRules = Await _Storage.ReadStationRulesAsync(rulesReference, True)
       If rules Is Nothing Then
         ' A missing rule set is replaced by new station rules, so the customisation below always
         ' has an object to work on.
-        rules = _ItStorage.GetNewStationRules(_StationId, IsSchedulePlusEnabled, False)
+        rules = _Storage.GetNewStationRules(_StationId, IsSchedulePlusEnabled, False)
       End If
 
       'Customize them for this clock
@@ -148,7 +148,7 @@ Partial Public Class Scheduler
         'Look up the specified rules, only if this clock has some rules:
         If clock.StationRulesReference > 0 Then
           ' Only positive references are read; zero goes to the default rules.
-          stationRules = Await _ItStorage.ReadStationRulesAsync(clock.StationRulesReference, True)
+          stationRules = Await _Storage.ReadStationRulesAsync(clock.StationRulesReference, True)
         End If
         If stationRules IsNot Nothing Then
           _StationRulesCache.Add(stationRules.RulesReference, stationRules)

@@ -83,7 +83,7 @@ Partial Public Class Scheduler
                         If catIndexLink >= 0 AndAlso cip.AllLinkItemsPerCategory.ContainsKey(CInt(catIndexLink)) Then
                             If cip.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
                                 Dim catText As String = catIndexLink.ToString
-                                Dim catAttribute = Me._ItStorage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexLink))
+                                Dim catAttribute = Me._Storage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexLink))
                                 If catAttribute IsNot Nothing Then catText = catAttribute.Description
                                 If cip.ScheduleCopyOnly Then
                                     cip.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
@@ -164,7 +164,7 @@ Partial Public Class Scheduler
 
                             If cip.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
                                 Dim catText As String = catIndexSong.ToString
-                                Dim catAttribute = Me._ItStorage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
+                                Dim catAttribute = Me._Storage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
                                 If catAttribute IsNot Nothing Then catText = catAttribute.Description
                                 If cip.ScheduleCopyOnly Then
                                     cip.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
@@ -284,7 +284,7 @@ Partial Public Class Scheduler
 
                 Case Else
 
-                    Me._ItStorage.UpdateClockLineTitle(cip.ChooseItemParams.StationId, currLogItem)
+                    Me._Storage.UpdateClockLineTitle(cip.ChooseItemParams.StationId, currLogItem)
                     currLogItem.ItemStatus = LogItemStatusEnum.Good
 
             End Select
@@ -306,12 +306,12 @@ Partial Public Class Scheduler
                     If currLogItem.MediaItem Is Nothing Then
                         ' Read only when not already loaded. A failed read leaves it Nothing, and
                         ' the line is then marked Bad below.
-                        currLogItem.MediaItem = (Await Me._ItStorage.MyriadDatabase.Media.ReadItemAsync(currLogItem.MediaId, cip.PlayoutLog.AttributesStationId, MediaItem.AdditionalInfoEnum.FullAttributes, True))?.Result
+                        currLogItem.MediaItem = (Await Me._Storage.MyriadDatabase.Media.ReadItemAsync(currLogItem.MediaId, cip.PlayoutLog.AttributesStationId, MediaItem.AdditionalInfoEnum.FullAttributes, True))?.Result
                     End If
 
                     ' Sweepers are filled without following chains; other items use the full
                     ' chain.
-                    MyriadLog.FillLogItemFromMediaItem(li, currLogItem.MediaItem, MediaItemTypes.Log, If(If(currLogItem.MediaItem?.IsSweeper, False), MyriadLog.FillLogItemChainTypeEnum.None, MyriadLog.FillLogItemChainTypeEnum.Full), Me._ItStorage.MyriadDatabase, cip.ChooseItemParams.StationId, cip.ChooseItemParams.AttributesStationId)
+                    MyriadLog.FillLogItemFromMediaItem(li, currLogItem.MediaItem, MediaItemTypes.Log, If(If(currLogItem.MediaItem?.IsSweeper, False), MyriadLog.FillLogItemChainTypeEnum.None, MyriadLog.FillLogItemChainTypeEnum.Full), Me._Storage.MyriadDatabase, cip.ChooseItemParams.StationId, cip.ChooseItemParams.AttributesStationId)
                     If currLogItem.MediaItem Is Nothing Then
                         'if mediaItem is nothing then DON'T schedule logitem
                         currLogItem.ItemStatus = LogItemStatusEnum.Bad

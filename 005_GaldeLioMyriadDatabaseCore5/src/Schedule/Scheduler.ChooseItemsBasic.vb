@@ -18,8 +18,8 @@ Partial Public Class Scheduler
     Public Async Function ChooseItemsBasicAsync(params As ChooseItemsParams) As Task(Of LogItems)
         ___BRDebug.EnterMethod2(DebugMode.Normal, "")
 
-        ' Also exits when _ItStorage itself is Nothing.
-        If _ItStorage?.MyriadDatabase Is Nothing Then
+        ' Also exits when _Storage itself is Nothing.
+        If _Storage?.MyriadDatabase Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No instantTrack/db object")
             Return Nothing
         End If
@@ -42,7 +42,7 @@ Partial Public Class Scheduler
         Dim metricsMetrics = params.Clock.GetMetricsMetrics()
         Dim watch = Stopwatch.StartNew()
 
-        Dim db As MyriadDatabase = _ItStorage.MyriadDatabase
+        Dim db As MyriadDatabase = _Storage.MyriadDatabase
 
         Try
             ' One connection stays open across all category reads and the choose pass, and is

@@ -15,14 +15,14 @@ Namespace Schedule
         ''' items in each category, which is otherwise read once.
         ''' </summary>
         Public Async Function LoadFromDatabaseAsync(Optional reloadItemCounts As Boolean = False, Optional silentMode As Boolean = False) As Task
-            If _ItStorage?.MyriadDatabase Is Nothing Then Return
-            Dim database = _ItStorage.MyriadDatabase
-            If reloadItemCounts OrElse Not _ItStorage.AllStationsItemCountPerCategory.ContainsKey(_AttributesStationId) Then
-                _ItStorage.ReadStationsItemCounts(_AttributesStationId, silentMode)
+            If _Storage?.MyriadDatabase Is Nothing Then Return
+            Dim database = _Storage.MyriadDatabase
+            If reloadItemCounts OrElse Not _Storage.AllStationsItemCountPerCategory.ContainsKey(_AttributesStationId) Then
+                _Storage.ReadStationsItemCounts(_AttributesStationId, silentMode)
             End If
             IsSchedulePlusEnabled = Await database.IsStationFeatureEnabledAsync(_StationId, Stations.EnablerCodeFeaturesFlags.SchedulePlus)
-            _DefaultStationRules = Await _ItStorage.ReadDefaultStationRulesAsync(_StationId, silentMode)
-            If _DefaultStationRules Is Nothing Then _DefaultStationRules = _ItStorage.GetNewStationRules(_StationId, IsSchedulePlusEnabled, True)
+            _DefaultStationRules = Await _Storage.ReadDefaultStationRulesAsync(_StationId, silentMode)
+            If _DefaultStationRules Is Nothing Then _DefaultStationRules = _Storage.GetNewStationRules(_StationId, IsSchedulePlusEnabled, True)
             ClearCachesAndRules()
             SyncLock _AdjacentInformationLock
                 InitialiseAdjacentInformation(_PreviousSongInformation, MyriadItemTypes.Song)
@@ -45,12 +45,12 @@ Namespace Schedule
         End Sub
 
         Private Function GetOrReadMediaItemFromCache(mediaId As Integer, attributesStationId As Integer, silentMode As Boolean) As MediaItem
-            If mediaId <= 0 OrElse _ItStorage?.MyriadDatabase Is Nothing Then Return Nothing
+            If mediaId <= 0 OrElse _Storage?.MyriadDatabase Is Nothing Then Return Nothing
             Dim cached As MediaItem = Nothing
             SyncLock _MediaItemCache
                 If _MediaItemCache.TryGetValue(mediaId, cached) Then Return cached
             End SyncLock
-            cached = _ItStorage.MyriadDatabase.Media.ReadItem(mediaId, attributesStationId, MediaItem.AdditionalInfoEnum.Full, True, silentMode)
+            cached = _Storage.MyriadDatabase.Media.ReadItem(mediaId, attributesStationId, MediaItem.AdditionalInfoEnum.Full, True, silentMode)
             If cached IsNot Nothing Then
                 SyncLock _MediaItemCache
                     _MediaItemCache(mediaId) = cached

@@ -53,16 +53,16 @@ Partial Public Class Scheduler
         EnterMethod2(DebugThisMethod, "", "ReadDeckItemsAsync", "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\Scheduler.vb", 5931)
         ' Returns Nothing rather than an empty list, so callers can tell a missing database or a
         ' failure apart from an empty deck.
-        If _ItStorage.MyriadDatabase Is Nothing Then
+        If _Storage.MyriadDatabase Is Nothing Then
             ExitMethod2(DebugThisMethod, "No DB Object", "ReadDeckItemsAsync", "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Scheduling\Scheduler.vb", 5934)
             Return Nothing
         End If
 
         ' Deck rows are matched on stationId, but attributes and hour restrictions are matched on
         ' this ID, which may differ from stationId.
-        Dim attributesStationId = _ItStorage.MyriadDatabase.GetStationAttributesId(stationId)
+        Dim attributesStationId = _Storage.MyriadDatabase.GetStationAttributesId(stationId)
         Try
-            Using dbConnection = Await _ItStorage.MyriadDatabase.GetNewDbConnectionAsync(False)
+            Using dbConnection = Await _Storage.MyriadDatabase.GetNewDbConnectionAsync(False)
                 ' AllArtists is a comma list in ArtistIndex order; SUBSTRING from 2 drops the
                 ' leading comma, and anything past 10000 characters is cut off. PerStationAttrs
                 ' comes back as XML.

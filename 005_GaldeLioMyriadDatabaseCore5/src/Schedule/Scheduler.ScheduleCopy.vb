@@ -28,7 +28,7 @@ Partial Public Class Scheduler
 
         ___BRDebug.EnterMethod(DebugMode.Normal, "")
 
-        Dim DB = _ItStorage?.MyriadDatabase
+        Dim DB = _Storage?.MyriadDatabase
         If DB Is Nothing Then
             ___BRDebug.ExitMethod(DebugMode.Normal, "No database object")
             Return Nothing

@@ -396,7 +396,7 @@ Partial Public Class Scheduler
                                 End If
                                 If readFromDatabase Then
                                     '' Need to read from database
-                                    Dim artistParams As New ReadNearestPlaysParams(HistoryTypeEnum.ArtistHistory, itemType, _ItStorage.MyriadDatabase, checkParams.StationId, checkDateTimeUtc, 1) With {.ArtistId = artistId}
+                                    Dim artistParams As New ReadNearestPlaysParams(HistoryTypeEnum.ArtistHistory, itemType, _Storage.MyriadDatabase, checkParams.StationId, checkDateTimeUtc, 1) With {.ArtistId = artistId}
                                     Select Case checkRule.RuleNumber
                                         Case RuleBase.RuleNumberEnum.SongArtistSeparation
                                             artistParams.HistoryType = HistoryTypeEnum.ArtistHistory
@@ -576,7 +576,7 @@ Partial Public Class Scheduler
 
                             If readFromDatabase Then
                                 '' Need to read from database
-                                Dim readParams As New ReadNearestPlaysParams(HistoryTypeEnum.MediaItemHistory, itemType, _ItStorage.MyriadDatabase, checkParams.StationId, checkDateTimeUtc, 1)
+                                Dim readParams As New ReadNearestPlaysParams(HistoryTypeEnum.MediaItemHistory, itemType, _Storage.MyriadDatabase, checkParams.StationId, checkDateTimeUtc, 1)
                                 Select Case checkRule.RuleNumber
                                     Case RuleBase.RuleNumberEnum.SongSeparation
                                         readParams.HistoryType = HistoryTypeEnum.MediaItemHistory
@@ -770,7 +770,7 @@ DoContinue:     '' End of rules check
                         If .Information(2) <> categoryNumber Then  '' fix the category to the one requested
                             .Information(2) = categoryNumber
                             If .Information(2) Then
-                                Dim cat As StationAttribute = _ItStorage.MyriadDatabase.GetStationAttribute(chooseItemParams.AttributesStationId, CType(.ItemType, MediaItemTypes), AttributeTypeInfo.AttributesTypeEnum.TypeId, CInt(.Information(2)))
+                                Dim cat As StationAttribute = _Storage.MyriadDatabase.GetStationAttribute(chooseItemParams.AttributesStationId, CType(.ItemType, MediaItemTypes), AttributeTypeInfo.AttributesTypeEnum.TypeId, CInt(.Information(2)))
                                 If cat IsNot Nothing Then
                                     .InformationString(2) = cat.Description
                                 End If

@@ -66,7 +66,7 @@ Partial Public Class Scheduler
                         ' attribute is found.
                         If Not params.ChooseItemParams.ChooseItemsProgress Is Nothing Then
                             Dim categoryDescription As String = chosenCategory.ToString
-                            Dim stationAttribute As StationAttribute = _ItStorage _
+                            Dim stationAttribute As StationAttribute = _Storage _
                                 .MyriadDatabase _
                                 .GetStationAttribute(params.ChooseItemParams.AttributesStationId,
                                                      MyriadItemTypes.Link,
@@ -161,7 +161,7 @@ Partial Public Class Scheduler
 
                     If Not params.ChooseItemParams.ChooseItemsProgress Is Nothing Then
                         Dim categoryDescription As String = chosenCategory.ToString
-                        Dim stationAttribute As StationAttribute = _ItStorage _
+                        Dim stationAttribute As StationAttribute = _Storage _
                             .MyriadDatabase _
                             .GetStationAttribute(params.ChooseItemParams.AttributesStationId,
                                                  MyriadItemTypes.Song,

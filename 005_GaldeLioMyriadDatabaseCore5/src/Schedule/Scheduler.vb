@@ -24,7 +24,7 @@ Namespace Schedule
             End If
         End Sub
 
-        Private ReadOnly _ItStorage As Storage
+        Private ReadOnly _Storage As Storage
         Private ReadOnly _MetricsWatcher As New Metrics.ObjectWatcher(Me)
         Private ReadOnly _StationId As Integer = 0
         Private ReadOnly _AttributesStationId As Integer = 0
@@ -34,7 +34,7 @@ Namespace Schedule
         End Sub
 
         Public Sub New(storage As Storage, stationId As Integer)
-            _ItStorage = storage
+            _Storage = storage
             _StationId = stationId
             ' Without storage, attributes are looked up under the station's own id.
             If storage IsNot Nothing Then _AttributesStationId = storage.MyriadDatabase.GetStationAttributesId(stationId) Else _AttributesStationId = _StationId
@@ -107,7 +107,7 @@ Namespace Schedule
         Private Sub InitialiseAdjacentInformation(info As AdjacentItemsInfo, itemType As MyriadItemTypes)
             ' Without storage the station attributes cannot be read, so the info is left
             ' untouched.
-            If info IsNot Nothing AndAlso _ItStorage IsNot Nothing Then
+            If info IsNot Nothing AndAlso _Storage IsNot Nothing Then
                 With info
                     .AttributeInARow.Clear()
                     .AttributeSeparation.Clear()
@@ -117,7 +117,7 @@ Namespace Schedule
                         .AttributeInARow.Add(attType, New AdjacentItemAttributeInfo)
 
                         Dim attSeparation As New Dictionary(Of Integer, AdjacentItemAttributeInfo)
-                        Dim allAttributes = _ItStorage.MyriadDatabase.GetStationAttributes(_AttributesStationId, CType(itemType, MediaItemTypes), attType)
+                        Dim allAttributes = _Storage.MyriadDatabase.GetStationAttributes(_AttributesStationId, CType(itemType, MediaItemTypes), attType)
                         If allAttributes IsNot Nothing Then
                             For Each attribute In allAttributes
                                 ' Starting every count at -1 marks the category as never played.
@@ -129,7 +129,7 @@ Namespace Schedule
                         .AttributeSeparation.Add(attType, attSeparation)
                     Next
 
-                    Dim allTags = _ItStorage.MyriadDatabase.GetStationAttributes(_AttributesStationId, CType(itemType, MediaItemTypes), AttributeTypeInfo.AttributesTypeEnum.Tags)
+                    Dim allTags = _Storage.MyriadDatabase.GetStationAttributes(_AttributesStationId, CType(itemType, MediaItemTypes), AttributeTypeInfo.AttributesTypeEnum.Tags)
                     For Each tag In allTags
                         .TagsInARow.Add(tag.AttributeNumber, New AdjacentItemAttributeInfo() With {.AttributeNumber = tag.AttributeNumber, .TempInfo = tag})
                     Next
