@@ -28,18 +28,17 @@ Partial Public Class AutoSchedule
          Return New AutoScheduleResult(False, "Not a valid Station")
       End If
 
-      Dim p = params
-      Dim preferredLog As ILog = MyriadDatabase.GetSharedPlayoutLog(StationId, p.SilentMode)
-      Dim firstHourToScheduleUtc As DateTime = p.FirstHourUtc
+      Dim preferredLog As ILog = MyriadDatabase.GetSharedPlayoutLog(StationId, params.SilentMode)
+      Dim firstHourToScheduleUtc As DateTime = params.FirstHourUtc
       ' Extends the last hour to its 59th minute so the whole hour is included, e.g. 14:37 becomes
       ' 14:59 on the same date.
-      Dim lastHourToScheduleUtc As DateTime = p.LastHourUtc.Date.AddHours(p.LastHourUtc.Hour).AddMinutes(59)
+      Dim lastHourToScheduleUtc As DateTime = params.LastHourUtc.Date.AddHours(params.LastHourUtc.Hour).AddMinutes(59)
 
       ' A year of 1 or less means FirstHourUtc was left unset, so only the single hour after the
       ' log's last scheduled hour is scheduled and LastHourUtc is ignored.
       If firstHourToScheduleUtc.Year <= 1 Then
          'use existing log
-         Dim logAnchor As LogItemSequence = MyriadDatabase.GetSharedPlayoutLog(StationId, p.SilentMode).ReadLastSequence()
+         Dim logAnchor As LogItemSequence = MyriadDatabase.GetSharedPlayoutLog(StationId, params.SilentMode).ReadLastSequence()
 
          ' A SequenceBase of zero means the log has no scheduled hour to follow.
          If logAnchor.SequenceBase > 0 Then

@@ -19,31 +19,30 @@ Partial Public Class Scheduler
     ''' </summary>
     Private Async Function ChooseAdvancedClockItemsAsync(params As ChooseClockItemsParams) As Task(Of Boolean)
         '0) set initial variables
-        Dim cip = params
         ' One generator serves every category pick in this run.
         Dim rnd As New Random
-        Dim displayTime = cip.ChooseItemParams.DestinationDateTimeUtc
+        Dim displayTime = params.ChooseItemParams.DestinationDateTimeUtc
         Dim i = 0
         Dim exTime As TimeSpan?
 
         ' Start of the destination hour, e.g. 14:37 on a given day gives 14:00 that day. Command,
         ' note and fixed-type times are offsets from this point.
-        Dim schedDate As Date = cip.ChooseItemParams.DestinationDateTimeUtc.Date + TimeSpan.FromHours(cip.ChooseItemParams.DestinationDateTimeUtc.Hour)
-        Dim checkRules = cip.PlayoutLog.StationSettings
+        Dim schedDate As Date = params.ChooseItemParams.DestinationDateTimeUtc.Date + TimeSpan.FromHours(params.ChooseItemParams.DestinationDateTimeUtc.Hour)
+        Dim checkRules = params.PlayoutLog.StationSettings
 
         ' Starting rules come from the clock. A Main line below can swap them for the lines after
         ' it.
-        Dim cr As StationRules = Await Me.GetActiveStationRulesAsync(cip.ChooseItemParams?.Clock)
+        Dim cr As StationRules = Await Me.GetActiveStationRulesAsync(params.ChooseItemParams?.Clock)
 
-        ' ToList takes a copy, so bound items inserted into cip.LogItems below do not change this
+        ' ToList takes a copy, so bound items inserted into params.LogItems below do not change this
         ' loop's count or indices, and the loop never visits them.
-        Dim logitems = cip.LogItems.ToList
+        Dim logitems = params.LogItems.ToList
 
         While i < logitems.Count
 
             'update progress
-            If cip.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
-                cip.ChooseItemParams.ChooseItemsProgress.Progress = 95 * (i / Math.Max(1, logitems.Count))
+            If params.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
+                params.ChooseItemParams.ChooseItemsProgress.Progress = 95 * (i / Math.Max(1, logitems.Count))
             End If
 
             Dim li = logitems(i)
@@ -76,26 +75,26 @@ Partial Public Class Scheduler
                         ' A negative category in Information(2) means none is fixed, so one is
                         ' picked from the remaining link slots. With no slots left it stays
                         ' negative and the line is rejected below.
-                        If catIndexLink < 0 AndAlso cip.LinkSlots.Count > 0 Then
-                            catIndexLink = Me.ChooseCategory(MyriadItemTypes.Link, cip.LinkSlots, cr, rnd)
+                        If catIndexLink < 0 AndAlso params.LinkSlots.Count > 0 Then
+                            catIndexLink = Me.ChooseCategory(MyriadItemTypes.Link, params.LinkSlots, cr, rnd)
                         End If
 
-                        If catIndexLink >= 0 AndAlso cip.AllLinkItemsPerCategory.ContainsKey(CInt(catIndexLink)) Then
-                            If cip.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
+                        If catIndexLink >= 0 AndAlso params.AllLinkItemsPerCategory.ContainsKey(CInt(catIndexLink)) Then
+                            If params.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
                                 Dim catText As String = catIndexLink.ToString
-                                Dim catAttribute = Me._Storage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexLink))
+                                Dim catAttribute = Me._Storage.MyriadDatabase.GetStationAttribute(params.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexLink))
                                 If catAttribute IsNot Nothing Then catText = catAttribute.Description
-                                If cip.ScheduleCopyOnly Then
-                                    cip.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
+                                If params.ScheduleCopyOnly Then
+                                    params.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
                                 Else
-                                    cip.ChooseItemParams.ChooseItemsProgress.Caption = "Choosing " & catText & " item..."
+                                    params.ChooseItemParams.ChooseItemsProgress.Caption = "Choosing " & catText & " item..."
                                 End If
                             End If
                             Dim liTemp As LogItem = Nothing
                             ' Copy-only mode places a placeholder instead of choosing an item. It
                             ' is marked Bad and given an estimated length so later start times
                             ' still add up.
-                            If cip.ScheduleCopyOnly Then
+                            If params.ScheduleCopyOnly Then
                                 liTemp = li
                                 liTemp.ItemType = currLogItem.ItemType
                                 liTemp.ItemStatus = LogItemStatusEnum.Bad
@@ -104,7 +103,7 @@ Partial Public Class Scheduler
                                 liTemp.EstimatedStartDateTimeUtc = liDate
 
                                 'get length from station weightings
-                                Dim catWeight As AttributeWeighting = cip.ChooseItemParams.Clock.Settings.GetCategoryWeighting(MediaItemTypes.Link, CInt(catIndexLink))
+                                Dim catWeight As AttributeWeighting = params.ChooseItemParams.Clock.Settings.GetCategoryWeighting(MediaItemTypes.Link, CInt(catIndexLink))
                                 Dim catLength As TimeSpan
                                 If catWeight IsNot Nothing Then catLength = catWeight.AverageLength
                                 ' With no weighting or a non-positive average, a link is assumed
@@ -112,19 +111,19 @@ Partial Public Class Scheduler
                                 If catLength <= TimeSpan.Zero Then catLength = TimeSpan.FromSeconds(10)
                                 liTemp.ActualLength = catLength
 
-                                liTemp.SetFirstScheduledAttribute(cip.ChooseItemParams.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexLink))
+                                liTemp.SetFirstScheduledAttribute(params.ChooseItemParams.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.LinkCategory, CInt(catIndexLink))
 
                                 Me.StorePreviousItem(li)
 
                             Else
-                                With Await Me.ScheduleLogItemAsync(cip.ChooseItemParams,
-                                                                   cip.PlayoutLog,
-                                                                   cip.LogItems,
-                                                                   cip.SchedulePlusMode,
+                                With Await Me.ScheduleLogItemAsync(params.ChooseItemParams,
+                                                                   params.PlayoutLog,
+                                                                   params.LogItems,
+                                                                   params.SchedulePlusMode,
                                                                    displayTime,
                                                                    MyriadItemTypes.Link,
                                                                    catIndexLink,
-                                                                   cip.AllLinkItemsPerCategory(CInt(catIndexLink)),
+                                                                   params.AllLinkItemsPerCategory(CInt(catIndexLink)),
                                                                    cr,
                                                                    li)
 
@@ -155,26 +154,26 @@ Partial Public Class Scheduler
                         'figure out which catgory
                         'use information property to pick category if available
                         Dim catIndexSong As Single = li.Information(2)
-                        If catIndexSong < 0 AndAlso cip.SongSlots.Count > 0 Then
-                            catIndexSong = Me.ChooseCategory(MyriadItemTypes.Song, cip.SongSlots, cr, rnd)
+                        If catIndexSong < 0 AndAlso params.SongSlots.Count > 0 Then
+                            catIndexSong = Me.ChooseCategory(MyriadItemTypes.Song, params.SongSlots, cr, rnd)
                         End If
 
-                        If catIndexSong >= 0 AndAlso cip.AllSongItemsPerCategory.ContainsKey(CInt(catIndexSong)) Then
-                            Dim songItems = cip.AllSongItemsPerCategory(CInt(catIndexSong))
+                        If catIndexSong >= 0 AndAlso params.AllSongItemsPerCategory.ContainsKey(CInt(catIndexSong)) Then
+                            Dim songItems = params.AllSongItemsPerCategory(CInt(catIndexSong))
 
-                            If cip.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
+                            If params.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
                                 Dim catText As String = catIndexSong.ToString
-                                Dim catAttribute = Me._Storage.MyriadDatabase.GetStationAttribute(cip.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
+                                Dim catAttribute = Me._Storage.MyriadDatabase.GetStationAttribute(params.ChooseItemParams.AttributesStationId, li.ItemType, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
                                 If catAttribute IsNot Nothing Then catText = catAttribute.Description
-                                If cip.ScheduleCopyOnly Then
-                                    cip.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
+                                If params.ScheduleCopyOnly Then
+                                    params.ChooseItemParams.ChooseItemsProgress.Caption = "Placing " & catText & " item placeholder..."
                                 Else
-                                    cip.ChooseItemParams.ChooseItemsProgress.Caption = "Choosing " & catText & " item..."
+                                    params.ChooseItemParams.ChooseItemsProgress.Caption = "Choosing " & catText & " item..."
                                 End If
                             End If
 
                             Dim liTemp As LogItem = Nothing
-                            If cip.ScheduleCopyOnly Then
+                            If params.ScheduleCopyOnly Then
                                 liTemp = li
                                 liTemp.ItemType = currLogItem.ItemType
                                 liTemp.ItemStatus = LogItemStatusEnum.Bad
@@ -183,7 +182,7 @@ Partial Public Class Scheduler
                                 liTemp.EstimatedStartDateTimeUtc = liDate
 
                                 'get length from station weightings
-                                Dim catWeight As AttributeWeighting = cip.ChooseItemParams.Clock.Settings.GetCategoryWeighting(MediaItemTypes.Song, CInt(catIndexSong))
+                                Dim catWeight As AttributeWeighting = params.ChooseItemParams.Clock.Settings.GetCategoryWeighting(MediaItemTypes.Song, CInt(catIndexSong))
                                 Dim catLength As TimeSpan
                                 If catWeight IsNot Nothing Then catLength = catWeight.AverageLength
                                 ' With no weighting or a non-positive average, a song placeholder
@@ -191,15 +190,15 @@ Partial Public Class Scheduler
                                 If catLength <= TimeSpan.Zero Then catLength = TimeSpan.FromMinutes(3.5)
                                 liTemp.ActualLength = catLength
 
-                                liTemp.SetFirstScheduledAttribute(cip.ChooseItemParams.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
+                                liTemp.SetFirstScheduledAttribute(params.ChooseItemParams.AttributesStationId, AttributeTypeInfo.AttributesTypeEnum.SongCategory, CInt(catIndexSong))
 
                                 Me.StorePreviousItem(li)
 
                             Else
-                                With Await Me.ScheduleLogItemAsync(cip.ChooseItemParams,
-                                                                   cip.PlayoutLog,
-                                                                   cip.LogItems,
-                                                                   cip.SchedulePlusMode,
+                                With Await Me.ScheduleLogItemAsync(params.ChooseItemParams,
+                                                                   params.PlayoutLog,
+                                                                   params.LogItems,
+                                                                   params.SchedulePlusMode,
                                                                    displayTime,
                                                                    MyriadItemTypes.Song,
                                                                    catIndexSong,
@@ -219,14 +218,14 @@ Partial Public Class Scheduler
                                 ' gives up to 210 passes.
                                 Dim songCount As Integer = ModGeneral.Max(Math.Floor(songLength.TotalSeconds), 1)
 
-                                Dim availSongSlots = (From a In cip.SongSlots Where a = catIndexSong).Count
+                                Dim availSongSlots = (From a In params.SongSlots Where a = catIndexSong).Count
                                 ' Takes one slot of this category per pass while more than one
                                 ' remains, so at least one always survives. For example, four
                                 ' slots of category 3 drop to one. The loop stops early if a
                                 ' removal fails.
                                 For sc = 1 To songCount
                                     If availSongSlots > 1 Then 'if we have enough to use up the min separation
-                                        If cip.SongSlots.Remove(CShort(catIndexSong)) Then
+                                        If params.SongSlots.Remove(CShort(catIndexSong)) Then
                                             availSongSlots -= 1
                                         Else
                                             Exit For
@@ -265,7 +264,7 @@ Partial Public Class Scheduler
 
                     ' Auto hooks take their status from population. A negative MediaId is reset to
                     ' 0 so it is not treated as real media.
-                    If cip.PlayoutLog.PopulateAutoHookLogItem(li, False) Then
+                    If params.PlayoutLog.PopulateAutoHookLogItem(li, False) Then
                         currLogItem.ItemStatus = LogItemStatusEnum.Good
                         If currLogItem.MediaId < 0 Then
                             currLogItem.MediaId = 0
@@ -284,7 +283,7 @@ Partial Public Class Scheduler
 
                 Case Else
 
-                    Me._Storage.UpdateClockLineTitle(cip.ChooseItemParams.StationId, currLogItem)
+                    Me._Storage.UpdateClockLineTitle(params.ChooseItemParams.StationId, currLogItem)
                     currLogItem.ItemStatus = LogItemStatusEnum.Good
 
             End Select
@@ -306,12 +305,12 @@ Partial Public Class Scheduler
                     If currLogItem.MediaItem Is Nothing Then
                         ' Read only when not already loaded. A failed read leaves it Nothing, and
                         ' the line is then marked Bad below.
-                        currLogItem.MediaItem = (Await Me._Storage.MyriadDatabase.Media.ReadItemAsync(currLogItem.MediaId, cip.PlayoutLog.AttributesStationId, MediaItem.AdditionalInfoEnum.FullAttributes, True))?.Result
+                        currLogItem.MediaItem = (Await Me._Storage.MyriadDatabase.Media.ReadItemAsync(currLogItem.MediaId, params.PlayoutLog.AttributesStationId, MediaItem.AdditionalInfoEnum.FullAttributes, True))?.Result
                     End If
 
                     ' Sweepers are filled without following chains; other items use the full
                     ' chain.
-                    MyriadLog.FillLogItemFromMediaItem(li, currLogItem.MediaItem, MediaItemTypes.Log, If(If(currLogItem.MediaItem?.IsSweeper, False), MyriadLog.FillLogItemChainTypeEnum.None, MyriadLog.FillLogItemChainTypeEnum.Full), Me._Storage.MyriadDatabase, cip.ChooseItemParams.StationId, cip.ChooseItemParams.AttributesStationId)
+                    MyriadLog.FillLogItemFromMediaItem(li, currLogItem.MediaItem, MediaItemTypes.Log, If(If(currLogItem.MediaItem?.IsSweeper, False), MyriadLog.FillLogItemChainTypeEnum.None, MyriadLog.FillLogItemChainTypeEnum.Full), Me._Storage.MyriadDatabase, params.ChooseItemParams.StationId, params.ChooseItemParams.AttributesStationId)
                     If currLogItem.MediaItem Is Nothing Then
                         'if mediaItem is nothing then DON'T schedule logitem
                         currLogItem.ItemStatus = LogItemStatusEnum.Bad
@@ -320,17 +319,17 @@ Partial Public Class Scheduler
                     'BOUND ITEM!
                     If (currLogItem.ItemStatus And LogItemStatusEnum.Good) <> 0 Then
                         If currLogItem.MediaItem?.HasBoundItem Then
-                            Dim boundLogItem As LogItem = cip.PlayoutLog.GetNewLogItemFromMediaId(currLogItem.MediaItem.BoundItemMediaId)
+                            Dim boundLogItem As LogItem = params.PlayoutLog.GetNewLogItemFromMediaId(currLogItem.MediaItem.BoundItemMediaId)
                             If boundLogItem IsNot Nothing Then
                                 boundLogItem.SaveNeeded = True
-                                Dim liIndex As Integer = cip.LogItems.IndexOf(li)
+                                Dim liIndex As Integer = params.LogItems.IndexOf(li)
                                 ' The bound item goes before or after this line in the shared
                                 ' list. Its length is added to the running time, so later lines
                                 ' start after it.
                                 If li.MediaItem.BoundItemPosition = MediaItem.BoundItemPositionEnum.Before Then
-                                    cip.LogItems.Insert(liIndex, boundLogItem)
+                                    params.LogItems.Insert(liIndex, boundLogItem)
                                 Else
-                                    cip.LogItems.Insert(liIndex + 1, boundLogItem)
+                                    params.LogItems.Insert(liIndex + 1, boundLogItem)
                                 End If
                                 displayTime += boundLogItem.EffectiveMainLength
                             End If
@@ -343,8 +342,6 @@ Partial Public Class Scheduler
             currLogItem = Nothing
             i += 1
         End While
-
-        cip = Nothing
 
         Return True
 

@@ -24,14 +24,13 @@ Partial Public Class Scheduler
                                                        ByVal runningDuration As TimeSpan) As Task(Of Boolean)
         EnterMethod2(DebugMode.Normal, $"Clock: {params?.ChooseItemParams?.Clock?.ClockName}, Duration:{runningDuration.ToString}")
 
-        Dim currentParams As ChooseClockItemsParams = params
-        Dim settings As ClockSettings = currentParams.ChooseItemParams.Clock.Settings
+        Dim settings As ClockSettings = params.ChooseItemParams.Clock.Settings
         Dim rand As New Random
         Dim sameItemsInARow As Integer = 0
 
         ' Advanced by every item length along with runningDuration, so each scheduling call is
         ' given the start time of the next item.
-        Dim newDateTimeUtc As DateTime = currentParams.ChooseItemParams.DateTimeUtcToSeparateFrom
+        Dim newDateTimeUtc As DateTime = params.ChooseItemParams.DateTimeUtcToSeparateFrom
 
         'Choose propper rules to follow
         Dim defaultRules As StationRules = _DefaultStationRules
@@ -40,26 +39,26 @@ Partial Public Class Scheduler
         ' The loop stops once the length strictly exceeds MinimumDuration, or at 10000 log items
         ' when items keep adding little or no length, or when a clock without song slots can add
         ' no link.
-        Do Until runningDuration > settings.MinimumDuration Or currentParams.LogItems.Count >= 10000
+        Do Until runningDuration > settings.MinimumDuration Or params.LogItems.Count >= 10000
             'Update generation progress dialog
-            If currentParams.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
+            If params.ChooseItemParams.ChooseItemsProgress IsNot Nothing Then
                 ' Progress is scaled to 95 and cannot pass it inside the loop, since
                 ' runningDuration is at most MinimumDuration here. Math.Max(1, ...) avoids
                 ' dividing by zero for a zero minimum. Example: 1800 s of 3600 s gives 47.5.
-                currentParams.ChooseItemParams.ChooseItemsProgress.Progress = 95 * ((runningDuration.TotalSeconds /
+                params.ChooseItemParams.ChooseItemsProgress.Progress = 95 * ((runningDuration.TotalSeconds /
                                                                                         Math.Max(1, settings.MinimumDuration.TotalSeconds)))
             End If
 
             'Should We Add A Link?
             If settings.UseAutoAddLinkInterval And sameItemsInARow >= settings.AutoAddLinkInterval Then
-                Dim logItemsBeforeLink As Integer = currentParams.LogItems.Count
+                Dim logItemsBeforeLink As Integer = params.LogItems.Count
                 ' The counter is reset below even when there are no link slots or no link is
                 ' found, so a link is tried again only after another full interval.
-                If currentParams.LinkSlots.Count > 0 Then
+                If params.LinkSlots.Count > 0 Then
                     Append("Inserting Link after " & sameItemsInARow & " items")
-                    Dim chosenCategory As Integer = ChooseCategory(MyriadItemTypes.Link, currentParams.LinkSlots, defaultRules, rand)
-                    If currentParams.AllLinkItemsPerCategory.ContainsKey(chosenCategory) Then
-                        Dim availabelLinks As List(Of CategoryItem) = currentParams.AllLinkItemsPerCategory(chosenCategory)
+                    Dim chosenCategory As Integer = ChooseCategory(MyriadItemTypes.Link, params.LinkSlots, defaultRules, rand)
+                    If params.AllLinkItemsPerCategory.ContainsKey(chosenCategory) Then
+                        Dim availabelLinks As List(Of CategoryItem) = params.AllLinkItemsPerCategory(chosenCategory)
 
                         ' The database lookup for a category description runs only when a progress
                         ' reporter exists. The caption falls back to the category number when no
@@ -78,9 +77,9 @@ Partial Public Class Scheduler
                             params.ChooseItemParams.ChooseItemsProgress.Caption = $"Choosing {categoryDescription} item..."
                         End If
                         'Add Link to Log
-                        Dim logItemResult As ScheduleLogItemResult = Await ScheduleLogItemAsync(currentParams.ChooseItemParams,
+                        Dim logItemResult As ScheduleLogItemResult = Await ScheduleLogItemAsync(params.ChooseItemParams,
                                                                      params.PlayoutLog,
-                                                                     currentParams.LogItems,
+                                                                     params.LogItems,
                                                                      params.SchedulePlusMode,
                                                                      newDateTimeUtc,
                                                                      MyriadItemTypes.Link,
@@ -91,7 +90,7 @@ Partial Public Class Scheduler
                         Dim nextLogItem As LogItem = logItemResult.LogItem
                         'The above routine will return Nothing If no item was found: If a valid item is returned we are done this iteration:
                         If nextLogItem IsNot Nothing AndAlso nextLogItem.ItemStatus <> LogItemStatusEnum.Bad Then
-                            currentParams.LogItems.Add(nextLogItem)
+                            params.LogItems.Add(nextLogItem)
                             runningDuration += nextLogItem.EffectiveMainLength
                             newDateTimeUtc += nextLogItem.EffectiveMainLength
 
@@ -104,17 +103,17 @@ Partial Public Class Scheduler
                                     boundLogItem.SaveNeeded = True
                                     ' The bound item is placed relative to the item just added, so
                                     ' the index is looked up after the Add.
-                                    Dim indexOfItem As Integer = currentParams.LogItems.IndexOf(nextLogItem)
+                                    Dim indexOfItem As Integer = params.LogItems.IndexOf(nextLogItem)
                                     Select Case nextLogItem.MediaItem.BoundItemPosition
                                         'Place standard (non-entry) bound item before selected item
                                         Case MediaItem.BoundItemPositionEnum.Before
                                             ' Inserting at the item's own index shifts the item
                                             ' one place later, so the bound item plays first.
-                                            currentParams.LogItems.Insert(indexOfItem, boundLogItem)
+                                            params.LogItems.Insert(indexOfItem, boundLogItem)
                                         Case Else 'After
                                             ' Any other position places the bound item directly
                                             ' after the selected item.
-                                            currentParams.LogItems.Insert(indexOfItem + 1, boundLogItem)
+                                            params.LogItems.Insert(indexOfItem + 1, boundLogItem)
                                     End Select
                                     ' The bound item's length counts toward the clock like any
                                     ' other item.
@@ -127,7 +126,7 @@ Partial Public Class Scheduler
                     End If
 
                 End If
-                If currentParams.SongSlots.Count = 0 AndAlso currentParams.LogItems.Count = logItemsBeforeLink Then
+                If params.SongSlots.Count = 0 AndAlso params.LogItems.Count = logItemsBeforeLink Then
                     Exit Do
                 End If
                 'Always reset count
@@ -135,16 +134,16 @@ Partial Public Class Scheduler
             End If
 
             'Should We Add A Song?
-            If currentParams.SongSlots.Count > 0 Then
+            If params.SongSlots.Count > 0 Then
 
-                Dim chosenCategory As Integer = ChooseCategory(MyriadItemTypes.Song, currentParams.SongSlots, defaultRules, rand)
+                Dim chosenCategory As Integer = ChooseCategory(MyriadItemTypes.Song, params.SongSlots, defaultRules, rand)
 
                 'Force all rules to be broken - Choose Randomly!
                 If chosenCategory = 0 Then
                     If params.ChooseItemParams.ForceAllRulesToBeBreakable Then
-                        If currentParams.SongSlots.Count > 0 Then
-                            Dim randomIndex As Integer = rand.Next(0, currentParams.SongSlots.Count)
-                            chosenCategory = currentParams.SongSlots(randomIndex)
+                        If params.SongSlots.Count > 0 Then
+                            Dim randomIndex As Integer = rand.Next(0, params.SongSlots.Count)
+                            chosenCategory = params.SongSlots(randomIndex)
                         End If
                     End If
                 End If
@@ -152,10 +151,10 @@ Partial Public Class Scheduler
                 Append($"Choosing for Category '{chosenCategory}'", DebugMode.Maximum)
                 ' A category with no item list gets a Bad placeholder instead. It adds no
                 ' duration, so if this repeats, only the 10000 item cap on the loop ends it.
-                If currentParams.AllSongItemsPerCategory.ContainsKey(chosenCategory) Then
+                If params.AllSongItemsPerCategory.ContainsKey(chosenCategory) Then
 
 
-                    Dim availableSongs As List(Of CategoryItem) = currentParams.AllSongItemsPerCategory(chosenCategory)
+                    Dim availableSongs As List(Of CategoryItem) = params.AllSongItemsPerCategory(chosenCategory)
 
                     'CHOOSING A SONG TO SCHEDULE - PHASE TWO
 
@@ -174,9 +173,9 @@ Partial Public Class Scheduler
                     End If
 
                     'Add Song to the Log
-                    Dim logItemResultSong As ScheduleLogItemResult = Await ScheduleLogItemAsync(currentParams.ChooseItemParams,
+                    Dim logItemResultSong As ScheduleLogItemResult = Await ScheduleLogItemAsync(params.ChooseItemParams,
                                                                 params.PlayoutLog,
-                                                                currentParams.LogItems,
+                                                                params.LogItems,
                                                                 params.SchedulePlusMode,
                                                                 newDateTimeUtc,
                                                                 MyriadItemTypes.Song,
@@ -196,7 +195,7 @@ Partial Public Class Scheduler
                             ' Stays TimeSpan.Zero when the clock has no weighting for this
                             ' category, which triggers the 3.5 minute fallback below.
                             Dim averageItemLength As TimeSpan
-                            Dim categoryWeighting As AttributeWeighting = currentParams.ChooseItemParams _
+                            Dim categoryWeighting As AttributeWeighting = params.ChooseItemParams _
                             .Clock _
                             .Settings _
                             .GetCategoryWeighting(MyriadItemTypes.Song, chosenCategory)
@@ -206,7 +205,7 @@ Partial Public Class Scheduler
                             If averageItemLength <= TimeSpan.Zero Then
                                 averageItemLength = TimeSpan.FromMinutes(3.5)
                             End If
-                            currentParams.LogItems.Add(nextLogItem)
+                            params.LogItems.Add(nextLogItem)
                             runningDuration += averageItemLength
                             newDateTimeUtc += averageItemLength
                             sameItemsInARow += 1
@@ -214,7 +213,7 @@ Partial Public Class Scheduler
 
                         Else
 
-                            currentParams.LogItems.Add(nextLogItem)
+                            params.LogItems.Add(nextLogItem)
 
                             'Test if we have a Bind-Item that must be placed with this item
                             If nextLogItem.MediaItem?.HasBoundItem Then
@@ -222,13 +221,13 @@ Partial Public Class Scheduler
                                 Dim boundLogItem As LogItem = params.PlayoutLog.GetNewLogItemFromMediaId(nextLogItem.MediaItem.BoundItemMediaId)
                                 If boundLogItem IsNot Nothing Then
                                     boundLogItem.SaveNeeded = True
-                                    Dim indexOfItem As Integer = currentParams.LogItems.IndexOf(nextLogItem)
+                                    Dim indexOfItem As Integer = params.LogItems.IndexOf(nextLogItem)
                                     Select Case nextLogItem.MediaItem.BoundItemPosition
                                         'Place standard (non-entry) bound item before selected item
                                         Case MediaItem.BoundItemPositionEnum.Before
-                                            currentParams.LogItems.Insert(indexOfItem, boundLogItem)
+                                            params.LogItems.Insert(indexOfItem, boundLogItem)
                                         Case Else 'After
-                                            currentParams.LogItems.Insert(indexOfItem + 1, boundLogItem)
+                                            params.LogItems.Insert(indexOfItem + 1, boundLogItem)
                                     End Select
                                     runningDuration += boundLogItem.EffectiveMainLength
                                     newDateTimeUtc += boundLogItem.EffectiveMainLength
@@ -245,10 +244,10 @@ Partial Public Class Scheduler
                             Dim slotsCountForLength As Integer = CInt(Max(Math.Floor(nextLogItem.EffectiveMainLength.TotalSeconds),
                                                                            1))
                             Dim remainingSlotsForCategory As Integer =
-                                currentParams.SongSlots.Where(Function(x) x = chosenCategory).Count
+                                params.SongSlots.Where(Function(x) x = chosenCategory).Count
                             For i = 1 To slotsCountForLength
                                 If remainingSlotsForCategory > 1 Then
-                                    If currentParams.SongSlots.Remove(chosenCategory) Then
+                                    If params.SongSlots.Remove(chosenCategory) Then
                                         remainingSlotsForCategory -= 1
                                     Else
                                         Exit For
@@ -275,18 +274,17 @@ Partial Public Class Scheduler
                                                         0,
                                                         RuleBase.RuleNumberEnum.SongCategoryMinMaxSep,
                                                         0))
-                    currentParams.LogItems.Add(emergencyItem)
+                    params.LogItems.Add(emergencyItem)
                     StorePreviousItem(emergencyItem)
                 End If
 
-            ElseIf Not settings.UseAutoAddLinkInterval OrElse currentParams.LinkSlots.Count = 0 Then
+            ElseIf Not settings.UseAutoAddLinkInterval OrElse params.LinkSlots.Count = 0 Then
                 Exit Do
             End If
 
             'Always increase count
             sameItemsInARow += 1
         Loop
-        currentParams = Nothing
         ExitMethod2(DebugMode.Normal, "")
         Return True
     End Function

@@ -123,7 +123,6 @@ Partial Public Class Storage : Implements INotifyPropertyChanged
                                   ruleSet.SetType = RuleSet.SetTypeEnum.LegacyStationDefault) Then
             stationId = _MyriadDatabase.GetStationAttributesId(stationId)
         End If
-        Dim theRuleSet = ruleSet
 
         ' The delete and the re-insert share one transaction scope. Every early Return False
         ' leaves the scope without Complete, so disposing it rolls back the delete and the old
@@ -136,16 +135,16 @@ Partial Public Class Storage : Implements INotifyPropertyChanged
                     Try
                         Using dbCommand = New SqlCommand("DELETE FROM ScheduleRules WHERE StationId=@stationId AND ItemType=@ItemType AND SetType=@SetType AND SetReference=@SetReference AND AttributeNumber=@AttributeNumber", dbConnection)
                             dbCommand.Parameters.AddWithValue("@StationId", stationId)
-                            dbCommand.Parameters.AddWithValue("@ItemType", CInt(theRuleSet.ItemType))
-                            dbCommand.Parameters.AddWithValue("@SetType", CInt(theRuleSet.SetType))
-                            dbCommand.Parameters.AddWithValue("@SetReference", theRuleSet.SetReference)
-                            dbCommand.Parameters.AddWithValue("@AttributeNumber", theRuleSet.AttributeNumber)
+                            dbCommand.Parameters.AddWithValue("@ItemType", CInt(ruleSet.ItemType))
+                            dbCommand.Parameters.AddWithValue("@SetType", CInt(ruleSet.SetType))
+                            dbCommand.Parameters.AddWithValue("@SetReference", ruleSet.SetReference)
+                            dbCommand.Parameters.AddWithValue("@AttributeNumber", ruleSet.AttributeNumber)
                             If DatabaseFn.ExecuteNonQueryRetry(dbCommand, 5, 250) = False Then
                                 'failed to update the database
                             End If
                         End Using
                     Catch ex As Exception
-                        ReportError($"removing the existing {EnumFunctions.EnumDescription(theRuleSet.SetType)} Rules {theRuleSet.SetReference} for station {stationId}", ex, silentMode)
+                        ReportError($"removing the existing {EnumFunctions.EnumDescription(ruleSet.SetType)} Rules {ruleSet.SetReference} for station {stationId}", ex, silentMode)
                         ExitMethod2(DebugMode.Normal, "failed", methodId)
                         Return False
                     End Try
@@ -166,7 +165,7 @@ Partial Public Class Storage : Implements INotifyPropertyChanged
             Catch ex1 As Exception
                 ' Catches connection failures and any exception not handled above. The scope is
                 ' disposed uncompleted.
-                ReportError($"getting an asynchronous conection to the database to write the {EnumFunctions.EnumDescription(theRuleSet.SetType)} Rules {theRuleSet.SetReference} for station {stationId}", ex1, silentMode)
+                ReportError($"getting an asynchronous conection to the database to write the {EnumFunctions.EnumDescription(ruleSet.SetType)} Rules {ruleSet.SetReference} for station {stationId}", ex1, silentMode)
                 ExitMethod2(DebugMode.Normal, "Failed to write (with exception)", methodId)
                 Return False
             End Try

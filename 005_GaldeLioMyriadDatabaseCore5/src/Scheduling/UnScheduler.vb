@@ -48,9 +48,8 @@ Public Class UnScheduler
 				' are ignored when RemoveAllItems is set. SilentMode maps to reporting value 1,
 				' otherwise 0.
 				Dim deleteResult = Await log.DeleteHoursAsync(New MyriadLog.DeleteHoursParams() With {.CurrentUser = CurrentUser, .FirstHourUtc = params.FirstHourUtc, .LastHourUtc = params.LastHourUtc, .Reason = MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.UserRemoved}, CType(If(.SilentMode, 1, 0), MyriadLog.ImportLogReportingEnum), .Progress)
-				Dim result = deleteResult
 				ExitMethod2(DebugMode.Normal, "")
-				Return New UnScheduleResult(result)
+				Return New UnScheduleResult(deleteResult)
 			End If
 
 
