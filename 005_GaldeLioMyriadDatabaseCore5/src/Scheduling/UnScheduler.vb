@@ -45,9 +45,9 @@ Public Class UnScheduler
 				End If
 
 				' Deleting the whole range returns straight away, so category and advert options
-				' are ignored when RemoveAllItems is set. SilentMode maps to reporting value 1,
-				' otherwise 0.
-				Dim deleteResult = Await log.DeleteHoursAsync(New MyriadLog.DeleteHoursParams() With {.CurrentUser = CurrentUser, .FirstHourUtc = params.FirstHourUtc, .LastHourUtc = params.LastHourUtc, .Reason = MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.UserRemoved}, CType(If(.SilentMode, 1, 0), MyriadLog.ImportLogReportingEnum), .Progress)
+				' are ignored when RemoveAllItems is set. SilentMode maps to reporting value Messageboxes,
+				' otherwise None.
+				Dim deleteResult = Await log.DeleteHoursAsync(New MyriadLog.DeleteHoursParams() With {.CurrentUser = CurrentUser, .FirstHourUtc = params.FirstHourUtc, .LastHourUtc = params.LastHourUtc, .Reason = MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.UserRemoved}, If(.SilentMode, MyriadLog.ImportLogReportingEnum.Messageboxes, MyriadLog.ImportLogReportingEnum.None), .Progress)
 				ExitMethod2(DebugMode.Normal, "")
 				Return New UnScheduleResult(deleteResult)
 			End If
