@@ -1500,7 +1500,7 @@ Partial Public MustInherit Class QaeBaseItem
                                         mItem.ClearForceFades()
                                         ' The ramp is only added if the preceding player still
                                         ' holds that item's media.
-                                        If (CType(mPlayer, MediaDeviceBase)).IsSameMediaId(mItem.MediaId, mItem.LogItem.Reference) Then
+                                        If mPlayer.IsSameMediaId(mItem.MediaId, mItem.LogItem.Reference) Then
                                             'Flatten back down to "dudkUnderSweepers" but before ItemCompleted
                                             Dim vc As New SmoothStream5.VolumeChange(MediaPlayerState.VolumeChangeReasonEnum.PreItemDuckToDuckUnderSweepers)
                                             ' The ramp ends exactly at the effective extro. For

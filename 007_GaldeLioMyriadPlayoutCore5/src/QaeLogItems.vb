@@ -42,7 +42,7 @@ Public Class QaeWaitingForGoItem : Inherits QaeBaseItem
 
         If Me.SecondaryQaeItem IsNot Nothing Then Me.SecondaryQaeItem.Cue(level)
 
-        Me.CueLevel = CType(If(result, CueLevelEnum.FullyCued, CueLevelEnum.NotCued), QaeBaseItem.CueLevelEnum)
+        Me.CueLevel = If(result, CueLevelEnum.FullyCued, CueLevelEnum.NotCued)
 
         If Not result Then
             Return QaeBaseItem.CueResultEnum.PartCued
@@ -393,7 +393,7 @@ Public Class QaeSplitItem : Inherits QaeBaseItem
         If Me.SecondaryQaeItem IsNot Nothing Then Me.SecondaryQaeItem.Cue(level)
 
         ___BRDebug.ExitMethod("Result: " & CInt(Me.CueLevel))
-        Return CType(If(Me.CueLevel = CueLevelEnum.FullyCued, CueResultEnum.Success, CueResultEnum.PartCued), CueResultEnum)
+        Return If(Me.CueLevel = CueLevelEnum.FullyCued, CueResultEnum.Success, CueResultEnum.PartCued)
 
     End Function
 #End Region 'Cue Work

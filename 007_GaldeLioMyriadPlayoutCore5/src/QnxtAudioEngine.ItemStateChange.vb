@@ -122,7 +122,7 @@ Partial Public Class QnxtAudioEngine
                 ' item can trigger a start.
                 If sender IsNot Me._ActiveItems.Items.FirstOrDefault() Then Exit Select
                 Dim StartThisItem = True
-                With CType(sender, QaeBaseItem)
+                With sender
                     ' In Automatic mode, a current item whose chain type is None does not
                     ' start the next item. In every other mode StartNext always starts it.
                     If Me._QaeState.Mode = DbCoreShared.QaeModeEnum.Automatic And .LogItem.ChainType = LogItemChainTypeEnum.None Then
