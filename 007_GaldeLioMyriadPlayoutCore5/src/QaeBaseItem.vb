@@ -1538,9 +1538,7 @@ Partial Public MustInherit Class QaeBaseItem
             End If
 
             'Do actual cue work 
-            Dim result As CueResultEnum = DoCueWork(level)
-
-            Return result
+            Return DoCueWork(level)
 
             Finally
                 CueInProgress = False

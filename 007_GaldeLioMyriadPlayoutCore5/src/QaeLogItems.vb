@@ -63,9 +63,7 @@ Public Class QaeWaitingForGoItem : Inherits QaeBaseItem
         ' Just start the next track (at drop of timer event) and 
         ' this will start doing it's thing.
 
-        Dim result As CueResultEnum = CueResultEnum.Success
-
-        Return result
+        Return CueResultEnum.Success
     End Function
 
     Protected Friend Overrides Sub DoCompletedWork()

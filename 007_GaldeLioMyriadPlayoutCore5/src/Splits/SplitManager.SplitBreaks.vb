@@ -88,13 +88,12 @@ Partial Public Class SplitManager
         '
         ' Get break lengths directly
         '
-        Dim _breaklengths = Await ReadSplitBreakLengthsAsync(breakDates)
+        Dim breaksInfo = Await ReadSplitBreakLengthsAsync(breakDates)
 
 
         '
         ' Notify UI
         '
-        Dim breaksInfo = _breaklengths
         Dim args = New SplitBreakInfoEventArgs With {
             .BreakInfos = breaksInfo
         }

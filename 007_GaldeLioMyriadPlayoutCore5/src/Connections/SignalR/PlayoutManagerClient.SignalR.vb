@@ -122,8 +122,7 @@ Partial Public Class PlayoutManagerClient
             Return New BooleanResult(False, "Not connected")
         End If
         Try
-            Dim result = Await _HubProxy.Invoke(Of BooleanResult)("QaeStartSmartTransfer", destLocationId)
-            Return result
+            Return Await _HubProxy.Invoke(Of BooleanResult)("QaeStartSmartTransfer", destLocationId)
         Catch ex As Exception
             ___BRDebug.ReportError("requesting Log Playback to be transferred", ex, True)
             Return New BooleanResult(False, ex)
@@ -139,8 +138,7 @@ Partial Public Class PlayoutManagerClient
             Return New BooleanResult(False, "Not connected")
         End If
         Try
-            Dim result = Await _HubProxy.Invoke(Of BooleanResult)("QaeCompleteSmartTransfer")
-            Return result
+            Return Await _HubProxy.Invoke(Of BooleanResult)("QaeCompleteSmartTransfer")
         Catch ex As Exception
             ___BRDebug.ReportError("requesting completion of Log Playback transfer", ex, True)
             Return New BooleanResult(False, ex)
