@@ -961,7 +961,7 @@ Partial Public Class QnxtAudioEngine
         Append("Post restore/Pre-Drop", DebugMode.Normal, DebugIndent.None)
         Append($"Available Drop/Fade count{allDroppableRuns.GetTotalItemCount()}/{itemsStillInLogTrimmableFade.Count}, still to shave:{timeStillToShave.ToString} ({timeStillToShave.TotalSeconds} secs)", DebugMode.Normal, DebugIndent.None)
 
-        If ___BRDebug.DebugMode >= 10 Then
+        If ___BRDebug.DebugMode >= DebugMode.Maximum Then
             Try
                 Append($"List of Item Runs ({allDroppableRuns.Runs.Count} runs):", DebugMode.Maximum, DebugIndent.None)
                 For runIndex As Integer = 0 To allDroppableRuns.Runs.Count - 1

@@ -104,8 +104,8 @@ Partial Public Class QnxtAudioEngine
                                        ")"
 
             ' Myriad control items are always included whatever their status. Other types are
-            ' included only if not excluded and their ItemStatus is 2.
-            Dim Includ As String = $"(([ItemType]={CInt(GaldeLio.MyriadMediaEngineCore5.MyriadItemTypes.Myriad)}) OR ({myriadSubTypeExclusionList} AND [ItemStatus]={2}))"
+            ' included only if not excluded and their ItemStatus is Good (2).
+            Dim Includ As String = $"(([ItemType]={CInt(GaldeLio.MyriadMediaEngineCore5.MyriadItemTypes.Myriad)}) OR ({myriadSubTypeExclusionList} AND [ItemStatus]={CInt(LogItemStatusEnum.Good)}))"
 
             'by backhours, there should be no more than 5 complete items, so read only two hour ahead but not backwards ...
 

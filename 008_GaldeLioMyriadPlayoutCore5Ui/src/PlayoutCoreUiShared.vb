@@ -3,7 +3,7 @@ Public Class PlayoutCoreUiShared
     Public Shared Sub SetDebugMode(customFilePart As String, debugMode As DebugMode)
         ' A mode of 0 only switches logging off. Any other mode initialises it and writes a
         ' start entry.
-        If debugMode = 0 Then
+        If debugMode = DebugMode.Off Then
             ___BRDebug.DebugMode = DebugMode.Off
             Exit Sub
         End If

@@ -149,7 +149,7 @@ Namespace Splits
 			_PositionTimer.Stop()
 			LogReference = Nothing
 			State.MediaItem = Nothing
-			State.Status = 0
+			State.Status = MediaPlayerState.StatusEnum.Closed
 
 			TriggerActionEvent(Me, playerArgs)
 			Return Task.FromResult(True)
