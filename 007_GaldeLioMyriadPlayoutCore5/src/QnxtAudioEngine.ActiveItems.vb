@@ -505,7 +505,7 @@ Partial Public Class QnxtAudioEngine
 
 #Region "Smart Breaks and Groups"
 
-    Private Sub _SplitManagerConnection_AdvertBreaksInformation(sender As ISplitManager,
+    Private Sub _SplitManagerConnection_SplitBreaksInformation(sender As ISplitManager,
                                                                 e As SplitBreakInfoEventArgs) _
                 Handles _SplitManagerConnection.SplitBreaksInformation
 
