@@ -7,8 +7,8 @@ Namespace OneMusicApi
 
         Private Const APIKEY As String = "YOUR_ONEMUSICAPI_USER_KEY"
         ''' <summary>
-        ''' The service's address: the appSettings key "OneMusicApiBaseUrl" where the host sets it
-        ''' (the OneMusic API stand-in), else the public service.
+        ''' The service's address: the appSettings key "OneMusicApiBaseUrl" where the host sets it,
+        ''' else the public service.
         ''' </summary>
         Friend Shared BASEURL As String = If(System.Configuration.ConfigurationManager.AppSettings("OneMusicApiBaseUrl"), "http://api.onemusicapi.com/20171116/")
         ''' <summary>
