@@ -507,11 +507,11 @@ Public Class ContactViewModel
 	Public Property MyriadPlayoutRestrictStationAccess As Boolean
 		Get
 			If _Contact.PermissionsCollection Is Nothing Then Return False
-			Return _Contact.PermissionsCollection.GetPermissionData(Of Boolean)(2004, 201, False)
+			Return _Contact.PermissionsCollection.GetPermissionData(Of Boolean)(GeneralPermissionsEnum.AllowedHoursSecurity, DirectoryShared.MyriadPlayoutPermissionsEnum.RestrictStationAccess, False)
 		End Get
 		Set(value As Boolean)
 			If _Contact.PermissionsCollection IsNot Nothing Then
-				_Contact.PermissionsCollection.SetPermissionData(2004, 201, value, False)
+				_Contact.PermissionsCollection.SetPermissionData(GeneralPermissionsEnum.AllowedHoursSecurity, DirectoryShared.MyriadPlayoutPermissionsEnum.RestrictStationAccess, value, False)
 				_Contact.IsEdited = True
 				NotifyPropertyChanged("MyriadPlayoutRestrictStationAccess")
 			End If
@@ -584,13 +584,13 @@ Public Class ContactViewModel
 			Dim sHours As String = JsonConvert.SerializeObject(dAllowedStationHours, New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate})
 
 			' Update the permissions
-			_Contact.PermissionsCollection.SetPermissionData(2004, 202, sHours, "")
+			_Contact.PermissionsCollection.SetPermissionData(GeneralPermissionsEnum.AllowedHoursSecurity, DirectoryShared.MyriadPlayoutPermissionsEnum.AllowedStationHours, sHours, "")
 
 		Catch ex As Exception
 		End Try
 
 		' Trigger a re-reference to fix binding
-		_Contact.PermissionsCollection.GetPermissionData(2004, 202, "")
+		_Contact.PermissionsCollection.GetPermissionData(GeneralPermissionsEnum.AllowedHoursSecurity, DirectoryShared.MyriadPlayoutPermissionsEnum.AllowedStationHours, "")
 	End Sub
 
 #End Region

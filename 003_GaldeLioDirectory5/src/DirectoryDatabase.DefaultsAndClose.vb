@@ -210,7 +210,7 @@ Partial Public Class DirectoryDatabase
 
         ' The close event is logged before logout and before CurrentUser is cleared, so it can
         ' still carry the user's Reference.
-        Dim closeevent As New EventItem With {.EventId = 2, .ApplicationAreaId = 201, .Status = EventItem.DirectoryEventStatusEnum.Success, .IsSystemEvent = True}
+        Dim closeevent As New EventItem With {.EventId = DirectoryDatabaseEventsEnum.ApplicationClosed, .ApplicationAreaId = DIRECTORY_APPAREA_ID, .Status = EventItem.DirectoryEventStatusEnum.Success, .IsSystemEvent = True}
 
         If _CurrentUser IsNot Nothing Then closeevent.ContactReference = _CurrentUser.Reference
 

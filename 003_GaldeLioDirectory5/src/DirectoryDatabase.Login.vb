@@ -205,7 +205,7 @@ Partial Public Class DirectoryDatabase
 
             'Register the event the User has logged in.
             If _CurrentUser.GUID.Equals(Guid.Parse(GALDELIO_DIRECTORY_CONTACT_GUID)) = False Then
-                Dim NewEventItem As New EventItem(201, 3) With {
+                Dim NewEventItem As New EventItem(DIRECTORY_APPAREA_ID, DirectoryDatabaseEventsEnum.ContactLogin) With {
                     .ContactReference = _CurrentUser.Reference,
                     .Notes = $"Login - {_ProductInfo.ProductName}",
                     .Status = EventItem.DirectoryEventStatusEnum.Success,
@@ -236,7 +236,7 @@ Partial Public Class DirectoryDatabase
         Else
             If contact IsNot Nothing Then
                 If contact.GUID.Equals(Guid.Parse(GALDELIO_DIRECTORY_CONTACT_GUID)) = False Then
-                    Dim SecEvent As New EventItem(201, 9) With {
+                    Dim SecEvent As New EventItem(DIRECTORY_APPAREA_ID, DirectoryDatabaseEventsEnum.LoginFailed) With {
                     .ContactReference = contact.Reference,
                     .Notes = $"Login - {_ProductInfo.ProductName}",
                     .Status = EventItem.DirectoryEventStatusEnum.Failed,

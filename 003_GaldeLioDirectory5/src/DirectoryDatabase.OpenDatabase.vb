@@ -162,17 +162,17 @@ Partial Public Class DirectoryDatabase
 
                     'Register application area value using fixed Directory area value and
                     'Application area version value
-                    If Await QueryRegisteredApplicationAreaVersionAsync(201, silentMode) < DIRECTORY_APPAREA_VERSION Then
+                    If Await QueryRegisteredApplicationAreaVersionAsync(DIRECTORY_APPAREA_ID, silentMode) < DIRECTORY_APPAREA_VERSION Then
                         ' Each registration has its own Try, so one failure is only logged and
                         ' does not stop the others or the open.
                         Try
-                            Await RegisterApplicationAreaAsync(201, "Directory v5", DIRECTORY_APPAREA_VERSION, silentMode)
+                            Await RegisterApplicationAreaAsync(DIRECTORY_APPAREA_ID, "Directory v5", DIRECTORY_APPAREA_VERSION, silentMode)
                         Catch ex As Exception
                             Debug.Append("Failed to register the 'Directory Area' in the Directory Database")
                         End Try
 
                         Try
-                            Await RegisterApplicationEventInfosAsync(201, GetType(DirectoryDatabaseEventsEnum), silentMode)
+                            Await RegisterApplicationEventInfosAsync(DIRECTORY_APPAREA_ID, GetType(DirectoryDatabaseEventsEnum), silentMode)
                         Catch ex As Exception
                             Debug.Append("Failed to register application events for the Directory in the Directory Database")
                         End Try
@@ -182,7 +182,7 @@ Partial Public Class DirectoryDatabase
                             Dim perms = New List(Of ApplicationPermissionInfo)
                             ' Adds one permission entry for every member of PermissionIdsEnum.
                             For Each permId As DirectoryPermissions.PermissionIdsEnum In [Enum].GetValues(GetType(DirectoryPermissions.PermissionIdsEnum))
-                                perms.Add(New ApplicationPermissionInfo(201, permId, permId.EnumDescription, permId.EnumValueType))
+                                perms.Add(New ApplicationPermissionInfo(DIRECTORY_APPAREA_ID, permId, permId.EnumDescription, permId.EnumValueType))
                             Next
                             Await RegisterApplicationPermissionInfosAsync(perms, silentMode)
                         Catch ex As Exception
@@ -211,7 +211,7 @@ Partial Public Class DirectoryDatabase
             'set database last accessed date if we are using a database connection
             Await SetDatabaseLastAccessedAsync(connectionBuilder.ConnectionString, DatabaseType.Contacts, DateTime.UtcNow, _ProductInfo.ProductName, True)
 
-            Dim dEvent As New EventItem(201, DirectoryDatabaseEventsEnum.ApplicationOpened) With {.Status = EventItem.DirectoryEventStatusEnum.Success, .IsSystemEvent = True}
+            Dim dEvent As New EventItem(DIRECTORY_APPAREA_ID, DirectoryDatabaseEventsEnum.ApplicationOpened) With {.Status = EventItem.DirectoryEventStatusEnum.Success, .IsSystemEvent = True}
             ' The user reference is attached only when a user is set.
             If _CurrentUser IsNot Nothing Then
                 dEvent.ContactReference = _CurrentUser.Reference

@@ -126,7 +126,7 @@ Partial Public Class DirectoryDatabase
                 ' ContactLogout.
                 Throw New SecurityException($"{ProductInfo.ProductName} refused the logout attempt.")
             End If
-            Dim ei As New EventItem(201, 4)
+            Dim ei As New EventItem(DIRECTORY_APPAREA_ID, DirectoryDatabaseEventsEnum.ContactLogout)
             ei.Notes = $"Logout - {ProductInfo.ProductName}"
             ei.Status = EventItem.DirectoryEventStatusEnum.Success
             ei.ContactReference = _CurrentUser.Reference

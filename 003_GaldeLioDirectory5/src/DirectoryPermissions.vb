@@ -109,11 +109,11 @@ Public Class DirectoryPermissions
             ' CanEditDirectorySettings is applied first. That way its grant cascade cannot
             ' override the stored values read on the following lines. The last arguments match
             ' the field initializers.
-            CanEditDirectorySettings = permissions.GetPermissionData(Of Boolean)(201, PermissionIdsEnum.CanEditDirectorySettings, True)
-            CanEditContacts = permissions.GetPermissionData(Of Boolean)(201, PermissionIdsEnum.CanEditContacts, True)
-            CanEditUsers = permissions.GetPermissionData(Of Boolean)(201, PermissionIdsEnum.CanEditUsers, True)
-            CanEditUsersAnywhere = permissions.GetPermissionData(Of Boolean)(201, PermissionIdsEnum.CanEditUsersAnywhere, False)
-            CanViewUserHistory = permissions.GetPermissionData(Of Boolean)(201, PermissionIdsEnum.CanViewUserHistory, True)
+            CanEditDirectorySettings = permissions.GetPermissionData(Of Boolean)(DirectoryDatabase.DIRECTORY_APPAREA_ID, PermissionIdsEnum.CanEditDirectorySettings, True)
+            CanEditContacts = permissions.GetPermissionData(Of Boolean)(DirectoryDatabase.DIRECTORY_APPAREA_ID, PermissionIdsEnum.CanEditContacts, True)
+            CanEditUsers = permissions.GetPermissionData(Of Boolean)(DirectoryDatabase.DIRECTORY_APPAREA_ID, PermissionIdsEnum.CanEditUsers, True)
+            CanEditUsersAnywhere = permissions.GetPermissionData(Of Boolean)(DirectoryDatabase.DIRECTORY_APPAREA_ID, PermissionIdsEnum.CanEditUsersAnywhere, False)
+            CanViewUserHistory = permissions.GetPermissionData(Of Boolean)(DirectoryDatabase.DIRECTORY_APPAREA_ID, PermissionIdsEnum.CanViewUserHistory, True)
         End If
     End Sub
 
@@ -121,11 +121,11 @@ Public Class DirectoryPermissions
         If permissions IsNot Nothing Then
             ' Flags are stored as the strings CStr gives for Boolean, "True" or "False". The
             ' last argument matches the same flag's value in SyncFromPermissions.
-            permissions.SetPermissionData(201, DirectoryPermissions.PermissionIdsEnum.CanEditDirectorySettings, CStr(CanEditDirectorySettings), CStr(True))
-            permissions.SetPermissionData(201, DirectoryPermissions.PermissionIdsEnum.CanEditContacts, CStr(CanEditContacts), CStr(True))
-            permissions.SetPermissionData(201, DirectoryPermissions.PermissionIdsEnum.CanEditUsers, CStr(CanEditUsers), CStr(True))
-            permissions.SetPermissionData(201, DirectoryPermissions.PermissionIdsEnum.CanEditUsersAnywhere, CStr(CanEditUsersAnywhere), CStr(False))
-            permissions.SetPermissionData(201, DirectoryPermissions.PermissionIdsEnum.CanViewUserHistory, CStr(CanViewUserHistory), CStr(True))
+            permissions.SetPermissionData(DirectoryDatabase.DIRECTORY_APPAREA_ID, DirectoryPermissions.PermissionIdsEnum.CanEditDirectorySettings, CStr(CanEditDirectorySettings), CStr(True))
+            permissions.SetPermissionData(DirectoryDatabase.DIRECTORY_APPAREA_ID, DirectoryPermissions.PermissionIdsEnum.CanEditContacts, CStr(CanEditContacts), CStr(True))
+            permissions.SetPermissionData(DirectoryDatabase.DIRECTORY_APPAREA_ID, DirectoryPermissions.PermissionIdsEnum.CanEditUsers, CStr(CanEditUsers), CStr(True))
+            permissions.SetPermissionData(DirectoryDatabase.DIRECTORY_APPAREA_ID, DirectoryPermissions.PermissionIdsEnum.CanEditUsersAnywhere, CStr(CanEditUsersAnywhere), CStr(False))
+            permissions.SetPermissionData(DirectoryDatabase.DIRECTORY_APPAREA_ID, DirectoryPermissions.PermissionIdsEnum.CanViewUserHistory, CStr(CanViewUserHistory), CStr(True))
         End If
     End Sub
 End Class

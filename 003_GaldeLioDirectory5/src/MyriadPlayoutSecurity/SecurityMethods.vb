@@ -22,7 +22,7 @@ Public Class SecurityMethods
         If permissions Is Nothing Then
             Return Nothing
         Else
-            Return GetAllowedHoursFromString(permissions.GetPermissionData(GeneralPermissionsEnum.AllowedHoursSecurity, 202, ""))
+            Return GetAllowedHoursFromString(permissions.GetPermissionData(GeneralPermissionsEnum.AllowedHoursSecurity, DirectoryShared.MyriadPlayoutPermissionsEnum.AllowedStationHours, ""))
         End If
     End Function
 
