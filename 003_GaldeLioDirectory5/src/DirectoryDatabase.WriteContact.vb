@@ -242,7 +242,7 @@ Partial Public Class DirectoryDatabase
 			' Add event to the event log
 			Dim anEvent = New EventItem(EventItem.EventCodes.ContactUpdated, If(isNew, EventItem.EventActionCodes.Created, EventItem.EventActionCodes.Modified)) With {
 				.Notes = theContact.ToString,
-				.Status = CType(If(isUpdated, EventItem.DirectoryEventStatusEnum.Successful, EventItem.DirectoryEventStatusEnum.Failed), EventItem.DirectoryEventStatusEnum),
+				.Status = If(isUpdated, EventItem.DirectoryEventStatusEnum.Successful, EventItem.DirectoryEventStatusEnum.Failed),
 				.IsSystemEvent = False
 			}
 

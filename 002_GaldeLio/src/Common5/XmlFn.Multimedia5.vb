@@ -5,7 +5,7 @@ Partial Public Module XmlFn
     ''' settings files' paths are written (SmoothStreamSettings reads "./format/sampleRate").
     ''' </summary>
     Public Function ReadSettingFromXml(Of T)(document As XDocument, path As String, Optional defaultValue As T = Nothing) As T
-        Return ReadSettingFromXml(Of T)(CType(document?.Root, XNode), path, defaultValue)
+        Return ReadSettingFromXml(Of T)(document?.Root, path, defaultValue)
     End Function
 End Module
 End Namespace
