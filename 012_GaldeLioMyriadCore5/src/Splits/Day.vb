@@ -1,5 +1,5 @@
-' Moved down from 005 so that MyriadCore5.Splits holds the one SplitBreak and SplitGroup that the
-' database, the playout engine and its remote clients share.
+' MyriadCore5.Splits holds the one SplitBreak and SplitGroup that the database, the playout
+' engine and its remote clients share.
 Namespace Splits
 
 Public Class SplitBreak
