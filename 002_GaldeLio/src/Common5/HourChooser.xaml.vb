@@ -17,10 +17,10 @@ Namespace Common5
         Private _EndAngle As Double = 90
 
         ''' <summary>
-        ''' The default of 53 matches PM_RADIUS. AffectsRender redraws the slice each time the Hour
+        ''' The default is PM_RADIUS. AffectsRender redraws the slice each time the Hour
         ''' setter switches the radius.
         ''' </summary>
-        Private Shared radiusMetadata As FrameworkPropertyMetadata = New FrameworkPropertyMetadata(CType(53.0, Object), FrameworkPropertyMetadataOptions.[AffectsRender], Nothing)
+        Private Shared radiusMetadata As FrameworkPropertyMetadata = New FrameworkPropertyMetadata(CType(HourChooser.PM_RADIUS, Object), FrameworkPropertyMetadataOptions.[AffectsRender], Nothing)
 
         Public Shared ReadOnly RadiusProperty As DependencyProperty = DependencyProperty.Register("Radius", GetType(Double), GetType(PieSlice), radiusMetadata)
 
