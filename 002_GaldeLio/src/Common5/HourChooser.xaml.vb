@@ -20,7 +20,7 @@ Namespace Common5
         ''' The default is PM_RADIUS. AffectsRender redraws the slice each time the Hour
         ''' setter switches the radius.
         ''' </summary>
-        Private Shared radiusMetadata As FrameworkPropertyMetadata = New FrameworkPropertyMetadata(CType(HourChooser.PM_RADIUS, Object), FrameworkPropertyMetadataOptions.[AffectsRender], Nothing)
+        Private Shared radiusMetadata As FrameworkPropertyMetadata = New FrameworkPropertyMetadata(HourChooser.PM_RADIUS, FrameworkPropertyMetadataOptions.[AffectsRender], Nothing)
 
         Public Shared ReadOnly RadiusProperty As DependencyProperty = DependencyProperty.Register("Radius", GetType(Double), GetType(PieSlice), radiusMetadata)
 
@@ -161,7 +161,7 @@ Namespace Common5
             End Set
         End Property
 
-        Private Shared hourOpacityMetadata As System.Windows.PropertyMetadata = New PropertyMetadata(CType(0.4, Object), Nothing, New System.Windows.CoerceValueCallback(AddressOf CoerceHourOpacity))
+        Private Shared hourOpacityMetadata As System.Windows.PropertyMetadata = New PropertyMetadata(0.4, Nothing, New System.Windows.CoerceValueCallback(AddressOf CoerceHourOpacity))
         Public Shared ReadOnly HourOpacityProperty As System.Windows.DependencyProperty = DependencyProperty.Register("HourOpacity", GetType(Double), GetType(HourChooser), hourOpacityMetadata)
 
         Private Shared Function CoerceHourOpacity(ByVal d As System.Windows.DependencyObject, ByVal baseValue As System.Object) As System.Object
@@ -177,7 +177,7 @@ Namespace Common5
                 SetValue(HourFillProperty, value)
             End Set
         End Property
-        Private Shared hourFillMetadata As PropertyMetadata = New PropertyMetadata(CType(Brushes.DarkGreen, Object), Nothing, Nothing)
+        Private Shared hourFillMetadata As PropertyMetadata = New PropertyMetadata(Brushes.DarkGreen, Nothing, Nothing)
         Public Shared ReadOnly HourFillProperty As System.Windows.DependencyProperty = DependencyProperty.Register("HourFill", GetType(Brush), GetType(HourChooser), hourFillMetadata)
 
         Public Property HourStroke() As Brush
@@ -188,7 +188,7 @@ Namespace Common5
                 SetValue(HourStrokeProperty, value)
             End Set
         End Property
-        Private Shared hourStrokeMetadata As New PropertyMetadata(CType(Brushes.DarkGreen, Object), Nothing, Nothing)
+        Private Shared hourStrokeMetadata As New PropertyMetadata(Brushes.DarkGreen, Nothing, Nothing)
         Public Shared ReadOnly HourStrokeProperty As System.Windows.DependencyProperty = DependencyProperty.Register("HourStroke", GetType(Brush), GetType(HourChooser), hourStrokeMetadata)
 
 
