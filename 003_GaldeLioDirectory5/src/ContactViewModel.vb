@@ -467,12 +467,12 @@ Public Class ContactViewModel
 	Public Property MyriadPlayoutMediaRangeStart As Integer
 		Get
 			If _Contact.PermissionsCollection Is Nothing Then Return 0
-			Return _Contact.PermissionsCollection.GetPermissionData(Of Integer)(2002, 101, 4001)
+			Return _Contact.PermissionsCollection.GetPermissionData(Of Integer)(2002, DirectoryShared.MyriadPlayoutPermissionsEnum.MediaRangeStart, DirectoryShared.MYRIAD_PERSONALRANGE_START_DEFAULT)
 		End Get
 		Set(value As Integer)
 			If _Contact.PermissionsCollection IsNot Nothing Then
 				' The value is stored as text, and the setter sets IsEdited itself.
-				_Contact.PermissionsCollection.SetPermissionData(2002, 101, value.ToString, "")
+				_Contact.PermissionsCollection.SetPermissionData(2002, DirectoryShared.MyriadPlayoutPermissionsEnum.MediaRangeStart, value.ToString, "")
 				_Contact.IsEdited = True
 				NotifyPropertyChanged("MyriadPlayoutMediaRangeStart")
 			End If
@@ -481,11 +481,11 @@ Public Class ContactViewModel
 	Public Property MyriadPlayoutMediaRangeEnd As Integer
 		Get
 			If _Contact.PermissionsCollection Is Nothing Then Return 0
-			Return _Contact.PermissionsCollection.GetPermissionData(Of Integer)(2002, 109, 5999)
+			Return _Contact.PermissionsCollection.GetPermissionData(Of Integer)(2002, DirectoryShared.MyriadPlayoutPermissionsEnum.MediaRangeEnd, DirectoryShared.MYRIAD_PERSONALRANGE_END_DEFAULT)
 		End Get
 		Set(value As Integer)
 			If _Contact.PermissionsCollection IsNot Nothing Then
-				_Contact.PermissionsCollection.SetPermissionData(2002, 109, value.ToString, "")
+				_Contact.PermissionsCollection.SetPermissionData(2002, DirectoryShared.MyriadPlayoutPermissionsEnum.MediaRangeEnd, value.ToString, "")
 				_Contact.IsEdited = True
 				NotifyPropertyChanged("MyriadPlayoutMediaRangeEnd")
 			End If
@@ -494,11 +494,11 @@ Public Class ContactViewModel
 	Public Property MyriadPlayoutAlwaysAllowEditPersonalRange As Boolean
 		Get
 			If _Contact.PermissionsCollection Is Nothing Then Return False
-			Return _Contact.PermissionsCollection.GetPermissionData(Of Boolean)(2002, 110, True)
+			Return _Contact.PermissionsCollection.GetPermissionData(Of Boolean)(2002, DirectoryShared.MyriadPlayoutPermissionsEnum.AllowEditPersonalMedia, True)
 		End Get
 		Set(value As Boolean)
 			If _Contact.PermissionsCollection IsNot Nothing Then
-				_Contact.PermissionsCollection.SetPermissionData(2002, 110, value.ToString, "")
+				_Contact.PermissionsCollection.SetPermissionData(2002, DirectoryShared.MyriadPlayoutPermissionsEnum.AllowEditPersonalMedia, value.ToString, "")
 				_Contact.IsEdited = True
 				NotifyPropertyChanged("MyriadPlayoutAlwaysAllowEditPersonalRange")
 			End If
