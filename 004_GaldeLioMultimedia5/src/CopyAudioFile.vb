@@ -295,8 +295,7 @@ Public Class CopyAudioFile
     Public Function CreateDestinationFile(destFileName As String, params As CreateDestFileParams, Optional silentMode As Boolean = False) As CopyResultEnum
         ' This opens the shared destination that AddFile and AddSamples append to.
         ' FinishDestAudioFile closes it.
-        Dim retCode As CopyResultEnum = CreateDstFile(destFileName, params, tyDestination, silentMode)
-        Return retCode
+        Return CreateDstFile(destFileName, params, tyDestination, silentMode)
     End Function
 
     ''' <summary>

@@ -130,8 +130,7 @@ Public Class DayHourRestriction
         If HourRestrictions Is Nothing Then
             Return True
         Else
-            Dim isDefault As Boolean = Not HourRestrictions.Any(Function(v) v <> 0)
-            Return isDefault
+            Return Not HourRestrictions.Any(Function(v) v <> 0)
         End If
     End Function
 End Class

@@ -13,12 +13,10 @@ Public Class MediaItems
     Public Shadows Function IndexOf(ByVal mediaId As Integer) As Integer
         ' No match gives Nothing, so IndexOf normally returns -1; with duplicate ids the first
         ' match wins.
-        Dim index As Integer = MyBase.IndexOf((From m In Items Where m.MediaId = mediaId).FirstOrDefault)
-        Return index
+        Return MyBase.IndexOf((From m In Items Where m.MediaId = mediaId).FirstOrDefault)
     End Function
     Public Function ItemById(ByVal mediaId As Integer) As MediaItem
-        Dim itemm As MediaItem = (From m In Items Where m.MediaId = mediaId).FirstOrDefault
-        Return itemm
+        Return (From m In Items Where m.MediaId = mediaId).FirstOrDefault
     End Function
 
     Public Function RandomItem(ByVal generator As Random, validForDateTimeUtc As Date?) As MediaItem
@@ -29,8 +27,7 @@ Public Class MediaItems
         ' Pass a shared generator: new Random instances made in quick succession can share a
         ' seed and repeat picks.
         If generator Is Nothing Then generator = New Random
-        Dim itemm As MediaItem = selectSongs(generator.Next(0, selectSongs.Count))
-        Return itemm
+        Return selectSongs(generator.Next(0, selectSongs.Count))
     End Function
 
 End Class

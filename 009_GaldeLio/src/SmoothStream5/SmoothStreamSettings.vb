@@ -103,8 +103,7 @@ Public Class SmoothStreamSettings
     Get
       ' Reads the global debug mode, so all instances share it. The enum values 0, 5 and 10 are
       ' cast directly to and from Common5.DebugMode.
-      Dim rtnDebugMode As SmoothStreamDebugMode = ___BRDebug.DebugMode
-      Return rtnDebugMode
+      Return ___BRDebug.DebugMode
     End Get
     Set(value As SmoothStreamDebugMode)
       ' Debugging is initialised only when turning it on. Off just sets the mode.
