@@ -640,7 +640,7 @@ Partial Public Class MediaEngine
             'add the new ones
             For Each player As MediaPlayerBase In remotePlayers.Players.Values
                 ' Each remote player's Reference becomes its key in the local collection.
-                AddPlayer(player.Reference, CType(player, MediaPlayerBase))
+                AddPlayer(player.Reference, player)
             Next
         End If
 

@@ -461,7 +461,7 @@ Partial Public Class MediaEngineSettings
         End If
 
         If _NumberPlayers > _MaxPlayers Then
-            NumberPlayers = CInt(_MaxPlayers)
+            NumberPlayers = _MaxPlayers
         End If
 
         If _NumberPlayers > 0 Then

@@ -106,17 +106,17 @@ Partial Public Class MediaItem
 
     ' Date.MinValue stands for absent. A missing or minimum date leaves the current value, so the
     ' XML can never clear these dates.
-    Dim startValue As Date = XmlFn.ReadSettingFromXml(Of Date)(mediaItemX, "startDateTime", CDate(Date.MinValue))
+    Dim startValue As Date = XmlFn.ReadSettingFromXml(Of Date)(mediaItemX, "startDateTime", Date.MinValue)
     If (startValue > Date.MinValue) Then
       StartDateTime = startValue
     End If
 
-    Dim endValue As Date = XmlFn.ReadSettingFromXml(Of Date)(mediaItemX, "endDateTime", CDate(Date.MinValue))
+    Dim endValue As Date = XmlFn.ReadSettingFromXml(Of Date)(mediaItemX, "endDateTime", Date.MinValue)
     If (endValue > Date.MinValue) Then
       EndDateTime = endValue
     End If
 
-    Dim deleteValue As Date = XmlFn.ReadSettingFromXml(Of Date)(mediaItemX, "deleteDateTime", CDate(Date.MinValue))
+    Dim deleteValue As Date = XmlFn.ReadSettingFromXml(Of Date)(mediaItemX, "deleteDateTime", Date.MinValue)
     If (deleteValue > Date.MinValue) Then
       DeleteDateTime = deleteValue
     End If

@@ -269,7 +269,7 @@ Partial Friend Class DigigramPlayer
     End If
 
     Dim LowpassLeft As Single = CSng(-110)
-    DigigramLevel = CSng(PlayLevel)
+    DigigramLevel = PlayLevel
     Dim LowpassRight As Single = CSng(-110)
     'OK... this sets DESTINATION volume.
     lRes = DigigramHiCommon.TOOLStreamSetPanLevel(mlPipeHandle, mlStreamHandle, PlayLevel, LowpassLeft, LowpassRight, DigigramLevel)
