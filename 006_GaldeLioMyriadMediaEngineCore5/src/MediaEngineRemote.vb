@@ -442,7 +442,7 @@ Public Class MediaEngineRemote
                 'remote event
                 Append("Unsubscribing from Server Events")
                 Try
-                    'Bug 1091- this call can fail with a NullReferenceException
+                    'This call can fail with a NullReferenceException
                     'Therefore we want to ensure that we have exclusive control of the sending mechanism
                     Append("Unsubscribing from Engine Events")
                     SyncLock _SendInProgressLock
