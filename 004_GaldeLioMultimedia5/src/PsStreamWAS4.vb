@@ -308,7 +308,7 @@ Public Module PsStreamWas4
 		End Try
 
 		' Set debug mode if needed
-		If requestedDebugMode <> 0 Then SS4WAS_SetDebugMode(CShort(requestedDebugMode))
+		If requestedDebugMode <> DebugMode.Off Then SS4WAS_SetDebugMode(CShort(requestedDebugMode))
 
 		' Set only after the native load returned 0, so WasInitialised is True only once the
 		' library is usable.

@@ -4,7 +4,7 @@ Partial Public Class MediaPlayerBase
     ''' Pauses the player when it is playing, otherwise plays it (the one-click transport of the
     ''' player views).
     ''' </summary>
-    Public Function PlayPauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Function PlayPauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If State IsNot Nothing AndAlso State.IsPlaying Then Return PauseAsync(actionSource)
         Return PlayAsync(actionSource)
     End Function

@@ -356,7 +356,7 @@ Public MustInherit Class MediaPlayerBase
 #End Region
 
 #Region "Async commands (hand on to the blocking forms)"
-    Public Overridable Function CloseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function CloseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() Close(actionSource))
     End Function
 
@@ -364,7 +364,7 @@ Public MustInherit Class MediaPlayerBase
         Return Task.Run(Function() CueItem(newMediaItem, params))
     End Function
 
-    Public Overridable Function ReCueAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function ReCueAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() ReCue(actionSource))
     End Function
 
@@ -372,11 +372,11 @@ Public MustInherit Class MediaPlayerBase
         Return Task.Run(Function() PlayItem(newMediaItem, params))
     End Function
 
-    Public Overridable Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() Play(actionSource))
     End Function
 
-    Public Overridable Function PauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function PauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() Pause(actionSource))
     End Function
 
@@ -400,19 +400,19 @@ Public MustInherit Class MediaPlayerBase
         Return Task.Run(Function() SeekItem(newMediaItem, newPosition, params))
     End Function
 
-    Public Overridable Function SeekActualPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function SeekActualPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() SeekActualPosition(newPosition, actionSource))
     End Function
 
-    Public Overridable Function SeekActualPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function SeekActualPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() SeekActualPercent(seekPercentage, actionSource))
     End Function
 
-    Public Overridable Function SeekPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function SeekPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() SeekPosition(newPosition, actionSource))
     End Function
 
-    Public Overridable Function SeekPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overridable Function SeekPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Return Task.Run(Function() SeekPercent(seekPercentage, actionSource))
     End Function
 

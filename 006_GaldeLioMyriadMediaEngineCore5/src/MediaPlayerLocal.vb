@@ -202,7 +202,7 @@ Public Class MediaPlayerLocal
         Return Await CueItemSegmentAsync(newMediaItem, segment, segmentType, params) AndAlso Await PlayAsync(If(params?.ActionSource, MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System))
     End Function
 
-    Public Overrides Async Function ReCueAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Async Function ReCueAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If _SinglePlayer Is Nothing Then Return False
         Return Await _SinglePlayer.ReCueAsync(actionSource)
     End Function
@@ -210,7 +210,7 @@ Public Class MediaPlayerLocal
     ''' <summary>
     ''' Plays the cued item; the first play of an item records its start and calls OnFirstPlay.
     ''' </summary>
-    Public Overrides Async Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Async Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If _SinglePlayer Is Nothing OrElse Not _State.HasContent Then Return False
         If PreviewHandled(MediaPlayerState.PlayerEventArgs.ActionEnum.Play, _State.MediaItem, actionSource) Then Return False
         If Not Await _SinglePlayer.PlayAsync(actionSource) Then Return False
@@ -221,13 +221,13 @@ Public Class MediaPlayerLocal
         Return True
     End Function
 
-    Public Overrides Async Function PauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Async Function PauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If _SinglePlayer Is Nothing OrElse Not _State.HasContent Then Return False
         If PreviewHandled(MediaPlayerState.PlayerEventArgs.ActionEnum.Pausing, _State.MediaItem, actionSource) Then Return False
         Return Await _SinglePlayer.PauseAsync(actionSource)
     End Function
 
-    Public Overrides Async Function CloseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Async Function CloseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If _SinglePlayer Is Nothing OrElse Not _State.HasContent Then Return False
         If PreviewHandled(MediaPlayerState.PlayerEventArgs.ActionEnum.Closing, _State.MediaItem, actionSource) Then Return False
         ListMode = False
@@ -255,12 +255,12 @@ Public Class MediaPlayerLocal
         Return _State.MediaItem?.MediaLength
     End Function
 
-    Public Overrides Async Function SeekActualPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Async Function SeekActualPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If _SinglePlayer Is Nothing Then Return False
         Return Await _SinglePlayer.SeekAsync(newPosition, actionSource)
     End Function
 
-    Public Overrides Function SeekActualPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Function SeekActualPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         If _State.MediaItem Is Nothing Then Return Task.FromResult(False)
         Return SeekActualPositionAsync(TimeSpan.FromTicks(CLng(_State.MediaItem.TotalLength.Ticks * seekPercentage / 100)), actionSource)
     End Function
@@ -268,13 +268,13 @@ Public Class MediaPlayerLocal
     ''' <summary>
     ''' Seeks to a position measured from the start of the play range.
     ''' </summary>
-    Public Overrides Function SeekPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Function SeekPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Dim range As MediaTiming = PlayRange()
         If range Is Nothing Then Return Task.FromResult(False)
         Return SeekActualPositionAsync(range.Start + newPosition, actionSource)
     End Function
 
-    Public Overrides Function SeekPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+    Public Overrides Function SeekPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
         Dim range As MediaTiming = PlayRange()
         If range Is Nothing Then Return Task.FromResult(False)
         Return SeekActualPositionAsync(range.Start + TimeSpan.FromTicks(CLng(range.Length.Ticks * seekPercentage / 100)), actionSource)
