@@ -126,7 +126,7 @@ Public Class MediaEngCoreShared
     Public Shared Sub SetDebugMode(customFilePart As String, debugMode As DebugMode)
         ' called at startup to initialise Myriad debug before anything else; subsequent re-calls just change the dbug mode on the fly
         ' NOTE : CALLING THIS CLEARS THE LOCK FLAG, SO ANY DEBUG FILES CREATED ARE OVERWRITTEN
-        If debugMode = 0 Then
+        If debugMode = GaldeLio.Common5.DebugMode.Off Then
             ___BRDebug.DebugMode = GaldeLio.Common5.DebugMode.Off
         Else
             ' set up debug cache and file

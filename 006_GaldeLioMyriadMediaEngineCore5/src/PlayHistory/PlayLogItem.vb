@@ -560,11 +560,11 @@ Public Class PlayLogItem
         ' Assignment through the indexer stores the text "True" and cannot raise a duplicate-key
         ' error.
         If _MediaItem?.NowPlayingItems IsNot Nothing AndAlso _MediaItem?.NowPlayingItems.Count <> 0 Then myProps("hasNowPlayingItems") = True.ToString
-        If _OnAirMode <> 0 Then myProps.Add("onAirMode", _OnAirMode)
+        If _OnAirMode <> OnAirModeFlags.None Then myProps.Add("onAirMode", _OnAirMode)
         If _PreviewMode Then myProps.Add("previewMode", _PreviewMode)
         If _ListMode Then myProps.Add("listMode", _ListMode)
-        If _PlayMode <> 0 Then myProps.Add("playMode", _PlayMode)
-        If _SegmentType <> 0 Then myProps.Add("segmentType", _SegmentType)
+        If _PlayMode <> MediaPlayerState.PlayModeEnum.NotSet Then myProps.Add("playMode", _PlayMode)
+        If _SegmentType <> MediaPlayerState.SegmentTypeEnum.None Then myProps.Add("segmentType", _SegmentType)
         ' This is only a marker. The log reference value itself is not sent.
         If _LogReference <> 0 Then myProps.Add("fromLog", True)
 

@@ -232,7 +232,7 @@ Public MustInherit Class AudioRecorderBase
 
         Dim WorkDoneResult As RecordFileReturnEnum = DoRecordFileWork([params])
 
-        If WorkDoneResult = 0 Then
+        If WorkDoneResult = RecordFileReturnEnum.Ok Then
             Select Case [params].StartMode
                 Case RecordFileParams.StartModeEnum.Immediately
                     ' Level-triggered and paused starts leave RecordingStartedUtc at MinValue
