@@ -28,9 +28,9 @@ Partial Public Class MediaGridView
     Private Sub ImportFile()
 #Enable Warning IDE1006 ' Naming Styles
         ' The metric records which caller type invoked the command.
-        Dim ede = GetDelegateCommandCallerType(New StackTrace)
-        Dim evp = New Dictionary(Of String, String) From {{"callerType", ede.ToString}}
-        MetricsWatcher.TrackEvent("ImportFile", evp)
+        Dim callerType = GetDelegateCommandCallerType(New StackTrace)
+        Dim props = New Dictionary(Of String, String) From {{"callerType", callerType.ToString}}
+        MetricsWatcher.TrackEvent("ImportFile", props)
 
         If _AllViewModelItems Is Nothing Then Exit Sub
         If _AllViewModelItems.Count = 0 Then Exit Sub
@@ -70,9 +70,9 @@ Partial Public Class MediaGridView
 
     Private Sub ImportWizard()
 
-        Dim ede = GetDelegateCommandCallerType(New StackTrace)
-        Dim evp = New Dictionary(Of String, String) From {{"callerType", ede.ToString}}
-        MetricsWatcher.TrackEvent("ImportWizard", evp)
+        Dim callerType = GetDelegateCommandCallerType(New StackTrace)
+        Dim props = New Dictionary(Of String, String) From {{"callerType", callerType.ToString}}
+        MetricsWatcher.TrackEvent("ImportWizard", props)
 
         If _AllViewModelItems Is Nothing Then Exit Sub
         If _AllViewModelItems.Count = 0 Then Exit Sub
