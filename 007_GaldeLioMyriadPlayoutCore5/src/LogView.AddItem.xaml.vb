@@ -52,10 +52,9 @@ Partial Public Class LogView
 
             If _VisibleLogViewItems IsNot Nothing AndAlso _VisibleLogViewItems.HighlitIndex >= 0 Then
 
-                Dim thisLogCanMassEditLog = If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False)
                 ' Resolved once here and passed to every GetInsertSequenceBefore call for the new
                 ' entry. Bound items always pass False instead.
-                Dim canMassEditLog = CType(thisLogCanMassEditLog, Boolean)
+                Dim canMassEditLog = If(CurrentUser?.MyriadPermissions?.Log?.CanMassEditLog, False)
 
                 Dim logItem = _VisibleLogViewItems(_VisibleLogViewItems.HighlitIndex).LogItem
 
