@@ -185,7 +185,7 @@ Partial Public Class MediaGridView
             ' e.g. max 500, 40 items, base 450 jumping 100 gives 460 instead of 550.
             newBaseMediaId = Math.Max(Me._BaseMediaId, Math.Min(newBaseMediaId, CType(MyriadDatabase.MaxMediaId - Me._AllViewModelItems.Count, Long)))
         Else
-            newBaseMediaId = CType(Me._BaseMediaId + Me._AllViewModelItems.Count, Long)
+            newBaseMediaId = Me._BaseMediaId + Me._AllViewModelItems.Count
         End If
 
         ' With no clamp on the default full-page step, a base past the last valid Id is refused
