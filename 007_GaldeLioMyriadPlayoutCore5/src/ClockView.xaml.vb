@@ -747,8 +747,8 @@ Public Class ClockView
         For i As Integer = 0 To 59
             Dim e As New Ellipse
             With e
-                .Width = 3
-                .Height = 3
+                .Width = TICKSIZE
+                .Height = TICKSIZE
                 .Fill = Me.SecondTickOffBrush
                 .Tag = False 'ensures that update works off to on
                 .RenderTransformOrigin = New System.Windows.Point(0.5, 0.5)
@@ -781,8 +781,8 @@ Public Class ClockView
             Dim e As New Ellipse
             e.Tag = False 'ensures that update works off to on
             With e
-                .Width = 3
-                .Height = 3
+                .Width = TICKSIZE
+                .Height = TICKSIZE
                 .Fill = Me.SecondTickOffBrush
                 .RenderTransformOrigin = New System.Windows.Point(0.5, 0.5)
                 Dim translate As New TranslateTransform()
