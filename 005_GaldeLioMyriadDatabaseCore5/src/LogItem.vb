@@ -31,8 +31,6 @@ Public Class LogItem
         MediaItems = MediaItem Or HasNotes
         Full = MediaItem Or HasNotes Or FullNotes
         All = Full
-        ' The names the playout's code (007) gives these values, and the values only it uses.
-        of_all = All
     End Enum
 
     ''' <summary>

@@ -249,7 +249,7 @@ Partial Public Class LogView
 
         '' Mixdown file
         Dim exportedFilename As String = ""
-        Dim logItems = _Log.ReadItems(itemSequenceFirst, itemSequenceLast, LogItem.AdditionalInfoEnum.of_all, "", False)
+        Dim logItems = _Log.ReadItems(itemSequenceFirst, itemSequenceLast, LogItem.AdditionalInfoEnum.All, "", False)
         exportedFilename = Await MixdownLogItemsToFileAsync(logItems, exportedFilename, audioFormat)
 
         '' Offer to show new mixdown file location
@@ -283,7 +283,7 @@ Partial Public Class LogView
         End If
 
         '' Mixdown file
-        Dim logItems = _Log.ReadItems(itemSequenceFirst, itemSequenceLast, LogItem.AdditionalInfoEnum.of_all, "", False)
+        Dim logItems = _Log.ReadItems(itemSequenceFirst, itemSequenceLast, LogItem.AdditionalInfoEnum.All, "", False)
         Await MixdownToMediaItemAsync(logItems)
     End Sub
 #End Region
