@@ -152,17 +152,17 @@ Partial Public Class LogView
             newFirstHourUtc = LogItemSequence.GetUtcDateTimeFromSequenceBase(firstItemIndex)
         End If
 
-        Dim baseDateTime As LogItemSequence = Me._BaseLogItemSequence
+        Dim baseSequence As LogItemSequence = Me._BaseLogItemSequence
 
-        If baseDateTime.SequenceIndex = 0 Then
+        If baseSequence.SequenceIndex = 0 Then
 
             ' An index of 0 is replaced by the last index of the base sequence, so the forward
             ' search starts from the end of the base hour.
-            baseDateTime = MyriadLog.GetSequencesLastIndex(baseDateTime.SequenceBase)
+            baseSequence = MyriadLog.GetSequencesLastIndex(baseSequence.SequenceBase)
 
         End If
 
-        Dim lastItemIndex As Integer = Await currentLog.ReadNearestItemSequenceBaseByOffsetAsync(baseDateTime, Me._NumberItemsToDisplay * 2 + 1, lastBackwardOffset)
+        Dim lastItemIndex As Integer = Await currentLog.ReadNearestItemSequenceBaseByOffsetAsync(baseSequence, Me._NumberItemsToDisplay * 2 + 1, lastBackwardOffset)
         If lastItemIndex = 0 Then
             newLastHourUtc = utcDateTime.AddHours(lastBackwardOffset)
         Else
@@ -183,10 +183,10 @@ Partial Public Class LogView
         Me.FirstHourUtc = newFirstHourUtc
         Me.LastHourUtc = newLastHourUtc
 
-        Dim firsteSequenceBaseAsTicks As Integer = LogItemSequence.GetSequenceBaseFromUtcDateTime(Me._FirstHourUtc)
-        Dim lastSequenceBaseAsTicks As Integer = LogItemSequence.GetSequenceBaseFromUtcDateTime(Me._LastHourUtc)
+        Dim firstHourSequenceBase As Integer = LogItemSequence.GetSequenceBaseFromUtcDateTime(Me._FirstHourUtc)
+        Dim lastHourSequenceBase As Integer = LogItemSequence.GetSequenceBaseFromUtcDateTime(Me._LastHourUtc)
 
-        Dim displayItems = Await currentLog.ReadDisplayItemsForHoursAsync(firsteSequenceBaseAsTicks, lastSequenceBaseAsTicks, True, silentMode)
+        Dim displayItems = Await currentLog.ReadDisplayItemsForHoursAsync(firstHourSequenceBase, lastHourSequenceBase, True, silentMode)
 
         ' The items are stored even when the display is not updated, because the hours-changed
         ' handler filters against them.
