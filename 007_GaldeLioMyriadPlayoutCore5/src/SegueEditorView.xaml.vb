@@ -1061,18 +1061,18 @@ Public Class SegueEditorView
 			' HandleSegItemMove.
 			If .LeftMouseDownTime >= TimeSpan.Zero Then
 				Dim newPos As TimeSpan = SegueEditor.FirstVisibleTime + TimeSpan.FromTicks(position.X / element.ActualWidth * _SegueEditor.VisibleLength.Ticks)
-				' isSameTime holds the negation of IsTimeNear for the press and release times with
-				' 0.2. The playback choice below depends on that value, not on the name.
-				Dim isSameTime As Boolean = Not IsTimeNear(.LeftMouseDownTime, newPos, 0.2)
+				' The item was moved when it is released more than 0.2 s along the timeline from
+				' where it was pressed.
+				Dim wasMoved As Boolean = Not IsTimeNear(.LeftMouseDownTime, newPos, 0.2)
 				item.LeftMouseDownTime = TimeSpan.FromSeconds(-1)
 				' With AutoStartPlayback on, playback starts; otherwise the segue is stopped.
-				' Either way this happens only when isSameTime is True.
+				' Either way this happens only when the item was moved.
 				If CurrentUser?.Preferences?.SegEdit?.AutoStartPlayback Then
-					If (isSameTime) Then
+					If (wasMoved) Then
 						_SegueEditor.StartPlayback()
 					End If
 				Else
-					If isSameTime Then _SegueEditor.StopSegueAsyncByUser()
+					If wasMoved Then _SegueEditor.StopSegueAsyncByUser()
 				End If
 
 			End If
