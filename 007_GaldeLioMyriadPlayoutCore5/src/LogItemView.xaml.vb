@@ -62,9 +62,8 @@ Public Class LogItemView
 
 	Public Event FillThisHourClicked(sender As Object, e As RoutedEventArgs)
 
-	Private Sub FillThisHourButton_Click(sender As Object, e As RoutedEventArgs) Handles FillThisHourLink.Click
-		' The sender becomes this row. The Hyperlink is not a Button, so the handler name does not
-		' match the control type.
+	Private Sub FillThisHourLink_Click(sender As Object, e As RoutedEventArgs) Handles FillThisHourLink.Click
+		' The sender becomes this row.
 		RaiseEvent FillThisHourClicked(Me, e)
 	End Sub
 
