@@ -100,7 +100,7 @@ Partial Public Class MediaLibraryViewModel
 
 	Public Event SelectedMediaItemChangedEvent As SelectedMediaItemChangedEventEventHandler
 
-	Private Sub _SearchResultsMediaItemsViewModel_SelectedMediaItemChanged(sender As MediaItemsViewModel, selectedItem As MediaItemViewModel) Handles _FilteredDisplayItems.SelectedMediaItemChangedEvent
+	Private Sub _FilteredDisplayItems_SelectedMediaItemChanged(sender As MediaItemsViewModel, selectedItem As MediaItemViewModel) Handles _FilteredDisplayItems.SelectedMediaItemChangedEvent
 		' The CanExecute of SearchSimilarCommand depends on the selected item, so every command is
 		' re-evaluated on each selection change.
 		HelperWpf.RaiseAllDelegateCommandCanExecutes(Me)
