@@ -42,7 +42,7 @@ Public Class StationAttributesWindow
             Public ReadOnly Property ItemType As MediaItemTypes
 
             Private _AttributeTypeInfo As MyriadMediaEngineCore5.AttributeTypeInfo
-            Public Property dii As MyriadMediaEngineCore5.AttributeTypeInfo
+            Public Property TypeInfo As MyriadMediaEngineCore5.AttributeTypeInfo
                 Get
                     Return _AttributeTypeInfo
                 End Get
@@ -53,7 +53,7 @@ Public Class StationAttributesWindow
 
             Friend Sub New(ByVal itemType As MediaItemTypes, ByVal attrTypeInfo As MyriadMediaEngineCore5.AttributeTypeInfo)
                 _ItemType = itemType
-                Me.dii = attrTypeInfo
+                Me.TypeInfo = attrTypeInfo
             End Sub
 
             Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
@@ -196,8 +196,8 @@ Public Class StationAttributesWindow
 
             ' Create a new LOCAL Description for this Attribute.
             '   When the user saves things this will be copied to the database if it is ok.
-            Dim newAttribute As New StationAttribute(_StationId, ati.ItemType, ati.dii.AttributeType, nextAttributeNumber,
-                                                     $"{ati.ItemType.ToString} {ati.dii.Description} {nextAttributeNumber.ToString}")
+            Dim newAttribute As New StationAttribute(_StationId, ati.ItemType, ati.TypeInfo.AttributeType, nextAttributeNumber,
+                                                     $"{ati.ItemType.ToString} {ati.TypeInfo.Description} {nextAttributeNumber.ToString}")
             newAttribute.BackColor = MyriadDatabase.GetCategoryDefaultColours(CType(newAttribute.ItemType, MyriadItemTypes), newAttribute.AttributeNumber)
 
             Dim newAttributeSettings As New AttributeSettings(newAttribute)
@@ -297,13 +297,13 @@ Public Class StationAttributesWindow
             If response <> MessageBoxResult.No Then
                 Dim itemTypeAttributes = _AllItemTypeAttributes.Where(Function(s) s.ItemType = attr.Attribute.ItemType).FirstOrDefault
                 If itemTypeAttributes IsNot Nothing Then
-                    Dim attrTypeItems = itemTypeAttributes.Items.Where(Function(t) t.dii.AttributeType = attr.Attribute.AttributeType).FirstOrDefault
+                    Dim attrTypeItems = itemTypeAttributes.Items.Where(Function(t) t.TypeInfo.AttributeType = attr.Attribute.AttributeType).FirstOrDefault
                     If attrTypeItems IsNot Nothing Then
                         ' Deletion is refused while any item still uses this attribute number.
-                        Dim itemCount = _MyriadDatabase.ReadItemCountUsingStationAttribute(_StationId, itemTypeAttributes.ItemType, attrTypeItems.dii.AttributeType, attr.Attribute.AttributeNumber, False)
+                        Dim itemCount = _MyriadDatabase.ReadItemCountUsingStationAttribute(_StationId, itemTypeAttributes.ItemType, attrTypeItems.TypeInfo.AttributeType, attr.Attribute.AttributeNumber, False)
                         If itemCount > 0 Then
                             MessageBox.Show(
-                                $"You cannot remove {EnumDescription(itemTypeAttributes.ItemType)} {attrTypeItems.dii.Description} {attr.Attribute.AttributeNumber.ToString} ('{attr.Attribute.Description}') from the database because it is currently in use by {itemCount.ToString} items.",
+                                $"You cannot remove {EnumDescription(itemTypeAttributes.ItemType)} {attrTypeItems.TypeInfo.Description} {attr.Attribute.AttributeNumber.ToString} ('{attr.Attribute.Description}') from the database because it is currently in use by {itemCount.ToString} items.",
                                 GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                         Else
                             ' Only the highest number is removed from the list, so numbering stays
@@ -475,15 +475,15 @@ Public Class StationAttributesWindow
                         ' blank Description is either re-created here or the save is abandoned.
                         If String.IsNullOrWhiteSpace(at.Attribute.Description) Then
                             Dim itemCount = .ReadItemCountUsingStationAttribute(_StationId,
-                                                                              iTypeAttrs.ItemType, atti.dii.AttributeType, at.Attribute.AttributeNumber, False)
+                                                                              iTypeAttrs.ItemType, atti.TypeInfo.AttributeType, at.Attribute.AttributeNumber, False)
                             If itemCount > 0 Then
-                                If MessageBox.Show($"{EnumDescription(iTypeAttrs.ItemType)} {atti.dii.Description} {at.Attribute.AttributeNumber.ToString} contains {itemCount.ToString} items so must have a Description.{vbNewLine}{vbNewLine}Do you want the Description to be re-created automatically?",
+                                If MessageBox.Show($"{EnumDescription(iTypeAttrs.ItemType)} {atti.TypeInfo.Description} {at.Attribute.AttributeNumber.ToString} contains {itemCount.ToString} items so must have a Description.{vbNewLine}{vbNewLine}Do you want the Description to be re-created automatically?",
                                                GetApplicationTitle, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
                                     ' Answering No leaves the window open with nothing written.
                                     Exit Sub
                                 End If
                                 ' Create a default Description to avoid Data violations in the database.
-                                at.Attribute.Description = $"{EnumDescription(iTypeAttrs.ItemType)} {atti.dii.Description} {at.Attribute.AttributeNumber.ToString}"
+                                at.Attribute.Description = $"{EnumDescription(iTypeAttrs.ItemType)} {atti.TypeInfo.Description} {at.Attribute.AttributeNumber.ToString}"
                             End If
                         End If
                     Next
