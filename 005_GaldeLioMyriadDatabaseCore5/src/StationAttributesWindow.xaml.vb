@@ -396,14 +396,14 @@ Public Class StationAttributesWindow
             End Select
 
             Dim itemTypeAttributes As New ItemTypeAttributes(isItemType)
-            For Each dii In _AllAttributeTypes
+            For Each typeInfo In _AllAttributeTypes
                 ' A fresh AttributeTypeInfo is made per item type, so each item type owns a
                 ' separate attribute list.
-                Dim attrTypeInfo As New ItemTypeAttributes.AttributeTypeInfo(isItemType, New AttributeTypeInfo(dii.AttributeType, dii.Description))
+                Dim attrTypeInfo As New ItemTypeAttributes.AttributeTypeInfo(isItemType, New AttributeTypeInfo(typeInfo.AttributeType, typeInfo.Description))
                 Dim attributesOrdered = attributesTask.Result.OrderBy(Function(i) i.AttributeNumber)          ' Can't rely on getting them back from the DB in order.
                 Dim attributes = attributesOrdered.Where(Function(i) i.StationId = _StationId And
                                                              i.ItemType = isItemType And
-                                                             i.AttributeType = dii.AttributeType)
+                                                             i.AttributeType = typeInfo.AttributeType)
                 ' Although MyriadFolders music attributes start at 3 (because of the pre-reserved Media Types), the Administrator Folders start at 1.
                 Dim nextAttributeNumber As Integer = 1
                 For Each attr In attributes
@@ -412,7 +412,7 @@ Public Class StationAttributesWindow
                     ' The placeholders have empty Descriptions, so Ok deletes them unless the user
                     ' names them.
                     For nextAttributeNumber = nextAttributeNumber To attr.AttributeNumber - 1
-                        Dim dummyStationAttribute = New StationAttribute(_StationId, isItemType, dii.AttributeType, nextAttributeNumber, "")
+                        Dim dummyStationAttribute = New StationAttribute(_StationId, isItemType, typeInfo.AttributeType, nextAttributeNumber, "")
                         dummyStationAttribute.BackColor = MyriadDatabase.GetCategoryDefaultColours(CType(dummyStationAttribute.ItemType, MyriadItemTypes), dummyStationAttribute.AttributeNumber)
                         ' Find the Attribute's RuleSet if any.
                         Dim dummyRuleSet = If(allRuleSets Is Nothing, Nothing, allRuleSets.Where(Function(r) r.SetType = ruleSetType And
