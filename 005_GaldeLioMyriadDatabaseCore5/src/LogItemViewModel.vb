@@ -683,8 +683,7 @@ Public Class LogItemViewModel
         Get
             If _LogItem Is Nothing Then Return ""
             With _LogItem
-                Dim retval As String = TrimmedTime(.EffectiveMainLength, TrimTimeParts.LHoursMinsSecsHundredths)
-                Return retval
+                Return TrimmedTime(.EffectiveMainLength, TrimTimeParts.LHoursMinsSecsHundredths)
             End With
         End Get
     End Property

@@ -107,8 +107,7 @@ Public Class ClockAssignmentSet
 
         ' Returns Nothing when no item matches. If several items share the hour, the first in
         ' list order wins.
-        Dim hourRec = ClockAssignmentItems.Where(Function(a) a.HourDateTimeUtc = hourDateTime).FirstOrDefault()
-        Return hourRec
+        Return ClockAssignmentItems.Where(Function(a) a.HourDateTimeUtc = hourDateTime).FirstOrDefault()
     End Function
 
 #End Region
