@@ -359,7 +359,7 @@ Partial Public Class MyriadLog
         Next
 
         Dim localResult As BooleanResult
-        localResult = CType(_MyriadDatabase, MyriadDatabase).WriteRejectedItems(logItem.RejectedItems, connection, transaction)
+        localResult = _MyriadDatabase.WriteRejectedItems(logItem.RejectedItems, connection, transaction)
 
         ___BRDebug.ExitMethod2(DebugThis, "")
         ' A missing result is reported as failure.

@@ -302,7 +302,7 @@ Partial Public Class MyriadLog
             ' The played time is converted to UTC here. ReferenceDateTimeUtc below is written
             ' as it stands.
             .Item("@PlayedDateUtc").Value = If(logItem.PlayedDateTime <> Nothing,
-                                                           DirectCast(logItem.PlayedDateTime, Date).ToUniversalTime,
+                                                           logItem.PlayedDateTime.ToUniversalTime,
                                                            DirectCast(DBNull.Value, Object))
             ' A zero PlayedLength equals Nothing for a TimeSpan and is stored as NULL.
             .Item("@PlayedLength").Value = If(logItem.PlayedLength = Nothing,
