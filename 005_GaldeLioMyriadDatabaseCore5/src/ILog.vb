@@ -163,7 +163,7 @@ Public Interface ILog
         ' A value that cannot be converted leaves HourMode at its default instead of failing the
         ' whole read.
         Try
-          HourMode = CType(.Information(1), DbCoreShared.QaeModeEnum)
+          HourMode = CType(.Information(LogItem.InfoKeyEnum.QAELogMode), DbCoreShared.QaeModeEnum)
         Catch ex As Exception
 
         End Try
@@ -276,7 +276,7 @@ Public Interface ILog
         .ReferenceDateTimeUtc = hourStartItem.HourStartDateTimeUtc
         .ItemTitle = hourStartItem.ShowTitle
         .ItemReference = hourStartItem.ShowReference
-        .Information(1) = hourStartItem.HourMode
+        .Information(LogItem.InfoKeyEnum.QAELogMode) = hourStartItem.HourMode
         .InformationString(3) = hourStartItem.ShiftsString
         If hourStartItem.SelectedAskedYear IsNot Nothing Then
           .Information(2) = hourStartItem.SelectedAskedYear.Value

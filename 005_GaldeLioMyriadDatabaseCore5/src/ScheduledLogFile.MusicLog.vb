@@ -84,7 +84,7 @@ Partial Public Class ScheduledLogFile
                     If Left(line, 1) = "+" Then
                         If liveassistlogitem IsNot Nothing Then
                             With liveassistlogitem
-                                .Information(1) = currentQaeMode
+                                .Information(LogItem.InfoKeyEnum.QAELogMode) = currentQaeMode
                                 .ItemFlags = .ItemFlags Or LogItemFlagsEnum.HourScheduled
                             End With
                             liveassistlogitem = Nothing 'start a new record.
@@ -347,7 +347,7 @@ Partial Public Class ScheduledLogFile
                 sr.Close()
                 If liveassistlogitem IsNot Nothing Then
                     With liveassistlogitem
-                        .Information(1) = currentQaeMode
+                        .Information(LogItem.InfoKeyEnum.QAELogMode) = currentQaeMode
                         .ItemFlags = .ItemFlags Or LogItemFlagsEnum.HourScheduled
                     End With
                     liveassistlogitem = Nothing 'start a new record.

@@ -176,7 +176,7 @@ Partial Public Class ScheduledLogFile
                                     ' 3 - Interruption AutoFade
                                     ' 4 - Total Duration All Items After this Hour UpTo Next Hour
                                     ' 5 - Exhibited Duration
-                                    .Information(1) = CInt(LastHourMode)
+                                    .Information(LogItem.InfoKeyEnum.QAELogMode) = CInt(LastHourMode)
                                     .ItemFlags = .ItemFlags Or LogItemFlagsEnum.HourScheduled
                                 End With
                                 LastHourStartItem = Nothing
@@ -488,7 +488,7 @@ Partial Public Class ScheduledLogFile
                         ' 3 - Interruption AutoFade
                         ' 4 - Total Duration All Items After this Hour UpTo Next Hour
                         ' 5 - Exhibited Duration
-                        .Information(1) = CInt(LastHourMode)
+                        .Information(LogItem.InfoKeyEnum.QAELogMode) = CInt(LastHourMode)
                         .ItemFlags = .ItemFlags Or LogItemFlagsEnum.HourScheduled
                     End With
                     LastHourStartItem = Nothing
