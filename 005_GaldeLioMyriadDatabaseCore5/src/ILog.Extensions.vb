@@ -4,7 +4,7 @@ Imports System.Runtime.CompilerServices
 ''' The shorter forms of the log's calls that the playout's pad makes for its user: errors are
 ''' shown, and an hour the user adds is noted in the log's history.
 ''' </summary>
-Public Module ILogPlayoutViews
+Public Module ILogExtensions
 
     ''' <summary>The start item of the hour (Nothing when the log has no such hour).</summary>
     <Extension>
