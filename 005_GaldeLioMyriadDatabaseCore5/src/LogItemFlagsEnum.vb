@@ -1,5 +1,5 @@
 ''' <summary>
-''' Bits 0, 1, 3-7, 12, 14 and 15 are taken. A new flag must use a free bit (2, 8-11, 13) or it
+''' Bits 0, 1, 3-8, 12, 14 and 15 are taken. A new flag must use a free bit (2, 9-11, 13) or it
 ''' merges with an existing one.
 ''' </summary>
 <Flags>
