@@ -4,7 +4,7 @@ Imports GaldeLio.Common5
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
 
-' Moved down from 007 so that 005's favourite set lists can hold it; its namespace stays the playout's.
+' Kept in this assembly so that the favourite set lists here can hold it; its namespace is the playout's.
 Namespace Global.GaldeLio.MyriadPlayoutCore5
 
 ''' <summary>

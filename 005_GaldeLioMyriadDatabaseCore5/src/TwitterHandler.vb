@@ -3,7 +3,7 @@ Imports System.Windows
 Imports GaldeLio.Common5
 Imports LinqToTwitter
 
-' Moved down from 007 (which uses it too) for the notifications' Twitter channel; its namespace stays.
+' Kept in this assembly for the notifications' Twitter channel (the playout uses it too); its namespace is the playout's.
 Namespace Global.GaldeLio.MyriadPlayoutCore5
 
 ''' <summary>
