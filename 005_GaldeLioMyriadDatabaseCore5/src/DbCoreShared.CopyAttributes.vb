@@ -187,7 +187,7 @@ Partial Public Class DbCoreShared
                                 ' And finally update the items in the database
 
                                 If mediaItemL.ItemScheduling IsNot Nothing AndAlso
-                                        mediaItemL?.ItemScheduling?.TryGetValue(sourceStation.StationId, mediaItemSchedulingStationCheckL) Then ' See bug #3823
+                                        mediaItemL?.ItemScheduling?.TryGetValue(sourceStation.StationId, mediaItemSchedulingStationCheckL) Then
                                     'It's OK, the object is valid
                                     mediaItemL.ItemScheduling.Remove(stationL.StationId) 'Remove the record for the destination station, so that we can instate one based on the one from the source, but with the dest station ID
                                     ' The source record is cloned through its XML, so the
@@ -207,7 +207,7 @@ Partial Public Class DbCoreShared
                             ' been added to ItemScheduling.
                             If writeOutItemSchedulingL Then databaseLocal.Media.WriteItemSchedulingInternal(mediaItemL, dbc, transL, silentMode)
 
-                            ' See bug #3018: If we need to change any details to write out, then we need to update the item last changed date.
+                            ' If we need to change any details to write out, then we need to update the item last changed date.
                             If anyInhibitsCopiedL Or writeOutItemSchedulingL Then
                                 Await databaseLocal.Media.WriteItemLastUpdatedAsync(mediaItemL.MediaId, Date.UtcNow, silentMode)
                             End If

@@ -19,7 +19,7 @@ Partial Public Class MyriadDatabase
         '##    
         '##
         '## MAINTENANCE HISTORY:
-        '##    2020/01/16 -  First implementation (work item:1477)
+        '##    2020/01/16 -  First implementation
         '##
         '############################################################################
         EnterMethod2(DebugMode.Normal, "", "ReadLocationInfosAsync", "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Database\MyriadDatabase.vb", 4859)
@@ -111,7 +111,7 @@ Partial Public Class MyriadDatabase
         '##    
         '##
         '## MAINTENANCE HISTORY:
-        '##    2020/01/16 -  First implementation (work item:1477)
+        '##    2020/01/16 -  First implementation
         '##
         '############################################################################
         EnterMethod2(DebugMode.Normal, "", "UpdateLocationsAsync", "D:\Developer\Repos\MyriadPlayout5\MyriadDatabaseCore5\Database\MyriadDatabase.vb", 4971)

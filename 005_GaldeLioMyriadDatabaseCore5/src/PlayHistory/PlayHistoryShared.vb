@@ -57,7 +57,7 @@ Namespace PlayHistory
                     ' Defaults apply when a setting is absent: one row per play, a comma
                     ' separator, and previews excluded.
                     reportFormat.CollateResults = ReadSettingFromXml(rootElement, "./settings/collateResults", False)
-                    reportFormat.CsvExportSeparator = RestoreTypographics2(ReadSettingFromXml(rootElement, "./settings/csvExportSeparator", ",")) 'KL-195
+                    reportFormat.CsvExportSeparator = RestoreTypographics2(ReadSettingFromXml(rootElement, "./settings/csvExportSeparator", ","))
                     reportFormat.IncludePreview = ReadSettingFromXml(rootElement, "./settings/includePreview", False)
 
                     'Read the version

@@ -529,7 +529,7 @@ Public MustInherit Class AudioRecorderBase
             End If
         End Set
     End Property
-    Protected _OpenedFileCounter As Integer ' increments every time new file is opened - done to overcome problems with event timing and the status of the audioengine to prevent unnecessary event processing see RAFF-1287
+    Protected _OpenedFileCounter As Integer ' increments every time new file is opened - done to overcome problems with event timing and the status of the audioengine to prevent unnecessary event processing
 
     Private _DestinationFilename As String
     Public Property DestinationFilename As String
