@@ -137,7 +137,7 @@ Namespace Splits
 
 #Region "Play and cue item"
 
-		Public Overrides Function CloseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function CloseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 
 			' The event arguments are built before anything is cleared, so the close event carries
 			' the closed item and its log reference.
@@ -184,7 +184,7 @@ Namespace Splits
 			Return Task.FromResult(True)
 		End Function
 
-		Public Overrides Function ReCueAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function ReCueAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' no-op
 			Return Task.FromResult(True)
 		End Function
@@ -218,7 +218,7 @@ Namespace Splits
 			Return Task.FromResult(True)
 		End Function
 
-		Public Overrides Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function PlayAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' set the state
 			State.Status = MediaPlayerState.StatusEnum.Playing
 			' Resetting the start time means a cued item is timed from when this call is made, not
@@ -235,7 +235,7 @@ Namespace Splits
 			Return Task.FromResult(True)
 		End Function
 
-		Public Overrides Function PauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function PauseAsync(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' no operation for this player
 			Return Task.FromResult(False)
 		End Function
@@ -274,22 +274,22 @@ Namespace Splits
 			Return Task.FromResult(False)
 		End Function
 
-		Public Overrides Function SeekActualPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function SeekActualPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' no operation for this player
 			Return Task.FromResult(False)
 		End Function
 
-		Public Overrides Function SeekActualPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function SeekActualPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' no operation for this player
 			Return Task.FromResult(False)
 		End Function
 
-		Public Overrides Function SeekPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function SeekPositionAsync(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' no operation for this player	
 			Return Task.FromResult(False)
 		End Function
 
-		Public Overrides Function SeekPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = 0) As Task(Of Boolean)
+		Public Overrides Function SeekPercentAsync(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System) As Task(Of Boolean)
 			' no operation for this player
 			Return Task.FromResult(False)
 
