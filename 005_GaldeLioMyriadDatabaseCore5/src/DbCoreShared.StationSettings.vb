@@ -211,7 +211,7 @@ Partial Public Class DbCoreShared
                             ' and only their values change on each pass of the loop.
                             Using connectionscommand = New SqlCommand(ConnectionsCommandText, dbconn, useless)
                                 connectionscommand.Parameters.AddWithValue("@StationId", settings.SettingsStationId)
-                                connectionscommand.Parameters.Add("@ConnectionType", SqlDbType.Int).Value = CType(0, ConnectionTypeEnum)
+                                connectionscommand.Parameters.Add("@ConnectionType", SqlDbType.Int).Value = ConnectionTypeEnum.None
                                 connectionscommand.Parameters.Add("@ConnectionNumber", SqlDbType.Int).Value = 0
                                 connectionscommand.Parameters.Add("@ComputerAddress", SqlDbType.NVarChar).Value = ""
                                 connectionscommand.Parameters.Add("@ComputerPort", SqlDbType.Int).Value = 0

@@ -211,7 +211,7 @@ Partial Public Class ScheduledLogFile
                                     Integer.TryParse(mediaExternalRef, mediaId)
                                 End If
 
-                                Dim mediaType = CType(0, MyriadItemTypes)
+                                Dim mediaType = MyriadItemTypes.Empty
                                 Dim itemChainType = LogItemChainTypeEnum.Auto
 
                                 ' Type offsets apply only to positive ids, and the main log offset
