@@ -136,7 +136,7 @@ Public Class MultiTrackExport
             _duckedVolume = settings.PlayerVolumes.DuckedVolume / 100
             _NormalFadeDuration = _MyriadLog.StationSettings.AutoTrim.AudioNormalFadeDuration
         Catch ex As Exception
-            _SessionVolume = 100
+            _SessionVolume = 1
             _sessionFrequency = 44100
             AppendException2(ex)
         Finally
