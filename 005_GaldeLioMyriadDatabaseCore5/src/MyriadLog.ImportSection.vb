@@ -222,7 +222,7 @@ Partial Public Class MyriadLog
         'Tidy Up
         logItems = Nothing
         If cancel Then
-            If importParams.SilentMode = False Then MsgBox("An error occurred during the import.  All changes that were made have been rolled back!", MsgBoxStyle.Exclamation)
+            If importParams.SilentMode = False Then MsgBox("An error occurred during the import.  The hours it had added have been removed again, but any existing hour it had already overwritten is not restored!", MsgBoxStyle.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed during import, rolled back")
             Return False
         End If
