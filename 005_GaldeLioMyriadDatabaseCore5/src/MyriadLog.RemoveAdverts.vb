@@ -68,7 +68,7 @@ Partial Public Class MyriadLog
                         Return New RemoveAdvertsResult(False)
                     End If
                     '--------- Mark the hour as edited by the CB ------------------------
-                    Dim sequence = GetSequenceWithHourStartIndex(params.FirstHourUtc)
+                    Dim sequence = GetSequenceWithHourStartIndex(localTime)
                     ItemEditedUpdateTimes(sequence, Nothing, False, False, silentMode)
 
                     '--- Increment the hour, and clean up variables ---
