@@ -276,12 +276,12 @@ Partial Public Class MyriadLog
 
                     'write the new values into the command variables
                     With .LogItem
-                        ' These stamps are set on the item before SetValuesIntoLogCommand copies
-                        ' its values into the command, so they must come first.
                         .LastModifiedDateTime = Date.UtcNow
-                        .CreatedDateTime = Date.UtcNow
                     End With
                     SetValuesIntoLogCommand(.LogItem, com, True)
+                    ' The update command writes CreatedDateUtc too, so an existing item keeps its
+                    ' own creation time. An item without one gets the time the command was made.
+                    If .LogItem.CreatedDateTime > SqlTypes.SqlDateTime.MinValue.Value Then com.Parameters("@CreatedDateUtc").Value = .LogItem.CreatedDateTime.ToUniversalTime
 
                     'save the item
                     Try
