@@ -389,6 +389,15 @@ ELSE
 
                       'load the settings from the json text
                       Dim settingsText As String = DatabaseFn.SafeItem(dr, "Settings", "")
+                      If settingsText > "" Then
+                        Try
+                          newItem.SettingsBase = JsonConvert.DeserializeObject(Of SubscriptionSettings)(settingsText)
+
+                        Catch ex As Exception
+                          ___BRDebug.ReportError("reading the settings for a Notification Subscription", ex, True)
+                        End Try
+
+                      End If
                     End With
 
                     'add it
