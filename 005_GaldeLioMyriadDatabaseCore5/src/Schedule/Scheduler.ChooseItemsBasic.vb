@@ -77,6 +77,16 @@ Partial Public Class Scheduler
                     Next
                 End If
 
+                ' These defaults apply before the hour-start item below reads
+                ' DestinationDateTimeUtc, and before clockParams, the SQL parameters and the hour
+                ' filter read both values.
+                If params.DateTimeUtcToSeparateFrom.Equals(Date.MinValue) Then
+                    params.DateTimeUtcToSeparateFrom = Date.UtcNow
+                End If
+                If params.DestinationDateTimeUtc.Equals(Date.MinValue) Then
+                    params.DestinationDateTimeUtc = params.DateTimeUtcToSeparateFrom
+                End If
+
                 If params.ExpectedUse = ChooseItemsParams.ExpectedUseEnum.KeepClockFull Then
                     ' The hour start is the destination truncated to its UTC hour: 14:37 UTC gives
                     ' 14:00 on the same date.
@@ -162,16 +172,6 @@ Partial Public Class Scheduler
                     For Each itm In params.Clock.ClockItems
                         itemsFound.Add(itm.DeepCopy)
                     Next
-                End If
-
-                ' These defaults apply after the hour-start item above has read
-                ' DestinationDateTimeUtc. They must stay before clockParams is built and before
-                ' the SQL parameters and the hour filter read both values.
-                If params.DateTimeUtcToSeparateFrom.Equals(Date.MinValue) Then
-                    params.DateTimeUtcToSeparateFrom = Date.UtcNow
-                End If
-                If params.DestinationDateTimeUtc.Equals(Date.MinValue) Then
-                    params.DestinationDateTimeUtc = params.DateTimeUtcToSeparateFrom
                 End If
 
                 Dim clockParams As New ChooseClockItemsParams(params, itemsFound, MyriadLog, IsSchedulePlusEnabled)

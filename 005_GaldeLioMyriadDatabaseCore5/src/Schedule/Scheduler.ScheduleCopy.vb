@@ -86,6 +86,16 @@ Partial Public Class Scheduler
                     Next
                 End If
 
+                ' These defaults must be set before the hour start item, the hour mask and the
+                ' query window below are built from DestinationDateTimeUtc.
+                If params.DateTimeUtcToSeparateFrom.Equals(DateTime.MinValue) Then
+                    params.DateTimeUtcToSeparateFrom = DateTime.UtcNow
+                End If
+
+                If params.DestinationDateTimeUtc.Equals(DateTime.MinValue) Then
+                    params.DestinationDateTimeUtc = params.DateTimeUtcToSeparateFrom
+                End If
+
                 If params.ExpectedUse = ChooseItemsParams.ExpectedUseEnum.HourSchedule Then
                     Dim item As ILog.HourStartItem = New ILog.HourStartItem
                     If String.IsNullOrWhiteSpace(params.Clock.ClockName) Then
@@ -193,16 +203,6 @@ Partial Public Class Scheduler
                     End If
 
                 Next
-
-                ' These defaults must be set before the hour mask and the query window below are
-                ' built from DestinationDateTimeUtc.
-                If params.DateTimeUtcToSeparateFrom.Equals(DateTime.MinValue) Then
-                    params.DateTimeUtcToSeparateFrom = DateTime.UtcNow
-                End If
-
-                If params.DestinationDateTimeUtc.Equals(DateTime.MinValue) Then
-                    params.DestinationDateTimeUtc = params.DateTimeUtcToSeparateFrom
-                End If
 
                 Dim ClockParams As ChooseClockItemsParams = New ChooseClockItemsParams(params, logItems, aLog, schedulePlusMode)
 
