@@ -87,8 +87,8 @@ Partial Public Class Scheduler
           If clock.SongCategoryRules.TryGetValue(uiRuleSet.AttributeNumber, defaultRuleSet) Then
             If defaultRuleSet.OverrideDefaultRules Then
               For Each defaultRule In defaultRuleSet.Rules
-                ' Rules are matched only on IsHybrid, so after this at most one rule per IsHybrid
-                ' value is kept for each clock rule.
+                ' Rules are matched on RuleNumber, so after this at most one rule of each clock
+                ' rule's number is kept.
                 Dim clonedRules As List(Of Rules.RuleBase) = uiRuleSet.Rules.Where(Function(rule) rule.RuleNumber = defaultRule.RuleNumber).ToList
                 ' The clock's own rule instance is added here.
                 If clonedRules.Count = 0 Then
