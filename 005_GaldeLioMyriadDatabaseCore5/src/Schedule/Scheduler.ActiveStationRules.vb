@@ -123,6 +123,7 @@ Partial Public Class Scheduler
                   uiRuleSet.Rules.Add(defaultRule)
                 Else
                   clonedRules.First.SetSettings(defaultRule.GetSettings)
+                  clonedRules.First.IsBreakable = defaultRule.IsBreakable
                   'Delete all the others (earlier this one was assumed to carry all the info needed)
                   For Each del In clonedRules.Skip(1)
                     uiRuleSet.Rules.Remove(del)
