@@ -239,8 +239,8 @@ Public Class ContactViewModel
 
 	Private _SelectedContactCategory As BrComboBoxItem
 	''' <summary>
-	''' Selecting Nothing leaves the contact's Category unchanged. A non-null selection needs
-	''' Contact to be set.
+	''' Selecting Nothing, or selecting with no Contact set, leaves the contact's Category
+	''' unchanged.
 	''' </summary>
 	Public Property SelectedContactCategory As BrComboBoxItem
 		Get
@@ -254,7 +254,7 @@ Public Class ContactViewModel
 				_SelectedContactCategory = value
 
 				' Update the contact object
-				If _SelectedContactCategory IsNot Nothing Then _Contact.Category = _SelectedContactCategory.Key
+				If _SelectedContactCategory IsNot Nothing AndAlso _Contact IsNot Nothing Then _Contact.Category = _SelectedContactCategory.Key
 
 				' Raise an event
 				NotifyPropertyChanged("SelectedContactCategory")
@@ -434,7 +434,7 @@ Public Class ContactViewModel
 				_SecurityGroup = value
 
 				' Update the security reference
-				If value IsNot Nothing Then _Contact.SecurityGroup = value.Reference
+				If value IsNot Nothing AndAlso _Contact IsNot Nothing Then _Contact.SecurityGroup = value.Reference
 				NotifyPropertyChanged("SecurityGroup")
 			End If
 		End Set

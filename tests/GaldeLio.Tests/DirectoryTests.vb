@@ -159,6 +159,18 @@ Public Class DirectoryContactTests
     End Sub
 
     <Fact>
+    Public Sub GroupAndCategoryLoadIntoAViewModelWithoutAContact()
+        Dim directory = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(DirectoryDatabase)), DirectoryDatabase)
+        Dim vm As New ContactViewModel(directory)
+        Dim operators As New SecurityGroup With {.Reference = 3, .Description = "Operators"}
+        vm.SecurityGroups = New ObjectModel.ObservableCollection(Of SecurityGroup) From {operators}
+        Assert.Same(operators, vm.SecurityGroup)
+        Dim news As New BrComboBoxItem With {.Key = 2, .Value = "News"}
+        vm.SelectedContactCategory = news
+        Assert.Same(news, vm.SelectedContactCategory)
+    End Sub
+
+    <Fact>
     Public Sub PermissionsRoundTripThroughTheList()
         Dim permissions As New PermissionsList
         Dim rights As New DirectoryPermissions With {.CanEditContacts = False}
