@@ -20,7 +20,7 @@ Public Class ChangePasswordWindow
                 Throw New ArgumentException("The current password is incorrect.")
             End If
 
-            If Md5IsSame(CurrentPasswordBox.Password.ToLower, CreateMd5Hash(NewPasswordBox.Password).ToLower) Then
+            If Md5IsSame(CurrentPasswordBox.Password, CreateMd5Hash(NewPasswordBox.Password).ToLower) Then
                 Throw New ArgumentException("The new password is the same as the existing password.")
             End If
 
