@@ -845,8 +845,8 @@ Public Module Multimedia5Shared
                     ' then removed, and a failed delete is ignored.
                     If .WavFormatTag = AudioFormat.WavFormatTagsEnum.IMA_ADPCM Then
                         Dim newTempFilename As String = GetTempFilename("WAV")
-                        ' If the template cannot be created, fileFormat stays DEFAULT, no file is
-                        ' created below, and the function still returns True.
+                        ' If the template cannot be created, no file is created and the function
+                        ' returns False.
                         If CreateWavFile(newTempFilename, .SampleRate, .Channels, .WavFormatTag) Then
                             fileFormat = PSqAUDIOFILE2Lib.FormatTypeConstants.WAV
                             newFile.SetFormatLikeSample(newTempFilename)
@@ -855,6 +855,9 @@ Public Module Multimedia5Shared
                             Catch ex As Exception
                                 'ignore any errors
                             End Try
+                        Else
+                            ExitMethod("Failed to create the template file")
+                            Return False
                         End If
                     Else
                         fileFormat = PSqAUDIOFILE2Lib.FormatTypeConstants.WAV
@@ -1057,12 +1060,14 @@ Public Module Multimedia5Shared
                 ' The handle is closed whether or not every chunk step succeeded.
                 mmioClose(hmmio, 0)
                 hmmio = 0
+            Else
+                result = MultimediaApi.MMSYSERREnum.MMSYSERR_ERROR
             End If
         End If
         ' Every path after the allocation reaches this line, so the buffer is always freed.
         FreeHGlobal(bufPWFX)
         ExitMethod()
-        Return True
+        Return result = MultimediaApi.MMSYSERREnum.MMSYSERR_NOERROR
     End Function
 
 #End Region
