@@ -3,7 +3,7 @@ Imports GaldeLio.Common5
 
 ''' <summary>
 ''' Holds devices keyed by index. The availability search looks up every key from its start
-''' index to its last index, so keys are expected to run from 1 to Count without gaps.
+''' index to its last index within keys 1 to the highest key, skipping missing keys.
 ''' </summary>
 Public Class MediaDevices
     Implements INotifyPropertyChanged
@@ -67,10 +67,10 @@ Public Class MediaDevices
 
     'Returns -1 if everything is running and busy.
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum) As Integer
-        Return GetAvailableDeviceIndex(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, Devices.Count, False)
+        Return GetAvailableDeviceIndex(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, Devices.Keys.DefaultIfEmpty.Max, False)
     End Function
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum) As Integer
-        Return GetAvailableDeviceIndex(mediaContentType, minimumStatus, 1, Devices.Count, False)
+        Return GetAvailableDeviceIndex(mediaContentType, minimumStatus, 1, Devices.Keys.DefaultIfEmpty.Max, False)
     End Function
     Public Function GetAvailableDeviceIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer) As Integer
         Return GetAvailableDeviceIndex(mediaContentType, minimumStatus, startIndex, lastIndex, False)
@@ -83,7 +83,9 @@ Public Class MediaDevices
         ' The direction comes from the raw startIndex and lastIndex, before ToRange, and the
         ' bounds are evaluated once. For example, with 4 devices, start 4 and last 2 step by
         ' -1 and test 4, 3 and 2, returning the first match.
-        For d As Integer = ModGeneral.ToRange(startIndex, 1, _Devices.Count) To ModGeneral.ToRange(lastIndex, 1, _Devices.Count) Step IIf(startIndex > lastIndex, -1, 1)
+        Dim maxKey As Integer = _Devices.Keys.Max
+        For d As Integer = ModGeneral.ToRange(startIndex, 1, maxKey) To ModGeneral.ToRange(lastIndex, 1, maxKey) Step IIf(startIndex > lastIndex, -1, 1)
+            If Not _Devices.ContainsKey(d) Then Continue For
             Dim TestDevice As MediaDeviceBase = _Devices.Item(d)
             ' With skipDevicesWithLogReference set, a device already holding a positive
             ' LogReference is passed over even when its status qualifies.
@@ -97,7 +99,7 @@ Public Class MediaDevices
 
     'Returns nothing if everything is running and busy.
     Public Function GetAvailableDevice(ByVal mediaContentType As MediaItem.ContentTypesEnum) As MediaDeviceBase
-        Return GetAvailableDevice(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, Devices.Count)
+        Return GetAvailableDevice(mediaContentType, MediaDeviceBase.StatusBaseEnum.Closed, 1, Devices.Keys.DefaultIfEmpty.Max)
     End Function
     Public Function GetAvailableDevice(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaDeviceBase.StatusBaseEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer) As MediaDeviceBase
         Return GetAvailableDevice(mediaContentType, minimumStatus, startIndex, lastIndex, False)
