@@ -342,6 +342,7 @@ Partial Public Class MediaEngineSettings
 
                 ElseIf WasDeviceName.IndexOf("Lynx", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
                     Dim WasInCaps As New MultimediaApi.WAVEOUTCAPS
+                    MultimediaApi.waveOutGetDevCaps(PsStreamWas4.FindMatchingWaveOutDeviceWas(WasDevice), WasInCaps, Marshal.SizeOf(WasInCaps))
                     If WasInCaps.wMid = &HD4 And (WasInCaps.wPid And &HFFS) > 0 Then
                         SoundDevice = ASUseLynx(setNumberPlayers)
                         If SoundDevice Then Exit For
