@@ -83,7 +83,7 @@ Public Class MediaDevices
         ' The direction comes from the raw startIndex and lastIndex, before ToRange, and the
         ' bounds are evaluated once. For example, with 4 devices, start 4 and last 2 step by
         ' -1 and test 4, 3 and 2, returning the first match.
-        Dim maxKey As Integer = _Devices.Keys.Max
+        Dim maxKey As Integer = _Devices.Keys.DefaultIfEmpty.Max
         For d As Integer = ModGeneral.ToRange(startIndex, 1, maxKey) To ModGeneral.ToRange(lastIndex, 1, maxKey) Step IIf(startIndex > lastIndex, -1, 1)
             If Not _Devices.ContainsKey(d) Then Continue For
             Dim TestDevice As MediaDeviceBase = _Devices.Item(d)

@@ -762,8 +762,8 @@ Partial Public Class MediaEngine
 
 #Region "Terminate Players"
     ''' <summary>
-    ''' Players are taken from the highest key down, which assumes the keys run from 1 to Count. The
-    ''' loop ends only when the collection is empty.
+    ''' Players are taken one at a time under the last key, the one that is then removed, so a
+    ''' removed player leaves no gap to fail on. The loop ends only when the collection is empty.
     ''' </summary>
     Public Async Function TerminatePlayersAsync() As Task
 
@@ -772,7 +772,7 @@ Partial Public Class MediaEngine
             Try
                 Dim players As MediaPlayers = _MediaPlayers
                 While players.Players.Count <> 0
-                    Dim player As MediaPlayerBase = players.Players(players.Players.Count)
+                    Dim player As MediaPlayerBase = players.Players(players.Players.Keys(players.Players.Count - 1))
 
                     'if player is local
                     If PlayersType = PlayerTypeEnum.Local AndAlso player.State.HasContent Then
@@ -796,7 +796,7 @@ Partial Public Class MediaEngine
             Try
                 Dim recorders As MediaDevices = _MediaRecorders
                 While recorders.Devices.Count <> 0
-                    Dim recorder As MediaRecorderAudio = CType(recorders.Devices(recorders.Devices.Count), MediaRecorderAudio)
+                    Dim recorder As MediaRecorderAudio = CType(recorders.Devices(recorders.Devices.Keys(recorders.Devices.Count - 1)), MediaRecorderAudio)
                     ' An unfinished recording is abandoned before its recorder is terminated.
                     If recorder.MediaItem IsNot Nothing Then
                         recorder.AbandonRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)

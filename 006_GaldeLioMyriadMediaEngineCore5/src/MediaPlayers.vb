@@ -63,10 +63,10 @@ Public Class MediaPlayers
         Return (From t As MediaPlayerBase In _Players.Values Where t.State.Status <= minimumStatus Select t).Count
     End Function
     Function GetAvailablePlayerIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum) As Integer
-        Return GetAvailablePlayerIndex(mediaContentType, MediaPlayerState.StatusEnum.Closed, 1, _Players.Count, False)
+        Return GetAvailablePlayerIndex(mediaContentType, MediaPlayerState.StatusEnum.Closed, 1, _Players.Keys.DefaultIfEmpty.Max, False)
     End Function
     Function GetAvailablePlayerIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaPlayerState.StatusEnum) As Integer
-        Return GetAvailablePlayerIndex(mediaContentType, minimumStatus, 1, _Players.Count, False)
+        Return GetAvailablePlayerIndex(mediaContentType, minimumStatus, 1, _Players.Keys.DefaultIfEmpty.Max, False)
     End Function
 
     Function GetAvailablePlayerIndex(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaPlayerState.StatusEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer) As Integer
@@ -102,7 +102,7 @@ Public Class MediaPlayers
     End Function
 
     Function GetAvailablePlayer(ByVal mediaContentType As MediaItem.ContentTypesEnum) As MediaPlayerBase
-        Return GetAvailablePlayer(mediaContentType, MediaPlayerState.StatusEnum.Closed, 1, _Players.Count)
+        Return GetAvailablePlayer(mediaContentType, MediaPlayerState.StatusEnum.Closed, 1, _Players.Keys.DefaultIfEmpty.Max)
     End Function
 
     Function GetAvailablePlayer(ByVal mediaContentType As MediaItem.ContentTypesEnum, ByVal minimumStatus As MediaPlayerState.StatusEnum, ByVal startIndex As Integer, ByVal lastIndex As Integer) As MediaPlayerBase
