@@ -190,8 +190,8 @@ Partial Public Class MyriadLog
             If Not isDisplayItemOnly Then
                 .Add("@OriginalItemFlags", SqlDbType.Int).Value = 0
             End If
-            ' CreatedDateUtc exists only on insert commands, so update commands leave the
-            ' creation time untouched.
+            ' CreatedDateUtc is added only with isInsertCommand. GetUpdateCommand sets it too, and
+            ' WriteItem then puts the item's own creation time into it.
             If isInsertCommand Then
                 .Add("@CreatedDateUtc", SqlDbType.DateTime).Value = Date.UtcNow
             End If
