@@ -155,7 +155,9 @@ Namespace Connections.SignalR
                 Me._HubProxy = Me._Connection.CreateHubProxy(hubName)
                 'Note need to send the Type Name when sending information via Signal R so that Newtonsoft.Json can work out when it's receiving derived types 
                 'see https://stackoverflow.com/questions/32042331/signalr-json-net-derived-types
+                'the binder lets those names name only this program's own types and simple values, or lists of them
                 Me._HubProxy.JsonSerializer.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto
+                Me._HubProxy.JsonSerializer.SerializationBinder = New MessageTypesBinder
 
                 'add the connection methods then start to establish the connection to the server
                 Dim EventIdPrefix As String = If(Me._ConnectingViaRESProxy, "PlayoutRemote", "")
@@ -689,6 +691,29 @@ Namespace Connections.SignalR
 #End Region
 
 #End Region
+
+        ''' <summary>
+        ''' Binds the type names that the hub's messages carry to this program's own types (its
+        ''' GaldeLio assemblies), simple values, and arrays, lists and dictionaries of these; any
+        ''' other type name stops the message being read
+        ''' </summary>
+        Friend Class MessageTypesBinder
+            Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                Dim boundType As Type = MyBase.BindToType(assemblyName, typeName)
+                If Not IsMessageType(boundType) Then Throw New Newtonsoft.Json.JsonSerializationException($"Type '{boundType.FullName}' is not one a message may carry.")
+                Return boundType
+            End Function
+
+            Private Shared Function IsMessageType(t As Type) As Boolean
+                If t.IsArray Then Return IsMessageType(t.GetElementType)
+                If t.IsGenericType AndAlso Not t.GetGenericArguments.All(AddressOf IsMessageType) Then Return False
+                If t.Assembly.GetName.Name.StartsWith("GaldeLio.", StringComparison.Ordinal) Then Return True
+                If t.IsGenericType Then Return t.Namespace = "System.Collections.Generic" OrElse t.Namespace = "System.Collections.ObjectModel"
+                Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(Date) OrElse t Is GetType(TimeSpan) OrElse t Is GetType(Guid)
+            End Function
+        End Class
 
     End Class
 
