@@ -192,8 +192,10 @@ Partial Public Class MediaGridView
             ' Without AppCallback the mixdown still runs, with no progress reporting.
             If AppCallback IsNot Nothing Then
                 progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-                progress.MultiLineCaption = "Importing Pad MixDown..."
-                AppCallback.DisplayDockedProgressBar(Me, progress)
+                If progress IsNot Nothing Then
+                    progress.MultiLineCaption = "Importing Pad MixDown..."
+                    AppCallback.DisplayDockedProgressBar(Me, progress)
+                End If
             End If
             Dim listParams As New MyriadMedia.ImportMediaListParams
             With listParams

@@ -81,8 +81,10 @@ Partial Public Class MediaLibraryView
         ' Without AppCallback, myProgress stays Nothing and the export gets no progress object.
         If AppCallback IsNot Nothing Then
             myProgress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            myProgress.MultiLineCaption = "Exporting..."
-            AppCallback.DisplayDockedProgressBar(Me, myProgress)
+            If myProgress IsNot Nothing Then
+                myProgress.MultiLineCaption = "Exporting..."
+                AppCallback.DisplayDockedProgressBar(Me, myProgress)
+            End If
         End If
 
         ' With the database setting off, AudioFormat stays Nothing and ExportTransportFile gets no
@@ -244,8 +246,10 @@ Partial Public Class MediaLibraryView
 
         If AppCallback IsNot Nothing Then
             myProgress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            myProgress.MultiLineCaption = "Exporting..."
-            AppCallback.DisplayDockedProgressBar(Me, myProgress)
+            If myProgress IsNot Nothing Then
+                myProgress.MultiLineCaption = "Exporting..."
+                AppCallback.DisplayDockedProgressBar(Me, myProgress)
+            End If
         End If
 
         ' Nothing when no AppCallback is set, the same as in the transport export.
