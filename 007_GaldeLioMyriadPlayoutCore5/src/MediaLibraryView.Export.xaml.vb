@@ -204,18 +204,6 @@ Partial Public Class MediaLibraryView
             myExportFilename = .FileName
         End With
 
-        Try
-            If File.Exists(myExportFilename) Then
-                File.Delete(myExportFilename)
-            End If
-        Catch ex As Exception
-            ' Unlike the transport export, a file that cannot be deleted stops the export here.
-            ReportError($"deleting the existing file '{myExportFilename}'", ex, False)
-            Exit Sub
-        End Try
-
-        ' from here on, myExportFilename is assumed to be safe
-
         Dim myFormatType = AudioFormat.GetAudioFormatTypeFromFileExtension(myExportFilename)
         ' Extensions that map to no audio format end the export without a message.
         If myFormatType = AudioFormat.FormatTypeEnum.None Then Exit Sub
@@ -237,6 +225,20 @@ Partial Public Class MediaLibraryView
         ' Cancelling the chooser exits before a progress bar is requested, so nothing needs
         ' releasing.
         If Not myExportAudioFormat.ShowFormatChooser(Window.GetWindow(Me), myFormatType, AudioFormat.FormatChooserSectionEnum.FF_ALL) Then Exit Sub
+
+        Try
+            ' The existing file goes only once the export is sure to run.
+            If File.Exists(myExportFilename) Then
+                File.Delete(myExportFilename)
+            End If
+        Catch ex As Exception
+            ' Unlike the transport export, a file that cannot be deleted stops the export here.
+            ReportError($"deleting the existing file '{myExportFilename}'", ex, False)
+            Exit Sub
+        End Try
+
+        ' from here on, myExportFilename is assumed to be safe
+
         Dim myParams = New MyriadMedia.ExportFileParams With
             {
                 .AudioFormat = myExportAudioFormat
