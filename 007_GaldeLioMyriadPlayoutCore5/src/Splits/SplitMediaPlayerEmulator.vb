@@ -226,7 +226,7 @@ Namespace Splits
 			FirstPlayStartDate = DateTime.UtcNow
 
 			' raise an event
-			Dim eventArgs As New MediaPlayerState.PlayerEventArgs(MediaPlayerState.PlayerEventArgs.ActionEnum.Cue, State.MediaItem, MediaPlayerState.PlayModeEnum.SingleItem, actionSource)
+			Dim eventArgs As New MediaPlayerState.PlayerEventArgs(MediaPlayerState.PlayerEventArgs.ActionEnum.Play, State.MediaItem, MediaPlayerState.PlayModeEnum.SingleItem, actionSource)
 			' This reuses the log reference stored by the last cue or play call.
 			eventArgs.LogReference = LogReference
 
