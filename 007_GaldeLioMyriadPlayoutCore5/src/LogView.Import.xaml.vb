@@ -229,11 +229,13 @@ Partial Public Class LogView
             ' The progress bar exists only when AppCallback is set. Otherwise progress stays
             ' Nothing throughout.
             progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MainLogDisplay)
-            With progress
-                .MultiLineCaption = "Importing Hour..."
-                .AddAction("Importing")
-            End With
-            AppCallback.DisplayDockedProgressBar(Me, progress)
+            If progress IsNot Nothing Then
+                With progress
+                    .MultiLineCaption = "Importing Hour..."
+                    .AddAction("Importing")
+                End With
+                AppCallback.DisplayDockedProgressBar(Me, progress)
+            End If
         End If
 
         'We can only import one file type at once

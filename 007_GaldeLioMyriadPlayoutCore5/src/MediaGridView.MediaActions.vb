@@ -129,7 +129,7 @@ Partial Public Class MediaGridView
         Dim fileParams As New MyriadMedia.ImportMediaFileParams
         With fileParams
             .Progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            AppCallback.DisplayDockedProgressBar(Me, .Progress)
+            If .Progress IsNot Nothing Then AppCallback.DisplayDockedProgressBar(Me, .Progress)
             .InhibitWriteToMediaFile = True
         End With
         ' The orphan is re-imported into its own ID from the location already stored on the item.

@@ -65,8 +65,10 @@ Partial Public Class MediaGridView
         ' Without an AppCallback no progress bar is shown and the work runs unreported.
         If AppCallback IsNot Nothing Then
             dpb = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            dpb.MultiLineCaption = "Replacing..."
-            AppCallback.DisplayDockedProgressBar(Me, dpb)
+            If dpb IsNot Nothing Then
+                dpb.MultiLineCaption = "Replacing..."
+                AppCallback.DisplayDockedProgressBar(Me, dpb)
+            End If
         End If
 
         ' The item is read from the database by its id instead of using the view model's copy.
@@ -158,8 +160,10 @@ Partial Public Class MediaGridView
         Dim dpb As ProgressClass = Nothing
         If AppCallback IsNot Nothing Then
             dpb = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            dpb.MultiLineCaption = "Exporting..."
-            AppCallback.DisplayDockedProgressBar(Me, dpb)
+            If dpb IsNot Nothing Then
+                dpb.MultiLineCaption = "Exporting..."
+                AppCallback.DisplayDockedProgressBar(Me, dpb)
+            End If
         End If
 
         'Export the existing Main file:
