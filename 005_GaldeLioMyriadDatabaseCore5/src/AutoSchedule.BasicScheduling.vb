@@ -29,9 +29,11 @@ Partial Public Class AutoSchedule
             'we will be showing our own progress bar then
             showProgressOwn = True
             progress1 = params.AppCallback.RequestDockedProgressBar(params.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            progress1.MultiLineCaption = "Schedule - AutoAdd Hour" & If(isScheduleAhead, "s", "") 'MultiLineCaption makes it apply to just this control (if needed)
-            progress1.ShowSuccess = True
-            params.AppCallback.DisplayDockedProgressBar(params.Sender, progress1)
+            If progress1 IsNot Nothing Then
+                progress1.MultiLineCaption = "Schedule - AutoAdd Hour" & If(isScheduleAhead, "s", "") 'MultiLineCaption makes it apply to just this control (if needed)
+                progress1.ShowSuccess = True
+                params.AppCallback.DisplayDockedProgressBar(params.Sender, progress1)
+            End If
         End If
 
         Dim hourMainAction As ProgressItem = Nothing

@@ -24,9 +24,11 @@ Partial Public Class AutoSchedule
 		If progress Is Nothing AndAlso Not params.SilentMode AndAlso params.AppCallback IsNot Nothing Then
 			showDockedProgressBar = True
 			progress = params.AppCallback.RequestDockedProgressBar(params.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-			progress.MultiLineCaption = "Schedule - AutoAdd Hour" & If(autoAddOnlyOneHour, "s", "")
-			progress.ShowSuccess = True
-			params.AppCallback.DisplayDockedProgressBar(params.Sender, progress)
+			If progress IsNot Nothing Then
+				progress.MultiLineCaption = "Schedule - AutoAdd Hour" & If(autoAddOnlyOneHour, "s", "")
+				progress.ShowSuccess = True
+				params.AppCallback.DisplayDockedProgressBar(params.Sender, progress)
+			End If
 		End If
 
 		Dim thisStationEnablerCodeInfo = Await MyriadDatabase.ReadStationEnablerCodeAsync(thisStation.FamilyStationId, , , params.SilentMode)

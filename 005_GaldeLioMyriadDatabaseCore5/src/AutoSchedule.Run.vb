@@ -113,9 +113,11 @@ Partial Public Class AutoSchedule
                 If params.Progress Is Nothing AndAlso Not params.SilentMode AndAlso params.AppCallback IsNot Nothing Then
                     usedProgressActionContainer = True
                     params.Progress = params.AppCallback.RequestDockedProgressBar(params.Sender, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-                    params.Progress.MultiLineCaption = "AutoSchedule " & If(Not IsSameHour(firstHourDateTimeUtc, lastHourDateTimeUtc), Math.Round((lastHourDateTimeUtc - firstHourDateTimeUtc).TotalHours, 0), firstHourDateTimeUtc.ToLocalTime.ToString) & " hours"
-                    params.Progress.ShowSuccess = True
-                    params.AppCallback.DisplayDockedProgressBar(params.Sender, params.Progress)
+                    If params.Progress IsNot Nothing Then
+                        params.Progress.MultiLineCaption = "AutoSchedule " & If(Not IsSameHour(firstHourDateTimeUtc, lastHourDateTimeUtc), Math.Round((lastHourDateTimeUtc - firstHourDateTimeUtc).TotalHours, 0), firstHourDateTimeUtc.ToLocalTime.ToString) & " hours"
+                        params.Progress.ShowSuccess = True
+                        params.AppCallback.DisplayDockedProgressBar(params.Sender, params.Progress)
+                    End If
                 End If
 
                 Dim copyFromParentActionProgress As GaldeLio.Common5.ProgressItem = Nothing
