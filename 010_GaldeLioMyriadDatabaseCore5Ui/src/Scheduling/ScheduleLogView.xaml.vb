@@ -1115,7 +1115,7 @@ Public Class ScheduleLogView
                                         AppCallback.DisplayDockedProgressBar(Me, dockedProgress)
                                     End If
                                     'We dont need show warnings or scheduled log anymore as we have just generated adverts
-                                    .ScheduleAdvertsTask.Progress = dockedProgress.Actions.First
+                                    .ScheduleAdvertsTask.Progress = dockedProgress?.Actions.First
                                     Dim mergeCompleted As Boolean = False
                                     If _Log.StationSettings.Scheduling.ScheduleAdverts Then
                                         'Warn the user if we are about to try and reschedule locked adverts
