@@ -129,7 +129,7 @@ Partial Public Class MediaGridView
         Dim fileParams As New MyriadMedia.ImportMediaFileParams
         With fileParams
             .Progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-            AppCallback.DisplayDockedProgressBar(Me, .Progress)
+            If .Progress IsNot Nothing Then AppCallback.DisplayDockedProgressBar(Me, .Progress)
             .InhibitWriteToMediaFile = True
         End With
         ' The orphan is re-imported into its own ID from the location already stored on the item.
@@ -192,8 +192,10 @@ Partial Public Class MediaGridView
             ' Without AppCallback the mixdown still runs, with no progress reporting.
             If AppCallback IsNot Nothing Then
                 progress = AppCallback.RequestDockedProgressBar(Me, IAppCallback.RequestProgressBarStyleEnum.MultiLine)
-                progress.MultiLineCaption = "Importing Pad MixDown..."
-                AppCallback.DisplayDockedProgressBar(Me, progress)
+                If progress IsNot Nothing Then
+                    progress.MultiLineCaption = "Importing Pad MixDown..."
+                    AppCallback.DisplayDockedProgressBar(Me, progress)
+                End If
             End If
             Dim listParams As New MyriadMedia.ImportMediaListParams
             With listParams

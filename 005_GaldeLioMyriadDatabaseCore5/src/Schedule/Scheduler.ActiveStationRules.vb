@@ -87,8 +87,8 @@ Partial Public Class Scheduler
           If clock.SongCategoryRules.TryGetValue(uiRuleSet.AttributeNumber, defaultRuleSet) Then
             If defaultRuleSet.OverrideDefaultRules Then
               For Each defaultRule In defaultRuleSet.Rules
-                ' Rules are matched only on IsHybrid, so after this at most one rule per IsHybrid
-                ' value is kept for each clock rule.
+                ' Rules are matched on RuleNumber, so after this at most one rule of each clock
+                ' rule's number is kept.
                 Dim clonedRules As List(Of Rules.RuleBase) = uiRuleSet.Rules.Where(Function(rule) rule.RuleNumber = defaultRule.RuleNumber).ToList
                 ' The clock's own rule instance is added here.
                 If clonedRules.Count = 0 Then
@@ -123,6 +123,7 @@ Partial Public Class Scheduler
                   uiRuleSet.Rules.Add(defaultRule)
                 Else
                   clonedRules.First.SetSettings(defaultRule.GetSettings)
+                  clonedRules.First.IsBreakable = defaultRule.IsBreakable
                   'Delete all the others (earlier this one was assumed to carry all the info needed)
                   For Each del In clonedRules.Skip(1)
                     uiRuleSet.Rules.Remove(del)
