@@ -11,7 +11,7 @@ Partial Public Class DirectoryDatabase
             .ParentReference = group.ParentReference,
             .SortKey = group.SortKey
         }
-        ' Exceptions are not passed on; the caller gets result as far as it had been updated.
+        ' Exceptions are not passed on; the caller gets Nothing when the save fails.
         Try
             ' Negative references are never written, tracked or announced; the unchanged copy is
             ' returned.
@@ -62,6 +62,7 @@ Partial Public Class DirectoryDatabase
                 End Using
             End If
         Catch
+            result = Nothing
         End Try
         Return result
     End Function

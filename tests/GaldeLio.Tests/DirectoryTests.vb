@@ -171,6 +171,14 @@ Public Class DirectoryContactTests
     End Sub
 
     <Fact>
+    Public Sub SecurityGroupSavedToAnUnreachableServerGivesNothing()
+        Dim directory = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(DirectoryDatabase)), DirectoryDatabase)
+        directory.SqlConnectionSettings = New GaldeLio.Common5.SqlConnectionSettings("Data Source=127.0.0.1,1;User ID=sa;Password=x;Connect Timeout=1")
+        directory.DatabaseName = DirectoryDatabase.DEFAULT_DATABASE_NAME
+        Assert.Null(directory.WriteSecurityGroupAsync(New SecurityGroup With {.Description = "Operators"}, True).Result)
+    End Sub
+
+    <Fact>
     Public Sub PermissionsRoundTripThroughTheList()
         Dim permissions As New PermissionsList
         Dim rights As New DirectoryPermissions With {.CanEditContacts = False}
