@@ -310,6 +310,7 @@ Public Class ContactCollectionView
     Private Async Sub OnCopyContact(obj As FilteredContact)
         If obj IsNot Nothing Then
             Dim c = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, silentMode:=False)
+            If c Is Nothing Then Return
             ' A Reference of 0 plus a fresh GUID make the editor treat the copy as a new record.
             ' Nothing is saved here; the copy goes out through OpenNewContact.
             c.Reference = 0     'New Contact
