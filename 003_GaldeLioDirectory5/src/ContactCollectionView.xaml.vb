@@ -323,6 +323,7 @@ Public Class ContactCollectionView
     End Sub
 
     Private Async Sub RenameCategory(obj As Category)
+        If obj Is Nothing Then Return
         Dim ib As New GoodInputbox
         Dim ip As New GoodInputBoxParams
         ib.Parameters = ip
@@ -330,9 +331,11 @@ Public Class ContactCollectionView
         ib.Title = "Rename Category"
         ib.AnswerText = obj.Description
         If ib.ShowDialog Then
-            ' The description changes only when the dialog is confirmed.
+            ' The description changes only when the dialog is confirmed, and goes back when the
+            ' save fails.
+            Dim oldDescription As String = obj.Description
             obj.Description = ib.AnswerText
-            Await Me.ViewModel.RenameCategoryAsync(obj)
+            If Not Await Me.ViewModel.RenameCategoryAsync(obj) Then obj.Description = oldDescription
         End If
     End Sub
 

@@ -121,7 +121,7 @@ Public Class ContactCollectionViewModel
         Return parent.Categories.Any(Function(c) RemoveCategory(c, reference))
     End Function
 
-    Public Async Function RenameCategoryAsync(theCategory As Category) As Task
+    Public Async Function RenameCategoryAsync(theCategory As Category) As Task(Of Boolean)
         Try
             ' The root, reference 0, stands for all contacts and is no stored category: it keeps its text.
             If theCategory.Reference = 0 Then
@@ -129,8 +129,10 @@ Public Class ContactCollectionViewModel
                 Throw New DirectoryException("You cannot rename the root Category.")
             End If
             Await DirectoryDatabase.WriteContactCategoryAsync(theCategory, False)
+            Return True
         Catch ex As Exception
             ReportError($"renaming the Category '{theCategory.Description}'", ex, False)
+            Return False
         End Try
     End Function
 
