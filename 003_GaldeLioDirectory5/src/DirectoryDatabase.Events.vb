@@ -74,15 +74,17 @@ Partial Public Class DirectoryDatabase
                     With command.Parameters
                         .AddWithValue("@ApplicationAreaId", eventItem.ApplicationAreaId)
                         .AddWithValue("@EventId", eventItem.EventId)
-                        .AddWithValue("@Notes", eventItem.Notes)
+                        ' A parameter whose value is Nothing counts as not supplied and fails the
+                        ' insert, so a Nothing text is stored as NULL.
+                        .Add("@Notes", SqlDbType.NVarChar).Value = If(eventItem.Notes Is Nothing, DBNull.Value, eventItem.Notes)
                         .AddWithValue("@ContactReference", eventItem.ContactReference)
                         .AddWithValue("@Status", CInt(eventItem.Status))
-                        .AddWithValue("@LocationName", eventItem.LocationName)
+                        .Add("@LocationName", SqlDbType.NVarChar).Value = If(eventItem.LocationName Is Nothing, DBNull.Value, eventItem.LocationName)
                         ' A VB string comparison treats Nothing as "", so a null or empty station
                         ' name is stored as NULL. The type is set explicitly because DBNull
                         ' carries no type.
                         .Add("@StationName", SqlDbType.NVarChar).Value = If(eventItem.StationName <= "", DBNull.Value, eventItem.StationName)
-                        .AddWithValue("@WindowsLogin", eventItem.WindowsLogin)
+                        .Add("@WindowsLogin", SqlDbType.NVarChar).Value = If(eventItem.WindowsLogin Is Nothing, DBNull.Value, eventItem.WindowsLogin)
                         .AddWithValue("@SystemEvent", eventItem.IsSystemEvent)
                         ' Comparing with Nothing means later than Date.MinValue, so an unset date
                         ' is stored as NULL rather than as year 1.
