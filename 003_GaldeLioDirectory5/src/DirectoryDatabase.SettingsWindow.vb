@@ -74,6 +74,7 @@ Partial Public Class DirectoryDatabase
 				' Write the database settings
 				Try
 					Using connection As SqlConnection = Await SqlConnectionSettings.GetDatabaseConnectionAsync(DatabaseName)
+						If connection Is Nothing Then Throw New ArgumentException("A new connection to the database could not be created")
 
 						' These settings are written before the transaction scope is created, so a
 						' later group failure leaves them in place.
@@ -250,6 +251,7 @@ Partial Public Class DirectoryDatabase
 
 					debugMessage = String.Format("Failed to write settings : {0}", ex.Message)
 					Debug.Append(debugMessage)
+					settingsChanged = False
 				End Try
 
 			End If
@@ -262,7 +264,8 @@ Partial Public Class DirectoryDatabase
 		ReadSettings()
 
 		' This is the dialog's own result; database write failures above are only logged, except
-		' in the transaction block, which returns False.
+		' in the transaction block and when the database cannot be reached or the writes throw
+		' outside their own handlers, which give False.
 		Return settingsChanged
 	End Function
 #End Region
