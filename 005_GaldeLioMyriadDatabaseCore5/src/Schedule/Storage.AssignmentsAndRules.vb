@@ -123,12 +123,13 @@ ELSE
                                                     addCmd.Parameters("@HourDateTimeUtc").Value = .HourDateTimeUtc
                                                     addCmd.Parameters("@ClockReference").Value = .ClockReference
                                                     Try
-                                                        ' A failed item is reported and the loop moves on.
-                                                        ' The remaining items and the set are still
-                                                        ' committed.
+                                                        ' A failed item is reported and the write stops.
+                                                        ' Returning skips scope.Complete(), so nothing
+                                                        ' is committed.
                                                         Dim NumRowsChanged As Boolean = DatabaseFn.ExecuteNonQueryRetry(addCmd, MAX_RETRIES, RETRY_DELAY_MS)
                                                     Catch ex As Exception
                                                         ReportError($"adding Assignment for {.HourDateTimeUtc} to '{assignmentSet.SetName}'", ex, silentMode:=silentMode)
+                                                        Return False
                                                     End Try
                                                 End If
                                             End With
