@@ -520,7 +520,9 @@ Public Class StationAttributesWindow
                                         ' A rule set is written only after its attribute has been
                                         ' written successfully.
                                         If at.RuleSet IsNot Nothing Then
-                                            .ScheduleStorage.WriteRuleSetAsync(0, at.RuleSet, False)
+                                            If Not Await .ScheduleStorage.WriteRuleSetAsync(0, at.RuleSet, False) Then
+                                                Exit Sub
+                                            End If
                                         End If
                                     End If
                                 End If
