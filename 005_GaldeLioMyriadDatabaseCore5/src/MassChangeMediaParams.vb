@@ -1288,9 +1288,8 @@ Public Class MassChangeMediaParams
         If UseEndingType = True Then dic.Add("ending", CStr(EndingType))
         If UseTimeStretch = True Then dic.Add("timeStretchAllowed", CStr(TimeStretchAllowed))
         If UseAlbumTitle = True Then dic.Add("albumTitle", CStr(UseAlbumTitle))
-        ' FirstReleaseYear must hold a value when its flag is set, because Value on an empty
-        ' Nullable throws InvalidOperationException.
-        If UseFirstReleaseYear = True Then dic.Add("firstReleaseYear", CStr(FirstReleaseYear.Value))
+        ' An empty FirstReleaseYear (the year is cleared) is listed as "".
+        If UseFirstReleaseYear = True Then dic.Add("firstReleaseYear", FirstReleaseYear.ToString)
         If UseOutCue = True Then dic.Add("outCue", CStr(UseOutCue))
         If UseStartDateTime = True Then dic.Add("startDate", CStr(UseStartDateTime))
         If UseEndDateTime = True Then dic.Add("endDate", CStr(UseEndDateTime))
