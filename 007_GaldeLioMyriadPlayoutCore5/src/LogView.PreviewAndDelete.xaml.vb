@@ -112,7 +112,7 @@ Partial Public Class LogView
             End If
 
             ' Only a player below open is cued. A player still open with another item is left as
-            ' it is.
+            ' it is, and is not played.
             If player.State.Status < StatusEnum.Open Then
                 ' PreviewMode is set before cueing and cleared if the cue fails, so a failed cue
                 ' never leaves the player marked as previewing.
@@ -130,6 +130,8 @@ Partial Public Class LogView
                         Exit Sub
                     End If
                 End If
+            Else
+                Exit Sub
             End If
 
             ' If any part of the preference chain is Nothing, the condition is False and the item
