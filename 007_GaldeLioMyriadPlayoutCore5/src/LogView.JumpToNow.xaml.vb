@@ -123,7 +123,7 @@ Partial Public Class LogView
                                 '      on it's sequence start
                                 Prev = _CurrentSequenceLogDisplayItems.Where(Function(l) l.SequenceBaseDateTimeUtc = BaseNow.SequenceBaseDateTimeUtc AndAlso
                                                            l.EstimatedEndUtc < Date.UtcNow). _
-                                                           Select(Function(l) l).FirstOrDefault
+                                                           Select(Function(l) l).LastOrDefault
                                 ' Next fallback is the news-as-text hour-start item of the current
                                 ' UTC hour with Reference 0.
                                 If Prev Is Nothing Then
