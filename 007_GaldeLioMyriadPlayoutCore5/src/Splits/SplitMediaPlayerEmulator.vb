@@ -98,12 +98,12 @@ Namespace Splits
 
 		Public Overrides Function GetVolumeChangeReferencesAsync() As Task(Of List(Of Integer))
 			' no-op
-			Return Nothing
+			Return Task.FromResult(Of List(Of Integer))(Nothing)
 		End Function
 
 		Public Overrides Function GetVolumeChangesAsync() As Task(Of List(Of VolumeChange))
 			' no-op
-			Return Nothing
+			Return Task.FromResult(Of List(Of VolumeChange))(Nothing)
 		End Function
 
 		Public Overrides Function FadeAsync(startTime As TimeSpan, _
