@@ -262,11 +262,12 @@ Partial Public Class AudioMonitorView
     End Sub
 
     ''' <summary>
-    ''' Startup runs only when the view model is missing or wraps a different monitor. Otherwise
-    ''' this does nothing, and _IsStarted is left as it is.
+    ''' Startup runs only when the view model is missing or wraps a different monitor, and the tile
+    ''' then counts as started, as after StartTile. Otherwise this does nothing.
     ''' </summary>
     Public Sub RestartTile() Implements IViewTile.RestartTile
         If Me.ViewModel Is Nothing OrElse Me.ViewModel.AudioMonitor IsNot _AudioMonitor Then
+            _IsStarted = True
             Me.ViewModel = New AudioMonitorViewModel(_AudioMonitor)
             Task.Run(
               Async Function() As Task(Of Boolean)
