@@ -287,7 +287,7 @@ Partial Public Class AudioMonitorView
     Private Sub DisplaySettings()
         ' A Nothing result means the dialog was cancelled, and the running monitor is left
         ' untouched.
-        Dim newXml As XElement = AudioMonitorSettings.ShowSettings(My.Application.MainWindow, _AudioMonitor.Settings.GetXml(True), True)
+        Dim newXml As XElement = AudioMonitorSettings.ShowSettings(My.Application.MainWindow, _AudioMonitor?.Settings.GetXml(True), True)
         If newXml IsNot Nothing Then
             Dim newSettings As New AudioMonitorSettings()
             newSettings.SetXml(newXml)
