@@ -265,15 +265,15 @@ Public Class ScheduleLogView
         ''' </summary>
         ''' <param name="startDateUtc"></param>
         ''' <param name="endDateUtc"></param>
-        Public Sub SetInitialDates(startDateUtc As Date, endDateUtc As Date)
+        Public Async Sub SetInitialDates(startDateUtc As Date, endDateUtc As Date)
 
-            'Wait for the start process to complete (on the UI thread so OK)
-            StartedResetEvent.Wait()
+            'Wait for the start process to complete off the UI thread, which its awaited steps need
+            Await Task.Run(Sub() StartedResetEvent.Wait())
 
             ' Dates are applied only after startup has finished. StartupAsync calls
             ' UpdateDateDisplay(True), which would otherwise overwrite them. The wait is released
             ' only once StartupAsync reaches its Try. Its early exits on a missing database or
-            ' station model never set the event.
+            ' station model never set the event, so the dates then wait for a later start.
             With Params
                 .StartDateTimeUtc = startDateUtc
                 .EndDateTimeUtc = endDateUtc
