@@ -812,7 +812,10 @@ Public Class ScheduleLogView
             If StationInfoViewModel?.Model Is Nothing Then Return False
             If _Log Is Nothing Then Return False
             If _Log.AutoScheduleActive Then Return False
+            If _SchedulingInProgress Then Return False
             If _RemovingInProgress Then Return False
+            If _ScheduleAdvertsInProgress Then Return False
+            If _RemoveAdvertsInProgress Then Return False
             Return True
         End Function
 
