@@ -1056,16 +1056,16 @@ Public Class ScheduleLogView
 
                                         'Add an event so the tile can query the selection, completion of process and show the log date
                                         RaiseEvent ProcessFinished(Me, EventArgs.Empty)
+
+                                        ' The override is turned off so the final message box is not
+                                        ' covered by the wait cursor.
+                                        busyCursor.DisableCursorOverride = True
+                                        MessageBox.Show("Your hours have been unscheduled using the selected options.", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
+                                    Else
+                                        'Add an event so the tile can query the selection, completion of process and show the log date
+                                        UpdateDateDisplay(True)
+                                        RaiseEvent ProcessFinished(Me, EventArgs.Empty)
                                     End If
-
-                                    'Add an event so the tile can query the selection, completion of process and show the log date
-                                    UpdateDateDisplay(True)
-                                    RaiseEvent ProcessFinished(Me, EventArgs.Empty)
-
-                                    ' The override is turned off so the final message box is not
-                                    ' covered by the wait cursor.
-                                    busyCursor.DisableCursorOverride = True
-                                    MessageBox.Show("Your hours have been unscheduled using the selected options.", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
 
                                 Catch ex As Exception
                                     ___BRDebug.ReportError("unscheduling items from the Scheduled Log", ex, False)
