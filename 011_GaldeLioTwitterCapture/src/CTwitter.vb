@@ -11,7 +11,8 @@ Public Class CTwitter
     Private Const C_TWITTER_BASEURL As String = "https://api.twitter.com/1/"
     Private Const C_TWITTER_SEARCHURL As String = "https://search.twitter.com/"
     Private Const TWITTER_ACCESS_LEGACY_REG As String = "HKEY_CURRENT_USER\Software\PrinoVik\Myriad News v4\Capture\Twitter"
-    Private Const TWITTER_ACCESS_REG As String = "HKEY_LOCAL_MACHINE\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const TWITTER_ACCESS_MACHINE_REG As String = "HKEY_LOCAL_MACHINE\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const TWITTER_ACCESS_REG As String = "HKEY_CURRENT_USER\Software\GaldeLio\Utils\TwitterCapture v4.5"
 
 #End Region
 
@@ -160,8 +161,11 @@ Public Class CTwitter
 
     Public Function GetLatestDirectMessage(ByVal UserName As String) As QuareraTweet
 
-        ' Uses the context left by an earlier PostTweet or Get call. _TwitterContext is Nothing
-        ' until one of those has run. There is no Try here, so exceptions reach the caller.
+        ' There is no Try here, so exceptions reach the caller.
+
+        ' Create new query context
+        _TwitterContext = New TwitterContext(_TwitterAuthoriser)
+
         Dim dm = From message In _TwitterContext.DirectMessage _
                     Where message.Count = 1 _
                    And message.Type = 1 _
@@ -297,8 +301,11 @@ Public Class CTwitter
     Public Function GetDirectMessages(ByVal UserName As String,
                                       ByVal SinceTweetID As String) As List(Of QuareraTweet)
 
-        ' Relies on _TwitterContext having been created first, as GetTweetsSinceID does before
-        ' calling this. Exceptions are not caught here.
+        ' Exceptions are not caught here.
+
+        ' Create new query context
+        _TwitterContext = New TwitterContext(_TwitterAuthoriser)
+
         Dim dm = From dmessage In _TwitterContext.DirectMessage
                  Where dmessage.Type = 1 _
             And dmessage.IncludeEntities = True _
@@ -344,21 +351,32 @@ Public Class CTwitter
 
         ___BRDebug.EnterMethod()
 
-        ' Get reg values
-        _AccessToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, _
+        ' Get latest values, saved per user
+        _AccessToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, _
                                                   "AccessToken", "") & "")
 
-        _OAuthToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, _
+        _OAuthToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, _
                                                      "OAuthToken", "") & "")
 
-        ' Get latest values
+        ' Else the values earlier versions saved machine-wide
         If String.IsNullOrEmpty(_AccessToken.Trim()) Then
-            _AccessToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, _
+            _AccessToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_MACHINE_REG, _
                                                           "AccessToken", "") & "")
         End If
 
         If String.IsNullOrEmpty(_OAuthToken.Trim()) Then
-            _OAuthToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_REG, _
+            _OAuthToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_MACHINE_REG, _
+                                                         "OAuthToken", "") & "")
+        End If
+
+        ' Else the legacy values
+        If String.IsNullOrEmpty(_AccessToken.Trim()) Then
+            _AccessToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, _
+                                                          "AccessToken", "") & "")
+        End If
+
+        If String.IsNullOrEmpty(_OAuthToken.Trim()) Then
+            _OAuthToken = (My.Computer.Registry.GetValue(TWITTER_ACCESS_LEGACY_REG, _
                                                          "OAuthToken", "") & "")
         End If
 
@@ -587,8 +605,8 @@ Public Class CTwitter
     End Property
 
     ''' <summary>
-    ''' Clears only the newer registry key. Non-blank legacy values are still read on the next
-    ''' construction.
+    ''' Clears only the per-user registry key. Non-blank machine-wide and legacy values are still
+    ''' read on the next construction.
     ''' </summary>
     Public Sub ResetCredentials()
 

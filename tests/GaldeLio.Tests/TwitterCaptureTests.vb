@@ -16,15 +16,19 @@ Imports TwitterSubscriberStandIn
 Public Class TwitterCaptureTests
     Implements IDisposable
 
-    Private Const TOKENS_REG As String = "HKEY_LOCAL_MACHINE\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const TOKENS_REG As String = "HKEY_CURRENT_USER\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const MACHINE_TOKENS_REG As String = "HKEY_LOCAL_MACHINE\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const LEGACY_TOKENS_REG As String = "HKEY_CURRENT_USER\Software\PrinoVik\Myriad News v4\Capture\Twitter"
     Private Const SETTINGS_REG As String = "HKEY_LOCAL_MACHINE\SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter"
 
     Private ReadOnly _Server As New TwitterApiServer(0)
 
     Public Sub New()
         TwitterApiSettings.BaseAddress = _Server.BaseAddress
-        My.Computer.Registry.SetValue(TOKENS_REG, "AccessToken", "")
-        My.Computer.Registry.SetValue(TOKENS_REG, "OAuthToken", "")
+        For Each Key In {TOKENS_REG, MACHINE_TOKENS_REG, LEGACY_TOKENS_REG}
+            My.Computer.Registry.SetValue(Key, "AccessToken", "")
+            My.Computer.Registry.SetValue(Key, "OAuthToken", "")
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -85,6 +89,33 @@ Public Class TwitterCaptureTests
         Assert.NotEqual("", My.Computer.Registry.GetValue(TOKENS_REG, "AccessToken", ""))
         ' A new CTwitter reads the stored tokens, and the API accepts them.
         Assert.Equal("Hello", New CTwitter().GetLatestTweet("bob").Text)
+    End Sub
+
+    <Fact>
+    Public Sub NewlySavedTokensWinOverLegacyOnes()
+        _Server.AddTweet("bob", "Hello")
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain
+                       StartAuthorised(Capture, Nothing)
+                       Capture.Dispose()
+                   End Sub)
+        ' Tokens an older version left in the legacy key.
+        My.Computer.Registry.SetValue(LEGACY_TOKENS_REG, "AccessToken", "stale")
+        My.Computer.Registry.SetValue(LEGACY_TOKENS_REG, "OAuthToken", "stale")
+
+        Assert.Equal("Hello", New CTwitter().GetLatestTweet("bob").Text)
+    End Sub
+
+    <Fact>
+    Public Sub LatestDirectMessageOnAFreshInstance()
+        _Server.AddDirectMessage("bob", "Psst")
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain
+                       StartAuthorised(Capture, Nothing)
+                       Capture.Dispose()
+                   End Sub)
+
+        Assert.Equal("Psst", New CTwitter().GetLatestDirectMessage("bob").Text)
     End Sub
 
     <Fact>
