@@ -541,13 +541,14 @@ Public Class frmMain
     End Sub
 
     Private Async Function PollTwitterAsync() As Task
+        ' Set before the yield, so a call that comes before the poll goes on finds it busy.
+        _IsPolling = True
+
         Await Task.Yield
 
         Dim lstTweets As List(Of CTwitter.QuareraTweet) = Nothing
 
         BRDebug.Append("Start PollTwitterThread", DebugMode.Normal, DebugIndent.Indent)
-
-        _IsPolling = True
 
         For nFeed = 0 To _TwitterFeeds.Count - 1
             ' Authorise sets _RequestingAuth, which stops the remaining feeds from being queried
@@ -593,6 +594,9 @@ Public Class frmMain
 
             ' Each query is spaced two seconds from the next.
             Await Task.Delay(2000)
+
+            ' Feeds removed during the delay shorten the list, so the loop ends at its new end.
+            If nFeed + 1 >= _TwitterFeeds.Count Then Exit For
         Next
 
         Me.SetStatusCaption(TEXT_IDLE)

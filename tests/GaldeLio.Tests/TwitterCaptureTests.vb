@@ -170,6 +170,58 @@ Public Class TwitterCaptureTests
                    End Sub)
     End Sub
 
+    <Fact>
+    Public Sub FeedsAddedTogetherArePolledOnce()
+        Dim Requests As New StringWriter, Output As TextWriter = Console.Out
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain, Subscriber As New SubscriberForm With {.CaptureWindow = CInt(Capture.Handle)}
+                       Subscriber.Show()
+                       StartAuthorised(Capture, Nothing)
+                       Console.SetOut(Requests)
+                       Try
+                           Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=alice")
+                           Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=bob")
+                           Assert.True(PumpUntil(Function() Capture.lblStatusPanel.Text = "Waiting..." AndAlso Requests.ToString.Contains("screen_name=bob")))
+                       Finally
+                           Console.SetOut(Output)
+                       End Try
+                       ' One poll: each feed is asked for once.
+                       Assert.Equal(2, Regex.Matches(Requests.ToString, "user_timeline").Count)
+                       Capture.Dispose() : Subscriber.Dispose()
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FeedRemovedDuringAPollLeavesPollingRunning()
+        _Server.AddTweet("alice", "First")
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain, Subscriber As New SubscriberForm With {.CaptureWindow = CInt(Capture.Handle)}
+                       Dim Failure As Exception = Nothing
+                       Dim OnFailure As ThreadExceptionEventHandler = Sub(s, e) Failure = e.Exception
+                       AddHandler Application.ThreadException, OnFailure
+                       Subscriber.Show()
+                       StartAuthorised(Capture, Nothing)
+                       Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=alice")
+                       Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=bob")
+                       Assert.True(PumpUntil(Function() Subscriber.Received.Count = 1 AndAlso Capture.lblStatusPanel.Text = "Waiting..."))
+
+                       ' bob goes while the poll waits after alice's feed.
+                       _Server.AddTweet("alice", "Second")
+                       Capture.mnuCheckTweetsNow.PerformClick()
+                       Assert.True(PumpUntil(Function() Subscriber.Received.Count = 2))
+                       Subscriber.Send("Action=REMOVEFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=bob")
+                       Dim PollOver As DateTime = Now.AddSeconds(3)
+                       PumpUntil(Function() Now > PollOver)
+
+                       _Server.AddTweet("alice", "Third")
+                       Capture.mnuCheckTweetsNow.PerformClick()
+                       Assert.True(PumpUntil(Function() Subscriber.Received.Count = 3))
+                       RemoveHandler Application.ThreadException, OnFailure
+                       Assert.Null(Failure)
+                       Capture.Dispose() : Subscriber.Dispose()
+                   End Sub)
+    End Sub
+
     ''' <summary>
     ''' Shows frmMain and lets its authorisation timer run, typing the PIN (Pin, or the one the
     ''' authorisation page gives) into frmBrowser as a user would.
