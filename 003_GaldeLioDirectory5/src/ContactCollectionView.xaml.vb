@@ -310,6 +310,7 @@ Public Class ContactCollectionView
     Private Async Sub OnCopyContact(obj As FilteredContact)
         If obj IsNot Nothing Then
             Dim c = Await Me.ViewModel.DirectoryDatabase.ReadContactAsync(obj.Reference, silentMode:=False)
+            If c Is Nothing Then Return
             ' A Reference of 0 plus a fresh GUID make the editor treat the copy as a new record.
             ' Nothing is saved here; the copy goes out through OpenNewContact.
             c.Reference = 0     'New Contact
@@ -322,6 +323,7 @@ Public Class ContactCollectionView
     End Sub
 
     Private Async Sub RenameCategory(obj As Category)
+        If obj Is Nothing Then Return
         Dim ib As New GoodInputbox
         Dim ip As New GoodInputBoxParams
         ib.Parameters = ip
@@ -329,9 +331,11 @@ Public Class ContactCollectionView
         ib.Title = "Rename Category"
         ib.AnswerText = obj.Description
         If ib.ShowDialog Then
-            ' The description changes only when the dialog is confirmed.
+            ' The description changes only when the dialog is confirmed, and goes back when the
+            ' save fails.
+            Dim oldDescription As String = obj.Description
             obj.Description = ib.AnswerText
-            Await Me.ViewModel.RenameCategoryAsync(obj)
+            If Not Await Me.ViewModel.RenameCategoryAsync(obj) Then obj.Description = oldDescription
         End If
     End Sub
 

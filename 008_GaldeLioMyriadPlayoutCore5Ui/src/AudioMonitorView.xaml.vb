@@ -262,11 +262,12 @@ Partial Public Class AudioMonitorView
     End Sub
 
     ''' <summary>
-    ''' Startup runs only when the view model is missing or wraps a different monitor. Otherwise
-    ''' this does nothing, and _IsStarted is left as it is.
+    ''' Startup runs only when the view model is missing or wraps a different monitor, and the tile
+    ''' then counts as started, as after StartTile. Otherwise this does nothing.
     ''' </summary>
     Public Sub RestartTile() Implements IViewTile.RestartTile
         If Me.ViewModel Is Nothing OrElse Me.ViewModel.AudioMonitor IsNot _AudioMonitor Then
+            _IsStarted = True
             Me.ViewModel = New AudioMonitorViewModel(_AudioMonitor)
             Task.Run(
               Async Function() As Task(Of Boolean)
@@ -286,7 +287,7 @@ Partial Public Class AudioMonitorView
     Private Sub DisplaySettings()
         ' A Nothing result means the dialog was cancelled, and the running monitor is left
         ' untouched.
-        Dim newXml As XElement = AudioMonitorSettings.ShowSettings(My.Application.MainWindow, _AudioMonitor.Settings.GetXml(True), True)
+        Dim newXml As XElement = AudioMonitorSettings.ShowSettings(My.Application.MainWindow, _AudioMonitor?.Settings.GetXml(True), True)
         If newXml IsNot Nothing Then
             Dim newSettings As New AudioMonitorSettings()
             newSettings.SetXml(newXml)

@@ -16,15 +16,19 @@ Imports TwitterSubscriberStandIn
 Public Class TwitterCaptureTests
     Implements IDisposable
 
-    Private Const TOKENS_REG As String = "HKEY_LOCAL_MACHINE\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const TOKENS_REG As String = "HKEY_CURRENT_USER\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const MACHINE_TOKENS_REG As String = "HKEY_LOCAL_MACHINE\Software\GaldeLio\Utils\TwitterCapture v4.5"
+    Private Const LEGACY_TOKENS_REG As String = "HKEY_CURRENT_USER\Software\PrinoVik\Myriad News v4\Capture\Twitter"
     Private Const SETTINGS_REG As String = "HKEY_LOCAL_MACHINE\SOFTWARE\GaldeLio\Myriad News v4.5\Capture\Twitter"
 
     Private ReadOnly _Server As New TwitterApiServer(0)
 
     Public Sub New()
         TwitterApiSettings.BaseAddress = _Server.BaseAddress
-        My.Computer.Registry.SetValue(TOKENS_REG, "AccessToken", "")
-        My.Computer.Registry.SetValue(TOKENS_REG, "OAuthToken", "")
+        For Each Key In {TOKENS_REG, MACHINE_TOKENS_REG, LEGACY_TOKENS_REG}
+            My.Computer.Registry.SetValue(Key, "AccessToken", "")
+            My.Computer.Registry.SetValue(Key, "OAuthToken", "")
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -88,6 +92,33 @@ Public Class TwitterCaptureTests
     End Sub
 
     <Fact>
+    Public Sub NewlySavedTokensWinOverLegacyOnes()
+        _Server.AddTweet("bob", "Hello")
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain
+                       StartAuthorised(Capture, Nothing)
+                       Capture.Dispose()
+                   End Sub)
+        ' Tokens an older version left in the legacy key.
+        My.Computer.Registry.SetValue(LEGACY_TOKENS_REG, "AccessToken", "stale")
+        My.Computer.Registry.SetValue(LEGACY_TOKENS_REG, "OAuthToken", "stale")
+
+        Assert.Equal("Hello", New CTwitter().GetLatestTweet("bob").Text)
+    End Sub
+
+    <Fact>
+    Public Sub LatestDirectMessageOnAFreshInstance()
+        _Server.AddDirectMessage("bob", "Psst")
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain
+                       StartAuthorised(Capture, Nothing)
+                       Capture.Dispose()
+                   End Sub)
+
+        Assert.Equal("Psst", New CTwitter().GetLatestDirectMessage("bob").Text)
+    End Sub
+
+    <Fact>
     Public Sub RefusedPinStoresNoTokens()
         OnUiThread(Sub()
                        Dim Capture As New frmMain
@@ -136,6 +167,58 @@ Public Class TwitterCaptureTests
                        Capture.mnuCheckTweetsNow.PerformClick()
                        Assert.Empty(Capture.lstUsers.Items)
                        Capture.Dispose()
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FeedsAddedTogetherArePolledOnce()
+        Dim Requests As New StringWriter, Output As TextWriter = Console.Out
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain, Subscriber As New SubscriberForm With {.CaptureWindow = CInt(Capture.Handle)}
+                       Subscriber.Show()
+                       StartAuthorised(Capture, Nothing)
+                       Console.SetOut(Requests)
+                       Try
+                           Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=alice")
+                           Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=bob")
+                           Assert.True(PumpUntil(Function() Capture.lblStatusPanel.Text = "Waiting..." AndAlso Requests.ToString.Contains("screen_name=bob")))
+                       Finally
+                           Console.SetOut(Output)
+                       End Try
+                       ' One poll: each feed is asked for once.
+                       Assert.Equal(2, Regex.Matches(Requests.ToString, "user_timeline").Count)
+                       Capture.Dispose() : Subscriber.Dispose()
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FeedRemovedDuringAPollLeavesPollingRunning()
+        _Server.AddTweet("alice", "First")
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain, Subscriber As New SubscriberForm With {.CaptureWindow = CInt(Capture.Handle)}
+                       Dim Failure As Exception = Nothing
+                       Dim OnFailure As ThreadExceptionEventHandler = Sub(s, e) Failure = e.Exception
+                       AddHandler Application.ThreadException, OnFailure
+                       Subscriber.Show()
+                       StartAuthorised(Capture, Nothing)
+                       Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=alice")
+                       Subscriber.Send("Action=ADDFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=bob")
+                       Assert.True(PumpUntil(Function() Subscriber.Received.Count = 1 AndAlso Capture.lblStatusPanel.Text = "Waiting..."))
+
+                       ' bob goes while the poll waits after alice's feed.
+                       _Server.AddTweet("alice", "Second")
+                       Capture.mnuCheckTweetsNow.PerformClick()
+                       Assert.True(PumpUntil(Function() Subscriber.Received.Count = 2))
+                       Subscriber.Send("Action=REMOVEFEED NotifyHWND=" & CInt(Subscriber.Handle) & " ScreenName=bob")
+                       Dim PollOver As DateTime = Now.AddSeconds(3)
+                       PumpUntil(Function() Now > PollOver)
+
+                       _Server.AddTweet("alice", "Third")
+                       Capture.mnuCheckTweetsNow.PerformClick()
+                       Assert.True(PumpUntil(Function() Subscriber.Received.Count = 3))
+                       RemoveHandler Application.ThreadException, OnFailure
+                       Assert.Null(Failure)
+                       Capture.Dispose() : Subscriber.Dispose()
                    End Sub)
     End Sub
 

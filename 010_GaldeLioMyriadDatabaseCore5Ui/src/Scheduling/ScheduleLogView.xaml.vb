@@ -265,15 +265,15 @@ Public Class ScheduleLogView
         ''' </summary>
         ''' <param name="startDateUtc"></param>
         ''' <param name="endDateUtc"></param>
-        Public Sub SetInitialDates(startDateUtc As Date, endDateUtc As Date)
+        Public Async Sub SetInitialDates(startDateUtc As Date, endDateUtc As Date)
 
-            'Wait for the start process to complete (on the UI thread so OK)
-            StartedResetEvent.Wait()
+            'Wait for the start process to complete off the UI thread, which its awaited steps need
+            Await Task.Run(Sub() StartedResetEvent.Wait())
 
             ' Dates are applied only after startup has finished. StartupAsync calls
             ' UpdateDateDisplay(True), which would otherwise overwrite them. The wait is released
             ' only once StartupAsync reaches its Try. Its early exits on a missing database or
-            ' station model never set the event.
+            ' station model never set the event, so the dates then wait for a later start.
             With Params
                 .StartDateTimeUtc = startDateUtc
                 .EndDateTimeUtc = endDateUtc
@@ -812,7 +812,10 @@ Public Class ScheduleLogView
             If StationInfoViewModel?.Model Is Nothing Then Return False
             If _Log Is Nothing Then Return False
             If _Log.AutoScheduleActive Then Return False
+            If _SchedulingInProgress Then Return False
             If _RemovingInProgress Then Return False
+            If _ScheduleAdvertsInProgress Then Return False
+            If _RemoveAdvertsInProgress Then Return False
             Return True
         End Function
 
@@ -1053,16 +1056,16 @@ Public Class ScheduleLogView
 
                                         'Add an event so the tile can query the selection, completion of process and show the log date
                                         RaiseEvent ProcessFinished(Me, EventArgs.Empty)
+
+                                        ' The override is turned off so the final message box is not
+                                        ' covered by the wait cursor.
+                                        busyCursor.DisableCursorOverride = True
+                                        MessageBox.Show("Your hours have been unscheduled using the selected options.", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
+                                    Else
+                                        'Add an event so the tile can query the selection, completion of process and show the log date
+                                        UpdateDateDisplay(True)
+                                        RaiseEvent ProcessFinished(Me, EventArgs.Empty)
                                     End If
-
-                                    'Add an event so the tile can query the selection, completion of process and show the log date
-                                    UpdateDateDisplay(True)
-                                    RaiseEvent ProcessFinished(Me, EventArgs.Empty)
-
-                                    ' The override is turned off so the final message box is not
-                                    ' covered by the wait cursor.
-                                    busyCursor.DisableCursorOverride = True
-                                    MessageBox.Show("Your hours have been unscheduled using the selected options.", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
 
                                 Catch ex As Exception
                                     ___BRDebug.ReportError("unscheduling items from the Scheduled Log", ex, False)
