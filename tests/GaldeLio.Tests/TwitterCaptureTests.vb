@@ -80,40 +80,20 @@ Public Class TwitterCaptureTests
     <Fact>
     Public Sub PinAuthorisationStoresWorkingTokens()
         _Server.AddTweet("bob", "Hello")
-        OnUiThread(Sub()
-                       Dim Capture As New frmMain
-                       StartAuthorised(Capture, Nothing)
-                       Capture.Dispose()
-                   End Sub)
+        StoreTokens()
 
         Assert.NotEqual("", My.Computer.Registry.GetValue(TOKENS_REG, "AccessToken", ""))
-        ' A new CTwitter reads the stored tokens, and the API accepts them.
-        Assert.Equal("Hello", New CTwitter().GetLatestTweet("bob").Text)
-    End Sub
-
-    <Fact>
-    Public Sub NewlySavedTokensWinOverLegacyOnes()
-        _Server.AddTweet("bob", "Hello")
-        OnUiThread(Sub()
-                       Dim Capture As New frmMain
-                       StartAuthorised(Capture, Nothing)
-                       Capture.Dispose()
-                   End Sub)
         ' Tokens an older version left in the legacy key.
         My.Computer.Registry.SetValue(LEGACY_TOKENS_REG, "AccessToken", "stale")
         My.Computer.Registry.SetValue(LEGACY_TOKENS_REG, "OAuthToken", "stale")
-
+        ' A new CTwitter reads the newly stored tokens, and the API accepts them.
         Assert.Equal("Hello", New CTwitter().GetLatestTweet("bob").Text)
     End Sub
 
     <Fact>
     Public Sub LatestDirectMessageOnAFreshInstance()
         _Server.AddDirectMessage("bob", "Psst")
-        OnUiThread(Sub()
-                       Dim Capture As New frmMain
-                       StartAuthorised(Capture, Nothing)
-                       Capture.Dispose()
-                   End Sub)
+        StoreTokens()
 
         Assert.Equal("Psst", New CTwitter().GetLatestDirectMessage("bob").Text)
     End Sub
@@ -219,6 +199,15 @@ Public Class TwitterCaptureTests
                        RemoveHandler Application.ThreadException, OnFailure
                        Assert.Null(Failure)
                        Capture.Dispose() : Subscriber.Dispose()
+                   End Sub)
+    End Sub
+
+    ''' <summary>Authorises a frmMain as a user would, which stores the tokens.</summary>
+    Private Sub StoreTokens()
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain
+                       StartAuthorised(Capture, Nothing)
+                       Capture.Dispose()
                    End Sub)
     End Sub
 
