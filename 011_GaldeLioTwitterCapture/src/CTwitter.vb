@@ -301,11 +301,8 @@ Public Class CTwitter
     Public Function GetDirectMessages(ByVal UserName As String,
                                       ByVal SinceTweetID As String) As List(Of QuareraTweet)
 
-        ' Exceptions are not caught here.
-
-        ' Create new query context
-        _TwitterContext = New TwitterContext(_TwitterAuthoriser)
-
+        ' Relies on _TwitterContext having been created first, as GetTweetsSinceID does before
+        ' calling this. Exceptions are not caught here.
         Dim dm = From dmessage In _TwitterContext.DirectMessage
                  Where dmessage.Type = 1 _
             And dmessage.IncludeEntities = True _
