@@ -953,6 +953,7 @@ Public Class ScheduleLogView
                                     End If
 
                                 Catch ex As Exception
+                                    ___BRDebug.ReportError("scheduling the log", ex, False)
                                 End Try
 
                             Finally
