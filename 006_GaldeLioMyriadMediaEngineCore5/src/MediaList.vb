@@ -909,9 +909,10 @@ Public Class MediaList
 
         Dim currentMediaItem As MediaItem = listItem.MediaItem
 
-        ' Only audio-file items with a positive length and content confirmed to exist are mixed.
+        ' Only items whose effective type is an audio file (a media list counts as its first item),
+        ' with a positive length and content confirmed to exist, are mixed.
         ' Every other item is skipped silently and adds nothing to PopulatedNowPlayingItems.
-        If currentMediaItem Is Nothing OrElse Not (currentMediaItem.TotalLength > TimeSpan.Zero And currentMediaItem.ContentType = MediaItem.ContentTypesEnum.AudioFile And currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes) Then Continue For
+        If currentMediaItem Is Nothing OrElse Not (currentMediaItem.TotalLength > TimeSpan.Zero And currentMediaItem.EffectiveContentType = MediaItem.ContentTypesEnum.AudioFile And currentMediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes) Then Continue For
 
         'is actionable item
 
