@@ -148,6 +148,8 @@ Public Class frmMain
 
     Private Sub mnuExit_Click(sender As Object, e As EventArgs) Handles mnuExit.Click
         If MsgBox("Are you sure you wish to quit this application ?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.Yes Then
+            notMain.Visible = False
+            notMain.Dispose()
             Application.Exit()
         End If
     End Sub
@@ -679,8 +681,6 @@ Public Class frmMain
     End Sub
 
     Private Sub CloseApplication(sender As Object, e As EventArgs)
-        notMain.Visible = False
-        notMain.Dispose()
         mnuExit_Click(Me, EventArgs.Empty)
     End Sub
 End Class

@@ -111,6 +111,29 @@ Public Class TwitterCaptureTests
     End Sub
 
     <Fact>
+    Public Sub ExitAnsweredNoKeepsTheTrayIcon()
+        OnUiThread(Sub()
+                       Dim Capture As New frmMain
+                       StartAuthorised(Capture, Nothing)
+                       ' Minimised, as frmMain_Resize leaves it (Xvfb has no window manager to minimise it).
+                       Capture.Hide() : Capture.notMain.Visible = True
+                       Dim Answerer As New Windows.Forms.Timer With {.Interval = 200}
+                       AddHandler Answerer.Tick, Sub()
+                                                     Dim Box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType.Name = "MessageBoxForm")
+                                                     If Box Is Nothing Then Return
+                                                     Answerer.Stop()
+                                                     Box.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "No").PerformClick()
+                                                 End Sub
+                       Answerer.Start()
+                       ' The tray menu's Exit, answered No: the app runs on, reachable from its tray icon.
+                       Capture.notMain.ContextMenu.MenuItems(1).PerformClick()
+                       Answerer.Dispose()
+                       Assert.True(Capture.notMain.Visible)
+                       Capture.Dispose()
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PollingHandsOnOnlyTweetsNewerThanLastTweetID()
         Dim Photo As String = Path.Combine(Path.GetTempPath, "twitter-capture-test.png")
         Using Picture As New Bitmap(4, 4)
